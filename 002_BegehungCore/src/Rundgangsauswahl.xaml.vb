@@ -1,0 +1,6 @@
+''' <summary>
+''' Declares Rundgangsauswahl; this declaration adds no members.
+''' </summary>
+Public Class Rundgangsauswahl
+
+End Class

@@ -1,0 +1,30 @@
+Imports System.Windows
+Imports System.Windows.Forms
+
+Public Class ucMassnahmenErsatz
+
+    ''' <summary>
+    ''' Only the current view model may close this dialog, so the handler moves from the old context
+    ''' to the new one.
+    ''' </summary>
+    Private Sub ucMassnahmenErsatz_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        If e.OldValue IsNot Nothing _
+            AndAlso TypeOf e.OldValue Is MassnahmenErsatzViewModel Then
+            RemoveHandler CType(e.OldValue, MassnahmenErsatzViewModel).CloseView,
+                         New MassnahmenErsatzViewModel.CloseViewEventHandler(AddressOf CloseView)
+        End If
+
+        If e.NewValue IsNot Nothing _
+            AndAlso TypeOf Me.DataContext Is MassnahmenErsatzViewModel Then
+            AddHandler CType(e.NewValue, MassnahmenErsatzViewModel).CloseView,
+                         New MassnahmenErsatzViewModel.CloseViewEventHandler(AddressOf CloseView)
+        End If
+
+    End Sub
+
+    Private Sub CloseView(result As DialogResult)
+        ' CBool turns None into False and every other DialogResult into True.
+        Me.DialogResult = CBool(result)
+        Me.Close()
+    End Sub
+End Class

@@ -1,0 +1,67 @@
+Partial Class ucRGList
+    Inherits System.Windows.Forms.UserControl
+
+    Friend WithEvents dgFilter As TORTERIO.DataGridFilterBox
+    Friend WithEvents splRGList As System.Windows.Forms.SplitContainer
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents cmdSonstige As System.Windows.Forms.Button
+    Friend WithEvents cmdElektro As System.Windows.Forms.Button
+    Friend WithEvents cmdHKLS As System.Windows.Forms.Button
+    Friend WithEvents cmdHochbau As System.Windows.Forms.Button
+    Friend WithEvents cmdSave As System.Windows.Forms.Button
+    Friend WithEvents tbElektro As System.Windows.Forms.TextBox
+    Friend WithEvents tbSonstige As System.Windows.Forms.TextBox
+    Friend WithEvents tbHKLS As System.Windows.Forms.TextBox
+    Friend WithEvents tbHochbau As System.Windows.Forms.TextBox
+    Friend WithEvents lbSonstige As System.Windows.Forms.Label
+    Friend WithEvents lbElektro As System.Windows.Forms.Label
+    Friend WithEvents lbHKLS As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents panHTrim_Filter As System.Windows.Forms.Panel
+    Friend WithEvents dgFilterLiegObjList As TORTERIO.DataGridFilterBox
+    Friend WithEvents splMain As System.Windows.Forms.SplitContainer
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents DataGridViewTextBoxColumn9 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn10 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn11 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn12 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn13 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewCheckBoxColumn2 As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn14 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn15 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents CalendarColumn1 As TORTERIO.CalendarColumn
+    Friend WithEvents CalendarColumn2 As TORTERIO.CalendarColumn
+    Friend WithEvents DataGridViewCheckBoxColumn3 As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn16 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn17 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents tabPersons As System.Windows.Forms.TabControl
+    Friend WithEvents tpPersons As System.Windows.Forms.TabPage
+    Friend WithEvents chkShowDeleted As System.Windows.Forms.CheckBox
+    Friend WithEvents tabRooms As System.Windows.Forms.TabPage
+    Friend WithEvents DataGridViewImageColumn1 As System.Windows.Forms.DataGridViewImageColumn
+    Friend WithEvents chkShowRGOnly As System.Windows.Forms.CheckBox
+    Friend WithEvents colBez As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colTSNR As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colRNR As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents DataGridViewCheckBoxColumn1 As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn2 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents Panel3 As System.Windows.Forms.Panel
+    Friend WithEvents colObjTyp As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colWirtschaftskoerper As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colObjBez As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colAdresse As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colStatusInfo As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colLIEGID As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colObjId As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colSelect As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents DataGridViewTextBoxColumn1 As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents dgLiegObjList As TORTERIO.ADGV.AdvancedDataGridView
+    Friend WithEvents dgRooms As TORTERIO.ADGV.AdvancedDataGridView
+    Public WithEvents dgRGList As TORTERIO.ADGV.AdvancedDataGridView
+    Friend WithEvents colPIDX_HID As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents colPIDX_Name As System.Windows.Forms.DataGridViewTextBoxColumn
+
+End Class

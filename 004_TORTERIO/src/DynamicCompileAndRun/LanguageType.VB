@@ -1,0 +1,6 @@
+Namespace DynamicCompileAndRun
+Public Enum LanguageType
+    CSharp
+    VB
+End Enum
+End Namespace

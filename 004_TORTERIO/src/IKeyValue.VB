@@ -1,0 +1,12 @@
+''' <summary>
+''' Interface for implementation of custom key-value pairs.
+''' </summary>
+Public Interface IKeyValue
+
+    ''' <summary>
+    ''' Gets the key.
+    ''' </summary>
+    ''' <value>The key.</value>
+    Function GetKey() As Object
+
+End Interface

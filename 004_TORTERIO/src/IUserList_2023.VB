@@ -1,0 +1,1 @@
+Imports TORTERIO.TORTERIO_Theming

@@ -1,0 +1,4 @@
+Namespace Parsers
+#Region "PARSER"
+#End Region
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Search
+#Region "Delegate for RelativeSearch Expressions"
+#End Region
+#Region "SearchProvider Declarations"
+#End Region
+End Namespace
