@@ -299,9 +299,9 @@ Public Class AsyncTreeView
         Dim cols As Integer
         Dim finfo As String
         GetFileInfo = ""
-        objFolder = shObj.NameSpace(System.IO.Path.GetFullPath(FileName))
+        objFolder = shObj.NameSpace(System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(FileName)))
         For Each objFolderItem As Shell32.FolderItem In objFolder.Items()
-            If UCase(FileName) = UCase(objFolderItem.Name) Then
+            If UCase(System.IO.Path.GetFileName(FileName)) = UCase(objFolderItem.Name) Then
                 GetFileInfo = ";"
                 For cols = 9 To 14
                     finfo = objFolder.GetDetailsOf(objFolderItem, cols)

@@ -9,4 +9,9 @@ Public Interface IKeyValue
     ''' <value>The key.</value>
     Function GetKey() As Object
 
+    ''' <summary>
+    ''' Gets or sets the name.
+    ''' </summary>
+    Property Name() As String
+
 End Interface

@@ -125,7 +125,7 @@ Public Class LogHandler
 
     Public Shared Sub ShowInfo(ByVal src As Type, ByVal Msg As String, ByVal Title As String)
         LogManager.GetLogger(src).Info(Msg)
-        RaiseEvent Log(LogLevel.Warning, LogAction.Show, src, Msg, Title, Nothing)
+        RaiseEvent Log(LogLevel.Info, LogAction.Show, src, Msg, Title, Nothing)
         If Not DisableMessageBoxes Then MsgBox(Msg, MsgBoxStyle.Information, Title)
     End Sub
 
@@ -140,7 +140,7 @@ Public Class LogHandler
         Else
             logger.Debug(Msg)
         End If
-        RaiseEvent Log(LogLevel.Info, LogAction.Log, src, Msg, String.Empty, Nothing)
+        RaiseEvent Log(LogLevel.Debug, LogAction.Log, src, Msg, String.Empty, Nothing)
     End Sub
 
     ''' <summary>

@@ -278,7 +278,7 @@ Public Class ucPrinterSettings
     ''' <summary>
     ''' Event wenn Seitenränder geändert.
     ''' </summary>
-    Private Sub numLeft_KeyUp(sender As Object, e As KeyEventArgs) Handles numLeft.KeyUp, numLeft.KeyUp, numRight.KeyUp, numBottom.KeyUp
+    Private Sub numLeft_KeyUp(sender As Object, e As KeyEventArgs) Handles numLeft.KeyUp, numTop.KeyUp, numRight.KeyUp, numBottom.KeyUp
         MarginsChanged()
     End Sub
 

@@ -146,9 +146,8 @@ namespace TORTERIO.PM.Runtime
 					}
 					if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useManualWorkflowSchedulerService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useManualWorkflowSchedulerService"]))
 					{
-						// Despite the setting name, this adds the default scheduler limited to one
-						// workflow running at a time.
-						DefaultWorkflowSchedulerService service4 = new DefaultWorkflowSchedulerService(1);
+						// The manual scheduler: the watcher runs each started workflow on its own thread.
+						ManualWorkflowSchedulerService service4 = new ManualWorkflowSchedulerService();
 						m_WFRuntime.AddService(service4);
 					}
 					m_IsInitialized = true;

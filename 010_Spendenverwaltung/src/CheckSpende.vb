@@ -128,7 +128,7 @@ Public Class CheckSpende
                 End While
 
                 'Wurden Informationen zurückgegeben?
-                If TResults.Count > 0 Then
+                If TResults.Exists(Function(tRes) tRes.DataBoxResultList.Count > 0) Then
                     result.DataFound = True
                 End If
 

@@ -549,7 +549,7 @@ Public Class DBLayer
 
             ' Relative path, resolved against the current working directory like the database
             ' file.
-            System.IO.File.AppendAllText(DBLayer.LogFile, sTotal)
+            System.IO.File.AppendAllText(DBLayer.LogFile, sTotal & vbNewLine)
         Catch exLog As Exception
             Dim t = exLog
 

@@ -273,7 +273,7 @@ Partial Class FMain
         Me.dgvSpenden.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
         Me.dgvSpenden.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.colID, Me.colMultiDelete, Me.colDelete, Me.colDouble, Me.colTestData, Me.colErstellt, Me.colTitle, Me.colVorName, Me.colNachName, Me.colGeb, Me.colSpende, Me.colBMI, Me.colBMF, Me.colBMFChecked, Me.colSpendenJahr, Me.colPLZ, Me.colStreet, Me.colHausNr, Me.colUID, Me.colStatus, Me.colBMFCheckStatus, Me.colGebOrt, Me.colGebName, Me.colSex, Me.colStaat, Me.colStaatAdresse, Me.colOrt, Me.colGemeinde, Me.colvbPKError, Me.colError, Me.collComment, Me.colRefNR, Me.colFill, Me.colDeleteted})
         Me.dgvSpenden.ContextMenuStrip = Me.cmsSpende
-        Me.dgvSpenden.DefaultCellBehavior = TORTERIO.ADGV.ADGVColumnHeaderCellBehavior.SortAndFilter
+        Me.dgvSpenden.DefaultCellBehavior = TORTERIO.ADGV.ADGVColumnHeaderCellBehavior.SortingFiltering
         Me.dgvSpenden.DefaultDateTimeGrouping = TORTERIO.ADGV.ADGVFilterMenuDateTimeGrouping.Year
         Me.dgvSpenden.Location = New System.Drawing.Point(3, 32)
         Me.dgvSpenden.MultiSelect = False

@@ -30,14 +30,9 @@ Public Class FMain
             Catch ex As Exception
             End Try
 
-            ' These endpoints are rewritten on every start, so values stored in the settings file
-            ' do not survive a restart.
-            My.Settings.vbPkWebLink = "https://szr-proxy.example/bmi.gv.at/soap/SZ2Services/services/SZR"
-            My.Settings.vbPkWebLinkTest = "https://szr-proxy.example/at.gv.bmi.szrsrv-b/services/SZR"
-            My.Settings.SpendenLoginWebLink = "https://finanzonline.bmf.gv.at:443/fonws/ws/sessionService"
-            My.Settings.SpendenWebLink = "https://finanzonline.bmf.gv.at/fon/ws/fileupload"
-            My.Settings.DataBoxWebLink = "https://finanzonline.bmf.gv.at/fon/ws/databox"
-            My.Settings.Save()
+            ' The endpoints come from the settings (vbPkWebLink, vbPkWebLinkTest, SpendenLoginWebLink,
+            ' SpendenWebLink, DataBoxWebLink); their defaults are the addresses of the services.
+            ' Nothing is changed here, so nothing is saved.
 
             ' .NET Framework 4.5.x does not offer TLS 1.2 by default, so it is enabled explicitly
             ' for the web services.
@@ -273,7 +268,7 @@ Public Class FMain
                                 End If
                             End If
                         Catch ex As Exception
-                            DBLayer.Log("Fehler beim Abfragen der vbPK!", NameOf(dgvSpenden_CellContentClick), ex, DBLayer.LogType.Info, True)
+                            DBLayer.Log("Fehler beim Abfragen der vbPK!", NameOf(dgvSpenden_CellContentDoubleClick), ex, DBLayer.LogType.Info, True)
                         End Try
                     End If
                 ElseIf Col.Name = colBMF.Name Then
@@ -327,7 +322,7 @@ Public Class FMain
                                 End If
                             End If
                         Catch ex As Exception
-                            DBLayer.Log("Fehler beim Übermitteln der Spenden!", NameOf(dgvSpenden_CellContentClick), ex, DBLayer.LogType.Info, True)
+                            DBLayer.Log("Fehler beim Übermitteln der Spenden!", NameOf(dgvSpenden_CellContentDoubleClick), ex, DBLayer.LogType.Info, True)
                         End Try
                     End If
                 End If
@@ -405,7 +400,7 @@ Public Class FMain
         Try
             ImportFromExcel()
         Catch ex As Exception
-            DBLayer.Log("Fehler beim Kopieren einer Spende!", NameOf(tsmiClipboardImport_Click), ex, DBLayer.LogType.Info, True)
+            DBLayer.Log("Fehler beim Importieren der Spenden!", NameOf(tsmiClipboardImport_Click), ex, DBLayer.LogType.Info, True)
         End Try
     End Sub
 
@@ -609,7 +604,8 @@ Public Class FMain
             DBLayer.Log("Fehler beim Löschen einer Spende!", NameOf(DeleteSpende), ex, DBLayer.LogType.Info, True)
         End Try
 
-        row.DataBoundItem("DELETED") = DeleteSpende
+        ' A deleted row has left the grid and has no bound item any more.
+        If row.DataBoundItem IsNot Nothing Then row.DataBoundItem("DELETED") = DeleteSpende
     End Function
 
     Private Function RequestvbPKs() As Boolean
@@ -724,7 +720,7 @@ Public Class FMain
                             End If
                         End If
                     Catch ex As Exception
-                        DBLayer.Log("Fehler beim Übermitteln der Spenden!", NameOf(bGetvbPK_Click), ex, DBLayer.LogType.Info, False)
+                        DBLayer.Log("Fehler beim Übermitteln der Spenden!", NameOf(SpendenFreigeben), ex, DBLayer.LogType.Info, False)
                     End Try
                 Next
             End If
@@ -999,7 +995,7 @@ Public Class FMain
                 End If
             End If
         Catch ex As Exception
-            DBLayer.Log("Fehler beim Koperen einer Spende!", NameOf(ImportFromExcel), ex, DBLayer.LogType.Info, True)
+            DBLayer.Log("Fehler beim Importieren der Spenden!", NameOf(ImportFromExcel), ex, DBLayer.LogType.Info, True)
         Finally
             ' The reload runs on every path, so the grid shows whatever was stored.
             LoadSpenden()

@@ -18,10 +18,10 @@ Public Class SpendenSubmit
         Return res
     End Function
     Private Shared Function GetSpendenXML(vbPk As String, spendenJahr As Integer, spendenBetrag As Double, messageRefId As Guid, refNR As String)
-        ' The same setting fills both Fastnr_Fon_Tn and Fastnr_Org. The "s" format gives local
+        ' Fastnr_Fon_Tn and Fastnr_Org come from their own settings. The "s" format gives local
         ' time as yyyy-MM-ddTHH:mm:ss with no offset. The year and amount are turned into strings
         ' using the current culture.
-        Return GetSpendenXML(My.Settings.Fastnr_Fon_Tn, My.Settings.Fastnr_Fon_Tn, messageRefId, Now.ToString("s"), UebermittlungsArt.FF, spendenJahr, Uebermittlungs_Typ.E, refNR, spendenBetrag, vbPk)
+        Return GetSpendenXML(My.Settings.Fastnr_Fon_Tn, My.Settings.Fastnr_Org, messageRefId, Now.ToString("s"), UebermittlungsArt.FF, spendenJahr, Uebermittlungs_Typ.E, refNR, spendenBetrag, vbPk)
     End Function
     ''' <summary>
     ''' Placeholders are replaced as plain text, so values go into the template verbatim with no XML
@@ -119,7 +119,7 @@ Public Class SpendenSubmit
         ''' The transmission type defaults to E. Art keeps its enum default.
         ''' </summary>
         Public Sub New()
-            Uebermittlung = FileUpload.fileuploadRequestUebermittlung.E
+            Uebermittlung = FileUpload.fileuploadRequestUebermittlung.Echtdaten
         End Sub
     End Class
     Public Enum UebermittlungsArt

@@ -227,7 +227,7 @@ Public Class WebSoap
 
             ' A PIN longer than 12 characters is cut to its first 12 before login. For example, 14
             ' characters send only the first 12.
-            If login.Pin.Length > 12 Then
+            If Len(login.Pin) > 12 Then
                 login.Pin = login.Pin.Substring(0, 12)
             End If
 
@@ -299,7 +299,7 @@ Public Class WebSoap
             '<Parameter Login>
             '<Teilnehmeridentifikation Datenübermittler aus My.Settings>
 
-            If info.Pin.Length > 12 Then
+            If Len(info.Pin) > 12 Then
                 ' Same 12-character PIN limit as in SubmitSpende. The shortened value is written
                 ' back into info.
                 info.Pin = info.Pin.Substring(0, 12)
@@ -373,7 +373,7 @@ Public Class WebSoap
             '<Parameter Login>
             '<Teilnehmeridentifikation Datenübermittler aus My.Settings>
 
-            If info.Pin.Length > 12 Then
+            If Len(info.Pin) > 12 Then
                 info.Pin = info.Pin.Substring(0, 12)
             End If
 
@@ -445,8 +445,8 @@ Public Class WebSoap
                                                 End Select
                                             Next
                                         End If
-                                        result.DateiErrorCode = result.DateiErrorCode.TrimEnd(vbNewLine.ToCharArray)
-                                        result.DateiErrorText = result.DateiErrorText.TrimEnd(vbNewLine.ToCharArray)
+                                        result.DateiErrorCode = If(result.DateiErrorCode, "").TrimEnd(vbNewLine.ToCharArray)
+                                        result.DateiErrorText = If(result.DateiErrorText, "").TrimEnd(vbNewLine.ToCharArray)
                                     ' For twok the errors sit one level deeper, under
                                     ' SonderausgabenError, and every Error child there is read.
                                     Case "twok"
@@ -468,8 +468,8 @@ Public Class WebSoap
                                             Next
                                         End If
 
-                                        result.DateiErrorCode = result.DateiErrorCode.TrimEnd(vbNewLine.ToCharArray)
-                                        result.DateiErrorText = result.DateiErrorText.TrimEnd(vbNewLine.ToCharArray)
+                                        result.DateiErrorCode = If(result.DateiErrorCode, "").TrimEnd(vbNewLine.ToCharArray)
+                                        result.DateiErrorText = If(result.DateiErrorText, "").TrimEnd(vbNewLine.ToCharArray)
                                     ' Success and ErrorText are set for an unknown Info value, but
                                     ' the MsgRefID check below assigns Success again, so only
                                     ' ErrorText is kept.

@@ -944,7 +944,7 @@ Public Class DataInterface
 
         If ds1 IsNot Nothing AndAlso ds1.Rows.Count > 0 Then
 
-            Dim row As DataRow = ds1(0)
+            Dim row As DataRow = ds1.Rows(0)
             retVal = CInt(row(0))
 
         End If
@@ -962,7 +962,7 @@ Public Class DataInterface
 
         If ds1 IsNot Nothing AndAlso ds1.Rows.Count > 0 Then
 
-            Dim row As DataRow = ds1(0)
+            Dim row As DataRow = ds1.Rows(0)
             retVal = CInt(row(0))
 
         End If
@@ -981,7 +981,7 @@ Public Class DataInterface
 
         If ds1 IsNot Nothing AndAlso ds1.Rows.Count > 0 Then
 
-            Dim row As DataRow = ds1(0)
+            Dim row As DataRow = ds1.Rows(0)
             retVal = CInt(row(0))
 
         End If

@@ -364,7 +364,7 @@ Public Class SqlWFWatcher
             If Not wfInstance Is Nothing Then
                 wfInstance.Suspend("User suspended.")
             End If
-            Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr("WFID"), WorkflowStates.Suspended)
+            Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr("EventId"), WorkflowStates.Suspended)
         Next
     End Sub
 
@@ -377,10 +377,10 @@ Public Class SqlWFWatcher
             Dim wfInstance As WorkflowInstance = m_Runtime.GetWorkflow(New Guid(dr("WFID").ToString))
             If Not wfInstance Is Nothing Then
                 wfInstance.Resume()
-                Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr("WFID"), WorkflowStates.Started)
+                Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr("EventId"), WorkflowStates.Started)
             Else
                 ' set workflow state to aborted if no wf instance was returned
-                Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr("WFID"), WorkflowStates.Aborted)
+                Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr("EventId"), WorkflowStates.Aborted)
             End If
         Next
     End Sub

@@ -11,6 +11,7 @@ Namespace ADGV
         SortingStandartGlyph = 2
         Sorting = 3
         SortingFiltering = 4
+        [Default] = 4
     End Enum
 
     Public Enum TripleTreeNodeType As Byte
@@ -42,6 +43,7 @@ Namespace ADGV
         Hour = 4
         Minute = 5
         [Second] = 6
+        [Default] = 6
     End Enum
 
 #Region "CONTEXTMENU"

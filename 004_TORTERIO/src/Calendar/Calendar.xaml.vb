@@ -630,7 +630,7 @@ Partial Public Class Calendar
     Public Sub OnPropertyChanged(Name As String)
         Try
             ' Exceptions thrown by PropertyChanged handlers are discarded here.
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(Name))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(Name))
         Catch
         End Try
     End Sub

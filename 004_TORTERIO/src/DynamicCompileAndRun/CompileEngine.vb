@@ -215,7 +215,7 @@ Public Class CompileEngine
         strSnippet = [nameSpace]
         ' No Namespace is emitted, so CallEntry can create the class by the bare name in
         ' m_DefaultClassName.
-        strSnippet += vbNewLine & "Public Class " & Me.m_DefaultClassName
+        strSnippet += vbNewLine & If(Me.Language = LanguageType.CSharp, "public class " & Me.m_DefaultClassName & " {", "Public Class " & Me.m_DefaultClassName)
 
         '定义属性成员
         For Each PUserObjectName_de As String In m_UserObjects.Keys
@@ -230,7 +230,7 @@ Public Class CompileEngine
         strSnippet &= vbNewLine & m_SourceCode
 
         '定义类的结束
-        strSnippet += vbNewLine & "End Class"
+        strSnippet += vbNewLine & If(Me.Language = LanguageType.CSharp, "}", "End Class")
 
         Return strSnippet
     End Function
@@ -428,6 +428,7 @@ Public Class CompileEngine
 
         ' Emits VB text: for Name "Foo", Type "System.Object" and RW True it yields a field m_Foo
         ' and a Property Foo() with Get and Set.
+        If Me.Language = LanguageType.CSharp Then Return "public " & Type & " " & Name & " { get; " & IIf(RW, "set; ", "private set; ") & "}"
         Dim code As String = "Private m_" & Name & " As " & Type & vbNewLine
 
         code &= "Public " & IIf(RW, "", "ReadOnly ") & "Property " & Name & "() As " & Type & vbCrLf

@@ -6,7 +6,15 @@ Public Class DateParser
     Implements IParser
 
     Public Function Parse(val As Object) As Boolean Implements IParser.Parse
-
+        ' Same scheme as IntParser: a value that Date.Parse (current culture) rejects gives False;
+        ' empty values follow AllowNull.
+        Try
+            If val Is Nothing OrElse val.ToString = String.Empty Then Return AllowNull
+            Date.Parse(val.ToString)
+        Catch ex As Exception
+            Return False
+        End Try
+        Return True
     End Function
 
     Public ReadOnly Property ErrorText() As String Implements IParser.ErrorText

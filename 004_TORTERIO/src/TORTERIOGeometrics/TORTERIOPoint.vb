@@ -90,11 +90,21 @@ Namespace TORTERIOGeometrics
         ''' operators read through the Overridable properties, so subclass overrides apply.
         ''' </summary>
         Public Shared Operator =(p1 As TORTERIOPoint, p2 As TORTERIOPoint) As Boolean
+            If p1 Is Nothing OrElse p2 Is Nothing Then Return p1 Is p2
             Return p1.X = p2.X AndAlso p1.Y = p2.Y AndAlso p1.Z = p2.Z
         End Operator
         Public Shared Operator <>(p1 As TORTERIOPoint, p2 As TORTERIOPoint) As Boolean
+            If p1 Is Nothing OrElse p2 Is Nothing Then Return p1 IsNot p2
             Return p1.X <> p2.X OrElse p1.Y <> p2.Y OrElse p1.Z <> p2.Z
         End Operator
+        ''' <summary>
+        ''' A caller's object (e.g. the owner of a grip point) and a scratch value for calculations
+        ''' (e.g. an angle); neither takes part in equality or conversion.
+        ''' </summary>
+        <Browsable(False)>
+        Public Property Tag As Object
+        <Browsable(False)>
+        Public Property TempDbl As Double
         Public Overrides Function ToString() As String
             Return "{ X: " & X & " Y: " & Y & " }"
         End Function

@@ -51,7 +51,7 @@ Public Class TORTERIOPointConverter
 
 
             Catch ex As Exception
-                Throw New ArgumentException("Eingabe ist ungültig! (TORTERIORectangle)")
+                Throw New ArgumentException("Eingabe ist ungültig! (TORTERIOPoint)")
             End Try
 
         End If

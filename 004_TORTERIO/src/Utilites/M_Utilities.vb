@@ -12,7 +12,7 @@ Public Class M_Utilities
     ''' False.
     ''' </summary>
     Public Shared Function CheckString(Str As String) As Boolean
-        Dim pattern As String = "([a-zA-z])([a-zA-Z0-9_]{1,50})"
+        Dim pattern As String = "([a-zA-Z])([a-zA-Z0-9_]{1,50})"
         If Str Is Nothing OrElse Str.Length = 0 Then Return False
         Try
             Dim rg As New Regex(pattern, RegexOptions.Singleline)

@@ -35,9 +35,9 @@ Public Class PathAnalyser
             If pExtensions IsNot Nothing AndAlso pExtensions.Length > 0 Then
                 Dim s As String = ""
                 For i As Integer = 0 To pExtensions.Length - 1
-                    s = s & pExtensions(i) & "."
+                    s = s & pExtensions(i).TrimStart("."c) & "."
                 Next
-                Return s.Substring(0, s.Length - 2)
+                Return s.Substring(0, s.Length - 1)
             End If
             Return Nothing
         End Get
@@ -101,6 +101,8 @@ Public Class PathAnalyser
         Dim rgxFile As New Regex("(?<File>\\\w*[.])")
         Dim rgxExtensions As New Regex("(?<Ext>[.][A-Za-z]*)")
         ' Parsing stops at the first exception, so later fields keep their previous values.
+        ' The file name is taken anew for every path.
+        pFile = Nothing
         Try
             Dim m As Match = rgxDrive.Match(pPathAFile)
             If m.Success Then

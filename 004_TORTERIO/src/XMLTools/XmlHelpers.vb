@@ -141,8 +141,8 @@ Public Class XmlHelpers
 
         ' The columns come from the first element's attributes. At least one element with
         ' attributes is needed, and every element's attribute names must be among these columns.
-        For Each attr As XmlAttribute In elements(0).Attributes
-            Dim column As New DataColumn(attr.Name)
+        For k As Integer = 0 To elements(0).Attributes.Count - 1
+            Dim column As New DataColumn(elements(0).Attributes(k).Name)
             result.Tables(0).Columns.Add(column)
         Next
 

@@ -250,7 +250,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute(" https://service.example/bmi.gv.at/soap/SZ2Services/services/SZR")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://szr-proxy.example/bmi.gv.at/soap/SZ2Services/services/SZR")>  _
         Public Property vbPkWebLink() As String
             Get
                 Return CType(Me("vbPkWebLink"),String)
@@ -262,7 +262,7 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("https://service.example/at.gv.bmi.szrsrv-b/services/SZR")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://szr-proxy.example/at.gv.bmi.szrsrv-b/services/SZR")>  _
         Public Property vbPkWebLinkTest() As String
             Get
                 Return CType(Me("vbPkWebLinkTest"),String)
