@@ -117,7 +117,7 @@ Public NotInheritable Class NativeTextRenderer
   End Function
 
   'Set a world-space-to-page-space mapping by specifying an affine transform
-  Declare Function SetWorldTransform Lib "gdi32" (hDC As Integer, ByRef lpXform As XFORM) As Integer
+  Declare Function SetWorldTransform Lib "gdi32" (hDC As IntPtr, ByRef lpXform As XFORM) As Integer
 
   <DllImport("gdi32.dll")>
   Public Shared Function SetTextAlign(hDC As IntPtr, fMode As UInteger) As UInteger
@@ -681,7 +681,7 @@ Public NotInheritable Class NativeTextRenderer
     lastGetFontHeight = GetCharHeight(manipulatedFont, "A")
 
     ' ============== Variante 2015-07-23 ===============================
-    While ((Math.Abs(font.Size - lastGetFontHeight) > 0.001) And counter < 10)
+    While ((System.Math.Abs(font.Size - lastGetFontHeight) > 0.001) And counter < 10)
 
       factor = font.Size / lastGetFontHeight
 

@@ -188,6 +188,11 @@ Public Class MetaFileDrawing
                 Dim m_completeBuffer() As Byte = Nothing
 
                 If Not createExtendedBuffer Then
+                    ' The record's parameters, after its 8-byte type/size header, for the record
+                    ' handlers.
+                    m_Buffer = New Byte(System.Math.Max(m_Size - hOffset, 0) - 1) {}
+                    sr.Position = index + hOffset
+                    sr.Read(m_Buffer, 0, m_Buffer.Length)
                 Else
                     m_completeBuffer = New Byte(m_Size - 1) {}
                     sr.Position = index
@@ -484,7 +489,7 @@ Public Class MetaFileDrawing
         Dim biClrImportant As UInteger = EmfRecord.GetUInt32(bitMapInfo, 36)
 
         'create bitmap from bytes
-        Dim bm As New Bitmap(Math.Abs(biWidth), Math.Abs(biHeight))
+        Dim bm As New Bitmap(System.Math.Abs(biWidth), System.Math.Abs(biHeight))
         Dim bitsStart As Integer = CInt(offBits - 8)
         For y As Integer = 0 To cScans - 1
             For x As Integer = 0 To biWidth - 1

@@ -50,6 +50,8 @@ Namespace TORTERIOGraphObjects
 
             MyBase.New(Name, "ARC")
             pCenter = Center
+            X = Center.X
+            Y = Center.Y
             pStartAngle = StartAngle
             pSweepAngle = SweepAngle
             pRadius = Radius
@@ -273,7 +275,7 @@ Namespace TORTERIOGraphObjects
 
                     ' A negative ScaleX makes rx negative. Without Abs the rectangle would have no
                     ' positive size and nothing would be drawn.
-                    rx = Math.Abs(rx)
+                    rx = System.Math.Abs(rx)
                     Dim rect As New RectangleF(CInt(tpt.X) - rx, CInt(tpt.Y) - rx, CInt(rx * 2), CInt(rx * 2))
 
 
@@ -447,7 +449,7 @@ Namespace TORTERIOGraphObjects
             Else
                 X = Point.X
                 Y = Point.Y
-
+                pCenter = New TORTERIOPoint(X, Y) ' the arc is drawn around pCenter
             End If
             ' If a grip lookup throws, the catch ends the update and the remaining grips are
             ' skipped.

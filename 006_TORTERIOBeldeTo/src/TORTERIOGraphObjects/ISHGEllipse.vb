@@ -195,7 +195,8 @@ Namespace TORTERIOGraphObjects
 
         Public Overloads Overrides Function PointInObject(Point As TORTERIOPoint) As Boolean
             Dim pt_act = pDocument.TransformPointCAD(Point.ToPointF)
-            Dim iRadius = TORTERIO.BeldeTo.Math.Math.GetDist2d(Me, pt_act)
+            ' Screen distance from the centre, as pRectangle is in screen units.
+            Dim iRadius = pDocument.TransformDist2d(TORTERIO.BeldeTo.Math.Math.GetDist2d(pCenter, pt_act))
 
             Dim MiRect = pRectangle
             If iRadius > MiRect.Width Then
@@ -305,19 +306,19 @@ Namespace TORTERIOGraphObjects
         ''' <summary>
         ''' Only stores the pending offset and asks for a redraw; MoveEnd clears it again.
         ''' </summary>
-        Public Overloads Overrides Sub MoveDelta(Point As TORTERIOPoint) Implements IGripPointMove.MoveDelta
+        Public Overloads Overrides Sub MoveDelta(Point As TORTERIOPoint)
             pMoveDelta = Point
             Me.Document.NotifySubscribers(Nothing, Nothing)
         End Sub
 
-        Public Overloads Overrides Sub MoveEnd() Implements IGripPointMove.MoveEnd
+        Public Overloads Overrides Sub MoveEnd()
             pMoveDelta = Nothing
         End Sub
 
-        Public Overloads Overrides Sub RotateDelta(radDegree As Double) Implements IGripPointMove.RotateDelta
+        Public Overloads Overrides Sub RotateDelta(radDegree As Double)
         End Sub
 
-        Public Overloads Overrides Sub RotateEnd(abort As Boolean) Implements IGripPointMove.RotateEnd
+        Public Overloads Overrides Sub RotateEnd(abort As Boolean)
         End Sub
 
 #End Region

@@ -100,6 +100,10 @@ Namespace TORTERIOGraphObjects
 
 #Region "Select/Deselect"
         Public Overrides Sub DeselectMe()
+            ' Grips and selection entry go, as SelectMe registered them.
+            Document.GripPoints.Remove(Me.Name & "_LINE_START")
+            Document.GripPoints.Remove(Me.Name & "_LINE_END")
+            Document.SelectedObjects.Remove(Name)
             pSelected = False
             Document.NotifySelectionChangedSubscribers()
         End Sub

@@ -1229,7 +1229,7 @@ Namespace TORTERIOGraphObjects
                     ' The normal is as long as the bounding-box diagonal, so a ray from any edge
                     ' midpoint reaches across the whole shape before it ends.
                     npnt = PointNormalDist(mpnt, winkel, objectdiag)
-                    ppnt = PointNormalDist(mpnt, winkel + Math.PI, objectdiag)
+                    ppnt = PointNormalDist(mpnt, winkel + System.Math.PI, objectdiag)
                     narea(0) = mpnt : narea(1) = ppnt
                     ppnt = IntersectionWithArea(narea, Me.Points)
                     narea(0) = mpnt : narea(1) = npnt

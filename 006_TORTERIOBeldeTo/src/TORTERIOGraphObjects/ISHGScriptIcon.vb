@@ -161,7 +161,7 @@ Namespace TORTERIOGraphObjects
         Public Sub PopulateSnapPoint(Point As TORTERIOPoint) Implements ISnapPointPopulate.PopulateSnapPoint
             Me.ScriptHandler.PopulateSnapPoint(Point, Me)
         End Sub
-        Public Sub SetSelection(selected As Boolean) Implements ISnapPointPopulate.SetSelection
+        Public Sub SetSelection(selected As Boolean)
             ' This only sets the flag. No grip points, document selection list or notification are
             ' touched.
             pSelected = selected

@@ -20,7 +20,7 @@ Namespace TORTERIOGraphObjects
                 Dim ApplicationResourcePath As String
 
                 ApplicationpathName = "%APPPath%\Graph\Symb.bmp"
-                ApplicationResourcePath = ApplicationpathName.ToUpper().Replace("%APPPATH%", AppDataPath).Replace("\\", "\")
+                ApplicationResourcePath = ApplicationpathName.ToUpper().Replace("%APPPATH%", AppDataPath).Replace("\\", "\").Replace("\"c, IO.Path.DirectorySeparatorChar)
                 Return System.Drawing.Image.FromFile(ApplicationResourcePath)
 
             End Get

@@ -262,7 +262,7 @@ Namespace TORTERIOGraphObjects
             End If
         End Sub
 
-        Public Overridable Overloads Sub Draw(ntr As BeldeTo.Base.NativeTextRenderer)
+        Public Overridable Overloads Sub Draw(ntr As NativeTextRenderer)
 
             Dim txt() As String
             Dim pt As TORTERIOGeometrics.TORTERIOPoint
@@ -297,7 +297,7 @@ Namespace TORTERIOGraphObjects
                     tHeight = CSng(Document.TransformDist2d(Me.TextHeight))
 
                     'Wenn CAD Rotation gedreht wird müssen die Texte mitgedreht werden
-                    rot = (ISHGSingleText.TextTypes.SingleText = Me.TextType) * (Matrix.RotateAngle + Math.RadToDegree(Document.Rotation))
+                    rot = (ISHGSingleText.TextTypes.SingleText = Me.TextType) * (If(Matrix Is Nothing, 0, Matrix.RotateAngle) + Math.RadToDegree(Document.Rotation))
                     'Drehen des Grafikobjektes
 
 
@@ -305,7 +305,7 @@ Namespace TORTERIOGraphObjects
 
                     ' A fixed-screen text is drawn at its stored screen point, without the matrix
                     ' or the document rotation.
-                    testscreenpoint = Me.pScreenPoint.ToPointF
+                    If pScreenPoint IsNot Nothing Then testscreenpoint = Me.pScreenPoint.ToPointF
 
                     If pFixedScreen = True Then
                     Else
@@ -513,7 +513,7 @@ Namespace TORTERIOGraphObjects
                     spt = Document.TransformPoint(Me)
                     ' The test point is turned about the text's screen position by pRot degrees
                     ' into the unrotated text frame, so an axis-aligned box test is enough below.
-                    Point = Math.RotateVector(TORTERIOPoint.FromPointF(spt), Point, pRot * Math.Pi / 180)
+                    Point = Math.RotateVector(TORTERIOPoint.FromPointF(spt), Point, pRot * System.Math.PI / 180)
                     Dim myFont As Font = Me.ScaledFont
                     If myFont IsNot Nothing Then
                         Try

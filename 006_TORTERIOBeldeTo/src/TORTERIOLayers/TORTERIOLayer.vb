@@ -301,7 +301,7 @@ Namespace TORTERIOLayers
         ''' <value>a string defining the name of the layer</value>
         ''' <remarks></remarks>
         <[ReadOnly](True)>
-        Public Property Name() As String
+        Public Property Name() As String Implements IKeyValue.Name
             Get
                 Return pName
             End Get
@@ -792,7 +792,7 @@ Namespace TORTERIOLayers
         Public Property CreateComputer As String Implements IObjectSyncInfo.CreateComputer
         Public Property CreateDateTime As String Implements IObjectSyncInfo.CreateDateTime
         Public Property CreateUser As String Implements IObjectSyncInfo.CreateUser
-        Public Sub SetAEInfo()
+        Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
             ' While suspended, neither this layer's stamp nor the layer manager's is updated.
             If Me._AESuspended = False Then
                 AEDateTime = Format(Now(), "yyyyMMddhhmmss")

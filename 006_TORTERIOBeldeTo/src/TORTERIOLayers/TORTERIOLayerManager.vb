@@ -106,6 +106,7 @@ Namespace TORTERIOLayers
             ' yields Nothing.
             Dim myNewLayer As New TORTERIOLayer(Name, pStdLayer, Me)
             pAllLayers.Add(myNewLayer, myNewLayer.Name)
+            If pStdLayer IsNot Nothing Then pStdLayer.AddSubLayer(myNewLayer) ' so GetLayersAsTree shows it
             Return myNewLayer
         Catch ex As Exception
             Return Nothing

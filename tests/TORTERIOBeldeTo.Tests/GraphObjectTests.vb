@@ -1,0 +1,218 @@
+Imports System.Drawing
+Imports TORTERIO.TORTERIOGeometrics
+Imports TORTERIO.BeldeTo.TORTERIODocuments
+Imports TORTERIO.BeldeTo.TORTERIOGraphObjects
+Imports Xunit
+
+''' <summary>
+''' Each kind of graph object as the plan view uses it: made by the document's factory, drawn by
+''' the document, hit-tested with screen points, bounded, selected (grip points), moved and
+''' rotated.
+''' </summary>
+Public Class GraphObjectTests
+
+    <Fact>
+    Public Sub Line_DrawSelectAndGripMove()
+        Dim doc = NewDoc()
+        Dim line = doc.AddLine("L", New TORTERIOPoint(10, 10), New TORTERIOPoint(110, 10))
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 60, 10))
+        Assert.False(Inked(bmp, 60, 30))
+
+        line.SelectMe()
+        Assert.True(doc.SelectedObjects.ContainsKey("L"))
+        Dim grip As ISHGGripPoint = doc.GripPoints("L_LINE_END")
+        grip.Move(New TORTERIOPoint(110, 50))
+        Assert.Equal(50.0, line.EndPoint.Y)
+        Assert.True(Inked(Render(doc), 110, 49))
+
+        line.DeselectMe()
+        Assert.Equal(0, doc.GripPoints.Count)
+        Assert.False(doc.SelectedObjects.ContainsKey("L"))
+    End Sub
+
+    <Fact>
+    Public Sub PolyLine_DrawHitBoundsSelectMove()
+        Dim doc = NewDoc()
+        Dim poly = doc.AddPolyLine("P", {New TORTERIOPoint(10, 10), New TORTERIOPoint(50, 10), New TORTERIOPoint(50, 40), New TORTERIOPoint(10, 40)})
+        poly.Closed = True
+        Assert.True(Inked(Render(doc), 10, 25))
+        Assert.True(poly.PointInObject(Scr(30, 25)))
+        Assert.False(poly.PointInObject(Scr(70, 25)))
+        Assert.Equal(New RectangleF(10, 10, 40, 30), poly.GetBounds())
+
+        poly.SelectMe()
+        Assert.Equal(4, doc.GripPoints.Count)
+        DirectCast(doc.GripPoints("PGPP_2"), ISHGGripPoint).Move(New TORTERIOPoint(60, 45))
+        Assert.Equal(60.0, poly.Points(2).X)
+
+        poly.MoveDelta(New TORTERIOPoint(100, 0))
+        poly.MoveEnd()
+        Assert.Equal(110.0, poly.Points(0).X)
+    End Sub
+
+    <Fact>
+    Public Sub Circle_DrawHitBoundsSelectResize()
+        Dim doc = NewDoc()
+        Dim c = doc.AddCircle("C", New TORTERIOPoint(100, 75), 20)
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 120, 75))
+        Assert.False(Inked(bmp, 100, 75))
+        Assert.True(c.PointInObject(Scr(110, 80)))
+        Assert.False(c.PointInObject(Scr(130, 75)))
+        Assert.Equal(New RectangleF(80, 55, 40, 40), c.GetBounds())
+
+        c.SelectMe()
+        Assert.Equal(5, doc.GripPoints.Count)
+        DirectCast(doc.GripPoints("CCIRC_1"), ISHGGripPoint).Move(New TORTERIOPoint(130, 75))
+        Assert.Equal(30.0, c.Radius)
+        Assert.Equal(105.0, DirectCast(doc.GripPoints("CCIRC_2"), ISHGGripPoint).Y)
+    End Sub
+
+    <Fact>
+    Public Sub Arc_DrawHitBoundsSelectMove()
+        Dim doc = NewDoc()
+        Dim arc = doc.AddArc("A", New TORTERIOPoint(100, 75), 0, 180, 20)
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 100, 95))
+        Assert.False(Inked(bmp, 100, 55))
+        Assert.True(arc.PointInObject(Scr(105, 80)))
+        Assert.False(arc.PointInObject(Scr(130, 75)))
+        Assert.Equal(New RectangleF(80, 55, 40, 40), arc.GetBounds())
+
+        arc.SelectMe()
+        Assert.True(doc.SelectedObjects.ContainsKey("A"))
+        DirectCast(doc.GripPoints("ACIRC_0"), ISHGGripPoint).Move(New TORTERIOPoint(150, 75))
+        Assert.True(Inked(Render(doc), 150, 95))
+    End Sub
+
+    <Fact>
+    Public Sub Ellipses_DrawHitSelect()
+        Dim doc = NewDoc()
+        Dim el = doc.AddEllipse("E", New TORTERIOPoint(50, 75), New TORTERIOPoint(20, 95), New TORTERIOPoint(80, 55))
+        Dim ea = doc.AddEllipticalArc("EA", New TORTERIOPoint(150, 75), New TORTERIOPoint(120, 95), New TORTERIOPoint(180, 55), 0, 180)
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 80, 75))
+        Assert.True(Inked(bmp, 150, 95))
+        Assert.False(Inked(bmp, 150, 55))
+        Assert.True(el.PointInObject(Scr(55, 75)))
+        Assert.False(el.PointInObject(Scr(150, 140)))
+        el.SelectMe()
+        Assert.Equal(5, doc.GripPoints.Count)
+        ea.SelectMe()
+        Assert.Equal({"EA"}, doc.SelectedObjects.Keys.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Texts_DrawHitMove()
+        Dim doc = NewDoc()
+        Dim txt = doc.AddText("T", New TORTERIOPoint(20, 100), "Raum 1")
+        txt.CadHeight = 5
+        Dim st = doc.AddSingleText("S", New TORTERIOPoint(100, 50), "Plan EG")
+        st.Font = New Font("DejaVu Sans", 10)
+        st.TextHeight = 6
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 23, 97, 8))
+        Assert.True(Inked(bmp, 115, 53, 10))
+        doc.Graph = Graphics.FromImage(bmp) ' the view's Graphics, which the text measures with
+        Assert.True(txt.PointInObject(Scr(21, 99)))
+        Assert.False(txt.PointInObject(Scr(21, 120)))
+
+        txt.MoveDelta(New TORTERIOPoint(10, 0))
+        txt.MoveEnd()
+        Assert.Equal(30.0, txt.X)
+        st.RotateDelta(-30)
+        st.RotateEnd(False)
+        Assert.Equal(30.0, st.Rotation)
+    End Sub
+
+    <Fact>
+    Public Sub Icons_DrawHitBoundsSelectMove()
+        Dim doc = NewDoc()
+        Dim img As New Bitmap(16, 16)
+        Using g = Graphics.FromImage(img)
+            g.Clear(Color.Orange)
+        End Using
+        Dim ico = doc.AddIcon("I", New TORTERIOPoint(50, 50), img)
+        Dim si = doc.AddScriptIcon("SI", New TORTERIOPoint(150, 50), "")
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 50, 50, 10))
+        Assert.True(Inked(bmp, 150, 50, 10))
+        Assert.Equal(4.0F, ico.GetBounds().Width)
+        Assert.True(ico.PointInObject(Scr(51, 49)))
+        Assert.False(ico.PointInObject(Scr(70, 70)))
+        Assert.True(si.PointInObject(Scr(151, 49)))
+
+        ico.SelectMe()
+        Assert.True(doc.GripPoints.ContainsKey("IICO_0"))
+        ico.MoveDelta(New TORTERIOPoint(5, 5))
+        ico.MoveEnd()
+        Assert.Equal(55.0, ico.X)
+        si.SelectMe()
+        Assert.False(doc.GripPoints.ContainsKey("IICO_0"))
+    End Sub
+
+    <Fact>
+    Public Sub GroupInstance_DrawHitBoundsSelectMoveRotate()
+        Dim doc = NewDoc()
+        Dim gi = Block(doc, "G1", 100, 50)
+        Dim attr As New ISHGAttribute("NR", New TORTERIOPoint(12, 3), "T1") ' offset from the insertion point
+        attr.Font = New Font("DejaVu Sans", 10)
+        attr.TextHeight = 4
+        gi.Attributes.Add(attr)
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 100, 55))
+        Assert.True(Inked(bmp, 110, 55))
+        Assert.True(Inked(bmp, 114, 54, 6))
+        Assert.True(gi.PointInObject(Scr(105, 55)))
+        Assert.False(gi.PointInObject(Scr(95, 55)))
+        Assert.Equal(New RectangleF(100, 50, 10, 10), gi.GetBounds())
+
+        gi.SelectMe()
+        Assert.True(doc.GripPoints.ContainsKey("G1GROUP_INS_0"))
+        Assert.True(doc.GripPoints.ContainsKey("G1__NR_ATT_GROUP_INS_0"))
+        gi.MoveDelta(New TORTERIOPoint(-50, 0))
+        gi.MoveEnd()
+        Assert.Equal(50.0, gi.X)
+
+        gi.RotateDelta(90)
+        gi.RotateEnd(False)
+        Assert.Equal(90.0, gi.Rotation)
+        Assert.True(Inked(Render(doc), 45, 55))
+    End Sub
+
+    <Fact>
+    Public Sub HatchAndView_Draw()
+        Dim doc = NewDoc()
+        Dim hatch = doc.AddHatch("H", "")
+        hatch.GeomHatchDefinitions.Add(New ISHGLinie("H1", New TORTERIOPoint(10, 140), New TORTERIOPoint(60, 140)), "H1")
+
+        Dim model = NewDoc()
+        model.AddLine("M", New TORTERIOPoint(0, 0), New TORTERIOPoint(200, 150))
+        Dim view = doc.AddView("V", New Rectangle(400, 300, 200, 150), New TORTERIORectangle(0, 0, 200, 150))
+        view.ModelDoc = model
+        Dim emfPath = IO.Path.Combine(IO.Path.GetTempPath(), "beldeto_view.emf")
+        IO.File.WriteAllBytes(emfPath, MetaFileTests.Emf())
+        view.MeataImg = New Imaging.Metafile(emfPath)
+
+        Dim bmp = Render(doc)
+        Assert.True(Inked(bmp, 30, 140))
+        Assert.True(Inked(bmp, 125, 75))
+        Assert.True(view.PointInObject(New TORTERIOPoint(500, 400)))
+        Assert.False(view.PointInObject(New TORTERIOPoint(300, 400)))
+    End Sub
+
+    ''' <summary>A block "B" (10 x 10 square) and its instance at (x, y).</summary>
+    Friend Shared Function Block(doc As ISHGDocument, name As String, x As Double, y As Double) As ISHGGroupInstance
+        If Not doc.GeomGroupDefinitions.ContainsKey("B") Then
+            Dim def = doc.AddGroupDefiniton("B")
+            def.Extents = {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 10)}
+            Dim sq As New ISHGPolyLine("B_Q", {New TORTERIOPoint(0, 0), New TORTERIOPoint(10, 0), New TORTERIOPoint(10, 10), New TORTERIOPoint(0, 10)})
+            sq.Document = doc
+            sq.Closed = True
+            def.GraphObjects.Add(sq, sq.Name)
+        End If
+        Return doc.AddGroupInstance(name, "B", New TORTERIOPoint(x, y))
+    End Function
+
+End Class

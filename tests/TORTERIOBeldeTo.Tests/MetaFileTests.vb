@@ -1,0 +1,45 @@
+Imports System.Drawing
+Imports System.IO
+Imports TORTERIO.BeldeTo
+Imports Xunit
+
+''' <summary>MetaFileDrawing draws an EMF file: record by record (managed) and through GDI.</summary>
+Public Class MetaFileTests
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub Metafile_FilledPolygonIsDrawn(viaGdi As Boolean)
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "beldeto_test.emf")
+        File.WriteAllBytes(path, Emf())
+        Using bmp As New Bitmap(100, 100), g = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+            ' 96 dpi and a 96-pixel frame for a 100-unit paper: one EMF unit is one pixel.
+            If viaGdi Then
+                Call New MetaFileDrawing().DrawMetafile(g, New RectangleF(0, 0, 100, 100), New SizeF(100, 100), path, True)
+            Else
+                Call New MetaFileDrawing().DrawMetafile2(g, New RectangleF(0, 0, 96, 96), New SizeF(100, 100), path, False)
+            End If
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(35, 35).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(80, 80).ToArgb())
+        End Using
+    End Sub
+
+    ''' <summary>Header (frame 100 x 100 pixels), red brush 1 selected, square 10..60, end of file.</summary>
+    Friend Shared Function Emf() As Byte()
+        Dim bytes As New List(Of Byte)
+        bytes.AddRange(ints(1, 88, 10, 10, 60, 60, 0, 0, 2646, 2646, &H464D4520, &H10000, 188, 5, 2, 0, 0, 0, 1024, 768, 270, 203))
+        bytes.AddRange(ints(39, 24, 1, 0, &HFF, 0))
+        bytes.AddRange(ints(37, 12, 1))
+        bytes.AddRange(ints(86, 44, 0, 0, 0, 0, 4))
+        For Each v As Short In {10, 10, 60, 10, 60, 60, 10, 60}
+            bytes.AddRange(BitConverter.GetBytes(v))
+        Next
+        bytes.AddRange(ints(14, 20, 0, 16, 20))
+        Return bytes.ToArray()
+    End Function
+
+    Private Shared Function Ints(ParamArray v As Integer()) As IEnumerable(Of Byte)
+        Return v.SelectMany(Function(i) BitConverter.GetBytes(i))
+    End Function
+End Class
