@@ -104,7 +104,7 @@ Public Class DocServer
         LogService.LogInfo(My.Resources.msgDocServerStart)
         If Directory.Exists(m_WatchDir) AndAlso Directory.Exists(m_LogDir) AndAlso Directory.Exists(m_VerifyDir) Then
 
-            If Path.GetDirectoryName(m_WatchDir).ToLower = Path.GetDirectoryName(m_LogDir).ToUpper Then
+            If Path.GetFullPath(m_WatchDir).TrimEnd("\"c, "/"c).ToLower = Path.GetFullPath(m_LogDir).TrimEnd("\"c, "/"c).ToLower Then
                 LogService.LogErr(My.Resources.msgDocServerInvalidWatchLogDir)
                 Throw New ArgumentException(My.Resources.msgDocServerInvalidWatchLogDir)
             End If
@@ -127,10 +127,14 @@ Public Class DocServer
             End Try
 
 
-            EnqueueExsistingFiles()
-
             m_WatchThread = New Thread(AddressOf WatchThreadLoop)
             m_WatchThread.Start()
+            ' The watcher runs before the folder is scanned, so a job file written meanwhile is not missed.
+            While m_WatchThread.IsAlive AndAlso (m_fsw Is Nothing OrElse Not m_fsw.EnableRaisingEvents)
+                Thread.Sleep(10)
+            End While
+            EnqueueExsistingFiles()
+
             m_WorkerThread = New Thread(AddressOf WorkerThreadLoop)
             m_WorkerThread.Start()
 
@@ -143,6 +147,8 @@ Public Class DocServer
     Public Sub [Stop]()
         If Not m_WatchThread Is Nothing Then
             m_WatchThread.Abort("ServerStop")
+            ' Ended before a new Start, else its RemoveFSW would remove the new watcher.
+            m_WatchThread.Join()
 
         End If
         If Not m_WorkerThread Is Nothing Then
@@ -150,6 +156,7 @@ Public Class DocServer
 
         End If
         m_Paused = False
+        m_WaitHandle.Set()
         m_JobQueue.Clear()
     End Sub
 
@@ -175,12 +182,12 @@ Public Class DocServer
             m_fsw = New FileSystemWatcher(m_WatchDir)
             m_fsw.InternalBufferSize = 16384
 
-            m_fsw.EnableRaisingEvents = True
-
             AddHandler m_fsw.Changed, AddressOf fswChanged
             AddHandler m_fsw.Created, AddressOf fswChanged
             AddHandler m_fsw.Deleted, AddressOf fswChanged
             AddHandler m_fsw.Renamed, AddressOf fswRenamed
+
+            m_fsw.EnableRaisingEvents = True
 
             While True
                 Thread.Sleep(250)
@@ -195,9 +202,10 @@ Public Class DocServer
 
         Catch ex As Exception
             LogService.LogErr(My.Resources.msgWatchThreadError & vbCrLf & ex.Message)
+        Finally
+            ' In Finally: the abort of Stop is raised again at the end of its Catch, so a line after End Try never ran.
+            RemoveFSW()
         End Try
-
-        RemoveFSW()
     End Sub
 
     Private Sub RemoveFSW()
@@ -227,11 +235,11 @@ Public Class DocServer
                                     job.SetStatus(JobStatusEnum.InQueue, String.Empty)
                                     m_JobQueue.Enqueue(job)
                                 End SyncLock
+                                LogService.LogInfo(My.Resources.msgJobEnqued)
+                                RaiseDocActionEvent(job, JobExcecutionEnum.Enqueue)
                             Else
                                 LogService.LogWarn("Job Datei eventuell fehlerhaft!" & vbCrLf & System.IO.File.ReadAllText(e.FullPath))
                             End If
-                            LogService.LogInfo(My.Resources.msgJobEnqued)
-                            RaiseDocActionEvent(job, JobExcecutionEnum.Enqueue)
                         End If
                 End Select
             End If
@@ -251,7 +259,11 @@ Public Class DocServer
 
             For Each Jobpath As String In allJobFiles
                 Try
+                    ' A job already in the queue (Resume, or seen by the watcher) is not queued twice.
+                    If m_JobQueue.ToArray.Any(Function(j) CType(j, DocJob).JobFileName = Path.GetFileName(Jobpath)) Then Continue For
                     job = DocJob.FromXML(Jobpath)
+                    If job Is Nothing Then Throw New XmlException(Jobpath)
+                    job.SetStatus(JobStatusEnum.InQueue, String.Empty)
                     m_JobQueue.Enqueue(job)
                     RaiseDocActionEvent(job, JobExcecutionEnum.Enqueue)
                 Catch ex As Exception
