@@ -36,6 +36,8 @@ Public Class TORTERIOTrace
     Public Shared Sub WriteLine(message As String)
         If (pListener IsNot Nothing) Then
             pListener.WriteLine(message)
+            ' Flushed per line, so the file holds every line while the program runs.
+            pListener.Flush()
         End If
     End Sub
 

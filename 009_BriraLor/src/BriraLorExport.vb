@@ -8,6 +8,7 @@ Imports Autodesk.Revit.Attributes
 <Regeneration(RegenerationOption.Manual)>
 Public Class BriraLorExport
     Implements IExternalCommand
+    Private dbhelper As New ISHDB("Data Source=db.example\sql2016;Initial Catalog=ISHFM_FENTEBEX;User Id=sa;Password=<password>;")
     ''' <summary>
     ''' Writes each family instance whose name starts with "Feuerl" to the database, then runs the
     ''' import so the model is redrawn from the stored data.
@@ -19,6 +20,9 @@ Public Class BriraLorExport
         Dim allElements As List(Of Element) = elcollect.WhereElementIsNotElementType.ToElements
         Dim rtext As String = ""
         If allElements Is Nothing = False AndAlso allElements.Count > 0 Then
+            ' Cleared once per export, not once per element.
+            dbhelper.RunNonQuery("DELETE FROM ELDATIA.T_ITEMS_POINT where DWG_NAME='REVIT'")
+            dbhelper.RunNonQuery("DELETE FROM ELDATIA.T_ITEMS_GEOM where DWG_NAME='REVIT'")
             For Each element As Element In allElements
                 If TypeOf element Is FamilyInstance Then
                     If element.Name Like "Feuerl*" Then
@@ -33,14 +37,11 @@ Public Class BriraLorExport
         ' The import deletes and recreates the instances just exported, so it must run after all
         ' saves.
         Dim im As New BriraLorImport
-        im.Execute(commandData, message, elements)
+        Return im.Execute(commandData, message, elements)
     End Function
 
     Private Function Save2DB(ByVal [el] As Element)
 
-        Dim dbhelper As New ISHDB("Data Source=db.example\sql2016;Initial Catalog=ISHFM_FENTEBEX;User Id=sa;Password=<password>;")
-        dbhelper.RunNonQuery("DELETE FROM ELDATIA.T_ITEMS_POINT where DWG_NAME='REVIT'")
-        dbhelper.RunNonQuery("DELETE FROM ELDATIA.T_ITEMS_GEOM where DWG_NAME='REVIT'")
         Dim lp As XYZ = CType(el.Location, LocationPoint).Point
         Dim rkvid As String = GetParamVal(el, "ELDATIA_ID")
         Dim rkvposuid As String = GetParamVal(el, "ELDATIA_POSUID")

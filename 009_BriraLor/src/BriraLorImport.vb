@@ -65,7 +65,7 @@ Public Class BriraLorImport
                 If IsDBNull(rkvrow("x")) = False Then
                     ' Multiplying by 3.33 reverses the export's division; a stored 10 becomes
                     ' 33.3.
-                    Dim elIns As FamilyInstance = doc.Create.NewFamilyInstance(New XYZ((rkvrow("x") * 3.33), rkvrow("Y") * 3.33, rkvrow("Z") * 3.33), FeuerloeschEl, lEV, StructuralType.NonStructural)
+                    Dim elIns As FamilyInstance = doc.Create.NewFamilyInstance(New XYZ((rkvrow("x") * 3.33), rkvrow("Y") * 3.33, rkvrow("Z_REL") * 3.33), FeuerloeschEl, lEV, StructuralType.NonStructural)
                     SetParamVal(elIns, "ELDATIA_DESCRIPTION", rkvrow("DESCRIPTION").ToString)
                     SetParamVal(elIns, "ELDATIA_SERIAL", rkvrow("SERIALNR").ToString)
                     SetParamVal(elIns, "ELDATIA_NAME", rkvrow("NAME").ToString)
@@ -90,6 +90,7 @@ Public Class BriraLorImport
 
         ' Commits all deletions and placements together.
         RevitFunctions.FinishTransaction(tr, True)
+        Return Result.Succeeded
 
     End Function
     ''' <summary>

@@ -82,7 +82,7 @@ Public Class RKVViewCommandsWorking
                         My.Settings.WatchTimerInterval = dialog.nudIntervall.Value * 1000
                   End If
                   ' Runs after Cancel too, so the previous watch state is applied again. The
-                  ' timer and its handler are created only once and reused afterwards.
+                  ' timer and its handler are created when none exists and reused afterwards.
                   If m_WatchRKVViewCommands Then
                         If m_CommandTimer Is Nothing Then
                               m_CommandTimer = New Timers.Timer
@@ -126,11 +126,11 @@ Public Class RKVViewCommandsWorking
                   MsgBox(ex.ToString)
             Finally
                   ' The timer keeps running only while the watch flag is set; otherwise it
-                  ' is disposed.
+                  ' is disposed and dropped, so ShowDialog makes a new one.
                   If m_WatchRKVViewCommands Then
                         m_CommandTimer.Start()
                   Else
-                        m_CommandTimer.Dispose()
+                        m_CommandTimer.Dispose() : m_CommandTimer = Nothing
                   End If
             End Try
       End Sub
@@ -159,12 +159,12 @@ Public Class RKVViewCommandsWorking
       End Sub
 
       ''' <summary>
-      ''' Timer-driven variant of RunSelectDeSelectButton. m_CommandTimer must already exist,
-      ''' because it is stopped first. Here the commit happens before the view refresh.
+      ''' Timer-driven variant of RunSelectDeSelectButton; it stops the timer first, if there is
+      ''' one. Here the commit happens before the view refresh.
       ''' </summary>
       Public Sub RunSelectDeSelect(ta As Transaction)
             Try
-                  m_CommandTimer.Stop()
+                  m_CommandTimer?.Stop()
                   Dim commandEvents As List(Of CommandEventItem) = CommandAdapter.GetCommandEvents(Sources.RevitView, m_LastCommandUpdate, Commands.None)
                   m_LastCommandUpdate = Now
                   If commandEvents IsNot Nothing AndAlso commandEvents.Count > 0 Then
@@ -188,7 +188,7 @@ Public Class RKVViewCommandsWorking
                   If m_WatchRKVViewCommands Then
                         m_CommandTimer.Start()
                   Else
-                        m_CommandTimer.Dispose()
+                        m_CommandTimer?.Dispose() : m_CommandTimer = Nothing
                   End If
             End Try
       End Sub
@@ -219,12 +219,22 @@ Public Class RKVViewCommandsWorking
       End Sub
 
       Private Sub SelectElementAdd(elemets As List(Of Element))
+            Dim ids As ICollection(Of ElementId) = m_UiApp.ActiveUIDocument.Selection.GetElementIds()
+            For Each e As Element In elemets
+                  If Not ids.Contains(e.Id) Then ids.Add(e.Id)
+            Next
+            m_UiApp.ActiveUIDocument.Selection.SetElementIds(ids)
       End Sub
       Private Sub DeSelectAllElements()
+            m_UiApp.ActiveUIDocument.Selection.SetElementIds(New List(Of ElementId))
       End Sub
 
       Private Sub DeSelectElement(elemets As List(Of Element))
-
+            Dim ids As ICollection(Of ElementId) = m_UiApp.ActiveUIDocument.Selection.GetElementIds()
+            For Each e As Element In elemets
+                  ids.Remove(e.Id)
+            Next
+            m_UiApp.ActiveUIDocument.Selection.SetElementIds(ids)
       End Sub
 
       ''' <summary>

@@ -132,7 +132,25 @@ Public Class RKVViewProperties
       End Sub
 
 
+      ''' <summary>
+      ''' Binds each name, as a text parameter of the temporary shared parameter group, to the
+      ''' categories as instance (or type) parameter in the group; categories it is bound to
+      ''' already stay bound. Does nothing without a shared parameter file.
+      ''' </summary>
       Private Sub CreateParameter(app As Autodesk.Revit.ApplicationServices.Application, names As List(Of String), cats As CategorySet, group As BuiltInParameterGroup, inst As Boolean)
+            Dim defGroup As DefinitionGroup = GetTemporaryDefintionGroup(app)
+            If defGroup Is Nothing Then Return
+            Dim bindings As BindingMap = m_UiApp.ActiveUIDocument.Document.ParameterBindings
+            For Each name As String In names
+                  Dim def As Definition = defGroup.Definitions.Item(name)
+                  If def Is Nothing Then def = defGroup.Definitions.Create(New ExternalDefinitionCreationOptions(name, ParameterType.Text))
+                  Dim binding As ElementBinding = bindings.Item(def)
+                  If binding Is Nothing Then binding = If(inst, CType(app.Create.NewInstanceBinding(New CategorySet), ElementBinding), app.Create.NewTypeBinding(New CategorySet))
+                  For Each c As Category In cats
+                        binding.Categories.Insert(c)
+                  Next
+                  bindings.ReInsert(def, binding, group)
+            Next
       End Sub
 
       ''' <summary>

@@ -32,7 +32,7 @@ Partial Class GenericDataGridView
         Me.btnClose = New System.Windows.Forms.Button()
         Me.dg = New TORTERIO.ADGV.AdvancedDataGridView()
         Me.lblHeader = New System.Windows.Forms.Label()
-        Me.dgFilter = New TORTERIO.RKVView.CommonUIControls.DataGridFilterBox()
+        Me.dgFilter = New TORTERIO.DataGridFilterBox()
         Me.btnHelp = New System.Windows.Forms.Button()
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip()
         Me.ContextMenuStripDG = New System.Windows.Forms.ContextMenuStrip(Me.components)

@@ -7,9 +7,14 @@ Public Enum Sources
     RKV = 2
     ACAD = 3
     REVIT = 4
+    RevitView = 5
 End Enum
 
 Public Enum Commands
+    ''' <summary>
+    ''' No command restriction (009 asks for the events of every command with it).
+    ''' </summary>
+    None = -1
     All = 0
     ''' <summary>
     ''' Brackets are needed because Select is a VB keyword.

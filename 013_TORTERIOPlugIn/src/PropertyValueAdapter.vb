@@ -1,4 +1,4 @@
-Imports TORTERIO = TORTERIOObjectLibrary
+' TORTERIO is 004's root namespace (TORTERIO.PropertyValue, TORTERIO.XMLStructure); an alias of that name clashes with it.
 Imports System.Xml
 Imports System.IO
 Imports Timer = System.Timers.Timer
@@ -129,7 +129,7 @@ Public Class PropertyValueAdapter
         Next
 
         ' The delete runs before the insert, so it cannot remove the rows just written.
-        DBLayer.DeletePropertyData(DataSource, User, "")
+        DBLayer.DeletePropertyData(DataSource, User, Me.Plan)
         DBLayer.BulkInsert(DataSource, "T_FM_PROPERTYDATA", t1)
 
     End Sub
@@ -230,12 +230,12 @@ Public Class PropertyValueAdapter
                         Dim pvDataTypeName As String = If(xmlReader.GetAttribute("DataType"), xmlReader.GetAttribute("DataTypeName"))
                         Dim pvDisplayName As String = xmlReader.GetAttribute("DisplayName")
 
-                        Dim pvColoniInt As Integer = If(xmlReader.GetAttribute("Color_Int") = Nothing, xmlReader.GetAttribute("Color_Int"), 0)
+                        Dim pvColoniInt As Integer = If(xmlReader.GetAttribute("Color_Int") = Nothing, 0, xmlReader.GetAttribute("Color_Int"))
                         Dim pvDescription As String = xmlReader.GetAttribute("Description")
-                        Dim pvEnabled As Boolean = If(xmlReader.GetAttribute("Enabled") = Nothing, xmlReader.GetAttribute("Enabled"), False)
-                        Dim pvHatchStyle As Integer = If(xmlReader.GetAttribute("HatchStyle") = Nothing, xmlReader.GetAttribute("HatchStyle"), 0)
+                        Dim pvEnabled As Boolean = If(xmlReader.GetAttribute("Enabled") = Nothing, False, xmlReader.GetAttribute("Enabled"))
+                        Dim pvHatchStyle As Integer = If(xmlReader.GetAttribute("HatchStyle") = Nothing, 0, xmlReader.GetAttribute("HatchStyle"))
                         Dim pvPublisher As String = xmlReader.GetAttribute("Publisher")
-                        Dim pvVisible As Boolean = If(xmlReader.GetAttribute("Visible") = Nothing, xmlReader.GetAttribute("Visible"), False)
+                        Dim pvVisible As Boolean = If(xmlReader.GetAttribute("Visible") = Nothing, False, xmlReader.GetAttribute("Visible"))
 
                         Dim pv As TORTERIO.PropertyValue = New TORTERIO.PropertyValue(pvName,
                                                                     pvValue,

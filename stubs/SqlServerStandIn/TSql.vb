@@ -23,6 +23,7 @@ Friend Class TSql
         "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT clock_timestamp()::timestamp';" &
         "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';" &
         "CREATE FUNCTION len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';" &
+        "CREATE FUNCTION charindex(text, text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';" &
         "CREATE FUNCTION iif(boolean, anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 THEN $2 ELSE $3 END';" &
         "CREATE FUNCTION scope_identity() RETURNS bigint LANGUAGE sql AS 'SELECT lastval()';" &
         "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);"
@@ -118,7 +119,7 @@ Friend Class TSql
         Dim res As New List(Of String)
         If stmts.Count = 0 Then Return res
         Dim s0 = stmts(0)
-        If (s0(0).U = "CREATE" OrElse s0(0).U = "ALTER") AndAlso s0.Take(4).Any(Function(t) t.U = "PROC" OrElse t.U = "PROCEDURE") Then
+        If (s0(0).U = "CREATE" OrElse s0(0).U = "ALTER") AndAlso s0.Take(4).Any(Function(t) t.U = "PROC" OrElse t.U = "PROCEDURE" OrElse t.U = "FUNCTION") Then
             Return Procedure(toks)
         End If
         For Each s In stmts
@@ -300,7 +301,7 @@ Friend Class TSql
     ''' named _x), the return value in __ret and one cursor per result set in __cur.
     ''' </summary>
     Private Shared Function Procedure(toks As List(Of Tok)) As List(Of String)
-        Dim i = toks.FindIndex(Function(t) t.U = "PROC" OrElse t.U = "PROCEDURE") + 1
+        Dim i = toks.FindIndex(Function(t) t.U = "PROC" OrElse t.U = "PROCEDURE" OrElse t.U = "FUNCTION") + 1
         Dim nameToks As New List(Of Tok)
         While i < toks.Count AndAlso (toks(i).Kind = "q"c OrElse toks(i).Kind = "i"c OrElse toks(i).Text = ".") AndAlso toks(i).U <> "AS"
             nameToks.Add(toks(i)) : i += 1
@@ -313,6 +314,9 @@ Friend Class TSql
             asI += 1
         End While
         Dim ps = toks.Skip(i).Take(asI - i).ToList()
+        ' A scalar CREATE FUNCTION: its RETURNS type, and RETURN gives the value.
+        Dim r = ps.FindIndex(Function(t) t.U = "RETURNS"), ret As String = Nothing
+        If r >= 0 Then ret = MapType(ps, r + 1) : ps = ps.Take(r).ToList()
         If ps.Count > 0 AndAlso ps(0).Text = "(" Then ps = ps.Skip(1).Take(ps.Count - 2).ToList()
         Dim pl As New List(Of String), hadDefault = False
         ps.Insert(0, New Tok("o"c, "("))
@@ -331,7 +335,12 @@ Friend Class TSql
             End If
             pl.Add(If(isOut, "INOUT ", "") & "_" & p(0).Text.Substring(1).ToLowerInvariant() & " " & type & def)
         Next
-        Dim body As New Body(Split(toks.Skip(asI + 1).ToList()))
+        Dim body As New Body(Split(toks.Skip(asI + 1).ToList()), ret IsNot Nothing)
+        If ret IsNot Nothing Then
+            Return New List(Of String) From {"DROP FUNCTION IF EXISTS " & fn,
+                "CREATE FUNCTION " & fn & "(" & String.Join(", ", pl) & ") RETURNS " & ret & " LANGUAGE plpgsql AS $body$" & vbLf &
+                "DECLARE __c refcursor; __rowcount bigint := 0; " & body.Decls & vbLf & "BEGIN" & vbLf & body.Code & vbLf & "END $body$"}
+        End If
         pl.Add("OUT __ret integer") : pl.Add("OUT __cur refcursor[]")
         Return New List(Of String) From {
             "DROP FUNCTION IF EXISTS " & fn,
@@ -343,11 +352,11 @@ Friend Class TSql
     ''' <summary>The plpgsql code of a procedure body.</summary>
     Private Class Body
         Public Decls As String = "", Code As String
-        Private ReadOnly st As List(Of List(Of Tok)), inProc As Boolean = True, rowcount As Boolean
+        Private ReadOnly st As List(Of List(Of Tok)), inProc As Boolean = True, rowcount As Boolean, isFunc As Boolean
         Private i As Integer
 
-        Public Sub New(stmts As List(Of List(Of Tok)))
-            st = stmts
+        Public Sub New(stmts As List(Of List(Of Tok)), Optional isFunc As Boolean = False)
+            st = stmts : Me.isFunc = isFunc
             rowcount = stmts.Any(Function(s) s.Any(Function(t) t.Text.ToUpperInvariant() = "@@ROWCOUNT"))
             Dim sb As New StringBuilder
             While i < st.Count
@@ -395,6 +404,7 @@ Friend Class TSql
                     End If
                     Return ""
                 Case "RETURN"
+                    If s.Count > 1 AndAlso isFunc Then Return "RETURN " & TSql.Translate(s.Skip(1).ToList(), inProc) & ";"
                     If s.Count > 1 Then Return "__ret := " & TSql.Translate(s.Skip(1).ToList(), inProc) & "; RETURN;"
                     Return "RETURN;"
                 Case "SELECT"

@@ -27,7 +27,7 @@ Namespace ReflectionTools
                    classMarkUpAttributesXml As Attributes, getter As GetterMethod, setter As SetterMethod)
       info = propertyInfo
       Me.isList = isList
-      ClassMarkUpAttributesXml = classMarkUpAttributesXml
+      Me.ClassMarkUpAttributesXml = classMarkUpAttributesXml
       Me.getter = getter
       Me.setter = setter
       InitializeQuickType()

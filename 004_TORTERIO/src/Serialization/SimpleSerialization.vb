@@ -81,15 +81,15 @@ Namespace Serialization
             For i As Integer = 0 To objectInfo.propertyInfoDic.Count - 1
                 ' A list property needs a public parameterless constructor and a generic first
                 ' type argument; each item is deserialized as that type.
-                If objectInfo.propertyInfoDic(i).isList Then
-                    Dim obj As Object = System.Activator.CreateInstance(objectInfo.propertyInfoDic(i).info.PropertyType)
-                    Dim elementType As Type = objectInfo.propertyInfoDic(i).info.PropertyType.GetGenericArguments()(0)
+                If objectInfo.propertyInfoDic.Values(i).isList Then
+                    Dim obj As Object = System.Activator.CreateInstance(objectInfo.propertyInfoDic.Values(i).info.PropertyType)
+                    Dim elementType As Type = objectInfo.propertyInfoDic.Values(i).info.PropertyType.GetGenericArguments()(0)
 
                     For idx As Integer = 0 To element.ChildElements.Count - 1
 
                         ' List properties match by property name, while nested objects below match
                         ' by type name.
-                        If objectInfo.propertyInfoDic(i).info.Name = element.ChildElements(idx).Name Then
+                        If objectInfo.propertyInfoDic.Values(i).info.Name = element.ChildElements(idx).Name Then
                             Dim conObj As System.Collections.IList = Nothing
                             For ie As Integer = 0 To element.ChildElements(idx).ChildElements.Count - 1
                                 Dim elementObj As Object = Deserialize(serializationStream, element.ChildElements(idx).ChildElements(ie), elementType)
@@ -97,7 +97,7 @@ Namespace Serialization
                                 conObj.Add(elementObj)
                             Next
                             ' A list element with no children leaves the property unassigned.
-                            If conObj IsNot Nothing Then objectInfo.propertyInfoDic(i).setter.SetValue(objectInfo.propertyInfoDic(i), resultObject, conObj)
+                            If conObj IsNot Nothing Then objectInfo.propertyInfoDic.Values(i).setter.SetValue(objectInfo.propertyInfoDic.Values(i), resultObject, conObj)
 
                         End If
 
@@ -105,16 +105,16 @@ Namespace Serialization
                 Else
                     ' Basic types and properties whose getter reports IsNullable are read from
                     ' attributes of the current element.
-                    If GetAttributeTypes.Contains(objectInfo.propertyInfoDic(i).info.PropertyType) OrElse objectInfo.propertyInfoDic(i).getter.IsNullable Then
-                        SetProperty(resultObject, objectInfo.propertyInfoDic(i), element.Attributes)
+                    If GetAttributeTypes.Contains(objectInfo.propertyInfoDic.Values(i).info.PropertyType) OrElse objectInfo.propertyInfoDic.Values(i).getter.IsNullable Then
+                        SetProperty(resultObject, objectInfo.propertyInfoDic.Values(i), element.Attributes)
                     Else
                         For p As Integer = 0 To element.ChildElements.Count - 1
 
                             ' If several children share the type name, each is deserialized and
                             ' assigned, and the last one wins.
-                            If element.ChildElements(p).Name = objectInfo.propertyInfoDic(i).info.PropertyType.Name Then
-                                Dim propertyObject As Object = Deserialize(serializationStream, element.ChildElements(p), objectInfo.propertyInfoDic(i).info.PropertyType)
-                                objectInfo.propertyInfoDic(i).setter.SetValue(objectInfo.propertyInfoDic(i), resultObject, propertyObject)
+                            If element.ChildElements(p).Name = objectInfo.propertyInfoDic.Values(i).info.PropertyType.Name Then
+                                Dim propertyObject As Object = Deserialize(serializationStream, element.ChildElements(p), objectInfo.propertyInfoDic.Values(i).info.PropertyType)
+                                objectInfo.propertyInfoDic.Values(i).setter.SetValue(objectInfo.propertyInfoDic.Values(i), resultObject, propertyObject)
                             End If
 
                         Next
@@ -152,7 +152,7 @@ Namespace Serialization
 
         Protected Overridable Sub WriteObjectPropertiesToBuilder(stringStream As StringBuilder, source As Object, objectInfo As ObjectInfo)
             For i As Integer = 0 To objectInfo.propertyInfoDic.Count - 1
-                objectInfo.propertyInfoDic(i).Write(stringStream, source, Me)
+                objectInfo.propertyInfoDic.Values(i).Write(stringStream, source, Me)
             Next
 
         End Sub

@@ -39,9 +39,9 @@ Namespace NET.POP3
                 sb.Append(header.Key).Append(": ").Append(EncodeHeader(header.Value)).Append(vbCrLf)
             Next
             sb.Append(vbCrLf)
-            Dim body As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(If(Body, "")))
-            For i As Integer = 0 To body.Length - 1 Step 76
-                sb.Append(body.Substring(i, Math.Min(76, body.Length - i))).Append(vbCrLf)
+            Dim encoded As String = Convert.ToBase64String(Encoding.UTF8.GetBytes(If(Me.Body, "")))
+            For i As Integer = 0 To encoded.Length - 1 Step 76
+                sb.Append(encoded.Substring(i, Math.Min(76, encoded.Length - i))).Append(vbCrLf)
             Next
             m_SourceCode = sb.ToString().TrimEnd(ControlChars.Cr, ControlChars.Lf)
         End Sub
