@@ -77,7 +77,7 @@ Partial Public Class DBLayer
 #Region "Images"
 
   Private Shared Function GetTableImages(ds As TORTERIODataSource) As String
-    Return If(TypeOf DataSource Is TORTERIOSqlCEServerDS, PrepareSql("@schema.@table", Table_Images), Table_Images_UNION)
+    Return If(TypeOf ds Is TORTERIOSqlCEServerDS, PrepareSql("@schema.@table", Table_Images), Table_Images_UNION)
   End Function
 
   Public Shared Function SelectImageData(ds As TORTERIODataSource,
@@ -259,7 +259,7 @@ Partial Public Class DBLayer
   Public Shared Sub UpdateImage(ds As TORTERIODataSource, id As Guid, name As String, extension As String,
                   image As Byte())
 
-    Dim sql As String = "UPDATE @schema.@table SET IMAGEDATA = @img, NAME=@name, EXT=@ext WHERE ID = @id"
+    Dim sql As String = "UPDATE @schema.@table SET DATA = @img, NAME=@name, EXT=@ext WHERE ID = @id"
 
     Dim p As List(Of DbParameter) = New List(Of DbParameter)
     p.Add(ds.GetNewParameter("@img", image))

@@ -153,7 +153,7 @@ Partial Public Class DBLayer
                     Dim lastFlate = (From dr As DataRow In lastElHist.Rows Where dr("EL_TYP_ID") = RGElementType.FLKat Select dr).ToList()
                     If lastFlate.Count > 0 Then
                         If Not oPID.HasValue Then
-                            AddRaumflaechenHistElement(rgId, CurrentTaskId)
+                            oPID = AddRaumflaechenHistElement(rgId, CurrentTaskId)
                         End If
                         For Each drFlate As DataRow In lastFlate
                             Dim currentFlateId = ElementHistAddToBulk(rgId, oPID.Value, 0, drFlate("EL_ID").ToString(), RGElementType.FLKat, CurrentTaskId, "/Content/ElementBeurteilungPraeventivRaumflaechenKategorie.xaml")
@@ -193,7 +193,7 @@ Partial Public Class DBLayer
                         Dim currentRkvId As Guid = Guid.Empty
 
                         If Not oPID.HasValue Then
-                            AddRaumflaechenHistElement(rgId, CurrentTaskId)
+                            oPID = AddRaumflaechenHistElement(rgId, CurrentTaskId)
                         End If
 
                         ' ralist keeps each category text once. A text that reappears after
@@ -621,7 +621,7 @@ BREAK_WIS:
                                     If _tmp_Mt IsNot Nothing Then
                                         If _tmp_Mt.Rows.Count > 0 Then
                                             For Each _mt As DataRow In _tmp_Mt.Rows
-                                                Dim mt_ParentId = ElementHistAddToBulk(rgId, ParentElementHistId, _mt("DEF_UID").ToString(), _mt("ASSIGN_UID").ToString(), RGElementType.MAINTAIN, CurrentTaskId, templatePath, _mt("PIDX_TYPE_UID"))
+                                                Dim mt_ParentId = ElementHistAddToBulk(rgId, ParentElementHistId, _mt("DEF_UID").ToString(), _mt("ASSIGN_UID").ToString(), RGElementType.DOXMT, CurrentTaskId, templatePath, _mt("PIDX_TYPE_UID"))
 
 
                                                 ElementHistDataAddToBulk(mt_ParentId, "MTTYPE_TYPENAME", "Art", _mt("MTTYPE_TYPENAME").ToString(), rgId)

@@ -379,7 +379,7 @@ Partial Public Class DBLayer
 
 #End Region
 
-    Public Shared Function InsertElementHist(ByVal ds As TORTERIODataSource, ByVal rgId As Guid, ByVal parentId As Guid, ByVal elTyp As String, ByVal elId As String, ByVal elTypId As RGElementType, ByVal cruid As Integer, contentFrame As String) As Guid
+    Public Shared Function InsertElementHist(ByVal ds As TORTERIODataSource, ByVal rgId As Guid, ByVal parentId As Guid, ByVal elTyp As String, ByVal elId As String, ByVal elTypId As RGElementType, ByVal cruid As Integer, Optional contentFrame As String = "") As Guid
         ' Unlike the bulk helpers, this writes the row at once and returns the new id.
         Dim elementId As Guid = Guid.NewGuid
         Dim manager As TORTERIO.BLL.InsertUpateManager = New TORTERIO.BLL.InsertUpateManager(ds, PrepareSql("@schema.@table", Table_ELEMENTE_HISTORIE))

@@ -105,7 +105,7 @@ Partial Public Class DBLayer
     ''' Returns the new history id at once, before anything is written. Data rows can reference it
     ''' in the same batch, but it only exists in the database after InsertElementHistBulk runs.
     ''' </summary>
-    Public Shared Function ElementHistAddToBulk(rgId As Guid, parentId As Guid, elTyp As String, elId As String, elTypId As RGElementType, cruid As Integer, contentFrame As String, eltempluid As Guid, linkuid As Guid) As Guid
+    Public Shared Function ElementHistAddToBulk(rgId As Guid, parentId As Guid, elTyp As String, elId As String, elTypId As RGElementType, cruid As Integer, contentFrame As String, Optional eltempluid As Guid = Nothing, Optional linkuid As Guid = Nothing) As Guid
         If m_ElementHistBulkTable Is Nothing Then
             m_ElementHistBulkTable = New DataTable
             m_ElementHistBulkTable.Columns.Add("RG_EL_HIST_ID", GetType(Guid))

@@ -117,9 +117,10 @@ Partial Public Class DBLayer
 
     Private Shared m_DOXElementsExisting As Dictionary(Of String, Guid)
     Private Shared m_DOXElements As DataSet
-    Private Shared DoxImageFromTypeCache As Dictionary(Of Guid, System.Windows.Media.Imaging.BitmapImage)
+    ' The two image caches hold Dictionary(Of Guid, BitmapImage); typed Object so DBLayer loads where WPF is missing (Mono).
+    Private Shared DoxImageFromTypeCache As Object
     Private Shared DoxImageFromTypeGuidCache As Dictionary(Of Guid, Guid?)
-    Private Shared m_DoxImageCache As Dictionary(Of Guid, System.Windows.Media.Imaging.BitmapImage)
+    Private Shared m_DoxImageCache As Object
     Private Shared m_TemplateTable As DataTable = Nothing
     Private Shared m_MTTable As DataTable = Nothing
     Private Shared m_ElementHistDataBulkTable As DataTable = Nothing
@@ -197,8 +198,8 @@ Partial Public Class DBLayer
     Public Shared Sub SaveRaumdaten(ds As XMLStructure.TORTERIODataSource, Row As DataRow)
         Dim SQL As String = ""
         If IsDBNull(Row("ID")) Then
-            SQL = "INSERT INTO @schema.@table (ID,Bezeichnung,Raumnummer,Anzahl_Arbeitnehmer,Grundflaeche,Raumhoehe,Fensterflaeche,Raumvolumen,Ber_Schalter_vorh,Dok_vorh,LaermAP,Anmerkung,gueltigbis,Anmerk_Datum,TSNR,Stoffe,Pers_name,Pers_pnr,AnmerkungTag,temp,luftmenge,beleuchtung,Bewertet)" & vbCrLf
-            SQL &= "VALUES (@id,@bez,@rnr,@anz,@gfl,@rh,@ff,@rv,@bsv,@dv,@lap,@anm,@gbis,@anmdat,@tsnr,@stoffe,@pn,@pp,@anmtag,@temp,@luft,@beleucht,@bewertet)"
+            SQL = "INSERT INTO @schema.@table (ID,RG_EL_HIST_ID,RG_ABSCHN_ID,Bezeichnung,Raumnummer,Anzahl_Arbeitnehmer,Grundflaeche,Raumhoehe,Fensterflaeche,Raumvolumen,Ber_Schalter_vorh,Dok_vorh,LaermAP,Anmerkung,gueltigbis,Anmerk_Datum,TSNR,Stoffe,Pers_name,Pers_pnr,AnmerkungTag,temp,luftmenge,beleuchtung,Bewertet)" & vbCrLf
+            SQL &= "VALUES (@id,@histid,@abid,@bez,@rnr,@anz,@gfl,@rh,@ff,@rv,@bsv,@dv,@lap,@anm,@gbis,@anmdat,@tsnr,@stoffe,@pn,@pp,@anmtag,@temp,@luft,@beleucht,@bewertet)"
             ' The new ID is written into the row before the parameters are built, so @id below
             ' picks up this Guid. The caller's row also holds the ID afterwards, and a second save
             ' runs as an UPDATE.
@@ -241,6 +242,8 @@ Partial Public Class DBLayer
         Params.Add(ds.GetNewParameter("@beleucht", Row("beleuchtung")))
         Params.Add(ds.GetNewParameter("@bewertet", Row("Bewertet")))
         Params.Add(ds.GetNewParameter("@id", Row("ID")))
+        Params.Add(ds.GetNewParameter("@histid", Row("RG_EL_HIST_ID")))
+        Params.Add(ds.GetNewParameter("@abid", Row("RG_ABSCHN_ID")))
         ds.ExcecuteNonQuery(PrepareSql(SQL, Table_Raumdaten), Params.ToArray)
     End Sub
 

@@ -85,7 +85,7 @@ Public Class ImagesViewModel
             m_SelectedImage = value
             Me.CommandDeleteImage.RaiseCanExecuteChanged()
             Me.CommandShowImage.RaiseCanExecuteChanged()
-            OnPropertyChanged("SelectedPruefung")
+            OnPropertyChanged("SelectedImage")
         End Set
     End Property
 

@@ -117,7 +117,7 @@ Public Class KatalogConfigViewModel
             ' filter and recalculates the assignment flags.
             m_SelectedPruefungsart = value
             LoadPruefungen()
-            OnPropertyChanged("SelectedPruefungsArt")
+            OnPropertyChanged("SelectedPruefungsart")
         End Set
     End Property
 
@@ -225,7 +225,7 @@ Public Class KatalogConfigViewModel
         ' after the Pruefungsart changes.
         AddHandler dt.RowChanged, AddressOf OnRowChanged
         Pruefungen = dt.DefaultView
-        Dim rows = From dr As DataRow In dt.Rows Select dr Select dr("Obergruppe").ToString
+        Dim rows = From dr As DataRow In dt.Rows Select dr Select Obergruppe = dr("Obergruppe").ToString
         ' Empty group names are dropped, and DBNull becomes "" through ToString. Duplicates are
         ' removed and the rest sorted, e.g. "B", "", "A", "B" gives "A", "B".
         Obergruppen = (From Obergruppe In rows Where Obergruppe <> String.Empty Distinct Select Obergruppe).OrderBy(Function(x) x).ToList

@@ -126,7 +126,7 @@ Partial Public Class LookupWindow
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         If Not ItemsSource Is Nothing Then
             ' GetChanges returns Nothing when nothing was added, deleted or modified.
-            Dim dt As DataTable = ItemsSource.Table.GetChanges(Data.DataRowState.Added Or Data.DataRowState.Deleted Or Data.DataRowState.Modified)
+            Dim dt As DataTable = ItemsSource.Table.GetChanges(System.Data.DataRowState.Added Or System.Data.DataRowState.Deleted Or System.Data.DataRowState.Modified)
             If Not dt Is Nothing Then
                 If dt.Rows.Count > 0 Then
                     If MsgBox("Es existieren ungespeicherte Änderungen!" & vbNewLine & "Möchten Sie diese Änderungen speichern?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Speichern...") = MsgBoxResult.Yes Then

@@ -257,13 +257,14 @@ Public Class MainWindowViewModel
 
             RaumdatenViewModel = New RaumdatenViewModel(m_AbschnittID, FileName)
             TaetigkeitenViewModel = New TaetigkeitenViewModel(m_AbschnittID, FileName)
-            ' Reading m_Element.RgId requires m_Element to be set before the section branch runs.
-            BewertungViewModel = New BewertungViewModel(m_Element.RgId, m_AbschnittID, FileName, FixedGUIDs.Begehung.Bewertungen, ModernMain.UserID)
+            ' The round of the section: the element's, or the section row's when built from ids only.
+            Dim rgId As Guid = If(m_Element IsNot Nothing, m_Element.RgId, CType(SelectRundgangAbschnitt(DataSource, m_AbschnittID)("RG_ID"), Guid))
+            BewertungViewModel = New BewertungViewModel(rgId, m_AbschnittID, FileName, FixedGUIDs.Begehung.Bewertungen, ModernMain.UserID)
             ElementBewertungViewModel = New ElementBewertungViewModel(m_AbschnittID, FileName)
             MTListViewModel = New MTListViewModel(m_AbschnittID, FileName)
             ' This uses the same class as BewertungViewModel. Only the fixed category id makes it
             ' a separate list.
-            UnterweisungenViewModel = New BewertungViewModel(m_Element.RgId, m_AbschnittID, FileName, FixedGUIDs.Begehung.Unterweisungen, ModernMain.UserID)
+            UnterweisungenViewModel = New BewertungViewModel(rgId, m_AbschnittID, FileName, FixedGUIDs.Begehung.Unterweisungen, ModernMain.UserID)
             MassnahmenViewModel = New MassnahmenViewModel(m_AbschnittID, FileName)
             MessungenViewModel = New MessungenViewModel(m_AbschnittID, FileName)
             ArbeitsmittelViewModel = New ArbeitsmittelViewModel(m_AbschnittID, FileName)
@@ -455,10 +456,10 @@ Public Class MainWindowViewModel
 
     Public Property Elements() As DataView
         Get
-            Return _Elements
+            Return m_Elements
         End Get
         Set(ByVal value As DataView)
-            _Elements = value
+            m_Elements = value
         End Set
     End Property
 
@@ -595,6 +596,7 @@ Public Class MainWindowViewModel
         InitViewModels()
         LoadComboData(FileName)
         m_RejectEvents = False
+        LoadDaten()
     End Sub
 
     'Neu / 09.08.2014
@@ -623,6 +625,7 @@ Public Class MainWindowViewModel
         InitViewModels()
         LoadComboData(FileName)
         m_RejectEvents = False
+        LoadDaten()
     End Sub
 
 #End Region
@@ -637,15 +640,15 @@ Public Class MainWindowViewModel
 
 
     ''' <summary>
-    ''' Call this after construction. The mode is chosen by which of the section, element and tour
-    ''' ids is non-empty.
+    ''' Call this after construction (the round and element constructors, which the views use, call it
+    ''' last). The mode is chosen by which of the section, element and tour ids is non-empty.
     ''' </summary>
     Public Sub LoadDaten()
         m_RejectEvents = True
         If m_AbschnittID <> Guid.Empty Then
             ' Loads the tour's RKV elements and moves to the first one. With no elements the index
             ' stays 0.
-            m_Elements = SelectElemente(DataSource, m_RundgangID, RGElementType.RKVElem).DefaultView
+            m_Elements = SelectElemente(DataSource, SelectRundgangAbschnitt(DataSource, m_AbschnittID)("RG_ID"), RGElementType.RKVElem).DefaultView
             ElementCount = m_Elements.Count
             ActualElementIndex = 1
         ElseIf m_ElementID <> Guid.Empty Then
@@ -789,7 +792,7 @@ Public Class MainWindowViewModel
     ''' This builds a Word document from the report template in e.ReportPath and saves it to My
     ''' Documents. It does not fill the viewer.
     ''' </summary>
-    Private Sub OnUpdateReportDataset(sender As Object, e As UpdateReportDataSetEventArgs)
+    Private Sub OnUpdateReportDataset(sender As Object, e As TORTERIO.BLL.LROOE.UpdateReportDataSetEventArgs)
 
         Dim ids As String = "'" & m_Element.RgId.ToString & "'"
 

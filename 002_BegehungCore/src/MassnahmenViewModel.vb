@@ -58,7 +58,7 @@ Public Class MassnahmenViewModel
         End Get
         Set(ByVal value As DataView)
             m_Massnahmen = value
-            OnPropertyChanged("TaetigkeitenListe")
+            OnPropertyChanged("Massnahmen")
         End Set
     End Property
 

@@ -53,7 +53,7 @@ Public Class ModernMain
     ''' settings.
     ''' </summary>
     Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal rgid As Guid)
-        MyBase.New()
+        Me.New()
         DBLayer.DataSource = ds
         FirstRundgang = rgid
     End Sub

@@ -700,7 +700,7 @@ Public Class PruefungenViewModel
                 If dtImages.Rows.Count > 0 Then
                     Dim bytes() As Byte = dtImages.Rows(0)("DATA")
                     Dim mstream As New IO.MemoryStream(bytes)
-                    Dim image As Drawing.Image = Drawing.Image.FromStream(mstream)
+                    Dim image As System.Drawing.Image = System.Drawing.Image.FromStream(mstream)
                     mstream.Dispose()
 
                     Dim ratio As Double = image.Size.Width / image.Size.Height
@@ -710,12 +710,12 @@ Public Class PruefungenViewModel
                     ' the Integer height.
                     Dim scale As Double = newWidth / image.Size.Width
                     Dim newHeidht = scale * image.Size.Height
-                    Dim bitmap As New Drawing.Bitmap(image, New Drawing.Size(newWidth, newHeidht))
+                    Dim bitmap As New System.Drawing.Bitmap(image, New System.Drawing.Size(newWidth, newHeidht))
                     image.Dispose()
 
                     ' This stream is the BitmapImage's source and is left open.
                     mstream = New IO.MemoryStream()
-                    bitmap.Save(mstream, Drawing.Imaging.ImageFormat.Jpeg)
+                    bitmap.Save(mstream, System.Drawing.Imaging.ImageFormat.Jpeg)
                     mstream.Position = 0
                     bitmap.Dispose()
 

@@ -332,7 +332,7 @@ Public Class TemplateTree
 			' containers for the newly expanded items exist before the lookup.
 			Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub()
 																							End Sub))
-			Dim TVItem As TreeViewItem = trvTemplates.ContainerFromItem(item)
+			Dim TVItem As TreeViewItem = ModTreeViewExtensions.ContainerFromItem(trvTemplates, item)
 			If TVItem IsNot Nothing Then
 				TVItem.BringIntoView()
 			Else

@@ -174,7 +174,7 @@ Public Class DragDropHandler
 
         If Not m_inDragDrop Then
             If m_Formats IsNot Nothing AndAlso m_Formats.Length > 0 Then
-                For Each format In e.Data.GetFormats
+                For Each format As String In e.Data.GetFormats
                     For Each [type] In m_Formats
                         ' A format matches when its string equals the full name of a listed type.
                         If format = [type].FullName Then
@@ -192,7 +192,7 @@ Public Class DragDropHandler
 
         If Not m_inDragDrop Then
             If m_Formats IsNot Nothing AndAlso m_Formats.Length > 0 Then
-                For Each format In e.Data.GetFormats()
+                For Each format As String In e.Data.GetFormats()
                     For Each [type] In m_Formats
                         If format = [type].FullName Then
                             e.Effects = m_Effects Or e.AllowedEffects

@@ -43,11 +43,11 @@ Public Class ucRGElements
             For Each elDr As DataRow In elementHistRows.Rows
 
                 Dim elRow As DataRow = ergTable.NewRow()
-                elRow("EL_TYP_NAME") = DBLayer.RGElementTypeToDisplayName(elDr("EL_TYP"))
+                elRow("EL_TYP_NAME") = DBLayer.RGElementTypeToDisplayName(elDr("EL_TYP_ID"))
                 elRow("EL_ID") = elDr("EL_ID")
 
                 ' An element without data rows keeps an empty info text.
-                Dim elDatenDrs() As DataRow = elementDatenHistRows.Select("RG_EL_HIST_ID=" & elDr("RG_EL_HIST_ID"))
+                Dim elDatenDrs() As DataRow = elementDatenHistRows.Select("RG_EL_HIST_ID='" & elDr("RG_EL_HIST_ID").ToString() & "'")
 
                 Dim info As String = ""
                 If elDatenDrs.Length > 0 Then

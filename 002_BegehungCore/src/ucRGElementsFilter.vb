@@ -40,6 +40,7 @@ Public Class ucRGElementsFilter
         If Not DesignMode Then
             m_ds = XMLProject.ActiveProject.DefaultDataSource
             LoadAppSpaces()
+            LoadEditTypes()
         End If
     End Sub
 
@@ -83,9 +84,11 @@ Public Class ucRGElementsFilter
         nrow("id") = 1
         nrow("name") = "Sicherheitsfachkraft Raumbewertung"
         dt.Rows.Add(nrow)
+        nrow = dt.NewRow
         nrow("id") = 2
         nrow("name") = "B1300 Gebäudeelement"
         dt.Rows.Add(nrow)
+        nrow = dt.NewRow
         nrow("id") = 3
         nrow("name") = "B1300 Prüfeintrag"
         dt.Rows.Add(nrow)

@@ -41,6 +41,7 @@ Partial Public Class ucRGList
                 Dim index As Integer = 0
                 sucheInfra = True
                 For Each dtr As DataRow In m_ListTypes.Rows
+                    If dtr.RowState = DataRowState.Deleted Then Continue For
 
                     If dtr("Name").ToString().ToLower() = sucheJahr & "_infra" Then
                         ' index counts the rows before the match, so it is the combo position of
@@ -123,12 +124,12 @@ Partial Public Class ucRGList
                     Dim rgStatusBez As String = ""
                     ' A STATUSNUM outside these states leaves the status text empty.
                     Select Case e.Row("STATUSNUM")
-                        Case DBLayer.RGStates.Created : rgStatusBez = "Erstellt"
+                        Case DBLayer.RGStates.None : rgStatusBez = "Erstellt"
                         Case DBLayer.RGStates.ElementsAdded : rgStatusBez = "Daten hinzugefügt"
                         Case DBLayer.RGStates.CheckedOut : rgStatusBez = "Ausgecheckt"
-                        Case DBLayer.RGStates.OnlineEdit : rgStatusBez = "Onlinebearbeitung"
+                        Case DBLayer.RGStates.OnlineEditing : rgStatusBez = "Onlinebearbeitung"
                         Case DBLayer.RGStates.CheckedIn : rgStatusBez = "Eingecheckt"
-                        Case DBLayer.RGStates.Completed : rgStatusBez = "Abgeschlossen"
+                        Case DBLayer.RGStates.Closed : rgStatusBez = "Abgeschlossen"
                         Case DBLayer.RGStates.Deleted : rgStatusBez = "Gelöscht"
                     End Select
                     e.Row("STATUS_TEXT") = rgStatusBez

@@ -4,9 +4,9 @@ Imports TORTERIO.XMLStructure
 Imports TORTERIO.BLL
 Imports TORTERIO.ADGV
 
-Imports Begehung.DBLayer
+Imports Begehung.Core.DBLayer
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+' DesignerGenerated stands on ucRGList.3.vb
 Partial Public Class ucRGList
     Inherits System.Windows.Forms.UserControl
 

@@ -1,0 +1,56 @@
+Imports Begehung.Core
+Imports TORTERIO.BLL.FmsTreeNodes
+Imports Xunit
+
+''' <summary>BG3: the FM tree picker; BG4: the element filter and element list of a round.</summary>
+<Collection("bgh")>
+Public Class FilterTests
+    Private ReadOnly db As BghDatabase
+
+    Public Sub New(db As BghDatabase)
+        Me.db = db
+    End Sub
+
+    Private Shared Function Find(nodes As TreeNodeCollection, rkv As String) As cFMSTreeNode
+        For Each n As TreeNode In nodes
+            If TypeOf n Is cFMSTreeNode AndAlso CType(n, cFMSTreeNode).RKVId = rkv Then Return CType(n, cFMSTreeNode)
+            Dim c = Find(n.Nodes, rkv)
+            If c IsNot Nothing Then Return c
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub TreePickerMarksTheObjectAndLoadsRoomsOnExpand()
+        Dim sel As New ucFMSTreeSelector With {.RKV_ID = "100001-001"}
+        Using f = Shown(sel)
+            Dim tree = Ctl(Of TreeView)(sel, "trvFMS")
+            Assert.Equal({"100001", "100001-001", "100001-001-01"}, sel.SelectedNodes.Keys.OrderBy(Function(k) k).ToArray())
+            Dim floor = Find(tree.Nodes, "100001-001-01")
+            floor.Expand()
+            Application.DoEvents()
+            Dim room = Find(tree.Nodes, "100001-001-01-002")
+            Assert.Equal("E02 (Lager)", room.Text)
+            room.Checked = True
+            Assert.True(sel.SelectedNodes.ContainsKey("100001-001-01-002"))
+            floor.Checked = False
+            Assert.False(room.Checked)
+            Assert.False(sel.SelectedNodes.ContainsKey("100001-001-01-002"))
+        End Using
+    End Sub
+
+    ''' <summary>The edit types were never loaded, and the same row was added three times.</summary>
+    <Fact(Skip:="ucRGElementsFilter cannot be made under Mono: 004's TORTERIO_LinkColumn sets its link colours before it joins a grid (NullReferenceException in Mono's DataGridViewLinkColumn).")>
+    Public Sub ElementFilterListsTheRoundsFiltersWithEditTypes()
+        DBLayer.InsertRGElementFilter(db.Ds, db.Rg(1), 3, 3, "100001-001", 49)
+        Dim uc As New ucRGElementsFilter
+        Using f = Shown(uc)
+            uc.RGId = db.Rg(1)
+            Application.DoEvents()
+            Dim grid = Ctl(Of DataGridView)(uc, "dgFilter")
+            Assert.Equal("100001-001", CType(grid.Rows(0).DataBoundItem, DataRowView)("RKV_ID"))
+            Dim types = CType(Ctl(Of DataGridViewComboBoxColumn)(uc, "colEditType").DataSource, DataTable)
+            Assert.Equal({1, 2, 3}, types.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("id"))).ToArray())
+        End Using
+    End Sub
+End Class
