@@ -138,7 +138,7 @@ Public Class AttSync
     ''' Nothing or -1 means that filter is left out. With no argument at all, every row is returned.
     ''' </summary>
     Public Shared Function GetData(Optional dwgName As String = Nothing, Optional level As String = Nothing, Optional gewerk As Integer = -1) As DataTable
-        Dim ds As TORTERIODataSource = New XMLStructure.TORTERIOSqlServerDS("sqlserver.example\sql2008", "FM_Database", "sa", "<password>")
+        Dim ds As TORTERIODataSource = New XMLStructure.TORTERIOSqlServerDS(My.Settings.DBServer, My.Settings.DBName, My.Settings.DBUser, My.Settings.DBPassword)
         Dim sqlstr = "select * from [RKV].[T_ITEMS_GEOM]" & vbNewLine
         ' "1 = 1" lets each optional filter be appended with " and".
         sqlstr += "where 1 = 1" & vbNewLine
@@ -163,7 +163,7 @@ Public Class AttSync
     ''' -1 returns the mapping rows of all GEWERK values.
     ''' </summary>
     Public Shared Function GetAttUebersetzung(Optional gewerk As Integer = -1) As DataTable
-        Dim ds As TORTERIODataSource = New XMLStructure.TORTERIOSqlServerDS("sqlserver.example\sql2008", "FM_Database", "sa", "<password>")
+        Dim ds As TORTERIODataSource = New XMLStructure.TORTERIOSqlServerDS(My.Settings.DBServer, My.Settings.DBName, My.Settings.DBUser, My.Settings.DBPassword)
         Dim sqlstr = "select * from [RKV].[T_RevitToAcadAttributes]" & vbNewLine
         sqlstr += "where 1 = 1" & vbNewLine
 

@@ -184,7 +184,7 @@ Friend Class Session
                 Do
                     If rd.FieldCount > 0 Then
                         isSelect = True
-                        Dim cols = Columns(rd)
+                        Dim cols = Columns(rd, pg.ConnectionString)
                         o.ColMetadata(cols)
                         Dim vals(rd.FieldCount - 1) As Object
                         While rd.Read()
@@ -201,13 +201,28 @@ Friend Class Session
         End Using
     End Sub
 
-    Private Shared Function Columns(rd As NpgsqlDataReader) As List(Of ColType)
+    Private Shared ReadOnly DeclaredTypes As New Concurrent.ConcurrentDictionary(Of String, String)
+
+    ''' <summary>The type a table column was declared with (a domain such as geometry, where results name only its base type).</summary>
+    Private Shared Function DeclaredType(cs As String, table As UInteger, attnum As Short) As String
+        Return DeclaredTypes.GetOrAdd(cs & "|" & table & "|" & attnum,
+            Function(k)
+                Using c As New NpgsqlConnection(cs), cmd As New NpgsqlCommand("SELECT t.typname::text FROM pg_attribute a JOIN pg_type t ON t.oid = a.atttypid WHERE a.attrelid = @t AND a.attnum = @n", c)
+                    c.Open()
+                    cmd.Parameters.AddWithValue("t", NpgsqlTypes.NpgsqlDbType.Oid, table)
+                    cmd.Parameters.AddWithValue("n", attnum)
+                    Return CStr(cmd.ExecuteScalar())
+                End Using
+            End Function)
+    End Function
+
+    Private Shared Function Columns(rd As NpgsqlDataReader, cs As String) As List(Of ColType)
         Dim cols As New List(Of ColType)
         Dim schema = rd.GetColumnSchema()
         For i = 0 To rd.FieldCount - 1
             Dim s = schema(i)
             Dim scale = If(s.NumericScale.HasValue AndAlso s.NumericPrecision.HasValue AndAlso s.NumericPrecision > 0, s.NumericScale.Value, -1)
-            Dim c = ColType.ForClr(rd.GetFieldType(i), rd.GetDataTypeName(i), If(s.ColumnSize, -1), scale)
+            Dim c = ColType.ForClr(rd.GetFieldType(i), If(rd.GetDataTypeName(i) = "bytea" AndAlso s.TableOID <> 0, DeclaredType(cs, s.TableOID, CShort(s.ColumnAttributeNumber)), rd.GetDataTypeName(i)), If(s.ColumnSize, -1), scale)
             c.Name = rd.GetName(i)
             Dim written As String = Nothing
             If TSql.Names.TryGetValue(c.Name, written) Then c.Name = written

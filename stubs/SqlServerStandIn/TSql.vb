@@ -26,7 +26,8 @@ Friend Class TSql
         "CREATE FUNCTION charindex(text, text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';" &
         "CREATE FUNCTION iif(boolean, anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 THEN $2 ELSE $3 END';" &
         "CREATE FUNCTION scope_identity() RETURNS bigint LANGUAGE sql AS 'SELECT lastval()';" &
-        "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);"
+        "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);" &
+        "CREATE DOMAIN geometry AS bytea;"
 
     ''' <summary>The names as T-SQL wrote them: PostgreSQL folds them to lower case, SQL Server returns them as written.</summary>
     Public Shared ReadOnly Names As New Concurrent.ConcurrentDictionary(Of String, String)

@@ -57,7 +57,7 @@ Friend Class ColType
 
     Public ReadOnly Property Plp As Boolean
         Get
-            Return Len = &HFFFF AndAlso (Type = &HE7 OrElse Type = &HA5)
+            Return Len = &HFFFF AndAlso (Type = &HE7 OrElse Type = &HA5 OrElse Type = &HF0)
         End Get
     End Property
 
@@ -83,6 +83,13 @@ Friend Class ColType
             Case &H2A : w.Write(Scale)
             Case &HE7 : w.Write(CUShort(Len)) : w.Write(New Byte() {9, 4, &HD0, 0, &H34})
             Case &HA5 : w.Write(CUShort(Len))
+            Case &HF0
+                w.Write(CUShort(Len))
+                For Each n In {"", "sys", "geometry"}
+                    w.Write(CByte(n.Length)) : w.Write(Encoding.Unicode.GetBytes(n))
+                Next
+                Dim aqn = "Microsoft.SqlServer.Types.SqlGeometry, Microsoft.SqlServer.Types, Version=11.0.0.0, Culture=neutral, PublicKeyToken=89845dcd8080cc91"
+                w.Write(CUShort(aqn.Length)) : w.Write(Encoding.Unicode.GetBytes(aqn))
         End Select
     End Sub
 
@@ -101,7 +108,7 @@ Friend Class ColType
             Case GetType(DateTime), GetType(DateTimeOffset)
                 If pgType = "date" Then c.Type = &H28 Else c.Type = &H2A : c.Scale = 7
             Case GetType(Guid) : c.Type = &H24 : c.Len = 16
-            Case GetType(Byte()) : c.Type = &HA5 : c.Len = &HFFFF
+            Case GetType(Byte()) : c.Type = If(pgType = "geometry", CByte(&HF0), CByte(&HA5)) : c.Len = &HFFFF
             Case Else : c.Type = &HE7 : c.Len = If(size > 0 AndAlso size <= 4000, size * 2, &HFFFF)
         End Select
         Return c
@@ -175,7 +182,7 @@ Friend Class ColType
         Dim isNull = v Is Nothing OrElse IsDBNull(v)
         If Plp Then
             If isNull Then w.Write(UInt64.MaxValue) : Return
-            Dim b = If(Type = &HA5, DirectCast(v, Byte()), Encoding.Unicode.GetBytes(Text(v)))
+            Dim b = If(Type <> &HE7, DirectCast(v, Byte()), Encoding.Unicode.GetBytes(Text(v)))
             w.Write(CULng(b.Length))
             If b.Length > 0 Then w.Write(b.Length) : w.Write(b)
             w.Write(0)
