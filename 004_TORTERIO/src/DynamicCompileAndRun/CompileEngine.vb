@@ -426,7 +426,7 @@ Public Class CompileEngine
     ''' <param name="RW">可读可写属性</param>
     Private Function GetPropertyCode(ByVal Name As String, ByVal Type As String, ByVal RW As Boolean) As String
 
-        ' Emits VB text: for Name "Foo", Type "System.Object" and RW True it yields a field m_Foo
+        ' C# gets an auto-property. VB: for Name "Foo", Type "System.Object" and RW True it yields a field m_Foo
         ' and a Property Foo() with Get and Set.
         If Me.Language = LanguageType.CSharp Then Return "public " & Type & " " & Name & " { get; " & IIf(RW, "set; ", "private set; ") & "}"
         Dim code As String = "Private m_" & Name & " As " & Type & vbNewLine

@@ -7,7 +7,7 @@ Namespace Utilites
 Public Class M_Utilities
 
     ''' <summary>
-    ''' True only when the whole string fits the pattern: one leading character, then 1 to 50
+    ''' True only when the whole string fits the pattern: one leading letter, then 1 to 50
     ''' letters, digits or underscores. So the length must be 2 to 51, and Nothing or "" gives
     ''' False.
     ''' </summary>
