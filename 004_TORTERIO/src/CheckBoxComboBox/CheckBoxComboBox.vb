@@ -72,6 +72,14 @@ Public Class CheckBoxComboBox
         RaiseEvent CheckBoxCheckedChanged(item, EventArgs.Empty)
     End Sub
 
+    ''' <summary>
+    ''' Switching to DropDownList (unbound) needs the hidden text item at index 0.
+    ''' </summary>
+    Protected Overrides Sub OnDropDownStyleChanged(ByVal e As EventArgs)
+        MyBase.OnDropDownStyleChanged(e)
+        If DropDownStyle = ComboBoxStyle.DropDownList AndAlso DataSource Is Nothing AndAlso Not DesignMode Then _MustAddHiddenItem = True
+    End Sub
+
     Protected Overrides Sub OnDropDown(ByVal e As EventArgs)
         MyBase.OnDropDown(e)
         BeginInvoke(New MethodInvoker(AddressOf ShowPopup))
