@@ -34,10 +34,14 @@ Public Class TORTERIO_LinkColumn
     ''' and LinkBehavior every time it formats a link cell.
     ''' </summary>
     Private Sub TORTERIO_LinkColumn_SetDefaultSettings() Implements IISH_Control.SetDefaultSettings
-        ActiveLinkColor = Theme.ActiveLinkColor
-        VisitedLinkColor = Theme.VisitedLinkColor
-        LinkColor = Theme.LinkColor
-        LinkBehavior = LinkBehavior.HoverUnderline
+        ' Set on the cell template, which the column's own setters write to as well; under Mono those
+        ' setters fail while the column is not yet in a grid.
+        With DirectCast(CellTemplate, DataGridViewLinkCell)
+            .ActiveLinkColor = Theme.ActiveLinkColor
+            .VisitedLinkColor = Theme.VisitedLinkColor
+            .LinkColor = Theme.LinkColor
+            .LinkBehavior = LinkBehavior.HoverUnderline
+        End With
     End Sub
 
 End Class

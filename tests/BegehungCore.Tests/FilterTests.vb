@@ -40,7 +40,7 @@ Public Class FilterTests
     End Sub
 
     ''' <summary>The edit types were never loaded, and the same row was added three times.</summary>
-    <Fact(Skip:="ucRGElementsFilter cannot be made under Mono: 004's TORTERIO_LinkColumn sets its link colours before it joins a grid (NullReferenceException in Mono's DataGridViewLinkColumn).")>
+    <Fact>
     Public Sub ElementFilterListsTheRoundsFiltersWithEditTypes()
         DBLayer.InsertRGElementFilter(db.Ds, db.Rg(1), 3, 3, "100001-001", 49)
         Dim uc As New ucRGElementsFilter
