@@ -6,7 +6,7 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all LANG=de_AT.UTF-8
 # Mono's VBCodeProvider runs "vbnc" from PATH: the stand-in hands it on to the SDK's Roslyn compiler.
 export PATH="$PWD/stubs/vbnc:$PATH"
-dotnet build Enterprise.sln -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
+dotnet build Enterprise.sln -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 
 # Stand-in servers the tests talk to (each stubs/<name>/start.sh starts its server on 127.0.0.1).
 started=()
