@@ -162,6 +162,16 @@ Public Class LocalJobTests
         Assert.Equal({p1, p4}.OrderBy(Function(g) g), Shown())
         Form.cbFilterDouble.Checked = False
 
+        ' grid header: a click sorts, the header's filter menu keeps the ticked values
+        Run(Sub() HeaderClick(Form.colSpende, 2))
+        Assert.Equal({p2, p3, p1, p4}, Form.dgvSpenden.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CType(r.Cells("colUID").Value, Guid)))
+        Dim menu = CType(Form.colSpendenJahr.HeaderCell, TORTERIO.ADGV.ADGVColumnHeaderCell).FilterMenu
+        Run(Sub() HeaderClick(Form.colSpendenJahr, Form.dgvSpenden.GetCellDisplayRectangle(Form.colSpendenJahr.Index, -1, False).Width - 4))
+        menu.FilterUnCheckNode("2024")
+        Run(Sub() menu.Items.Cast(Of ToolStripItem).First(Function(i) i.Text = "OK").PerformClick())
+        Assert.Equal({p1, p2, p4}.OrderBy(Function(g) g), Shown())
+        Form.dgvSpenden.ClearFilter(True)
+
         Form.dgfbSpenden.SetFiltertext = "Alt"
         Dim until = Now.AddSeconds(3)
         While Shown().Count <> 1 AndAlso Now < until
@@ -171,12 +181,17 @@ Public Class LocalJobTests
         Assert.Equal({p3}, Shown())
     End Sub
 
+    Private Sub HeaderClick(column As DataGridViewColumn, x As Integer)
+        Dim e As New DataGridViewCellMouseEventArgs(column.Index, -1, x, 5, New MouseEventArgs(MouseButtons.Left, 1, x, 5, 0))
+        GetType(DataGridView).GetMethod("OnColumnHeaderMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.dgvSpenden, {e})
+    End Sub
+
     Private Function Shown() As IEnumerable(Of Guid)
         Return Form.dgvSpenden.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CType(r.Cells("colUID").Value, Guid)).OrderBy(Function(g) g).ToList
     End Function
 
     <Fact>
-    Public Sub S7_Reload_KeepsSelection_And_LogHasOneEntryPerLine()
+    Public Sub S7_Reload_KeepsSelection_LogHasOneEntryPerLine_AndOpens()
         Dim a = AddDonation("Max", "Muster", #5/1/1980#, 50, 2025)
         Run(Sub() Form.bReload.PerformClick())
         GridRow(a).Selected = True
@@ -187,6 +202,8 @@ Public Class LocalJobTests
 
         DBLayer.Log("zweiter Eintrag", "Test")
         Assert.Equal(2, IO.File.ReadAllLines("Log.log").Count(Function(l) l.Contains(": Info: ")))
+        Assert.Equal({"Log.log"}, Opened({"Log.log"}, Sub() Run(Sub() Form.tsmiLog.PerformClick())))
+        Assert.Empty(Messages)
     End Sub
 
     <Fact>
@@ -201,15 +218,16 @@ Public Class LocalJobTests
     End Sub
 
     ''' <summary>
-    ''' What the shell was asked to open. Mono has no desktop shell here: Process.Start runs a
-    ''' program of that name from the working folder, so a recorder of each address stands there.
+    ''' What the shell was asked to open. Mono 6.8 hands a file or address to the shell by running
+    ''' a program of that name from the working folder (its xdg-open fallback never runs), so a
+    ''' recorder of each address stands there; it exits before lines the program appends (Log.log).
     ''' </summary>
     Private Function Opened(addresses As String(), action As Action) As String()
         Dim record = IO.Path.Combine(Folder, "opened.txt")
         For Each address In addresses
             Dim file = IO.Path.Combine(Folder, address)
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
-            IO.File.WriteAllText(file, "#!/bin/sh" & vbLf & "echo '" & address & "' >> '" & record & "'" & vbLf)
+            IO.File.WriteAllText(file, "#!/bin/sh" & vbLf & "echo '" & address & "' >> '" & record & "'" & vbLf & "exit" & vbLf)
             Process.Start("chmod", "+x '" & file & "'").WaitForExit()
         Next
         action()
