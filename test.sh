@@ -22,7 +22,8 @@ for proj in $(dotnet sln Enterprise.sln list | grep -E '^tests/.*\.(vb|cs)proj$'
   name=$(basename "$proj" | sed 's/\.[a-z]*proj$//')
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   out=$(xvfb-run -a -s "-screen 0 1280x1024x24" timeout 1200 mono "$runner" "$dll" -noshadow 2>&1)
-  echo "$out" | grep -E '\[FAIL\]|Total:|Error|Exception' | head -60
+  echo "$out" | grep -E -A2 '\[FAIL\]' | head -60
+  echo "$out" | grep -E 'Total:' 
   line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
   if [ -z "$line" ]; then failed=$((failed + 1)); echo "$name: no result"; continue; fi
   t=$(echo "$line" | sed -E 's/.*Total: ([0-9]+).*/\1/')

@@ -63,11 +63,9 @@ Module Program
             c.Open()
             cmd.ExecuteNonQuery()
         End Using
-        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql"}
+        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql", "Database/BegehungExampleView.sql"}
             ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f)))
         Next
-        ' SQL Server's catalog of views (the round list looks for BGHRootHIDs_* views), which the stand-in lacks.
-        ds.ExcecuteNonQuery("CREATE SCHEMA sys; CREATE TABLE sys.views (name NVARCHAR(128) NOT NULL)")
         ds.CloseConnection()
     End Sub
 End Module

@@ -92,7 +92,7 @@ Partial Public Class ArbeitsmittelViewModel
         'Modified
         For Each row As DataRowView In New DataView(Me.ArbeitsmittelListe.Table, "", "", DataViewRowState.ModifiedCurrent)
             ' AM and IsDeleted must hold values here; unlike CE they get no default for DBNull.
-            DBLayer.UpdateArbeitsmittel(DBLayer.DataSource, row("ID"), row("NAME").ToString, CStr(row("AMOUNT")), CBool(If(IsDBNull(row("CE")), False, row("CE"))), row("Bemerkung").ToString, CInt(row("AM")), CBool(row("IsDeleted")))
+            DBLayer.UpdateArbeitsmittel(DBLayer.DataSource, row("ID"), row("NAME").ToString, CStr(row("AMOUNT")), CBool(If(IsDBNull(row("CE")), False, row("CE"))), row("Bemerkung").ToString, row("AM"), CBool(row("IsDeleted")))
         Next row
 
         ' Marks all rows Unchanged, so the next save neither inserts nor updates them again.

@@ -220,8 +220,8 @@ Partial Public Class BewertungViewModel
 
                 'Original element
                 Dim elName As String = Nothing
-                ' Left Nothing when the origin element has no NAME entry.
-                elNames.TryGetValue(drPr("RG_EL_HIST_ID"), elName)
+                ' Left Nothing when the origin element has no NAME entry, or the check is not recorded yet (no element id).
+                If Not IsDBNull(drPr("RG_EL_HIST_ID")) Then elNames.TryGetValue(drPr("RG_EL_HIST_ID"), elName)
                 drPr("ORIGIN_ELEMENT_TEXT") = elName
             Next
             ' The display columns are written into the rows, so the changes are accepted to

@@ -179,7 +179,7 @@ Partial Public Class DBLayer
         Return newid
     End Function
 
-    Public Shared Sub UpdateArbeitsmittel(ds As TORTERIODataSource, ID As Guid, name As String, Anzahl As String, CE As Boolean, Bemerkung As String, AM As Integer, IsDeleted As Boolean)
+    Public Shared Sub UpdateArbeitsmittel(ds As TORTERIODataSource, ID As Guid, name As String, Anzahl As String, CE As Boolean, Bemerkung As String, AM As Guid, IsDeleted As Boolean)
         Dim mgr As New TORTERIO.BLL.InsertUpateManager(ds, PrepareSql("@schema.@table", Table_Arbeitsmittel))
         mgr.AddDataParameter("NAME", name)
         mgr.AddDataParameter("AMOUNT", Anzahl)

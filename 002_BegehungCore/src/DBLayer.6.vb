@@ -415,31 +415,9 @@ Partial Public Class DBLayer
                     If Not ta_img_list.Contains(tDOXImageAssign.ImageId) Then
 
                         ta_img_list.Add(tDOXImageAssign.ImageId)
-                        Dim _bmp As System.Windows.Media.Imaging.BitmapImage = CType(DataImages.SelectImage(ds, tDOXImageAssign.ImageId).Image, System.Windows.Media.Imaging.BitmapImage)
-
-                        Dim _buffer As Byte()
-                        _buffer = BufferFromImage(_bmp)
+                        Dim _buffer As Byte() = DoxImageBuffer(ds, tDOXImageAssign.ImageId)
 
                         Dim xiconString As String
-
-                        ' Images wider than 64 px are reduced to a 64x64 JPEG before encoding.
-                        ' Narrower images are stored unchanged.
-                        If _bmp.PixelWidth > 64 Then
-                            Using ms As New IO.MemoryStream(_buffer)
-                                Dim thumbBmp As System.Drawing.Image = ResizeImage(System.Drawing.Image.FromStream(ms), New System.Drawing.Size(64, 64), True)
-
-                                Using ms2 As New IO.MemoryStream
-                                    thumbBmp.Save(ms2, System.Drawing.Imaging.ImageFormat.Jpeg)
-                                    ' The buffer is sized to the stream length. A 2,000-byte JPEG
-                                    ' gives ReDim _buffer(1999).
-                                    ReDim _buffer(CType(ms2.Length - 1, Integer))
-                                    ms2.Position = 0
-                                    ms2.Read(_buffer, 0, _buffer.Length)
-                                End Using
-                            End Using
-
-
-                        End If
 
                         ' Base64 grows the data by about a third. 2,000 bytes become 2,668
                         ' characters.
@@ -685,5 +663,37 @@ BREAK_WIS:
 
     End Sub
 
+
+    ''' <summary>
+    ''' The DOX image as bytes, wider than 64 px reduced to a 64x64 JPEG. A method of its own: its WPF
+    ''' BitmapImage kept ApplyElementFilter from compiling where WPF is missing (Mono).
+    ''' </summary>
+    Private Shared Function DoxImageBuffer(ds As TORTERIODataSource, imageId As Guid) As Byte()
+        Dim _bmp As System.Windows.Media.Imaging.BitmapImage = CType(DataImages.SelectImage(ds, imageId).Image, System.Windows.Media.Imaging.BitmapImage)
+
+        Dim _buffer As Byte()
+        _buffer = BufferFromImage(_bmp)
+
+
+        ' Images wider than 64 px are reduced to a 64x64 JPEG before encoding.
+        ' Narrower images are stored unchanged.
+        If _bmp.PixelWidth > 64 Then
+            Using ms As New IO.MemoryStream(_buffer)
+                Dim thumbBmp As System.Drawing.Image = ResizeImage(System.Drawing.Image.FromStream(ms), New System.Drawing.Size(64, 64), True)
+
+                Using ms2 As New IO.MemoryStream
+                    thumbBmp.Save(ms2, System.Drawing.Imaging.ImageFormat.Jpeg)
+                    ' The buffer is sized to the stream length. A 2,000-byte JPEG
+                    ' gives ReDim _buffer(1999).
+                    ReDim _buffer(CType(ms2.Length - 1, Integer))
+                    ms2.Position = 0
+                    ms2.Read(_buffer, 0, _buffer.Length)
+                End Using
+            End Using
+
+
+        End If
+        Return _buffer
+    End Function
 
 End Class

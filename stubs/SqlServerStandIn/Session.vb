@@ -216,6 +216,22 @@ Friend Class Session
             End Function)
     End Function
 
+    Private Shared ReadOnly WrittenNames As New Concurrent.ConcurrentDictionary(Of String, String)
+
+    ''' <summary>The name a table column was created with (CREATE TABLE keeps it as the column's comment).</summary>
+    Private Shared Function WrittenName(cs As String, table As UInteger, attnum As Short) As String
+        Return WrittenNames.GetOrAdd(cs & "|" & table & "|" & attnum,
+            Function(k)
+                Using c As New NpgsqlConnection(cs), cmd As New NpgsqlCommand("SELECT col_description(@t, @n)", c)
+                    c.Open()
+                    cmd.Parameters.AddWithValue("t", NpgsqlTypes.NpgsqlDbType.Oid, table)
+                    cmd.Parameters.AddWithValue("n", CInt(attnum))
+                    Dim v = cmd.ExecuteScalar()
+                    Return If(IsDBNull(v), Nothing, CStr(v))
+                End Using
+            End Function)
+    End Function
+
     Private Shared Function Columns(rd As NpgsqlDataReader, cs As String) As List(Of ColType)
         Dim cols As New List(Of ColType)
         Dim schema = rd.GetColumnSchema()
@@ -224,8 +240,12 @@ Friend Class Session
             Dim scale = If(s.NumericScale.HasValue AndAlso s.NumericPrecision.HasValue AndAlso s.NumericPrecision > 0, s.NumericScale.Value, -1)
             Dim c = ColType.ForClr(rd.GetFieldType(i), If(rd.GetDataTypeName(i) = "bytea" AndAlso s.TableOID <> 0, DeclaredType(cs, s.TableOID, CShort(s.ColumnAttributeNumber)), rd.GetDataTypeName(i)), If(s.ColumnSize, -1), scale)
             c.Name = rd.GetName(i)
-            Dim written As String = Nothing
-            If TSql.Names.TryGetValue(c.Name, written) Then c.Name = written
+            Dim written As String = If(s.TableOID <> 0 AndAlso s.ColumnAttributeNumber.HasValue, WrittenName(cs, s.TableOID, CShort(s.ColumnAttributeNumber)), Nothing)
+            If written IsNot Nothing AndAlso String.Equals(written, c.Name, StringComparison.OrdinalIgnoreCase) Then
+                c.Name = written
+            ElseIf TSql.Names.TryGetValue(c.Name, written) Then
+                c.Name = written
+            End If
             If c.Name = "?column?" Then c.Name = ""
             c.Flags = If(s.AllowDBNull = False, 0, 1) Or If(s.IsIdentity = True OrElse s.IsAutoIncrement = True, &H10, 0)
             cols.Add(c)

@@ -18,7 +18,10 @@ Friend Class Tok
 End Class
 
 Friend Class TSql
-    ''' <summary>What PostgreSQL needs to accept the functions and the string + of T-SQL.</summary>
+    ''' <summary>
+    ''' What PostgreSQL needs to accept the functions and the string + of T-SQL, its implicit conversions
+    ''' (text compared with a uniqueidentifier, text divided as a number), OBJECT_ID and the catalog views.
+    ''' </summary>
     Public Const Functions As String =
         "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT clock_timestamp()::timestamp';" &
         "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';" &
@@ -27,7 +30,32 @@ Friend Class TSql
         "CREATE FUNCTION iif(boolean, anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 THEN $2 ELSE $3 END';" &
         "CREATE FUNCTION scope_identity() RETURNS bigint LANGUAGE sql AS 'SELECT lastval()';" &
         "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);" &
-        "CREATE DOMAIN geometry AS bytea;"
+        "CREATE DOMAIN geometry AS bytea;" &
+        "CREATE FUNCTION __text_uuid_eq(text, uuid) RETURNS boolean LANGUAGE sql IMMUTABLE AS $f$SELECT lower(btrim($1, '{}')) = $2::text$f$;" &
+        "CREATE FUNCTION __uuid_text_eq(uuid, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS $f$SELECT $1::text = lower(btrim($2, '{}'))$f$;" &
+        "CREATE OPERATOR = (LEFTARG = text, RIGHTARG = uuid, FUNCTION = __text_uuid_eq);" &
+        "CREATE OPERATOR = (LEFTARG = uuid, RIGHTARG = text, FUNCTION = __uuid_text_eq);" &
+        "CREATE FUNCTION __uuid_text_ne(uuid, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 <> $2::uuid';" &
+        "CREATE OPERATOR <> (LEFTARG = uuid, RIGHTARG = text, FUNCTION = __uuid_text_ne);" &
+        "CREATE FUNCTION __bool_int_eq(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer = $2';" &
+        "CREATE OPERATOR = (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = __bool_int_eq);" &
+        "UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;" &
+        "CREATE FUNCTION __text_int_div(text, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer / $2';" &
+        "CREATE FUNCTION __text_int_mod(text, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer % $2';" &
+        "CREATE OPERATOR / (LEFTARG = text, RIGHTARG = integer, FUNCTION = __text_int_div);" &
+        "CREATE OPERATOR % (LEFTARG = text, RIGHTARG = integer, FUNCTION = __text_int_mod);" &
+        "CREATE FUNCTION object_id(text) RETURNS integer LANGUAGE sql STABLE AS $f$SELECT to_regclass(string_agg(quote_ident(lower(btrim(p, '[]'))), '.' ORDER BY n))::oid::integer " &
+        "FROM unnest(string_to_array($1, '.')) WITH ORDINALITY AS x(p, n) WHERE lower(btrim(p, '[]')) <> 'dbo'$f$;" &
+        "CREATE FUNCTION isnumeric(anyelement) RETURNS integer LANGUAGE sql IMMUTABLE AS $f$SELECT CASE WHEN $1::text ~ '^\s*[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)([eE][-+]?[0-9]+)?\s*$' THEN 1 ELSE 0 END$f$;" &
+        "CREATE FUNCTION round(double precision, integer, integer) RETURNS double precision LANGUAGE sql IMMUTABLE AS 'SELECT (CASE WHEN $3 = 0 THEN round($1::numeric, $2) ELSE trunc($1::numeric, $2) END)::double precision';" &
+        "CREATE SCHEMA sys;" &
+        "CREATE VIEW sys.schemas AS SELECT n.oid::integer AS schema_id, coalesce(obj_description(n.oid, 'pg_namespace'), n.nspname)::text AS name FROM pg_namespace n;" &
+        "CREATE VIEW sys.objects AS SELECT c.oid::integer AS object_id, coalesce(obj_description(c.oid, 'pg_class'), c.relname)::text AS name, c.relnamespace::integer AS schema_id, " &
+        "(CASE c.relkind WHEN 'v' THEN 'V' ELSE 'U' END)::char(2) AS type FROM pg_class c WHERE c.relkind IN ('r', 'p', 'v');" &
+        "CREATE VIEW sys.tables AS SELECT object_id, name, schema_id FROM sys.objects WHERE type = 'U';" &
+        "CREATE VIEW sys.views AS SELECT object_id, name, schema_id FROM sys.objects WHERE type = 'V';" &
+        "CREATE VIEW sys.columns AS SELECT a.attrelid::integer AS object_id, coalesce(col_description(a.attrelid, a.attnum), a.attname)::text AS name, a.attnum::integer AS column_id, NOT a.attnotnull AS is_nullable " &
+        "FROM pg_attribute a JOIN pg_class c ON c.oid = a.attrelid WHERE a.attnum > 0 AND NOT a.attisdropped AND c.relkind IN ('r', 'p', 'v');"
 
     ''' <summary>The names as T-SQL wrote them: PostgreSQL folds them to lower case, SQL Server returns them as written.</summary>
     Public Shared ReadOnly Names As New Concurrent.ConcurrentDictionary(Of String, String)
@@ -100,10 +128,10 @@ Friend Class TSql
             Dim u = t.U
             If depth = 0 AndAlso cur.Count > 0 AndAlso StmtStart.Contains(u) AndAlso Not ((u = "END" OrElse u = "ELSE") AndAlso caseDepth > 0) Then
                 Dim first = cur(0).U, prev = cur(cur.Count - 1).U
-                Dim cont = (u = "SELECT" AndAlso ({"UNION", "ALL", "EXCEPT", "INTERSECT"}.Contains(prev) OrElse (first = "INSERT" AndAlso Not cur.Any(Function(x) x.U = "VALUES" OrElse x.U = "SELECT")))) OrElse
+                Dim cont = (u = "SELECT" AndAlso ({"UNION", "ALL", "EXCEPT", "INTERSECT"}.Contains(prev) OrElse first = "WITH" OrElse (first = "INSERT" AndAlso Not cur.Any(Function(x) x.U = "VALUES" OrElse x.U = "SELECT")))) OrElse
                            (u = "SET" AndAlso first = "UPDATE" AndAlso Not cur.Any(Function(x) x.U = "SET")) OrElse
                            (u = "IF" AndAlso (first = "DROP" OrElse first = "CREATE")) OrElse
-                           (first = "CREATE" OrElse first = "ALTER") AndAlso cur.Any(Function(x) x.U = "PROC" OrElse x.U = "PROCEDURE")
+                           (first = "CREATE" OrElse first = "ALTER") AndAlso cur.Any(Function(x) x.U = "PROC" OrElse x.U = "PROCEDURE" OrElse x.U = "VIEW")
                 If Not cont Then res.Add(cur) : cur = New List(Of Tok)
             End If
             If u = "END" AndAlso caseDepth > 0 Then caseDepth -= 1
@@ -134,13 +162,57 @@ Friend Class TSql
     Private Shared Function Statement(s As List(Of Tok), inProc As Boolean) As String
         Select Case s(0).U
             Case "SET" : Return Nothing
+            Case "UPDATE"
+                Dim upd = UpdateFrom(s, inProc)
+                If upd IsNot Nothing Then Return upd
             Case "CREATE"
-                If s.Count > 1 AndAlso s(1).U = "TABLE" Then Return CreateTable(s, inProc)
+                If s.Count > 1 AndAlso s(1).U = "TABLE" Then Return CreateTable(s, inProc) & Written("TABLE", s.Skip(2).TakeWhile(Function(t) t.Text <> "(").ToList(), inProc)
+                If s.Count > 2 AndAlso s(1).U = "VIEW" Then Return Translate(s, inProc) & Written("VIEW", s.Skip(2).TakeWhile(Function(t) t.U <> "AS").ToList(), inProc)
+                If s.Count > 2 AndAlso s(1).U = "SCHEMA" Then Return Translate(s, inProc) & Written("SCHEMA", s.Skip(2).Take(1).ToList(), inProc)
             Case "DROP"
                 If s.Count > 1 AndAlso s(1).U = "DATABASE" Then Return Translate(s, inProc) & " WITH (FORCE)"
                 If s.Count > 1 AndAlso (s(1).U = "PROC" OrElse s(1).U = "PROCEDURE") Then Return "DROP FUNCTION IF EXISTS " & Translate(s.Skip(2).ToList(), inProc)
         End Select
         Return Translate(s, inProc)
+    End Function
+
+    ''' <summary>
+    ''' UPDATE alias SET alias.col = … FROM table AS alias INNER JOIN source ON condition [WHERE …] in
+    ''' PostgreSQL's words: UPDATE table AS alias SET col = … FROM source WHERE condition [AND …].
+    ''' </summary>
+    Private Shared Function UpdateFrom(s As List(Of Tok), inProc As Boolean) As String
+        If s.Count < 3 OrElse s(2).U <> "SET" Then Return Nothing
+        Dim al = s(1).Text.ToLowerInvariant(), d = 0, from = -1, join = -1, onI = -1, where = -1
+        For i = 2 To s.Count - 1
+            If s(i).Text = "(" Then d += 1
+            If s(i).Text = ")" Then d -= 1
+            If d <> 0 Then Continue For
+            Select Case s(i).U
+                Case "FROM" : If from < 0 Then from = i
+                Case "JOIN" : If from > 0 AndAlso join < 0 Then join = i
+                Case "ON" : If join > 0 AndAlso onI < 0 Then onI = i
+                Case "WHERE" : If from > 0 Then where = i
+            End Select
+        Next
+        If from < 0 OrElse join < 0 OrElse onI < 0 OrElse s(join - 1).U = "LEFT" OrElse s(join - 1).U = "RIGHT" Then Return Nothing
+        Dim target = s.Skip(from + 1).Take(join - from - 1).Where(Function(t) t.U <> "INNER").ToList()
+        If target.Count = 0 OrElse target.Last().Text.ToLowerInvariant() <> al Then Return Nothing
+        Dim sets = s.Skip(3).Take(from - 3).Where(Function(t, k) Not ((t.Text.ToLowerInvariant() = al AndAlso k + 4 < from AndAlso s(k + 4).Text = ".") OrElse (t.Text = "." AndAlso k > 0 AndAlso s(k + 2).Text.ToLowerInvariant() = al))).ToList()
+        Dim cond = s.Skip(onI + 1).Take(If(where < 0, s.Count, where) - onI - 1).ToList()
+        Dim sql = "UPDATE " & Translate(target, inProc) & " SET " & Translate(sets, inProc) & " FROM " & Translate(s.Skip(join + 1).Take(onI - join - 1).ToList(), inProc) &
+            " WHERE (" & Translate(cond, inProc) & ")"
+        If where > 0 Then sql &= " AND (" & Translate(s.Skip(where + 1).ToList(), inProc) & ")"
+        Return sql
+    End Function
+
+    ''' <summary>
+    ''' The name as written kept as the object's comment: PostgreSQL folds names to lower case, and the
+    ''' catalog views (sys.tables, sys.views, sys.schemas) give the names as SQL Server would.
+    ''' </summary>
+    Private Shared Function Written(kind As String, nameToks As List(Of Tok), inProc As Boolean) As String
+        Dim last = nameToks.LastOrDefault(Function(t) t.Kind = "q"c OrElse t.Kind = "i"c)
+        If last Is Nothing OrElse last.Text.StartsWith("#") OrElse last.Text.ToLowerInvariant() = last.Text Then Return ""
+        Return "; COMMENT ON " & kind & " " & Translate(nameToks, inProc) & " IS '" & last.Text.Replace("'", "''") & "'"
     End Function
 
     ''' <summary>IDENTITY(seed, increment) in PostgreSQL's words.</summary>
@@ -161,7 +233,7 @@ Friend Class TSql
     Private Shared Function CreateTable(s As List(Of Tok), inProc As Boolean) As String
         Dim open = s.FindIndex(Function(t) t.Text = "(")
         Dim sb As New StringBuilder(Translate(s.Take(open).ToList(), inProc) & " (")
-        Dim first = True
+        Dim first = True, written As New StringBuilder
         For Each el In Args(s, open)
             If Not first Then sb.Append(", ")
             first = False
@@ -169,9 +241,13 @@ Friend Class TSql
                 sb.Append(Translate(el, inProc))
             Else
                 sb.Append(ColumnDef(el, inProc))
+                ' The column's name as written, for sys.columns (as the table's name for sys.tables).
+                If el(0).Text.ToLowerInvariant() <> el(0).Text AndAlso Not s(2).Text.StartsWith("#") Then
+                    written.Append("; COMMENT ON COLUMN " & Translate(s.Skip(2).Take(open - 2).ToList(), inProc) & "." & Name(el(0).Text) & " IS '" & el(0).Text.Replace("'", "''") & "'")
+                End If
             End If
         Next
-        Return sb.Append(")").ToString()
+        Return sb.Append(")").Append(written).ToString()
     End Function
 
     Private Shared Function ColumnDef(el As List(Of Tok), inProc As Boolean) As String
@@ -252,9 +328,20 @@ Friend Class TSql
                     If u = "DBO" AndAlso nxt.Text = "." Then i += 2 : Continue While
                     If t.Text.ToLowerInvariant() <> t.Text Then Names.TryAdd(t.Text.ToLowerInvariant(), t.Text)
                     If u = "ISNULL" AndAlso nxt.Text = "(" Then out = "coalesce"
+                    ' T-SQL's common table expressions may refer to themselves without saying so.
+                    If u = "WITH" AndAlso i = 0 Then out = "WITH RECURSIVE"
                     If u = "CONVERT" AndAlso nxt.Text = "(" Then
                         Dim close = 0, a = Args(s, i + 1, close), ti = 0
-                        out = "CAST(" & Translate(a(1), inProc) & " AS " & MapType(a(0), ti) & ")"
+                        Dim type = MapType(a(0), ti)
+                        ' A style (102 yyyy.mm.dd, 104 dd.mm.yyyy) gives the date's text form, or reads it.
+                        Dim fmt = If(a.Count > 2, If(a(2)(0).Text = "102", "'YYYY.MM.DD'", If(a(2)(0).Text = "104", "'DD.MM.YYYY'", Nothing)), Nothing)
+                        If fmt IsNot Nothing AndAlso type = "timestamp" Then
+                            out = "to_timestamp(" & Translate(a(1), inProc) & ", " & fmt & ")::timestamp"
+                        ElseIf fmt IsNot Nothing Then
+                            out = "CAST(to_char(" & Translate(a(1), inProc) & ", " & fmt & ") AS " & type & ")"
+                        Else
+                            out = "CAST(" & Translate(a(1), inProc) & " AS " & type & ")"
+                        End If
                         i = close
                     ElseIf u = "CAST" AndAlso nxt.Text = "(" Then
                         Dim close = 0, a = Args(s, i + 1, close)

@@ -70,6 +70,7 @@ Friend Class ColType
             Case &H2A : c.Scale = r.ReadByte()
             Case &HE7 : c.Len = r.ReadUInt16() : r.ReadBytes(5)
             Case &HA5 : c.Len = r.ReadUInt16()
+            Case &H63 : c.Len = r.ReadInt32() : r.ReadBytes(5) ' ntext: SqlClient sends statements over 4000 characters so
             Case Else : Throw New NotSupportedException("TDS type 0x" & Hex(c.Type))
         End Select
         Return c
@@ -127,7 +128,11 @@ Friend Class ColType
             Return FromBytes(ms.ToArray())
         End If
         Dim l As Integer
-        If Type = &HE7 OrElse Type = &HA5 Then
+        If Type = &H63 Then
+            l = r.ReadInt32()
+            If l = -1 Then Return DBNull.Value
+            Return Encoding.Unicode.GetString(r.ReadBytes(l))
+        ElseIf Type = &HE7 OrElse Type = &HA5 Then
             l = r.ReadUInt16()
             If l = &HFFFF Then Return DBNull.Value
         Else

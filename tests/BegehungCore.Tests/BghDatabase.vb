@@ -23,12 +23,11 @@ Public Class BghDatabase
         End Using
         Ds = New TORTERIOSqlServerDS(Server, "bgh_test", "sa", "x")
         Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql"}
+        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql", "Database/BegehungExampleView.sql"}
             Ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(dir, f)))
         Next
-        ' SQL Server's catalog of views, which the stand-in lacks (ucRGList lists the BGHRootHIDs_* views; none here).
-        Ds.ExcecuteNonQuery("CREATE SCHEMA sys; CREATE TABLE sys.views (name NVARCHAR(128) NOT NULL)")
         DBLayer.DataSource = Ds
+        TORTERIO.LogHandler.DisableMessageBoxes = True
         Dim cfg = IO.Path.Combine(IO.Path.GetTempPath(), "bgh_test_config")
         IO.Directory.CreateDirectory(cfg)
         TORTERIO.PropertyService.InitializeService(cfg, cfg, "RKVView")

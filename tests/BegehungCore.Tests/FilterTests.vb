@@ -53,4 +53,20 @@ Public Class FilterTests
             Assert.Equal({1, 2, 3}, types.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("id"))).ToArray())
         End Using
     End Sub
+    <Fact>
+    Public Sub ApplyingTheFilterBuildsTheRoundsElementsAndRoomData()
+        Dim rg = DBLayer.InsertRundgang(db.Ds, "Filter", 1)
+        Dim ab = DBLayer.InsertRundgangAbschnitt(rg, "", Today)
+        DBLayer.InsertRGElementFilter(db.Ds, rg, 3, 3, "100001-001", 49)
+        DBLayer.InsertRGElementFilter(db.Ds, rg, 4, 4, "100001-001-01", 49)
+        Dim uc As New ucRGElements(rg, ab)
+        Using f = Shown(uc)
+            Answer("OK")
+            Invoke(uc, "cmdApplyFilter_Click", uc, EventArgs.Empty)
+        End Using
+        Dim els = db.Ds.RunQuery("SELECT EL_ID FROM BGH.RG_ELEMENTE_HISTORIE WHERE RG_ID = @r", db.Ds.GetNewParameter("@r", rg))
+        Assert.Equal({"100001-001-01-001", "100001-001-01-002", "3", "4"}, els.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).OrderBy(Function(k) k).ToArray())
+        Dim rooms = db.Ds.RunQuery("SELECT Bezeichnung FROM BGH.RG_ABSCHN_RAUMZUSATZDATEN WHERE RG_ABSCHN_ID = @a", db.Ds.GetNewParameter("@a", ab))
+        Assert.Equal({"Buero", "Lager"}, rooms.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).OrderBy(Function(k) k).ToArray())
+    End Sub
 End Class

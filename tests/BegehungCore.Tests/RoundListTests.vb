@@ -22,8 +22,8 @@ Public Class RoundListTests
         Using f = Shown(uc)
             Dim lieg = Ctl(Of DataGridView)(uc, "dgLiegObjList")
             Assert.Equal({"100001-001", "100002-001"}, Keys(lieg))
-            Dim first = CType(lieg.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, DataRowView)("RKVID").ToString() = "100001-001").DataBoundItem, DataRowView)
-            Assert.Contains("1 Daten hinzugefügt", first("STATUS_TEXT").ToString())
+            Dim first = CType(lieg.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, DataRowView)("RKVID").ToString() = "100002-001").DataBoundItem, DataRowView)
+            Assert.Equal("1 Abgeschlossen", first("STATUS_TEXT").ToString())
             Ctl(Of CheckBox)(uc, "chkShowRGOnly").Checked = False
             Application.DoEvents()
             Assert.Equal({"100001", "100001-001", "100002", "100002-001"}, Keys(lieg))
@@ -59,19 +59,83 @@ Public Class RoundListTests
         End Using
     End Sub
 
-    <Fact(Skip:="SelectRundgangListe needs T-SQL's implicit conversions (nvarchar = uniqueidentifier, nvarchar / int, CONVERT(nvarchar|bit, ...)), which the SQL Server stand-in does not make yet.")>
-    Public Sub RoundListShowsTheRoundsOfTheChosenObjectAndAll()
+    Private Shared Function Row(g As DataGridView, col As String, value As String) As DataGridViewRow
+        Return g.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, DataRowView)(col).ToString() = value)
+    End Function
+
+    Private Shared Sub SelectRow(g As DataGridView, col As String, value As String)
+        g.ClearSelection()
+        Row(g, col, value).Selected = True
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Sub PickList(uc As ucRGList, col As String, value As String)
+        Dim cmb = Ctl(Of ComboBox)(uc, "cmbListType")
+        cmb.SelectedIndex = cmb.Items.Cast(Of DataRowView).ToList().FindIndex(Function(r) r(col).ToString() = value)
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Function Descriptions(g As DataGridView) As String()
+        Return g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CType(r.DataBoundItem, DataRowView)("BESCHREIBUNG").ToString()).OrderBy(Function(k) k).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub EachListTypeShowsItsRounds()
+        PropertyService.Set("RKVView.Begehung.ShowRGOnly", True)
         Dim uc As New ucRGList
         Using f = Shown(uc)
-            Dim lieg = Ctl(Of DataGridView)(uc, "dgLiegObjList")
             Dim rg = Ctl(Of DataGridView)(uc, "dgRGList")
-            lieg.ClearSelection()
-            lieg.Rows.Cast(Of DataGridViewRow).First(Function(r) CType(r.DataBoundItem, DataRowView)("RKVID").ToString() = "100001-001").Selected = True
-            Application.DoEvents()
-            Assert.Equal(2, rg.Rows.Count)
-            Ctl(Of ComboBox)(uc, "cmbListType").SelectedValue = CInt(ucRGList.ListTypes.Rundgangsliste)
-            Application.DoEvents()
+            SelectRow(Ctl(Of DataGridView)(uc, "dgLiegObjList"), "RKVID", "100001-001")
+            Assert.Equal({"Runde 1", "Runde 2"}, Descriptions(rg))
+            PickList(uc, "ListType", CInt(ucRGList.ListTypes.Rundgangsliste).ToString())
+            Assert.Equal({"Runde 1", "Runde 2"}, Descriptions(rg))
+            Ctl(Of CheckBox)(uc, "chkShowClosed").Checked = True
+            Assert.Equal({"Runde 1", "Runde 2", "Runde 3"}, Descriptions(rg))
+            ' The equipment list of the view BGHRootHIDs_Anlagen: only the device with a round.
+            PickList(uc, "Name", "Anlagen")
+            Dim anl = Ctl(Of DataGridView)(uc, "dgAnlagenList")
+            Assert.Equal("1 Abgeschlossen", CType(Row(anl, "HID", "A1-1").DataBoundItem, DataRowView)("STATUS_TEXT"))
+            Assert.Equal(1, anl.Rows.Count)
+            SelectRow(anl, "HID", "A1-1")
+            Assert.Equal({"Runde 3"}, Descriptions(rg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RoundIsEditedInlineEnabledAndCopied()
+        Dim uc As New ucRGList
+        Using f = Shown(uc)
+            Dim rg = Ctl(Of DataGridView)(uc, "dgRGList")
+            SelectRow(Ctl(Of DataGridView)(uc, "dgLiegObjList"), "RKVID", "100001-001")
+            SelectRow(rg, "BESCHREIBUNG", "Runde 1")
+            Row(rg, "BESCHREIBUNG", "Runde 1").Cells.Cast(Of DataGridViewCell).First(Function(c) c.OwningColumn.DataPropertyName = "BESCHREIBUNG_LANG").Value = "Dach und Keller"
+            Assert.Equal("Dach und Keller", db.Scalar("SELECT BESCHREIBUNG_LANG FROM BGH.RG WHERE RG_ID = @p0", db.Rg(0)))
+            Ctl(Of ToolStripMenuItem)(uc, "mnuEnableEmptyRGForGO").PerformClick()
+            Assert.Equal(20, CInt(db.Scalar("SELECT STATUSNUM FROM BGH.RG WHERE RG_ID = @p0", db.Rg(0))))
+            Answer("Yes")
+            Ctl(Of ToolStripMenuItem)(uc, "mnuCopyRG").PerformClick()
+            Assert.Equal(2L, CLng(db.Scalar("SELECT COUNT(*) FROM BGH.RG WHERE BESCHREIBUNG = 'Runde 1'")))
             Assert.Equal(3, rg.Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PersonsAreSavedAndShownAgain()
+        Dim uc As New ucRGList
+        Using f = Shown(uc)
+            Dim rg = Ctl(Of DataGridView)(uc, "dgRGList")
+            SelectRow(Ctl(Of DataGridView)(uc, "dgLiegObjList"), "RKVID", "100002-001")
+            Ctl(Of CheckBox)(uc, "chkShowClosed").Checked = True
+            SelectRow(rg, "BESCHREIBUNG", "Runde 3")
+            Dim tb = Ctl(Of TextBox)(uc, "tbElektro")
+            tb.Tag = "P2;P3;"
+            tb.Text = "Maria Huber; Karl Berger"
+            Invoke(uc, "cmdSave_Click", uc, EventArgs.Empty)
+            Ctl(Of CheckBox)(uc, "chkShowClosed").Checked = False
+            Ctl(Of CheckBox)(uc, "chkShowClosed").Checked = True
+            SelectRow(rg, "BESCHREIBUNG", "Runde 3")
+            Assert.Equal("P2;P3;", Ctl(Of TextBox)(uc, "tbElektro").Tag)
+            Assert.Equal("Maria Huber; Karl Berger", Ctl(Of TextBox)(uc, "tbElektro").Text)
         End Using
     End Sub
 End Class

@@ -37,7 +37,7 @@ Namespace Global.TORTERIO.BLL.FMBegehung
         End Function
 
         Public Function SelectLookupValues(ds As TORTERIODataSource, bereich As String, subBereich As String, Optional columns As String = "*") As DataTable
-            Return ds.RunQuery("SELECT " & columns & " FROM BGH.RG_LOOKUP WHERE BEREICH = @b AND SUBBEREICH = @s ORDER BY SORT",
+            Return ds.RunQuery("SELECT " & columns & " FROM BGH.RG_LOOKUP WHERE BEREICH = @b AND SUBBEREICH = @s AND (IsDeleted IS NULL OR IsDeleted = 0) ORDER BY SORT",
                                ds.GetNewParameter("@b", bereich), ds.GetNewParameter("@s", subBereich))
         End Function
 
@@ -56,7 +56,9 @@ Namespace Global.TORTERIO.BLL.FMBegehung
         End Function
 
         Public Function SelectSkalaText(ds As TORTERIODataSource, bewertungsartId As Integer, hid As String, defUid As String) As DataTable
-            Return ds.RunQuery("SELECT * FROM BGH.RG_TYP_TEMPLATE_SKALA_TEXT WHERE RG_BEWERTUNGSART_ID = @id AND (HID = @hid OR DEF_UID = @def)",
+            ' With the scale part's NAME, which TemplateConfigViewModel.NewSkalaText fills in for a new text.
+            Return ds.RunQuery("SELECT t.*, s.NAME FROM BGH.RG_TYP_TEMPLATE_SKALA_TEXT AS t LEFT JOIN BGH.RG_BEWERTUNGSART_SKALA AS s ON t.RG_BEWERTUNGSART_SKALA_ID = s.RG_BEWERTUNGSART_SKALA_ID " &
+                               "WHERE t.RG_BEWERTUNGSART_ID = @id AND (t.HID = @hid OR t.DEF_UID = @def)",
                                ds.GetNewParameter("@id", bewertungsartId), ds.GetNewParameter("@hid", If(hid, DBNull.Value)), ds.GetNewParameter("@def", If(defUid, DBNull.Value)))
         End Function
 
