@@ -1,6 +1,6 @@
 ' The host's report and document windows (TORTERIO.BLL.DRARALIO FReports/FDoc, TORTERIO.BLL.Report
-' ListSelection/Word/Excel/Functions). Missing from the code base; written from Begehung.Core's
-' callers. Word and Excel output are real files (the .dotx copied and filled, MiniExcel).
+' ListSelection/Word/Functions). Missing from the code base; written from Begehung.Core's
+' callers. Word output is a real file (the .dotx copied and filled); Excel goes through 011's Excel.WriteExcel.
 Imports System.Data.Common
 Imports System.IO
 Imports System.IO.Compression
@@ -198,28 +198,6 @@ Namespace Global.TORTERIO.BLL.Report
                     w.Write(f(text))
                 End Using
             End Using
-        End Sub
-    End Class
-
-    ''' <summary>Where an Excel report goes: My Documents\name_yyyyMMddHHmmss.xlsx.</summary>
-    Public Class ExcelReportConfig
-        Public Property Name As String
-        Public Property TemplatePath As String
-        Public Property WriteHeaders As Boolean = True
-        Public Property OutPutPath As String
-
-        Public Sub New(name As String, templatePath As String)
-            Me.Name = name
-            Me.TemplatePath = templatePath
-            OutPutPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), name & "_" & Now.ToString("yyyyMMddHHmmss") & ".xlsx")
-        End Sub
-    End Class
-
-    Public Class Excel
-        ''' <summary>Each table of the set as a sheet of the workbook rc.OutPutPath.</summary>
-        Public Shared Sub WriteExcel(ds As TORTERIODataSource, data As DataSet, rc As ExcelReportConfig, overwrite As Boolean)
-            Directory.CreateDirectory(Path.GetDirectoryName(rc.OutPutPath))
-            MiniExcelLibs.MiniExcel.SaveAs(rc.OutPutPath, data, rc.WriteHeaders, overwriteFile:=overwrite)
         End Sub
     End Class
 
