@@ -28,6 +28,9 @@ Friend Class TSql
         "CREATE FUNCTION len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';" &
         "CREATE FUNCTION charindex(text, text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';" &
         "CREATE FUNCTION iif(boolean, anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 THEN $2 ELSE $3 END';" &
+        "CREATE FUNCTION __isnull(anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)';" &
+        "CREATE FUNCTION __isnull(uuid, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1::text, $2)';" &
+        "CREATE FUNCTION __isnull(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2 <> 0)';" &
         "CREATE FUNCTION scope_identity() RETURNS bigint LANGUAGE sql AS 'SELECT lastval()';" &
         "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);" &
         "CREATE DOMAIN geometry AS bytea;" &
@@ -39,6 +42,8 @@ Friend Class TSql
         "CREATE OPERATOR <> (LEFTARG = uuid, RIGHTARG = text, FUNCTION = __uuid_text_ne);" &
         "CREATE FUNCTION __bool_int_eq(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer = $2';" &
         "CREATE OPERATOR = (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = __bool_int_eq);" &
+        "CREATE FUNCTION __bool_int_ne(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer <> $2';" &
+        "CREATE OPERATOR <> (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = __bool_int_ne);" &
         "UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'integer'::regtype AND casttarget = 'boolean'::regtype;" &
         "CREATE FUNCTION __text_int_div(text, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer / $2';" &
         "CREATE FUNCTION __text_int_mod(text, integer) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer % $2';" &
@@ -327,7 +332,7 @@ Friend Class TSql
                 Case "i"c
                     If u = "DBO" AndAlso nxt.Text = "." Then i += 2 : Continue While
                     If t.Text.ToLowerInvariant() <> t.Text Then Names.TryAdd(t.Text.ToLowerInvariant(), t.Text)
-                    If u = "ISNULL" AndAlso nxt.Text = "(" Then out = "coalesce"
+                    If u = "ISNULL" AndAlso nxt.Text = "(" Then out = "__isnull"
                     ' T-SQL's common table expressions may refer to themselves without saying so.
                     If u = "WITH" AndAlso i = 0 Then out = "WITH RECURSIVE"
                     If u = "CONVERT" AndAlso nxt.Text = "(" Then

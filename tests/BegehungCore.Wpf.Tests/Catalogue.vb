@@ -43,7 +43,7 @@ Public Class CatalogueTests
 
     ''' <summary>BG9: the checks of an element (ucBewertung): a catalogue check assigned to the element's rating source is
     ''' listed, ticked "no" in the grid, saved and read back.</summary>
-    <Fact(Skip:="The checks are selected with a UNION of BGH.RG_ASSIGN's text ids and uniqueidentifier columns (DBLayer.2.vb:414), which SQL Server converts implicitly and the SQL Server stand-in cannot unify yet.")>
+    <Fact>
     Public Sub ElementChecksAreListedFromTheCatalogueAndSavedOnEdit()
         Dim art = Guid.NewGuid, check = Guid.NewGuid
         db.Ds.ExcecuteNonQuery("INSERT INTO BGH.RG_TYP_PRUEFUNGEN_HAUPTKATALOG (ID, NAME, ART, SORT) VALUES (@p0, 'Fluchtweg frei', @p1, '1'); " &

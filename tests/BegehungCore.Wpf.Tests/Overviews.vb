@@ -41,7 +41,7 @@ Public Class OverviewTests
         Assert.Equal({"Boden", "Stolperstelle", "Kante markieren"}, {vm.Massnahmen(0)("Elementname"), vm.Massnahmen(0)("Pruefung"), vm.Massnahmen(0)("mn1")})
     End Sub
 
-    <Fact(Skip:="SelectUebersichtPraeventiv compares ISNULL(uniqueidentifier, '') <> '', which the SQL Server stand-in cannot run yet ('' is no uuid in PostgreSQL).")>
+    <Fact>
     Public Sub PreventiveOverviewListsTheMeasuresOfTheRound()
         Dim ids = RoomWithMeasure()
         Dim all As New UebersichtPraeventivViewModel(ids(0), ids(1), "")
