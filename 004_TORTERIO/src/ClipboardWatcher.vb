@@ -40,7 +40,8 @@ Public Class ClipboardWatcher
     Private Sub New()
         MyBase.New()
         ' A window handle must exist before it can be registered as a clipboard viewer.
-        Me.CreateHandle(New CreateParams)
+        ' (With an empty caption: Mono's X11 driver refuses a window without one.)
+        Me.CreateHandle(New CreateParams With {.Caption = ""})
         ' SetClipboardViewer returns the previously registered viewer. It is kept so Dispose can
         ' restore it.
         Me._hview = SetClipboardViewer(Me.Handle)

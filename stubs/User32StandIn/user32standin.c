@@ -1,9 +1,11 @@
 /* Stand-in for the screen calls of user32.dll/gdi32.dll that TORTERIO's HighDPIInfo makes (GetDC,
  * ReleaseDC, GetDeviceCaps for LOGPIXELSX/Y) under Mono on Linux. The screen device context answers
  * with the DPI of this machine's X display (its pixels over its millimetres), 96 without a display.
- * Mapped by TORTERIO.dll.config (004_TORTERIO). libX11 is loaded at run time. */
+ * Also the clipboard viewer of ClipboardWatcher (SetClipboardViewer): see below.
+ * Mapped by TORTERIO.dll.config (004_TORTERIO). libX11 and libXfixes are loaded at run time. */
 #include <dlfcn.h>
 #include <math.h>
+#include <pthread.h>
 #include <stddef.h>
 
 #define LOGPIXELSX 88
@@ -40,4 +42,56 @@ int GetDeviceCaps(void *hdc, int index)
     if (index == LOGPIXELSX) return display_dpi(0);
     if (index == LOGPIXELSY) return display_dpi(1);
     return 0;
+}
+
+/* SetClipboardViewer: the registered window gets WM_DRAWCLIPBOARD each time the X display's CLIPBOARD
+ * selection gets a new owner (XFixes tells). The message goes to the window as the ClientMessage that
+ * Mono's X11 driver reads as a posted message (atom "_SWF_PostMessageAtom": handle, message, 0, 0). */
+#define WM_DRAWCLIPBOARD 0x308
+#define CLIENT_MESSAGE 33
+#define SELECTION_OWNER_NOTIFY_MASK 1
+
+typedef struct { int type; unsigned long serial; int send_event; void *display; unsigned long window;
+                 unsigned long message_type; int format; long l[5]; } client_message;
+typedef union { int type; client_message c; long pad[24]; } x_event;
+
+static void *volatile viewer;
+static int watching;
+
+static void *watch_clipboard(void *unused)
+{
+    (void)unused;
+    void *x11 = dlopen("libX11.so.6", RTLD_LAZY), *fixes = dlopen("libXfixes.so.3", RTLD_LAZY);
+    if (!x11 || !fixes) return NULL;
+    void *(*open)(const char *) = (void *(*)(const char *))dlsym(x11, "XOpenDisplay");
+    unsigned long (*atom)(void *, const char *, int) = (unsigned long (*)(void *, const char *, int))dlsym(x11, "XInternAtom");
+    unsigned long (*root)(void *) = (unsigned long (*)(void *))dlsym(x11, "XDefaultRootWindow");
+    int (*next)(void *, x_event *) = (int (*)(void *, x_event *))dlsym(x11, "XNextEvent");
+    int (*send)(void *, unsigned long, int, long, x_event *) = (int (*)(void *, unsigned long, int, long, x_event *))dlsym(x11, "XSendEvent");
+    int (*flush)(void *) = (int (*)(void *))dlsym(x11, "XFlush");
+    int (*query)(void *, int *, int *) = (int (*)(void *, int *, int *))dlsym(fixes, "XFixesQueryExtension");
+    void (*select)(void *, unsigned long, unsigned long, unsigned long) = (void (*)(void *, unsigned long, unsigned long, unsigned long))dlsym(fixes, "XFixesSelectSelectionInput");
+    int event_base, error_base;
+    void *d = (open && atom && root && next && send && flush && query && select) ? open(NULL) : NULL;
+    if (!d || !query(d, &event_base, &error_base)) return NULL;
+    unsigned long post = atom(d, "_SWF_PostMessageAtom", 0);
+    select(d, root(d), atom(d, "CLIPBOARD", 0), SELECTION_OWNER_NOTIFY_MASK);
+    for (x_event e;;) {
+        next(d, &e);
+        void *hwnd = viewer;
+        if (e.type != event_base || !hwnd) continue;
+        x_event m = { .c = { .type = CLIENT_MESSAGE, .window = (unsigned long)hwnd, .message_type = post,
+                             .format = 32, .l = { (long)hwnd, WM_DRAWCLIPBOARD } } };
+        send(d, (unsigned long)hwnd, 0, 0, &m);
+        flush(d);
+    }
+}
+
+void *SetClipboardViewer(void *hwnd)
+{
+    void *previous = viewer;
+    pthread_t watcher;
+    viewer = hwnd;
+    if (hwnd && !watching) watching = pthread_create(&watcher, NULL, watch_clipboard, NULL) == 0;
+    return previous;
 }

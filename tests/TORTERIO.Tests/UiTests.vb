@@ -188,7 +188,8 @@ Public Class UiTests
         End Using
     End Sub
 
-    ' T22: HighDPIInfo's screen calls (answered under Mono by the stand-in library from the X display).
+    ' T22: HighDPIInfo's screen calls and ClipboardWatcher's viewer (answered under Mono by the stand-in library
+    ' from the X display).
     <Fact>
     Public Sub T22_WindowsHelpers()
         Dim dpi = Tools.HighDPIInfo.GetScreenDPI()
@@ -197,5 +198,15 @@ Public Class UiTests
         grid.RowTemplate.Height = 20
         Tools.HighDPIInfo.CorrectDPIScaleForControl(grid)
         Assert.Equal(CInt(20 * dpi.X / 96), grid.RowTemplate.Height)
+
+        Dim watcher = ClipboardWatcher.Singleton, texts As New List(Of String)
+        AddHandler watcher.TextChanged, Sub(sender, text) texts.Add(text)
+        watcher.RaiseChangeEvent = False
+        Clipboard.SetText("T22 muted")
+        Pump(Function() False, 500)
+        Assert.Empty(texts)
+        watcher.RaiseChangeEvent = True
+        Clipboard.SetText("T22 copied")
+        Assert.True(Pump(Function() texts.Contains("T22 copied")))
     End Sub
 End Class
