@@ -63,7 +63,7 @@ Module Program
             c.Open()
             cmd.ExecuteNonQuery()
         End Using
-        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql", "Database/BegehungExampleView.sql"}
+        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql", "Database/BegehungExampleView.sql", "Database/spSplitString.sql"}
             ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f)))
         Next
         ds.CloseConnection()

@@ -53,6 +53,9 @@ Friend Class TSql
         "FROM unnest(string_to_array($1, '.')) WITH ORDINALITY AS x(p, n) WHERE lower(btrim(p, '[]')) <> 'dbo'$f$;" &
         "CREATE FUNCTION isnumeric(anyelement) RETURNS integer LANGUAGE sql IMMUTABLE AS $f$SELECT CASE WHEN $1::text ~ '^\s*[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)([eE][-+]?[0-9]+)?\s*$' THEN 1 ELSE 0 END$f$;" &
         "CREATE FUNCTION round(double precision, integer, integer) RETURNS double precision LANGUAGE sql IMMUTABLE AS 'SELECT (CASE WHEN $3 = 0 THEN round($1::numeric, $2) ELSE trunc($1::numeric, $2) END)::double precision';" &
+        "CREATE FUNCTION datediff(text, timestamp, timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS " &
+        "$f$SELECT (CASE $1 WHEN 'month' THEN (extract(year FROM $3) - extract(year FROM $2)) * 12 + extract(month FROM $3) - extract(month FROM $2) END)::integer$f$;" &
+        "CREATE FUNCTION string_split(text, text) RETURNS TABLE(value text) LANGUAGE sql IMMUTABLE AS 'SELECT unnest(string_to_array($1, $2))';" &
         "CREATE SCHEMA sys;" &
         "CREATE VIEW sys.schemas AS SELECT n.oid::integer AS schema_id, coalesce(obj_description(n.oid, 'pg_namespace'), n.nspname)::text AS name FROM pg_namespace n;" &
         "CREATE VIEW sys.objects AS SELECT c.oid::integer AS object_id, coalesce(obj_description(c.oid, 'pg_class'), c.relname)::text AS name, c.relnamespace::integer AS schema_id, " &
@@ -333,6 +336,9 @@ Friend Class TSql
                     If u = "DBO" AndAlso nxt.Text = "." Then i += 2 : Continue While
                     If t.Text.ToLowerInvariant() <> t.Text Then Names.TryAdd(t.Text.ToLowerInvariant(), t.Text)
                     If u = "ISNULL" AndAlso nxt.Text = "(" Then out = "__isnull"
+                    ' DATEDIFF's date part is a word in T-SQL, the text argument of datediff here.
+                    If i > 1 AndAlso s(i - 1).Text = "(" AndAlso s(i - 2).U = "DATEDIFF" Then out = "'" & t.Text.ToLowerInvariant() & "'"
+                    If u = "APPLY" AndAlso i > 0 AndAlso s(i - 1).U = "CROSS" Then out = "JOIN LATERAL"
                     ' T-SQL's common table expressions may refer to themselves without saying so.
                     If u = "WITH" AndAlso i = 0 Then out = "WITH RECURSIVE"
                     If u = "CONVERT" AndAlso nxt.Text = "(" Then
@@ -409,6 +415,7 @@ Friend Class TSql
         Dim ps = toks.Skip(i).Take(asI - i).ToList()
         ' A scalar CREATE FUNCTION: its RETURNS type, and RETURN gives the value.
         Dim r = ps.FindIndex(Function(t) t.U = "RETURNS"), ret As String = Nothing
+        Dim tableFn = r >= 0 AndAlso ps(r + 1).U = "TABLE"
         If r >= 0 Then ret = MapType(ps, r + 1) : ps = ps.Take(r).ToList()
         If ps.Count > 0 AndAlso ps(0).Text = "(" Then ps = ps.Skip(1).Take(ps.Count - 2).ToList()
         Dim pl As New List(Of String), hadDefault = False
@@ -428,6 +435,7 @@ Friend Class TSql
             End If
             pl.Add(If(isOut, "INOUT ", "") & "_" & p(0).Text.Substring(1).ToLowerInvariant() & " " & type & def)
         Next
+        If tableFn Then Return InlineTable(fn, pl, toks.Skip(asI + 1).ToList())
         Dim body As New Body(Split(toks.Skip(asI + 1).ToList()), ret IsNot Nothing)
         If ret IsNot Nothing Then
             Return New List(Of String) From {"DROP FUNCTION IF EXISTS " & fn,
@@ -440,6 +448,27 @@ Friend Class TSql
             "CREATE FUNCTION " & fn & "(" & String.Join(", ", pl) & ") LANGUAGE plpgsql AS $body$" & vbLf &
             "#variable_conflict use_column" & vbLf & "DECLARE __c refcursor; __rowcount bigint := 0; " & body.Decls & vbLf &
             "BEGIN __ret := 0;" & vbLf & body.Code & vbLf & "END $body$"}
+    End Function
+
+    ''' <summary>
+    ''' An inline table function (RETURNS TABLE AS RETURN (SELECT …)) becomes a set-returning SQL function;
+    ''' its columns are named as the SELECT names them and given as text.
+    ''' </summary>
+    Private Shared Function InlineTable(fn As String, pl As List(Of String), body As List(Of Tok)) As List(Of String)
+        Dim sel = body.SkipWhile(Function(t) t.U = "RETURN" OrElse t.Text = "(").ToList()
+        Dim close = 0
+        Args(sel.Prepend(New Tok("o"c, "(")).ToList(), 0, close)
+        If close > 0 Then sel = sel.Take(close - 1).ToList()
+        Dim from = 0, d = 0
+        While from < sel.Count AndAlso Not (d = 0 AndAlso sel(from).U = "FROM")
+            If sel(from).Text = "(" Then d += 1
+            If sel(from).Text = ")" Then d -= 1
+            from += 1
+        End While
+        Dim cols = Args(sel.Skip(1).Take(from - 1).Prepend(New Tok("o"c, "(")).Append(New Tok("o"c, ")")).ToList(), 0).Select(Function(c) Name(c.Last().Text)).ToList()
+        Return New List(Of String) From {"DROP FUNCTION IF EXISTS " & fn,
+            "CREATE FUNCTION " & fn & "(" & String.Join(", ", pl) & ") RETURNS TABLE(" & String.Join(", ", cols.Select(Function(c) c & " text")) &
+            ") LANGUAGE sql AS $body$SELECT " & String.Join(", ", cols.Select(Function(c) "__t." & c & "::text")) & " FROM (" & Translate(sel, True) & ") AS __t$body$"}
     End Function
 
     ''' <summary>The plpgsql code of a procedure body.</summary>

@@ -23,7 +23,7 @@ Public Class BghDatabase
         End Using
         Ds = New TORTERIOSqlServerDS(Server, "bgh_test", "sa", "x")
         Dim dir = AppDomain.CurrentDomain.BaseDirectory
-        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql", "Database/BegehungExampleView.sql"}
+        For Each f In {"Database/TORTERIOPlugIn.sql", "PMRuntimeSchema.sql", "Database/BegehungCore.sql", "Database/BegehungExample.sql", "Database/BegehungExampleView.sql", "Database/spSplitString.sql"}
             Ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(dir, f)))
         Next
         DBLayer.DataSource = Ds

@@ -52,6 +52,33 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub DefaultWordReportFillsTheTemplate()
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "bgh_reports")
+        IO.Directory.CreateDirectory(dir)
+        Dim template = IO.Path.Combine(dir, "Rundgangsbericht.dotx")
+        Using zip = IO.Compression.ZipFile.Open(template, IO.Compression.ZipArchiveMode.Create)
+            Using w As New IO.StreamWriter(zip.CreateEntry("word/document.xml").Open())
+                w.Write("<w:document><w:t>Bericht «BESCHREIBUNG»</w:t></w:document>")
+            End Using
+        End Using
+        PlugInManager.ReportsPath = dir
+        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = 'Rundgangsbericht' WHERE RG_TYP_ID = 1")
+        Dim docs = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
+        Dim before = IO.Directory.GetFiles(docs, "Rundgangsbericht_*.docx")
+        Dim uc As New ucRGList
+        Using f = Shown(uc)
+            Answer("No")
+            ClickRound2(uc, "colDefaultReport")
+        End Using
+        IO.File.Delete(template)
+        Dim made = IO.Directory.GetFiles(docs, "Rundgangsbericht_*.docx").Except(before).Single()
+        Using zip = IO.Compression.ZipFile.OpenRead(made)
+            Assert.Contains("Bericht Runde 2<", New IO.StreamReader(zip.GetEntry("word/document.xml").Open()).ReadToEnd())
+        End Using
+        IO.File.Delete(made)
+    End Sub
+
+    <Fact>
     Public Sub DocumentsOpenTheRoundsFolder()
         Dim title As String = Nothing, folder As String = Nothing
         Dim uc As New ucRGList

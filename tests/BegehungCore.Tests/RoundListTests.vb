@@ -1,5 +1,6 @@
 Imports Begehung.Core
 Imports TORTERIO
+Imports TORTERIO.ADGV
 Imports Xunit
 
 ''' <summary>BG1: the round list screen ucRGList as the start shows it.</summary>
@@ -41,6 +42,32 @@ Public Class RoundListTests
         Dim uc2 As New ucRGList
         Using f = Shown(uc2)
             Assert.Equal(211, Ctl(Of DataGridView)(uc2, "dgLiegObjList").Columns(1).Width)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavedFilterIsAppliedToTheNextListAndCleared()
+        PropertyService.Set("RKVView.Begehung.ShowRGOnly", True)
+        Dim uc As New ucRGList
+        Using f = Shown(uc)
+            Dim lieg = Ctl(Of AdvancedDataGridView)(uc, "dgLiegObjList")
+            Dim col = lieg.Columns("colObjBez"), menu = CType(col.HeaderCell, ADGVColumnHeaderCell).FilterMenu
+            menu.Show(lieg, col, Drawing.Point.Empty)
+            menu.FilterUnCheckNode("Turnsaal")
+            menu.FilterCommit()
+            Assert.Equal({"100001-001"}, Keys(lieg))
+            Invoke(uc, "cmdSaveView_Click", uc, EventArgs.Empty)
+        End Using
+        ' Choosing the list applies its saved view; "clear all filters" shows every row again.
+        Dim uc2 As New ucRGList
+        Using f = Shown(uc2)
+            Dim lieg = Ctl(Of AdvancedDataGridView)(uc2, "dgLiegObjList")
+            PickList(uc2, "ListType", CInt(ucRGList.ListTypes.Rundgangsliste).ToString())
+            PickList(uc2, "Name", "Liegenschaftsliste")
+            Assert.Equal({"100001-001"}, Keys(lieg))
+            Invoke(uc2, "btnClearFilter_Click", uc2, EventArgs.Empty)
+            Assert.Equal({"100001-001", "100002-001"}, Keys(lieg))
+            Invoke(uc2, "cmdSaveView_Click", uc2, EventArgs.Empty)
         End Using
     End Sub
 
@@ -136,6 +163,17 @@ Public Class RoundListTests
             SelectRow(rg, "BESCHREIBUNG", "Runde 3")
             Assert.Equal("P2;P3;", Ctl(Of TextBox)(uc, "tbElektro").Tag)
             Assert.Equal("Maria Huber; Karl Berger", Ctl(Of TextBox)(uc, "tbElektro").Text)
+            ' The menu of recently assigned persons offers those of the creator's rounds of this type of the last
+            ' twelve months; a click adds the person to another round and saves.
+            db.Ds.ExcecuteNonQuery("UPDATE BGH.RG SET CRDAT = GETDATE() WHERE BESCHREIBUNG = 'Runde 3'")
+            SelectRow(Ctl(Of DataGridView)(uc, "dgLiegObjList"), "RKVID", "100001-001")
+            SelectRow(rg, "BESCHREIBUNG", "Runde 2")
+            Dim cmd = Ctl(Of Button)(uc, "cmdElektro")
+            Invoke(cmd, "WndProc", Message.Create(cmd.Handle, &H7B, cmd.Handle, New IntPtr(-1))) ' WM_CONTEXTMENU
+            Assert.Equal({"BERGER K", "HUBER M"}, cmd.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(i) i.Text))
+            ' (Mono's PerformClick does not tell the menu; its click does, through OnItemClicked.)
+            Invoke(cmd.ContextMenuStrip, "OnItemClicked", New ToolStripItemClickedEventArgs(cmd.ContextMenuStrip.Items(1)))
+            Assert.Equal("P2", db.Scalar("SELECT PERSON_PNR FROM BGH.RG_PERSONEN WHERE RG_ID = @p0 AND RG_PERSONENTYP_ID = 3", db.Rg(1)))
         End Using
     End Sub
 End Class

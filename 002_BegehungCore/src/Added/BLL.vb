@@ -93,13 +93,16 @@ Namespace Global.TORTERIO.BLL.FMBegehung
             Return dst
         End Function
 
+        ''' <summary>Report data for a Word template: the rounds are the table "BGH" whose fields the template names.</summary>
         Public Function GetBGHUniverseWord(ds As TORTERIODataSource, rgIds As String) As DataSet
-            Return GetBGHUniverse(ds, rgIds)
+            Dim dst = GetBGHUniverse(ds, rgIds)
+            dst.Tables("RG").TableName = "BGH"
+            Return dst
         End Function
 
         ''' <summary>Word report of workplaces; elIdIn limits it to the chosen elements.</summary>
         Public Function GetBGHUniverseWordArbeitsstaetten(ds As TORTERIODataSource, rgIds As String, elIdIn As String) As DataSet
-            Dim dst = GetBGHUniverse(ds, rgIds)
+            Dim dst = GetBGHUniverseWord(ds, rgIds)
             If Not String.IsNullOrEmpty(elIdIn) Then
                 Dim keep = elIdIn.Split(","c).Select(Function(x) x.Trim().Trim("'"c).ToLower()).ToList()
                 For Each r In dst.Tables("ELEMENTE").Select().Where(Function(x) Not keep.Contains(x("RG_EL_HIST_ID").ToString().ToLower()))

@@ -151,7 +151,7 @@ Namespace ADGV
 
         Public Sub New(oldCell As DataGridViewColumnHeaderCell, behavior As ADGVColumnHeaderCellBehavior, grouping As ADGVFilterMenuDateTimeGrouping)
             CellBehavior = behavior
-            FilterMenu = New ADGVFilterMenu(grouping)
+            FilterMenu = New ADGVFilterMenu(grouping) With {.Cell = Me}
             If oldCell IsNot Nothing Then
                 Value = oldCell.Value
                 Style = oldCell.Style
@@ -252,6 +252,8 @@ Namespace ADGV
         Public ReadOnly Property DateTimeGrouping As ADGVFilterMenuDateTimeGrouping
         Private m_FilterString As String = String.Empty
         Private m_ColumnName As String
+        ''' <summary>The header the menu belongs to; its column names the filter before the menu is first shown.</summary>
+        Friend Cell As ADGVColumnHeaderCell
         Private m_DataType As Type = GetType(String)
         Private m_Checking As Boolean
 
@@ -393,7 +395,7 @@ Namespace ADGV
             If (allsNode IsNot Nothing AndAlso allsNode.Checked) OrElse nodes.All(Function(n) n.Checked) Then
                 m_FilterString = String.Empty
             Else
-                Dim col = "[" & If(m_ColumnName, CheckListTree.Tag) & "]"
+                Dim col = "[" & If(m_ColumnName, Cell?.ColumnFieldName) & "]"
                 Dim parts As New List(Of String)
                 For Each n In nodes.Where(Function(x) x.Checked)
                     If n.NodeType = TripleTreeNodeType.EmptysNode Then
