@@ -161,6 +161,39 @@ Public Class UiTests
         End Using
     End Sub
 
+    ' T20: the named property grid: found by its name; an edit in the grid goes to the external listeners first,
+    ' which can keep it from the grid's own listeners.
+    <Fact>
+    Public Sub T20_NamedPropertyGrid()
+        Using form As New Form()
+            Dim grid As New TORTERIOPropertyGrid("T20"), target As New Label With {.Text = "alt"}
+            form.Controls.Add(grid)
+            form.Show()
+            Assert.Same(grid, TORTERIOPropertyGrid.Instance("T20"))
+            grid.SelectedObject = target
+            Dim items As New List(Of GridItem) From {grid.PropertyGrid.SelectedGridItem}
+            While items(0).Parent IsNot Nothing : items(0) = items(0).Parent : End While
+            Dim i = 0
+            While i < items.Count
+                items.AddRange(items(i).GridItems.Cast(Of GridItem))
+                i += 1
+            End While
+            Dim text = items.First(Function(x) x.PropertyDescriptor?.Name = "Text")
+            Dim seen As New List(Of String)
+            AddHandler grid.PropertyValueChangedExternal, Sub(sender, e)
+                                                              seen.Add("extern " & e.PropertyName & "=" & CStr(e.NewValue))
+                                                              e.Handled = CStr(e.NewValue) = "stop"
+                                                          End Sub
+            AddHandler grid.PropertyValueChanged, Sub(sender, e) seen.Add("intern " & e.PropertyName)
+            For Each value In {"neu", "stop"}
+                text.PropertyDescriptor.SetValue(target, value)
+                GetType(PropertyGrid).GetMethod("OnPropertyValueChanged", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+                    Invoke(grid.PropertyGrid, {New PropertyValueChangedEventArgs(text, "alt")})
+            Next
+            Assert.Equal({"extern Text=neu", "intern Text", "extern Text=stop"}, seen)
+        End Using
+    End Sub
+
     ' T21
     <Fact>
     Public Sub T21_ChangeMarker()
