@@ -25,15 +25,16 @@ Public Class ReportTests
         Invoke(uc, "dgRGList_CellContentClick", rg, New DataGridViewCellEventArgs(Ctl(Of DataGridViewColumn)(uc, column).Index, row.Index))
     End Sub
 
-    <Fact>
-    Public Sub DefaultReportWritesTheRoundsWorkbook()
+    ''' <summary>Makes the template the default report of round type 1, runs it for "Runde 2" from the list and
+    ''' reads the new file in the user's documents folder.</summary>
+    Private Function DefaultReport(template As String, writeTemplate As Action(Of String), made As String, read As Func(Of IO.Compression.ZipArchive, String)) As String
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "bgh_reports")
         IO.Directory.CreateDirectory(dir)
-        IO.File.WriteAllText(IO.Path.Combine(dir, "Rundgangsdaten.xltx"), "")
+        writeTemplate(IO.Path.Combine(dir, template))
         PlugInManager.ReportsPath = dir
-        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = 'Rundgangsdaten' WHERE RG_TYP_ID = 1")
+        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = '" & IO.Path.GetFileNameWithoutExtension(template) & "' WHERE RG_TYP_ID = 1")
         Dim docs = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
-        Dim before = IO.Directory.GetFiles(docs, "Rundgangsdaten_*.xlsx")
+        Dim before = IO.Directory.GetFiles(docs, made)
         Dim uc As New ucRGList
         Using f = Shown(uc)
             Answer("No")
@@ -42,40 +43,36 @@ Public Class ReportTests
         For Each r In Application.OpenForms.OfType(Of FReports).ToList()
             r.Close()
         Next
-        Dim made = IO.Directory.GetFiles(docs, "Rundgangsdaten_*.xlsx").Except(before).Single()
-        Using zip = IO.Compression.ZipFile.OpenRead(made)
-            Dim text = String.Join("", zip.Entries.Where(Function(e) e.FullName.StartsWith("xl/")).Select(Function(e) New IO.StreamReader(e.Open()).ReadToEnd()))
-            Assert.Contains("Runde 2", text)
-            Assert.DoesNotContain("Runde 1", text)
-        End Using
-        IO.File.Delete(made)
+        IO.File.Delete(IO.Path.Combine(dir, template))
+        Dim file = IO.Directory.GetFiles(docs, made).Except(before).Single()
+        Try
+            Using zip = IO.Compression.ZipFile.OpenRead(file)
+                Return read(zip)
+            End Using
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub DefaultReportWritesTheRoundsWorkbook()
+        Dim text = DefaultReport("Rundgangsdaten.xltx", Sub(t) IO.File.WriteAllText(t, ""), "Rundgangsdaten_*.xlsx",
+                                 Function(zip) String.Join("", zip.Entries.Where(Function(e) e.FullName.StartsWith("xl/")).Select(Function(e) New IO.StreamReader(e.Open()).ReadToEnd())))
+        Assert.Contains("Runde 2", text)
+        Assert.DoesNotContain("Runde 1", text)
     End Sub
 
     <Fact>
     Public Sub DefaultWordReportFillsTheTemplate()
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "bgh_reports")
-        IO.Directory.CreateDirectory(dir)
-        Dim template = IO.Path.Combine(dir, "Rundgangsbericht.dotx")
-        Using zip = IO.Compression.ZipFile.Open(template, IO.Compression.ZipArchiveMode.Create)
-            Using w As New IO.StreamWriter(zip.CreateEntry("word/document.xml").Open())
-                w.Write("<w:document><w:t>Bericht «BESCHREIBUNG»</w:t></w:document>")
-            End Using
-        End Using
-        PlugInManager.ReportsPath = dir
-        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = 'Rundgangsbericht' WHERE RG_TYP_ID = 1")
-        Dim docs = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
-        Dim before = IO.Directory.GetFiles(docs, "Rundgangsbericht_*.docx")
-        Dim uc As New ucRGList
-        Using f = Shown(uc)
-            Answer("No")
-            ClickRound2(uc, "colDefaultReport")
-        End Using
-        IO.File.Delete(template)
-        Dim made = IO.Directory.GetFiles(docs, "Rundgangsbericht_*.docx").Except(before).Single()
-        Using zip = IO.Compression.ZipFile.OpenRead(made)
-            Assert.Contains("Bericht Runde 2<", New IO.StreamReader(zip.GetEntry("word/document.xml").Open()).ReadToEnd())
-        End Using
-        IO.File.Delete(made)
+        Dim text = DefaultReport("Rundgangsbericht.dotx", Sub(t)
+                                                              Using zip = IO.Compression.ZipFile.Open(t, IO.Compression.ZipArchiveMode.Create)
+                                                                  Using w As New IO.StreamWriter(zip.CreateEntry("word/document.xml").Open())
+                                                                      w.Write("<w:document><w:t>Bericht «BESCHREIBUNG»</w:t></w:document>")
+                                                                  End Using
+                                                              End Using
+                                                          End Sub, "Rundgangsbericht_*.docx",
+                                 Function(zip) New IO.StreamReader(zip.GetEntry("word/document.xml").Open()).ReadToEnd())
+        Assert.Contains("Bericht Runde 2<", text)
     End Sub
 
     <Fact>
