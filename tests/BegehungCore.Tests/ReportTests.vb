@@ -32,7 +32,7 @@ Public Class ReportTests
         IO.Directory.CreateDirectory(dir)
         writeTemplate(IO.Path.Combine(dir, template))
         PlugInManager.ReportsPath = dir
-        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = '" & IO.Path.GetFileNameWithoutExtension(template) & "' WHERE RG_TYP_ID = 1")
+        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = @name WHERE RG_TYP_ID = 1", db.Ds.GetNewParameter("@name", IO.Path.GetFileNameWithoutExtension(template)))
         Dim docs = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
         Dim before = IO.Directory.GetFiles(docs, made)
         Dim uc As New ucRGList
