@@ -207,6 +207,15 @@ Public Class CoreTests
         Assert.Contains("TORTERIOPoint", ex.Message)
     End Sub
 
+    ' T11: the rectangle's edges as lines, bottom, right, top, left.
+    <Fact>
+    Public Sub T11_Rectangle_ToLineArray()
+        Dim lines = New TORTERIOGeometrics.TORTERIORectangle(0, 0, 4, 3).ToLineArray()
+        Assert.Equal(4, lines.Length)
+        Assert.True(lines(1)(1) = New TORTERIOGeometrics.TORTERIOPoint(4, 3))
+        Assert.True(lines(3)(1) = New TORTERIOGeometrics.TORTERIOPoint(0, 0))
+    End Sub
+
     ' T23
     <Fact>
     Public Sub T23_Trace_WritesToFile()

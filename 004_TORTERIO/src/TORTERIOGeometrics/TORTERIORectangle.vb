@@ -119,14 +119,14 @@ Namespace TORTERIOGeometrics
             ' The edges run bottom, right, top, left, and each edge ends where the next one
             ' starts. With ordered corners they run counter-clockwise. All points are new, so
             ' editing them leaves the rectangle unchanged.
-            ToLineArray = New TORTERIOPoint(3)() {}
+            Dim lines As TORTERIOPoint()() = New TORTERIOPoint(3)() {}
 
-            ToLineArray(0) = {New TORTERIOPoint(Left, Bottom), New TORTERIOPoint(Right, Bottom)}
-            ToLineArray(1) = {New TORTERIOPoint(Right, Bottom), New TORTERIOPoint(Right, Top)}
-            ToLineArray(2) = {New TORTERIOPoint(Right, Top), New TORTERIOPoint(Left, Top)}
-            ToLineArray(3) = {New TORTERIOPoint(Left, Top), New TORTERIOPoint(Left, Bottom)}
+            lines(0) = {New TORTERIOPoint(Left, Bottom), New TORTERIOPoint(Right, Bottom)}
+            lines(1) = {New TORTERIOPoint(Right, Bottom), New TORTERIOPoint(Right, Top)}
+            lines(2) = {New TORTERIOPoint(Right, Top), New TORTERIOPoint(Left, Top)}
+            lines(3) = {New TORTERIOPoint(Left, Top), New TORTERIOPoint(Left, Bottom)}
 
-            Return ToLineArray
+            Return lines
         End Function
 
 
