@@ -168,6 +168,14 @@ Public Class CoreTests
         Assert.Equal(12, vb.RunStatic(New Object() {3, 4}))
     End Sub
 
+    ' T8: a snippet that does not compile is reported as a compile error.
+    <Fact>
+    Public Sub T8_CompileEngine_ReportsCompileError()
+        Dim engine As New DynamicCompileAndRun.CompileEngine("public static int Add(int a) { return a + ; }", DynamicCompileAndRun.LanguageType.CSharp, "Add", False, True)
+        Dim ex = Assert.Throws(Of Exception)(Function() engine.RunStatic(New Object() {1}))
+        Assert.Contains("Compile Error", ex.Message)
+    End Sub
+
     ' T9
     <Fact>
     Public Sub T9_Utilities()

@@ -15,8 +15,8 @@ Public Class Info
 
     Public Shared ReadOnly Property TempFolder() As String
         Get
-            ' Nothing when the TEMP variable is not set.
-            Return Environment.GetEnvironmentVariable("TEMP")
+            ' The framework's temp folder when the TEMP variable is not set.
+            Return If(Environment.GetEnvironmentVariable("TEMP"), IO.Path.GetTempPath())
         End Get
     End Property
 
