@@ -96,6 +96,14 @@ Public Class CoreTests
         Assert.Equal(Convert.ToBase64String(md5), Crypto.MD5.MD5Hash("abc"))
     End Sub
 
+    ' T4: a private key file with a wrong password is no valid key.
+    <Fact>
+    Public Sub T4_RSAKey_WrongPasswordIsInvalid()
+        Dim dir = NewTempDir(), priv = Path.Combine(dir, "priv.xml")
+        Assert.True(Crypto.RSABase.GenerateKeys(1024, priv, "kennwort", Path.Combine(dir, "pub.xml")))
+        Assert.False(Crypto.RSABase.isAValidKey(priv, "falsch", True))
+    End Sub
+
     Public Class Adresse
         Public Property Strasse As String
         Public Property Nr As Integer

@@ -71,7 +71,7 @@ Friend Class RSAKeyManager
 
 
         ' Key testen
-        If Not rsaKey.Contains("<RSAKeyValue>") Then Return Nothing
+        If rsaKey Is Nothing OrElse Not rsaKey.Contains("<RSAKeyValue>") Then Return Nothing
         If isPrivateKey Then
             ' private Key testen
             If Not rsaKey.Contains("<P>") OrElse Not rsaKey.Contains("<InverseQ>") Then Return Nothing
