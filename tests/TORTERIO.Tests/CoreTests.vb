@@ -141,6 +141,15 @@ Public Class CoreTests
         Assert.StartsWith("<Markiert", xml)
     End Sub
 
+    ' T5: a text with XML's special characters comes back from the round trip.
+    <Fact>
+    Public Sub T5_Serializer_SpecialCharacters()
+        Dim ms As New MemoryStream()
+        SerializerFacade.Serialize(New Adresse With {.Strasse = "A & B <""7"">"}, ms)
+        ms.Position = 0
+        Assert.Equal("A & B <""7"">", SerializerFacade.Deserialize(Of Adresse)(ms).Strasse)
+    End Sub
+
     ' T6
     <Fact>
     Public Sub T6_XmlHelpers_ToDataSetAndXPath()

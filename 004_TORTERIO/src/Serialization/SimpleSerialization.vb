@@ -158,7 +158,7 @@ Namespace Serialization
         End Sub
 
         ''' <summary>
-        ''' The value goes in as its ToString text, unchanged. Example: name Id and value 5 give `
+        ''' The value goes in as its ToString text, XML-escaped. Example: name Id and value 5 give `
         ''' Id="5" ` and, if last, `&gt; `.
         ''' </summary>
         Public Overridable Sub WriteXmlAttribute(ByVal stringStream As StringBuilder, infoEx As ReflectiveProperty, ByVal value As Object, ByVal attributeName As String) Implements ISimpleSerializer.WriteXmlAttribute
@@ -166,7 +166,7 @@ Namespace Serialization
             stringStream.Append(attributeName)
             stringStream.Append("="c)
             stringStream.Append(""""c)
-            stringStream.Append(value)
+            stringStream.Append(Security.SecurityElement.Escape(value))
             stringStream.Append(""""c)
             stringStream.Append(" "c)
             If infoEx.IsLastBasicTypeAttribute Then
