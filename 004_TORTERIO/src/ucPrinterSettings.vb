@@ -183,7 +183,8 @@ Public Class ucPrinterSettings
                     Exit For
                 End If
             Next
-            cmbQuality.SelectedItem = m_PrinterSettings.DefaultPageSettings.PrinterResolution
+            Dim res As PrinterResolution = m_PrinterSettings.DefaultPageSettings.PrinterResolution
+            cmbQuality.SelectedItem = cmbQuality.Items.Cast(Of Object)().FirstOrDefault(Function(q) q.kind = res.Kind AndAlso q.dpiX = res.X AndAlso q.dpiY = res.Y)
             ' The radio buttons follow what the printer supports, not the Color value of the page
             ' settings.
             optMono.Checked = Not m_PrinterSettings.SupportsColor

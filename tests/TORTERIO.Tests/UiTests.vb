@@ -97,6 +97,20 @@ Public Class UiTests
         End Using
     End Sub
 
+    ' T15: the quality box shows the page settings' resolution (the stand-in printer has 300 and 600 dpi).
+    <Fact>
+    Public Sub T15_PrinterSettingsQuality()
+        Using form As New Form()
+            Dim uc As New ucPrinterSettings()
+            form.Controls.Add(uc)
+            form.Show()
+            Dim ps As New PrinterSettings()
+            ps.DefaultPageSettings.PrinterResolution = ps.PrinterResolutions.Cast(Of PrinterResolution)().First(Function(r) r.X = 600)
+            uc.PrinterSettings = ps
+            Assert.Equal("Custom (600 dpi)", Find(Of ComboBox)(uc, "cmbQuality").Text)
+        End Using
+    End Sub
+
     ' T16: the copy dialog checks the structure, copies it and closes with OK.
     <Fact>
     Public Sub T16_ExtendedFileCopyDialog()
