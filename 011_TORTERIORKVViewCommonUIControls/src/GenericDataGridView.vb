@@ -21,7 +21,13 @@ Public Class GenericDataGridView
 
         DataGridViewHelpers.AddDeleteColumn(dg)
 
-        If Not canAddRows Then dg.AllowUserToAddRows = False
+        ' Set once the window is loaded: Mono's grid fails to bind its columns while a new-row line is shown.
+        AddHandler Load, Sub() dg.AllowUserToAddRows = canAddRows
+        ' Mono ends a cell's edit in the new-row line without ending the row's, and then cancels the row as it adds
+        ' the next new-row line; there the row's edit ends with the cell's (Windows ends it when the row is left).
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            AddHandler dg.CellEndEdit, Sub(s, e) If e.RowIndex = dg.NewRowIndex Then dg.BindingContext(dg.DataSource).EndCurrentEdit()
+        End If
 
         'Wenn Zellen geändert werden, dann muss gspeichert werden!
         AddHandler dg.CellValueChanged, AddressOf dg_onCellValueChanged
