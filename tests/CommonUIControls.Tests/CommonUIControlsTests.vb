@@ -60,11 +60,11 @@ Public Class CommonUIControlsTests
         Assert.Equal("Linz,Wels,Steyr", Names(ds))
     End Sub
 
-    ''' <summary>C2: a registered, styled and filled grid; its function panel (Ctrl+Shift) exports the grid to
-    ''' an Excel file that reads back, and closes.</summary>
+    ''' <summary>C2: a registered, styled and filled grid with int, decimal and text columns; its function panel
+    ''' (Ctrl+Shift) and ExportDGV export the grid to Excel files that read back, and the panel closes.</summary>
     <Fact>
     Public Sub C2_ServiceProvider_PanelExportsExcelAndCloses()
-        Dim ds = TestDatabase.Create("ui_c2", Schema)
+        Dim ds = TestDatabase.Create("ui_c2", Schema & ";ALTER TABLE T_ORT ADD FLAECHE DECIMAL(9,2) NULL;UPDATE T_ORT SET FLAECHE = ID * 1.25")
         Using f As New Form(), dg As New DataGridView With {.AllowUserToAddRows = False, .Size = New Drawing.Size(400, 300)}
             f.Controls.Add(dg)
             f.Show()
@@ -88,9 +88,22 @@ Public Class CommonUIControlsTests
             RemoveHandler TORTERIO.LogHandler.Log, onLog
             Assert.Empty(errors)
             Dim rows = MiniExcel.Query(path, useHeaderRow:=True).Cast(Of IDictionary(Of String, Object)).ToList()
-            Assert.Equal({"ID", "ORT", "PLZ"}, rows(0).Keys.ToArray())
+            Assert.Equal({"ID", "ORT", "PLZ", "FLAECHE"}, rows(0).Keys.ToArray())
             Assert.Equal("Steyr", rows(2)("ORT"))
             Assert.Equal(4400, CInt(rows(2)("PLZ")))
+            Assert.Equal(3.75D, CDec(rows(2)("FLAECHE")))
+
+            path = IO.Path.Combine(IO.Path.GetTempPath(), "Orte.xlsx")
+            IO.File.Delete(path)
+            AddHandler TORTERIO.LogHandler.Log, onLog
+            Using New MessageBoxCloser()
+                DataGridViewServiceProvider.ExportDGV(dg, "Orte", "plz;")
+            End Using
+            RemoveHandler TORTERIO.LogHandler.Log, onLog
+            Assert.Empty(errors)
+            rows = MiniExcel.Query(path, useHeaderRow:=True).Cast(Of IDictionary(Of String, Object)).ToList()
+            Assert.Equal({"ID", "ORT", "FLAECHE"}, rows(0).Keys.ToArray())
+            Assert.Equal({2, "Wels", 2.5D}, {CInt(rows(1)("ID")), rows(1)("ORT"), CDec(rows(1)("FLAECHE"))})
 
             panel.Controls.OfType(Of Button).Single(Function(b) b.Text = "X").PerformClick()
             Assert.Empty(dg.Controls.OfType(Of ucDGVSPFunc))

@@ -404,7 +404,8 @@ Namespace Tools
                                             ' NullValue, which need not be an Integer; ExportDGV
                                             ' does not make this exception.
                                             col.DefaultValue = 0
-                                        Else
+                                        ElseIf col.DataType Is GetType(String) OrElse Not Equals(column.DefaultCellStyle.NullValue, String.Empty) Then
+                                            ' A number column takes only a non-empty NullValue, as a Date column does.
                                             col.DefaultValue = column.DefaultCellStyle.NullValue
                                         End If
 
@@ -508,7 +509,8 @@ Namespace Tools
                                         If column.DefaultCellStyle.NullValue <> String.Empty Then
                                             col.DefaultValue = column.DefaultCellStyle.NullValue
                                         End If
-                                    Else
+                                    ElseIf col.DataType Is GetType(String) OrElse Not Equals(column.DefaultCellStyle.NullValue, String.Empty) Then
+                                        ' A number column takes only a non-empty NullValue, as a Date column does.
                                         col.DefaultValue = column.DefaultCellStyle.NullValue
                                     End If
                                 End If
