@@ -66,6 +66,11 @@ Public Class LayerAndSnapTests
         DirectCast(doc.GripPoints("L_LINE_END"), ISHGGripPoint).Move(mouse)
         Assert.Equal(53.0, line.EndPoint.X)
         Assert.Equal(50.0, line.EndPoint.Y)
+
+        ' a circle's centre grip takes the circle's centre along to the snap point
+        c1.SelectMe()
+        DirectCast(doc.GripPoints("C1CIRC_0"), ISHGGripPoint).Move(mouse)
+        Assert.Equal(53.0, c1.X)
     End Sub
 
     Private Shared Function Flatten(node As Windows.Forms.TreeNode) As String()

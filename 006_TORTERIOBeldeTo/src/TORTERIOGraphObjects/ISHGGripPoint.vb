@@ -259,11 +259,11 @@ Namespace TORTERIOGraphObjects
                     ' one, the owner is tried the same way first. Failing that, its X and Y are
                     ' set late bound, which fails at run time if the object has no such members.
                     If TypeOf pBaseObject Is IGripPointMove Then
-                        CType(pBaseObject, IGripPointMove).MoveGripPoint(Me, Point)
+                        CType(pBaseObject, IGripPointMove).MoveGripPoint(Me, tPoint)
                     End If
                 Else
                     If TypeOf pBaseObject Is IGripPointMove Then
-                        CType(pBaseObject, IGripPointMove).MoveGripPoint(Me, Point)
+                        CType(pBaseObject, IGripPointMove).MoveGripPoint(Me, tPoint)
                     ElseIf pBaseObject IsNot Nothing Then
                         pBaseObject.X = Point.X
                         pBaseObject.Y = Point.Y
