@@ -9,15 +9,13 @@ Imports Begehung.Core
 Imports TORTERIO.PlugInLib
 Imports TORTERIO.XMLStructure
 
-Module Program
+Public Module Program
     <STAThread>
     Function Main(args As String()) As Integer
         Dim cfg = ConfigurationManager.AppSettings
         If args.Contains("--setup") Then Setup()
         Dim ds As New TORTERIOSqlServerDS("127.0.0.1", "begehung")
-        Dim dir = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Begehung")
-        IO.Directory.CreateDirectory(dir)
-        TORTERIO.PropertyService.InitializeService(dir, dir, "RKVView")
+        LoadSettings(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Begehung"))
         Dim sec As New TORTERIOPlugIn.LROOESecurityProvider(ds, If(cfg("Begehung.Login"), Environment.UserName))
         sec.Initialize()
         Dim manager As New PlugInManager(sec)
@@ -33,6 +31,13 @@ Module Program
         Application.Run(f)
         Return 0
     End Function
+
+    ''' <summary>The module's settings (RKVView.xml in dir).</summary>
+    Public Sub LoadSettings(dir As String)
+        IO.Directory.CreateDirectory(dir)
+        TORTERIO.PropertyService.InitializeService(dir, dir, "RKVView")
+        TORTERIO.PropertyService.Load()
+    End Sub
 
     ''' <summary>The DOX application spaces with their object types, each with the container its views resolve from.</summary>
     Private Sub LoadAppSpaces(ds As TORTERIODataSource)

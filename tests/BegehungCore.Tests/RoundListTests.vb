@@ -17,6 +17,15 @@ Public Class RoundListTests
     End Function
 
     <Fact>
+    Public Sub StartReadsTheSettingsFile()
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "bgh_start_" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        IO.File.WriteAllText(IO.Path.Combine(dir, "RKVView.xml"), "<RKVView><Property name=""RKVView.Documents.DocServerPath"" value=""/srv/docs"" /></RKVView>")
+        BegehungStart.Program.LoadSettings(dir)
+        Assert.Equal("/srv/docs", PropertyService.Get(PropertyService.RKVView_Documents_DocServerPath))
+    End Sub
+
+    <Fact>
     Public Sub PropertyListFiltersByRoundsAndShowsTheirStates()
         PropertyService.Set("RKVView.Begehung.ShowRGOnly", True)
         Dim uc As New ucRGList
