@@ -333,6 +333,11 @@ Public Class FMain
 
     End Sub
 
+    Private Sub dgvSpenden_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvSpenden.CellDoubleClick
+        ' Mono raises CellDoubleClick but never CellContentDoubleClick; Windows raises both.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then dgvSpenden_CellContentDoubleClick(sender, e)
+    End Sub
+
     Private Sub dgvSpenden_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvSpenden.CellContentClick
         'delete
         Try

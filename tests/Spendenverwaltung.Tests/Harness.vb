@@ -83,6 +83,19 @@ Public MustInherit Class FormTest
         GetType(DataGridView).GetMethod("On" & eventName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.dgvSpenden, {New DataGridViewCellEventArgs(column.Index, row.Index)})
     End Sub
 
+    ''' <summary>
+    ''' Double-clicks a grid cell as the mouse does: the pointer to the cell's middle, then the grid's
+    ''' window messages of a double-click (button down, up, double-click, up).
+    ''' </summary>
+    Protected Sub DoubleClickCell(column As DataGridViewColumn, row As DataGridViewRow)
+        Dim r = Form.dgvSpenden.GetCellDisplayRectangle(column.Index, row.Index, False)
+        Dim p As New Drawing.Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
+        Cursor.Position = Form.dgvSpenden.PointToScreen(p)
+        For Each msg In {&H201, &H202, &H203, &H202}
+            GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.dgvSpenden, {Message.Create(Form.dgvSpenden.Handle, msg, New IntPtr(If(msg = &H202, 0, 1)), New IntPtr(p.Y << 16 Or p.X))})
+        Next
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Form.Close()
         Form.Dispose()

@@ -70,7 +70,7 @@ Public Class WebJobTests
         Dim unknown = AddDonation("Nie", "Mand", #1/1/1960#, 10, 2025)
         Run(Sub() Form.bReload.PerformClick())
 
-        Run(Sub() ClickCell("CellContentDoubleClick", Form.colBMI, GridRow(erika)))
+        Run(Sub() DoubleClickCell(Form.colBMI, GridRow(erika)))
         Assert.Contains("vbPK erfolgreich abgeholt!", Messages)
         Assert.NotEqual("", Field(erika, "vbPK"))
         Assert.Equal("", Field(max, "vbPK"))
@@ -94,7 +94,7 @@ Public Class WebJobTests
         DBLayer.SpendeSetvbPK(DBLayer.DataSource, all, "VBPK-MAX", False)
         Run(Sub() Form.bReload.PerformClick())
 
-        Run(Sub() ClickCell("CellContentDoubleClick", Form.colBMF, GridRow(one)))
+        Run(Sub() DoubleClickCell(Form.colBMF, GridRow(one)))
         Assert.Contains("Spende erfolgreich freigegeben!", Messages)
         Assert.Equal("1", Field(one, "DURCHGEFUEHRT"))
         Assert.Equal("0", Field(all, "DURCHGEFUEHRT"))
