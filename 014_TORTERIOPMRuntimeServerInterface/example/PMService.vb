@@ -4,8 +4,9 @@ Imports TORTERIO.PM.Runtime.ServerInterface
 
 ''' <summary>
 ''' The service's part of the PM runtime: hosts the workflow runtime (WFRuntimeHost, built from the "WF"
-''' section of App.config) and hands it, with the runtime's "FM" data source, to the SqlWFWatcher that
-''' polls the database (appSettings WorkflowDefinitionPath, PollingIntervall in ms).
+''' section of App.config) and hands it, with an "FM" data source of its own (the runtime's is used on the runtime's
+''' threads when a workflow is loaded again), to the SqlWFWatcher that polls the database (appSettings
+''' WorkflowDefinitionPath, PollingIntervall in ms).
 ''' </summary>
 Public Class PMService
     Private m_Host As WFRuntimeHost
@@ -22,7 +23,7 @@ Public Class PMService
         m_Host = New WFRuntimeHost()
         m_Host.Initialize()
         m_Host.Start()
-        Dim ds = m_Host.WFRuntime.GetService(Of DefaultConfigurationService)().GetOrCreateDatasource("FM")
+        Dim ds = New DefaultConfigurationService().GetOrCreateDatasource("FM")
         Dim definitionPath = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("WorkflowDefinitionPath"))
         m_Watcher = New SqlWFWatcher(ds, m_Host.WFRuntime, definitionPath, CDbl(ConfigurationManager.AppSettings("PollingIntervall")))
         m_Watcher.Start()

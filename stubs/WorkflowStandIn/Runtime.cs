@@ -1,16 +1,21 @@
 // Stands in for System.Workflow.Runtime (WF3): the workflow runtime with its services, events and
 // instances. An instance runs the leaf activities of its root activity in order on the scheduler's thread;
 // a DelayActivity idles it on a timer. Start, Abort, Suspend, Resume and Terminate act between activities.
-// No persistence: instances live in memory only.
+// With a SqlWorkflowPersistenceService that unloads on idle, an instance idling in a delay is saved and dropped
+// from memory (Persisted, Unloaded); GetWorkflow builds it again from the saved state (Loaded), as the service
+// does when the delay is due.
 using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.Configuration;
+using System.IO;
 using System.Reflection;
+using System.Runtime.Serialization.Formatters.Binary;
 using System.Threading;
 using System.Workflow.ComponentModel;
 using System.Workflow.Runtime.Configuration;
 using System.Workflow.Runtime.Hosting;
 using System.Xml;
+using System.Xml.Linq;
 
 namespace System.Workflow.Runtime
 {
@@ -86,17 +91,18 @@ namespace System.Workflow.Runtime
         {
             if (workflowType == null) throw new ArgumentNullException("workflowType");
             if (!typeof(Activity).IsAssignableFrom(workflowType)) throw new ArgumentException(workflowType.FullName + " is not an activity type.", "workflowType");
-            return Create((Activity)Activator.CreateInstance(workflowType), namedArgumentValues);
+            return Create((Activity)Activator.CreateInstance(workflowType), null, namedArgumentValues);
         }
 
         // The rules definition is accepted and not used: the stand-in has no rule conditions.
         public WorkflowInstance CreateWorkflow(XmlReader workflowDefinitionReader, XmlReader rulesReader, Dictionary<string, object> namedArgumentValues)
         {
             if (workflowDefinitionReader == null) throw new ArgumentNullException("workflowDefinitionReader");
-            return Create(XomlLoader.Load(workflowDefinitionReader, GetService<ComponentModel.Compiler.TypeProvider>()), namedArgumentValues);
+            XElement xoml = XElement.Load(workflowDefinitionReader);
+            return Create(XomlLoader.Load(xoml, GetService<ComponentModel.Compiler.TypeProvider>()), xoml.ToString(), namedArgumentValues);
         }
 
-        private WorkflowInstance Create(Activity root, Dictionary<string, object> args)
+        private WorkflowInstance Create(Activity root, string xoml, Dictionary<string, object> args)
         {
             if (!m_IsStarted) throw new InvalidOperationException("The workflow runtime is not started.");
             if (args != null)
@@ -108,17 +114,32 @@ namespace System.Workflow.Runtime
                     p.SetValue(root, a.Value, null);
                 }
             }
-            WorkflowInstance instance = new WorkflowInstance(this, root);
+            WorkflowInstance instance = new WorkflowInstance(this, root, xoml, Guid.NewGuid());
             lock (m_Instances) { m_Instances.Add(instance.InstanceId, instance); }
             Raise(WorkflowCreated, new WorkflowEventArgs(instance));
             return instance;
         }
 
-        // Nothing when no instance with this id is in memory.
+        // An instance not in memory is loaded from the persistence service's store; nothing when it is in neither.
+        // Loaded is raised under the instance's lock, before the instance goes on.
         public WorkflowInstance GetWorkflow(Guid instanceId)
         {
             WorkflowInstance instance;
-            lock (m_Instances) { m_Instances.TryGetValue(instanceId, out instance); }
+            byte[] state;
+            lock (m_Instances)
+            {
+                SqlWorkflowPersistenceService store = GetService<SqlWorkflowPersistenceService>();
+                if (m_Instances.TryGetValue(instanceId, out instance) || store == null || (state = store.Take(instanceId)) == null) return instance;
+                instance = WorkflowInstance.Load(this, instanceId, state);
+                m_Instances.Add(instanceId, instance);
+                Monitor.Enter(instance);
+            }
+            try
+            {
+                instance.WaitForDelay();
+                Raise(WorkflowLoaded, new WorkflowEventArgs(instance));
+            }
+            finally { Monitor.Exit(instance); }
             return instance;
         }
 
@@ -159,7 +180,28 @@ namespace System.Workflow.Runtime
 
         internal void OnCompleted(WorkflowInstance i, Activity root) { Raise(WorkflowCompleted, new WorkflowCompletedEventArgs(i, root)); }
         internal void OnTerminated(WorkflowInstance i, Exception ex) { Raise(WorkflowTerminated, new WorkflowTerminatedEventArgs(i, ex)); }
-        internal void OnIdled(WorkflowInstance i) { Raise(WorkflowIdled, new WorkflowEventArgs(i)); }
+        internal void OnIdled(WorkflowInstance i)
+        {
+            Raise(WorkflowIdled, new WorkflowEventArgs(i));
+            SqlWorkflowPersistenceService store = GetService<SqlWorkflowPersistenceService>();
+            if (store == null || !store.UnloadOnIdle) return;
+            byte[] state;
+            DateTime due;
+            try { state = i.Unload(out due); }
+            catch (Exception ex)
+            {
+                Raise(ServicesExceptionNotHandled, new ServicesExceptionNotHandledEventArgs(ex, i.InstanceId));
+                return;
+            }
+            if (state == null) return;
+            lock (m_Instances)
+            {
+                m_Instances.Remove(i.InstanceId);
+                store.Save(this, i.InstanceId, state, due);
+            }
+            Raise(WorkflowPersisted, new WorkflowEventArgs(i));
+            Raise(WorkflowUnloaded, new WorkflowEventArgs(i));
+        }
         internal void OnResumed(WorkflowInstance i) { Raise(WorkflowResumed, new WorkflowEventArgs(i)); }
         internal void OnStarted(WorkflowInstance i) { Raise(WorkflowStarted, new WorkflowEventArgs(i)); }
         internal void OnAborted(WorkflowInstance i) { Raise(WorkflowAborted, new WorkflowEventArgs(i)); }
@@ -168,23 +210,81 @@ namespace System.Workflow.Runtime
 
     public sealed class WorkflowInstance
     {
-        private enum State { Created, Running, Suspended, Completed, Terminated, Aborted }
+        private enum State { Created, Running, Suspended, Completed, Terminated, Aborted, Unloaded }
 
         private readonly WorkflowRuntime m_Runtime;
         private readonly Activity m_Root;
+        private readonly string m_Xoml;
         private readonly List<Activity> m_Steps = new List<Activity>();
-        private readonly Guid m_InstanceId = Guid.NewGuid();
+        private readonly Guid m_InstanceId;
         private State m_State = State.Created;
         private int m_Next;
         private bool m_Busy, m_Idle, m_DelayElapsed;
+        private DateTime m_Due;
         private Timer m_Timer;
 
-        internal WorkflowInstance(WorkflowRuntime runtime, Activity root)
+        // xoml: the markup the root was built from, or null when it was built from its type.
+        internal WorkflowInstance(WorkflowRuntime runtime, Activity root, string xoml, Guid instanceId)
         {
             m_Runtime = runtime;
             m_Root = root;
+            m_Xoml = xoml;
+            m_InstanceId = instanceId;
             Flatten(root);
         }
+
+        // What an unloaded instance keeps: its definition, the root's public properties, the next activity and
+        // when the delay it idles in is due.
+        [Serializable]
+        private sealed class SavedState
+        {
+            public string TypeName, Xoml;
+            public Dictionary<string, object> Properties = new Dictionary<string, object>();
+            public int Next;
+            public DateTime Due;
+        }
+
+        // Saves an instance that idles in a delay and closes this copy of it; null when it no longer idles.
+        internal byte[] Unload(out DateTime due)
+        {
+            lock (this)
+            {
+                due = m_Due;
+                if (m_State != State.Running || !m_Idle) return null;
+                SavedState s = new SavedState { TypeName = m_Root.GetType().AssemblyQualifiedName, Xoml = m_Xoml, Next = m_Next, Due = m_Due };
+                foreach (PropertyInfo p in m_Root.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance))
+                    if (p.CanRead && p.CanWrite && p.GetIndexParameters().Length == 0) s.Properties[p.Name] = p.GetValue(m_Root, null);
+                MemoryStream stream = new MemoryStream();
+                new BinaryFormatter().Serialize(stream, s);
+                StopTimer();
+                m_State = State.Unloaded;
+                return stream.ToArray();
+            }
+        }
+
+        // Builds the instance again from its saved state, idling in its delay (WaitForDelay sets the timer).
+        internal static WorkflowInstance Load(WorkflowRuntime runtime, Guid instanceId, byte[] state)
+        {
+            SavedState s = (SavedState)new BinaryFormatter().Deserialize(new MemoryStream(state));
+            Activity root = s.Xoml != null ? XomlLoader.Load(XElement.Parse(s.Xoml), runtime.GetService<ComponentModel.Compiler.TypeProvider>()) : (Activity)Activator.CreateInstance(Type.GetType(s.TypeName, true));
+            foreach (KeyValuePair<string, object> p in s.Properties) root.GetType().GetProperty(p.Key).SetValue(root, p.Value, null);
+            WorkflowInstance instance = new WorkflowInstance(runtime, root, s.Xoml, instanceId);
+            instance.m_State = State.Running;
+            instance.m_Next = s.Next;
+            instance.m_Due = s.Due;
+            instance.m_Idle = true;
+            return instance;
+        }
+
+        internal void WaitForDelay()
+        {
+            lock (this) { m_Timer = new Timer(OnDelayElapsed, null, m_Due > DateTime.UtcNow ? m_Due - DateTime.UtcNow : TimeSpan.Zero, TimeSpan.FromMilliseconds(-1)); }
+        }
+
+        // The instance is its own workflow resource here; WFRuntimeHost reads its root activity by reflection.
+        internal WorkflowInstance GetWorkflowResourceUNSAFE() { return this; }
+
+        private Activity RootActivity { get { return m_Root; } }
 
         private void Flatten(Activity a)
         {
@@ -252,7 +352,7 @@ namespace System.Workflow.Runtime
             m_Runtime.Schedule(this);
         }
 
-        private bool IsClosed { get { return m_State == State.Completed || m_State == State.Terminated || m_State == State.Aborted; } }
+        private bool IsClosed { get { return m_State == State.Completed || m_State == State.Terminated || m_State == State.Aborted || m_State == State.Unloaded; } }
 
         private void StopTimer()
         {
@@ -301,7 +401,8 @@ namespace System.Workflow.Runtime
                         }
                         m_Idle = idled = true;
                         m_Busy = false;
-                        m_Timer = new Timer(OnDelayElapsed, null, delay.TimeoutDuration, TimeSpan.FromMilliseconds(-1));
+                        m_Due = DateTime.UtcNow + delay.TimeoutDuration;
+                        WaitForDelay();
                     }
                 }
             }
@@ -481,12 +582,38 @@ namespace System.Workflow.Runtime.Hosting
         }
     }
 
-    // The SQL Server services of WF3 need its SQL schemas: the stand-in keeps their settings and takes no
-    // part in running instances (the hosts here run with them switched off).
+    // Keeps the saved state of unloaded instances in memory (WF3's SQL schema is not here, so the connection
+    // string, ownership duration and loading interval go unused) and loads an instance through the runtime
+    // when the delay it idles in is due.
     public class SqlWorkflowPersistenceService
     {
-        public SqlWorkflowPersistenceService(string connectionString, bool unloadOnIdle, TimeSpan instanceOwnershipDuration, TimeSpan loadingInterval) { }
+        private readonly Dictionary<Guid, KeyValuePair<byte[], Timer>> m_Store = new Dictionary<Guid, KeyValuePair<byte[], Timer>>();
+
+        public SqlWorkflowPersistenceService(string connectionString, bool unloadOnIdle, TimeSpan instanceOwnershipDuration, TimeSpan loadingInterval) { UnloadOnIdle = unloadOnIdle; }
         public bool EnableRetries { get; set; }
+        internal bool UnloadOnIdle { get; private set; }
+
+        internal void Save(WorkflowRuntime runtime, Guid instanceId, byte[] state, DateTime due)
+        {
+            lock (m_Store)
+            {
+                Timer timer = new Timer(delegate { runtime.GetWorkflow(instanceId); }, null, due > DateTime.UtcNow ? due - DateTime.UtcNow : TimeSpan.Zero, TimeSpan.FromMilliseconds(-1));
+                m_Store[instanceId] = new KeyValuePair<byte[], Timer>(state, timer);
+            }
+        }
+
+        // Removes and hands out the saved state; null when the store has none for this instance.
+        internal byte[] Take(Guid instanceId)
+        {
+            KeyValuePair<byte[], Timer> saved;
+            lock (m_Store)
+            {
+                if (!m_Store.TryGetValue(instanceId, out saved)) return null;
+                m_Store.Remove(instanceId);
+            }
+            saved.Value.Dispose();
+            return saved.Key;
+        }
     }
 
     public class SharedConnectionWorkflowCommitWorkBatchService

@@ -6,7 +6,6 @@ using System.ComponentModel;
 using System.Reflection;
 using System.Workflow.ComponentModel;
 using System.Workflow.ComponentModel.Compiler;
-using System.Xml;
 using System.Xml.Linq;
 
 namespace System.Workflow.Runtime
@@ -16,10 +15,10 @@ namespace System.Workflow.Runtime
         private const string WorkflowNs = "http://schemas.microsoft.com/winfx/2006/xaml/workflow";
         private const string XamlNs = "http://schemas.microsoft.com/winfx/2006/xaml";
 
-        public static Activity Load(XmlReader reader, TypeProvider typeProvider)
+        public static Activity Load(XElement definition, TypeProvider typeProvider)
         {
             ValidationErrorCollection errors = new ValidationErrorCollection();
-            Activity root = Build(XElement.Load(reader), typeProvider, errors);
+            Activity root = Build(definition, typeProvider, errors);
             if (errors.Count > 0) throw new WorkflowValidationFailedException("The workflow definition is not valid.", errors);
             return root;
         }

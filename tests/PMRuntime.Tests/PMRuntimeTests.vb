@@ -1,6 +1,7 @@
 Imports System.Threading
 Imports System.Workflow.Runtime
 Imports TORTERIO.BLL
+Imports TORTERIO.PM.BasicActivities
 Imports TORTERIO.PM.Runtime
 Imports TORTERIO.PM.Runtime.ClientInterface
 Imports TORTERIO.PM.Runtime.ServerInterface
@@ -81,6 +82,18 @@ Public Class PMRuntimeTests
         WaitStateEvent(EventType.Completed, wfId)
         ' resuming a workflow the runtime does not hold marks the event Aborted
         WaitState(NewEvent(GetType(WaitingWorkflow), Nothing, WorkflowStates.RequestResume, wfId:=Guid.NewGuid.ToString), WorkflowStates.Aborted)
+    End Sub
+
+    <Fact>
+    Public Sub WorkflowLoadedAfterItsDelayGoesOnWithTheEventsChangedParams()
+        Dim id = NewEvent(GetType(WaitingWorkflow), Nothing, WorkflowStates.Unhandled, "<p><a>1</a></p>")
+        Dim wfId = WaitState(id, WorkflowStates.Started)("WFID")
+        WaitStateEvent(EventType.Unloaded, wfId)
+        Assert.NotNull(StateEvent(EventType.Persisted, wfId))
+        f.Ds.ExcecuteNonQuery("UPDATE PM_Events SET Params = @params WHERE EventId = @id", f.Ds.GetNewParameter("@params", "<p><a>2</a></p>"), f.Ds.GetNewParameter("@id", id))
+        WaitStateEvent(EventType.Completed, wfId)
+        Assert.NotNull(StateEvent(EventType.Loaded, wfId))
+        Assert.Equal("2", DirectCast(DirectCast(StateEvent(EventType.Completed, wfId).EventArgs, WorkflowCompletedEventArgs).WorkflowDefinition, BaseSequentialWorkflowActivity).EventParam("a"))
     End Sub
 
     <Fact>
