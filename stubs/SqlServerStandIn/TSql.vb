@@ -20,13 +20,24 @@ End Class
 Friend Class TSql
     ''' <summary>
     ''' What PostgreSQL needs to accept the functions and the string + of T-SQL, its implicit conversions
-    ''' (text compared with a uniqueidentifier, text divided as a number), OBJECT_ID and the catalog views.
+    ''' (text compared with a uniqueidentifier, text divided as a number), OBJECT_ID and the catalog views; and
+    ''' SQL Server's default collation, which compares text case-insensitively: the collation __ci of the text
+    ''' columns, and LIKE, CHARINDEX, REPLACE, STRING_SPLIT (which PostgreSQL does not run under it) ignoring case.
     ''' </summary>
     Public Const Functions As String =
+        "CREATE COLLATION __ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);" &
+        "CREATE FUNCTION __like(text, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT lower($1) COLLATE ""default"" LIKE lower($2) COLLATE ""default""';" &
+        "CREATE FUNCTION __notlike(text, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT NOT __like($1, $2)';" &
+        "CREATE OPERATOR ~~~ (LEFTARG = text, RIGHTARG = text, FUNCTION = __like);" &
+        "CREATE OPERATOR !~~~ (LEFTARG = text, RIGHTARG = text, FUNCTION = __notlike);" &
+        "CREATE FUNCTION __replace(text, text, text) RETURNS text LANGUAGE sql IMMUTABLE AS " &
+        "$f$SELECT regexp_replace($1 COLLATE ""default"", regexp_replace($2 COLLATE ""default"", '([^[:alnum:]_ ])', '\\\1', 'g'), replace($3 COLLATE ""default"", '\', '\\'), 'gi')$f$;" &
+        "CREATE FUNCTION year(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(year FROM $1)::integer';" &
+        "CREATE FUNCTION month(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(month FROM $1)::integer';" &
         "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT clock_timestamp()::timestamp';" &
         "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';" &
         "CREATE FUNCTION len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT length(rtrim($1))';" &
-        "CREATE FUNCTION charindex(text, text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT strpos($2, $1)';" &
+        "CREATE FUNCTION charindex(text, text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT strpos(lower($2) COLLATE ""default"", lower($1) COLLATE ""default"")';" &
         "CREATE FUNCTION iif(boolean, anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $1 THEN $2 ELSE $3 END';" &
         "CREATE FUNCTION __isnull(anycompatible, anycompatible) RETURNS anycompatible LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1, $2)';" &
         "CREATE FUNCTION __isnull(uuid, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT coalesce($1::text, $2)';" &
@@ -51,11 +62,11 @@ Friend Class TSql
         "CREATE OPERATOR % (LEFTARG = text, RIGHTARG = integer, FUNCTION = __text_int_mod);" &
         "CREATE FUNCTION object_id(text) RETURNS integer LANGUAGE sql STABLE AS $f$SELECT to_regclass(string_agg(quote_ident(lower(btrim(p, '[]'))), '.' ORDER BY n))::oid::integer " &
         "FROM unnest(string_to_array($1, '.')) WITH ORDINALITY AS x(p, n) WHERE lower(btrim(p, '[]')) <> 'dbo'$f$;" &
-        "CREATE FUNCTION isnumeric(anyelement) RETURNS integer LANGUAGE sql IMMUTABLE AS $f$SELECT CASE WHEN $1::text ~ '^\s*[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)([eE][-+]?[0-9]+)?\s*$' THEN 1 ELSE 0 END$f$;" &
+        "CREATE FUNCTION isnumeric(anyelement) RETURNS integer LANGUAGE sql IMMUTABLE AS $f$SELECT CASE WHEN $1::text COLLATE ""default"" ~ '^\s*[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)([eE][-+]?[0-9]+)?\s*$' THEN 1 ELSE 0 END$f$;" &
         "CREATE FUNCTION round(double precision, integer, integer) RETURNS double precision LANGUAGE sql IMMUTABLE AS 'SELECT (CASE WHEN $3 = 0 THEN round($1::numeric, $2) ELSE trunc($1::numeric, $2) END)::double precision';" &
         "CREATE FUNCTION datediff(text, timestamp, timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS " &
         "$f$SELECT (CASE $1 WHEN 'month' THEN (extract(year FROM $3) - extract(year FROM $2)) * 12 + extract(month FROM $3) - extract(month FROM $2) END)::integer$f$;" &
-        "CREATE FUNCTION string_split(text, text) RETURNS TABLE(value text) LANGUAGE sql IMMUTABLE AS 'SELECT unnest(string_to_array($1, $2))';" &
+        "CREATE FUNCTION string_split(text, text) RETURNS TABLE(value text) LANGUAGE sql IMMUTABLE AS 'SELECT unnest(string_to_array($1 COLLATE ""default"", $2))';" &
         "CREATE SCHEMA sys;" &
         "CREATE VIEW sys.schemas AS SELECT n.oid::integer AS schema_id, coalesce(obj_description(n.oid, 'pg_namespace'), n.nspname)::text AS name FROM pg_namespace n;" &
         "CREATE VIEW sys.objects AS SELECT c.oid::integer AS object_id, coalesce(obj_description(c.oid, 'pg_class'), c.relname)::text AS name, c.relnamespace::integer AS schema_id, " &
@@ -261,6 +272,7 @@ Friend Class TSql
     Private Shared Function ColumnDef(el As List(Of Tok), inProc As Boolean) As String
         Dim i = 1
         Dim type = MapType(el, i)
+        If type = "text" OrElse type.StartsWith("varchar") OrElse type.StartsWith("char") Then type &= " COLLATE __ci"
         Return Translate(el.Take(1).ToList(), inProc) & " " & type & " " & Translate(Identity(el.Skip(i).ToList()), inProc)
     End Function
 
@@ -336,6 +348,9 @@ Friend Class TSql
                     If u = "DBO" AndAlso nxt.Text = "." Then i += 2 : Continue While
                     If t.Text.ToLowerInvariant() <> t.Text Then Names.TryAdd(t.Text.ToLowerInvariant(), t.Text)
                     If u = "ISNULL" AndAlso nxt.Text = "(" Then out = "__isnull"
+                    If u = "REPLACE" AndAlso nxt.Text = "(" Then out = "__replace"
+                    If u = "LIKE" Then out = "~~~"
+                    If u = "NOT" AndAlso nxt.U = "LIKE" Then out = "!~~~" : i += 1
                     ' DATEDIFF's date part is a word in T-SQL, the text argument of datediff here.
                     If i > 1 AndAlso s(i - 1).Text = "(" AndAlso s(i - 2).U = "DATEDIFF" Then out = "'" & t.Text.ToLowerInvariant() & "'"
                     If u = "APPLY" AndAlso i > 0 AndAlso s(i - 1).U = "CROSS" Then out = "JOIN LATERAL"

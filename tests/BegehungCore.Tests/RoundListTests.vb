@@ -103,7 +103,11 @@ Public Class RoundListTests
     End Sub
 
     Private Shared Function Descriptions(g As DataGridView) As String()
-        Return g.Rows.Cast(Of DataGridViewRow).Select(Function(r) CType(r.DataBoundItem, DataRowView)("BESCHREIBUNG").ToString()).OrderBy(Function(k) k).ToArray()
+        Return Values(g, "BESCHREIBUNG").OrderBy(Function(k) k).ToArray()
+    End Function
+
+    Private Shared Function Values(g As DataGridView, col As String) As String()
+        Return g.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CType(r.DataBoundItem, DataRowView)(col).ToString()).ToArray()
     End Function
 
     <Fact>
@@ -126,6 +130,29 @@ Public Class RoundListTests
             SelectRow(anl, "HID", "A1-1")
             Assert.Equal({"Runde 3"}, Descriptions(rg))
         End Using
+    End Sub
+
+    ''' <summary>BG5: the report by workplace, employee and month, opened from the menu on an equipment list of a year
+    ''' ("2026_…"), lists the chosen workplace, the creators of that year's rounds and the months the rounds began.</summary>
+    <Fact>
+    Public Sub SolvalixReportListsWorkplaceEmployeesAndMonths()
+        db.Ds.ExcecuteNonQuery("CREATE VIEW TORTERIO_DOX.BGHRootHIDs_2026_Arbeitsstaetten AS SELECT HID AS [HID;Anlage], HID AS ORIG_HID, NAME FROM TORTERIO_DOX.PIDX")
+        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG SET BEGINN_DT = CRDAT WHERE RG_ID IN (@a, @b)", db.Ds.GetNewParameter("@a", db.Rg(0)), db.Ds.GetNewParameter("@b", db.Rg(1)))
+        Dim lists As New List(Of String())
+        Dim uc As New ucRGList
+        Using f = Shown(uc)
+            PickList(uc, "Name", "2026_Arbeitsstaetten")
+            SelectRow(Ctl(Of DataGridView)(uc, "dgAnlagenList"), "HID", "A1-1")
+            OnOpen(Of ReportSOLVALIX)(Sub(r)
+                                          lists.Add({Ctl(Of TextBox)(r, "tbAst").Text})
+                                          lists.Add(Values(Ctl(Of DataGridView)(r, "dgMitarbeiter"), "Name"))
+                                          lists.Add(Values(Ctl(Of DataGridView)(r, "dgMonat"), "Date"))
+                                      End Sub)
+            Ctl(Of ToolStripMenuItem)(uc, "mnuReport").PerformClick()
+        End Using
+        Assert.Equal({"Heizung"}, lists(0))
+        Assert.Equal({"Test User"}, lists(1))
+        Assert.Equal({"2026/02", "2026/01"}, lists(2).Where(Function(m) m <> ""))
     End Sub
 
     <Fact>

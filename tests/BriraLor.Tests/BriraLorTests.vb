@@ -105,13 +105,14 @@ Public Class BriraLorTests
 
     ''' <summary>BR1: the export updates the position of the extinguisher that has one and adds one for the other (copying
     ''' the drawing of an item under the same HID parent), clears the ELDATIA items; the import then places both back at
-    ''' their height with the item's data (with every other positioned extinguisher of the database) and its latest due inspection (state 10 and above).</summary>
+    ''' their height with the item's data (with every other positioned extinguisher of the database, of any type named
+    ''' "…feuerlöscher" in any case) and its latest due inspection (state 10 and above).</summary>
     <Fact>
     Public Sub BR1_Export_WritesPositions_Import_PlacesThemBackWithParameters()
-        Exec("INSERT INTO TORTERIO_dox.types (TYPE_UID, NAME) VALUES ('T', 'Handfeuerlöscher'), ('X', 'Hydrant');" &
-             "INSERT INTO TORTERIO_dox.PIDX (UID, HID, TYPE_UID) VALUES ('A', 'G1.EG.FL01', 'T'), ('B', 'G1.EG.FL02', 'T'), ('C', 'G1.OG.FL01', 'T');" &
+        Exec("INSERT INTO TORTERIO_dox.types (TYPE_UID, NAME) VALUES ('T', 'Handfeuerlöscher'), ('K', 'CO2-Feuerlöscher'), ('X', 'Hydrant');" &
+             "INSERT INTO TORTERIO_dox.PIDX (UID, HID, TYPE_UID) VALUES ('A', 'G1.EG.FL01', 'T'), ('B', 'G1.EG.FL02', 'T'), ('C', 'G1.OG.FL01', 'T'), ('D', 'G1.OG.FL02', 'K');" &
              "INSERT INTO TORTERIO_dox.OT_WI_COMMON (UID, NAME, DESCRIPTION, SERIALNR) VALUES ('A', 'FL 01', 'Pulver 6 kg', 'S-1'), ('B', 'FL 02', 'Schaum 9 l', 'S-2');" &
-             "INSERT INTO TORTERIO_dox.PIDX_POSITION (POS_UID, PIDX_UID, DWG_NAME, DWF_NAME, X, Y, Z, Z_REL) VALUES ('P1', 'A', 'EG.dwg', 'EG_900950.dwf', 0, 0, 0, 0), ('P3', 'C', 'OG.dwg', 'OG_900950.dwf', 0, 0, 0, 0);" &
+             "INSERT INTO TORTERIO_dox.PIDX_POSITION (POS_UID, PIDX_UID, DWG_NAME, DWF_NAME, X, Y, Z, Z_REL) VALUES ('P1', 'A', 'EG.dwg', 'EG_900950.dwf', 0, 0, 0, 0), ('P3', 'C', 'OG.dwg', 'OG_900950.dwf', 0, 0, 0, 0), ('P4', 'D', 'OG.dwg', 'OG_900950.dwf', 0, 0, 0, 0);" &
              "INSERT INTO TORTERIO_dox.MT_INSLIST_ALLSTATES (PIDX_UID, INS_STATE, INS_DATEMT, INS_DATELAST) VALUES ('A', 10, '20250301', '20240301'), ('A', 10, '20240301', '20230301'), ('A', 5, '20260301', '20250301');" &
              "INSERT INTO ELDATIA.T_ITEMS_POINT (DWG_NAME) VALUES ('REVIT'), ('EG.dwg')")
 
@@ -120,14 +121,14 @@ Public Class BriraLorTests
         Using c = Open(), cmd As New SqlCommand("SELECT p.HID, pos.DWG_NAME, pos.DWF_NAME, pos.X, pos.Y, pos.Z, pos.Z_REL, pos.COORD_SYSTEM FROM TORTERIO_dox.PIDX_POSITION pos JOIN TORTERIO_dox.PIDX p ON p.UID = pos.PIDX_UID ORDER BY p.HID", c)
             Dim t As New DataTable
             t.Load(cmd.ExecuteReader())
-            Assert.Equal({"G1.EG.FL01 EG.dwg EG_900950.dwf 10 5 0 1 ", "G1.EG.FL02 EG.dwg EG_900950.dwf 2 3 0 0 GG", "G1.OG.FL01 OG.dwg OG_900950.dwf 0 0 0 0 "},
+            Assert.Equal({"G1.EG.FL01 EG.dwg EG_900950.dwf 10 5 0 1 ", "G1.EG.FL02 EG.dwg EG_900950.dwf 2 3 0 0 GG", "G1.OG.FL01 OG.dwg OG_900950.dwf 0 0 0 0 ", "G1.OG.FL02 OG.dwg OG_900950.dwf 0 0 0 0 "},
                          t.Rows.Cast(Of DataRow).Select(Function(r) String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2} {3:0.##} {4:0.##} {5:0.##} {6:0.##} {7}", r.ItemArray)).ToArray())
             cmd.CommandText = "SELECT DWG_NAME FROM ELDATIA.T_ITEMS_POINT"
             Assert.Equal("EG.dwg", cmd.ExecuteScalar())
         End Using
 
         Dim placed = Elements(Of FamilyInstance)().Where(Function(e) e.Name Like "Feuerl*").OrderBy(Function(e) Param(e, "ELDATIA_ID")).ToList()
-        Assert.Equal({"G1.EG.FL01", "G1.EG.FL02", "G1.OG.FL01"}, placed.Select(Function(e) Param(e, "ELDATIA_ID")))
+        Assert.Equal({"G1.EG.FL01", "G1.EG.FL02", "G1.OG.FL01", "G1.OG.FL02"}, placed.Select(Function(e) Param(e, "ELDATIA_ID")))
         Dim p = CType(placed(0).Location, LocationPoint).Point
         Assert.Equal({33.3, 16.65, 3.33}, {p.X, p.Y, p.Z}.Select(Function(v) Math.Round(v, 2)))
         Assert.Equal({"G1.EG.FL01", "P1", "FL 01", "Pulver 6 kg", "S-1", "2024.03.01", "2025.03.01"},
