@@ -1,23 +1,21 @@
 ' Stand-in for SQL Server Compact (System.Data.SqlServerCe, a native Windows engine that no
-' registry serves): SqlCeEngine.CreateDatabase makes the local file, here an empty DataSet in XML.
+' registry serves): SqlCeEngine.CreateDatabase makes the local file, here an empty SQLite database
+' (see SqlCeProviderFactory.vb).
 Namespace System.Data.SqlServerCe
     Public Class SqlCeEngine
         Implements IDisposable
-        Private ReadOnly m_File As String
+        Private ReadOnly m_ConnectionString As String
 
         Public Sub New(connectionString As String)
-            m_File = LocalFile(connectionString)
+            m_ConnectionString = connectionString
         End Sub
 
-        ''' <summary>The file of "Data Source=...".</summary>
-        Public Shared Function LocalFile(connectionString As String) As String
-            Dim b As New Common.DbConnectionStringBuilder With {.ConnectionString = connectionString}
-            Return CStr(b("Data Source"))
-        End Function
-
         Public Sub CreateDatabase()
-            If IO.File.Exists(m_File) Then Throw New InvalidOperationException("The database file already exists: " & m_File)
-            Call New DataSet("SqlCe").WriteXml(m_File, XmlWriteMode.WriteSchema)
+            Dim file = New SqlCeConnection(m_ConnectionString).DataSource
+            If IO.File.Exists(file) Then Throw New InvalidOperationException("The database file already exists: " & file)
+            Using c As New SqlCeConnection(m_ConnectionString)
+                c.Open()
+            End Using
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

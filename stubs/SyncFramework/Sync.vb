@@ -1,7 +1,9 @@
 ' Stand-in for the Microsoft Sync Framework 2.x for ADO.NET (Microsoft.Synchronization.Data,
 ' .Server, .SqlServerCe; not served by any registry). Only what ModDBSync calls: the agent pulls
 ' each table's rows through its server adapter's filter and the client provider keeps them in the
-' local file (a DataSet in XML, see the SqlServerCe stand-in). Uploads are not carried.
+' local file through the SqlServerCe stand-in: a table the file has is used as it is and gets
+' the pulled rows in place of its own, a missing one is made from the pulled columns. Uploads are
+' not carried.
 Imports System.Data.Common
 
 Namespace Microsoft.Synchronization
@@ -17,7 +19,6 @@ Namespace Microsoft.Synchronization
         Public Event SessionProgress As EventHandler(Of SessionProgressEventArgs)
 
         Public Sub Synchronize()
-            Dim local = LocalProvider.Load()
             For Each t In Configuration.SyncTables
                 Dim adapter = RemoteProvider.SyncAdapters.First(Function(a) a.TableName = t.TableName)
                 Dim cmd = RemoteProvider.Connection.CreateCommand()
@@ -33,11 +34,9 @@ Namespace Microsoft.Synchronization
                 Using r = cmd.ExecuteReader()
                     table.Load(r)
                 End Using
-                If local.Tables.Contains(t.TableName) Then local.Tables.Remove(t.TableName)
-                local.Tables.Add(table)
+                LocalProvider.Write(table)
                 RaiseEvent SessionProgress(Me, New SessionProgressEventArgs With {.TableName = t.TableName})
             Next
-            LocalProvider.Save(local)
         End Sub
     End Class
 End Namespace
@@ -138,19 +137,54 @@ End Namespace
 Namespace Microsoft.Synchronization.Data.SqlServerCe
     ''' <summary>The local side: the tables are kept in the file of the connection string.</summary>
     Public Class SqlCeClientSyncProvider
-        Private ReadOnly m_File As String
+        Private ReadOnly m_ConnectionString As String
         Public Sub New(connectionString As String)
-            m_File = System.Data.SqlServerCe.SqlCeEngine.LocalFile(connectionString)
+            m_ConnectionString = connectionString
         End Sub
 
-        Friend Function Load() As DataSet
-            Dim ds As New DataSet("SqlCe")
-            If IO.File.Exists(m_File) Then ds.ReadXml(m_File, XmlReadMode.ReadSchema)
-            Return ds
+        Friend Sub Write(table As DataTable)
+            Using c As New System.Data.SqlServerCe.SqlCeConnection(m_ConnectionString)
+                c.Open()
+                Using tr = c.BeginTransaction(), cmd = c.CreateCommand()
+                    cmd.Transaction = tr
+                    cmd.CommandText = "SELECT COUNT(*) FROM sqlite_master WHERE type = 'table' AND name = @name"
+                    cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@name", table.TableName))
+                    Dim cols = table.Columns.Cast(Of DataColumn)()
+                    If CLng(cmd.ExecuteScalar()) = 0 Then
+                        cmd.CommandText = "CREATE TABLE [" & table.TableName & "] (" & String.Join(", ", cols.Select(Function(col) "[" & col.ColumnName & "] " & CeType(col.DataType))) & ")"
+                    Else
+                        cmd.CommandText = "DELETE FROM [" & table.TableName & "]"
+                    End If
+                    cmd.ExecuteNonQuery()
+                    cmd.CommandText = "INSERT INTO [" & table.TableName & "] (" & String.Join(", ", cols.Select(Function(col) "[" & col.ColumnName & "]")) & ") VALUES (" & String.Join(", ", cols.Select(Function(col) "@p" & col.Ordinal)) & ")"
+                    For Each row As DataRow In table.Rows
+                        cmd.Parameters.Clear()
+                        For Each col In cols
+                            cmd.Parameters.Add(New System.Data.SQLite.SQLiteParameter("@p" & col.Ordinal, row(col)))
+                        Next
+                        cmd.ExecuteNonQuery()
+                    Next
+                    tr.Commit()
+                End Using
+            End Using
+        End Sub
+
+        ''' <summary>The SQL Server Compact type of a column of the pulled rows.</summary>
+        Private Shared Function CeType(t As Type) As String
+            Select Case t
+                Case GetType(Guid) : Return "uniqueidentifier"
+                Case GetType(Boolean) : Return "bit"
+                Case GetType(Byte) : Return "tinyint"
+                Case GetType(Short) : Return "smallint"
+                Case GetType(Integer) : Return "int"
+                Case GetType(Long) : Return "bigint"
+                Case GetType(Decimal) : Return "numeric"
+                Case GetType(Single) : Return "real"
+                Case GetType(Double) : Return "float"
+                Case GetType(DateTime) : Return "datetime"
+                Case GetType(Byte()) : Return "varbinary"
+                Case Else : Return "ntext"
+            End Select
         End Function
-
-        Friend Sub Save(ds As DataSet)
-            ds.WriteXml(m_File, XmlWriteMode.WriteSchema)
-        End Sub
     End Class
 End Namespace
