@@ -30,6 +30,7 @@ Public Class ReportTests
     Private Function DefaultReport(template As String, writeTemplate As Action(Of String), made As String, read As Func(Of IO.Compression.ZipArchive, String)) As String
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "bgh_reports")
         IO.Directory.CreateDirectory(dir)
+        IO.File.Delete(IO.Path.Combine(dir, template))
         writeTemplate(IO.Path.Combine(dir, template))
         PlugInManager.ReportsPath = dir
         db.Ds.ExcecuteNonQuery("UPDATE BGH.RG_TYP SET DEFAULT_REPORT = @name WHERE RG_TYP_ID = 1", db.Ds.GetNewParameter("@name", IO.Path.GetFileNameWithoutExtension(template)))
