@@ -54,12 +54,12 @@ Public Class FMain
                 ' The path is normalised by its last segment. For example, "D:\App" containing
                 ' MelvaLin becomes "D:\App\MelvaLin\RKV", and "…\RKV\ConfigDB" is cut back to
                 ' "…\RKV".
-                If tbRKVPath.Text.Substring(tbRKVPath.Text.LastIndexOf("\") + 1) = "MelvaLin" Then
+                If tbRKVPath.Text.Substring(tbRKVPath.Text.LastIndexOfAny({"\"c, "/"c}) + 1) = "MelvaLin" Then
                     tbRKVPath.Text &= "\RKV"
                 End If
 
-                If tbRKVPath.Text.Substring(tbRKVPath.Text.LastIndexOf("\") + 1) = "ConfigDB" Then
-                    tbRKVPath.Text = tbRKVPath.Text.Remove(tbRKVPath.Text.LastIndexOf("\"))
+                If tbRKVPath.Text.Substring(tbRKVPath.Text.LastIndexOfAny({"\"c, "/"c}) + 1) = "ConfigDB" Then
+                    tbRKVPath.Text = tbRKVPath.Text.Remove(tbRKVPath.Text.LastIndexOfAny({"\"c, "/"c}))
                 End If
 
 

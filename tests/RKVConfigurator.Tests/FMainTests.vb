@@ -12,6 +12,7 @@ Public Class FMainTests
 
     Private ReadOnly m_Root As String = Path.Combine(Path.GetTempPath(), "rkvtest_" & Guid.NewGuid.ToString("N"))
     Private ReadOnly m_Dialogs As New List(Of String)
+    Private m_Cancel As Boolean                            ' dialogs are closed instead of answered
 
     ' root/App/MelvaLin/RKV/ConfigDB with two configuration databases and a file of another kind.
     Private Function MakeRKV() As String
@@ -41,7 +42,7 @@ Public Class FMainTests
                                    ' Mono's message box draws its text (field msgbox_text); the folder dialog shows it in a label.
                                    Dim msg = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                                    m_Dialogs.Add(f.Text & ": " & If(msg IsNot Nothing, msg.GetValue(f), String.Join("|", f.Controls.OfType(Of Label).Select(Function(l) l.Text))))
-                                   If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.Close()
+                                   If f.AcceptButton IsNot Nothing AndAlso Not m_Cancel Then f.AcceptButton.PerformClick() Else f.Close()
                                Next
                            End Sub
         t.Start()
@@ -122,6 +123,36 @@ Public Class FMainTests
             Assert.Equal(3, m_Dialogs.Count)
             Assert.Contains("Es wurde kein Ordner ""ConfigDB"" gefunden!", m_Dialogs(2))
             Assert.False(C(Of ucConfigMain)(fm, "UcConfigMain1").Visible)
+        End Using
+        t.Stop()
+        Directory.Delete(m_Root, True)
+    End Sub
+
+    <Fact>
+    Public Sub R1_NoReloadBeforeADatabaseIsChosen()
+        Dim rkv = MakeRKV()
+        m_Cancel = True
+        Dim t = Answerer()
+        For Each s In {"", rkv}                ' first start (folder dialog cancelled), then a stored LastDB beyond the list
+            SetSettings(s, 5)
+            Using fm As New FMain
+                fm.Show()
+                Assert.False(C(Of Button)(fm, "bReload").Visible)
+            End Using
+        Next
+        t.Stop()
+        Directory.Delete(m_Root, True)
+    End Sub
+
+    <Fact>
+    Public Sub R2_ChosenConfigDBFolderIsTaken()
+        Dim rkv = MakeRKV()
+        SetSettings(Path.Combine(rkv, "ConfigDB"), -1)   ' the folder dialog opens on ConfigDB itself and takes it
+        Dim t = Answerer()
+        Using fm As New FMain
+            fm.Show()
+            Assert.Equal(rkv, C(Of TextBox)(fm, "tbRKVPath").Text)
+            Assert.Equal(2, C(Of ComboBox)(fm, "cbDBs").Items.Count)
         End Using
         t.Stop()
         Directory.Delete(m_Root, True)

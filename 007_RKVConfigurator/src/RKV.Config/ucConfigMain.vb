@@ -22,6 +22,7 @@ Namespace Global.RKV.Config
             Controls.Add(lblDB)
             Controls.Add(bReload)
             AddHandler Functions.DBPathChanged, AddressOf ShowDB
+            Visible = False                                ' FMain shows it once a database is chosen
         End Sub
 
         Private Sub ShowDB()
