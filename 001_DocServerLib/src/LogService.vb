@@ -15,10 +15,13 @@ Public Class LogService
         If Not EventLog.SourceExists(EventLogName) Then
             EventLog.CreateEventSource(EventSourceName, EventLogName)
         End If
+        If m_Ev IsNot Nothing Then m_Ev.Dispose()
         m_Ev = New EventLog(EventLogName)
         m_Ev.Source = EventSourceName
         m_Ev.Log = EventLogName
         AddHandler m_Ev.EntryWritten, AddressOf EntryWritten
+        m_Ev.EnableRaisingEvents = True
+        GC.SuppressFinalize(m_Ev)                   ' under Mono its finalizer at exit stops the watcher finalized before it and fails
         m_Initialized = True
     End Sub
 

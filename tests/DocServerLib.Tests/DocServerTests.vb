@@ -200,4 +200,23 @@ Public Class DocServerTests
         Assert.True(EventLogHas(msg))
     End Sub
 
+    <Fact>
+    Public Sub D3_EventEntryWrittenFiresForEachEntry()
+        Dim got As New List(Of String), id = Guid.NewGuid.ToString
+        Dim h As LogService.EventEntryWrittenEventHandler = Sub(s, e)
+                                                                SyncLock got
+                                                                    got.Add(e.Entry.Message)
+                                                                End SyncLock
+                                                            End Sub
+        AddHandler LogService.EventEntryWritten, h
+        LogService.InitializeService()
+        LogService.InitializeService()                           ' as a second Start does
+        LogService.LogInfo("1 " & id)
+        LogService.LogErr("2 " & id)
+        Assert.True(Eventually(Function() got.Where(Function(m) m.Contains(id)).Count >= 2))
+        Thread.Sleep(500)
+        RemoveHandler LogService.EventEntryWritten, h
+        Assert.Equal({"1 " & id, "2 " & id}, got.Where(Function(m) m.Contains(id)))
+    End Sub
+
 End Class
