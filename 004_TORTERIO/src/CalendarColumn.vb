@@ -49,7 +49,8 @@ Namespace Global.TORTERIO
         Inherits DataGridViewTextBoxCell
 
         Public Overrides Sub InitializeEditingControl(rowIndex As Integer, initialFormattedValue As Object, dataGridViewCellStyle As DataGridViewCellStyle)
-            MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
+            ' Mono's text box cell puts its own text box in place of the grid's editing control; Mono's grid places the picker itself.
+            If Type.GetType("Mono.Runtime") Is Nothing Then MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
             Dim ctl As CalendarEditingControl = DataGridView.EditingControl
             Dim value As Object = Me.Value
             If value Is Nothing OrElse IsDBNull(value) OrElse Not IsDate(value) Then

@@ -146,6 +146,32 @@ Public Class RoundListTests
         End Using
     End Sub
 
+    Private Shared Sub Send(c As Control, msg As Integer, wParam As Integer, x As Integer, y As Integer)
+        Invoke(c, "WndProc", Message.Create(c.Handle, msg, New IntPtr(wParam), New IntPtr(y << 16 Or x)))
+    End Sub
+
+    ''' <summary>A click on the Beginn cell put the grid's text box in place of the date picker under Mono.</summary>
+    <Fact>
+    Public Sub BeginDateIsTypedIntoTheListAndStored()
+        Dim uc As New ucRGList
+        Using f = Shown(uc)
+            Dim rg = Ctl(Of DataGridView)(uc, "dgRGList")
+            SelectRow(Ctl(Of DataGridView)(uc, "dgLiegObjList"), "RKVID", "100001-001")
+            SelectRow(rg, "BESCHREIBUNG", "Runde 2")
+            Dim cell = Row(rg, "BESCHREIBUNG", "Runde 2").Cells("colBeginDT")
+            For i = 1 To 2 ' the first click makes the cell current (scrolled into view), the second opens the picker
+                Dim r = rg.GetCellDisplayRectangle(cell.ColumnIndex, cell.RowIndex, False)
+                Send(rg, &H201, 1, r.X + 5, r.Y + r.Height \ 2) : Send(rg, &H202, 0, r.X + 5, r.Y + r.Height \ 2)
+                Application.DoEvents()
+            Next
+            Dim picker = CType(rg.EditingControl, DateTimePicker), day = Today.Day Mod 28 + 1
+            Send(picker, &H201, 1, 5, picker.Height \ 2) ' the day part
+            For Each c In day.ToString("00") : Send(picker, &H102, AscW(c), 0, 0) : Next
+            picker.PreProcessMessage(Message.Create(picker.Handle, &H100, New IntPtr(Windows.Forms.Keys.Enter), IntPtr.Zero))
+            Assert.Equal(New Date(Today.Year, Today.Month, day), db.Scalar("SELECT BEGINN_DT FROM BGH.RG WHERE RG_ID = @p0", db.Rg(1)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PersonsAreSavedAndShownAgain()
         Dim uc As New ucRGList
