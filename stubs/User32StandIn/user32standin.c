@@ -1,7 +1,8 @@
 /* Stand-in for the screen calls of user32.dll/gdi32.dll that TORTERIO's HighDPIInfo makes (GetDC,
  * ReleaseDC, GetDeviceCaps for LOGPIXELSX/Y) under Mono on Linux. The screen device context answers
  * with the DPI of this machine's X display (its pixels over its millimetres), 96 without a display.
- * Also the clipboard viewer of ClipboardWatcher (SetClipboardViewer): see below.
+ * Also the clipboard viewer of ClipboardWatcher (SetClipboardViewer, see below) and uxtheme.dll's
+ * SetWindowTheme of TORTERIO's themed tree and list views.
  * Mapped by TORTERIO.dll.config (004_TORTERIO). libX11 and libXfixes are loaded at run time. */
 #include <dlfcn.h>
 #include <math.h>
@@ -42,6 +43,14 @@ int GetDeviceCaps(void *hdc, int index)
     if (index == LOGPIXELSX) return display_dpi(0);
     if (index == LOGPIXELSY) return display_dpi(1);
     return 0;
+}
+
+/* SetWindowTheme (uxtheme): Mono draws its controls itself, with no visual styles to switch, so a
+ * window keeps its drawing and the call succeeds (S_OK) as it does for any window on Windows. */
+int SetWindowTheme(void *hwnd, const void *sub_app_name, const void *sub_id_list)
+{
+    (void)sub_app_name; (void)sub_id_list;
+    return hwnd ? 0 : (int)0x80070006; /* E_HANDLE */
 }
 
 /* SetClipboardViewer: the registered window gets WM_DRAWCLIPBOARD each time the X display's CLIPBOARD

@@ -53,6 +53,25 @@ Public Class FilterTests
             Assert.Equal({1, 2, 3}, types.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("id"))).ToArray())
         End Using
     End Sub
+
+    ''' <summary>"Select nodes" opens the tree picker as a dialog (its themed tree closed it at once); a ticked room joins the filter.</summary>
+    <Fact>
+    Public Sub SelectNodesAddsTheTickedRoomToTheFilter()
+        Dim uc As New ucRGElementsFilter
+        Using f = Shown(uc)
+            uc.RGId = db.Rg(0)
+            OnOpen(Of FDialogContainer)(Sub(d)
+                                            Dim tree = Ctl(Of TreeView)(d.Control, "trvFMS")
+                                            Find(tree.Nodes, "100001-001-01").Expand()
+                                            Find(tree.Nodes, "100001-001-01-002").Checked = True
+                                            d.DialogResult = DialogResult.OK
+                                        End Sub)
+            Ctl(Of Button)(uc, "cmdSelectNodes").PerformClick()
+            Dim grid = Ctl(Of DataGridView)(uc, "dgFilter")
+            Assert.Contains("100001-001-01-002", grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) CType(r.DataBoundItem, DataRowView)("RKV_ID").ToString()))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ApplyingTheFilterBuildsTheRoundsElementsAndRoomData()
         Dim rg = DBLayer.InsertRundgang(db.Ds, "Filter", 1)
