@@ -6,6 +6,7 @@
  * Mapped by TORTERIO.dll.config (004_TORTERIO). libX11 and libXfixes are loaded at run time. */
 #include <dlfcn.h>
 #include <math.h>
+#include <poll.h>
 #include <pthread.h>
 #include <stddef.h>
 
@@ -53,9 +54,11 @@ int SetWindowTheme(void *hwnd, const void *sub_app_name, const void *sub_id_list
     return hwnd ? 0 : (int)0x80070006; /* E_HANDLE */
 }
 
-/* SetClipboardViewer: the registered window gets WM_DRAWCLIPBOARD each time the X display's CLIPBOARD
- * selection gets a new owner (XFixes tells). The message goes to the window as the ClientMessage that
- * Mono's X11 driver reads as a posted message (atom "_SWF_PostMessageAtom": handle, message, 0, 0). */
+/* SetClipboardViewer: the registered window gets one WM_DRAWCLIPBOARD per change of the X display's
+ * CLIPBOARD selection, as on Windows. XFixes tells each new owner; Mono's Clipboard.SetText clears the
+ * selection and takes it once per format, so owner changes that follow each other within 50 ms are one
+ * change. The message goes to the window as the ClientMessage that Mono's X11 driver reads as a posted
+ * message (atom "_SWF_PostMessageAtom": handle, message, 0, 0). */
 #define WM_DRAWCLIPBOARD 0x308
 #define CLIENT_MESSAGE 33
 #define SELECTION_OWNER_NOTIFY_MASK 1
@@ -78,15 +81,20 @@ static void *watch_clipboard(void *unused)
     int (*next)(void *, x_event *) = (int (*)(void *, x_event *))dlsym(x11, "XNextEvent");
     int (*send)(void *, unsigned long, int, long, x_event *) = (int (*)(void *, unsigned long, int, long, x_event *))dlsym(x11, "XSendEvent");
     int (*flush)(void *) = (int (*)(void *))dlsym(x11, "XFlush");
+    int (*pending)(void *) = (int (*)(void *))dlsym(x11, "XPending");
+    int (*connection)(void *) = (int (*)(void *))dlsym(x11, "XConnectionNumber");
     int (*query)(void *, int *, int *) = (int (*)(void *, int *, int *))dlsym(fixes, "XFixesQueryExtension");
     void (*select)(void *, unsigned long, unsigned long, unsigned long) = (void (*)(void *, unsigned long, unsigned long, unsigned long))dlsym(fixes, "XFixesSelectSelectionInput");
     int event_base, error_base;
-    void *d = (open && atom && root && next && send && flush && query && select) ? open(NULL) : NULL;
+    void *d = (open && atom && root && next && send && flush && pending && connection && query && select) ? open(NULL) : NULL;
     if (!d || !query(d, &event_base, &error_base)) return NULL;
     unsigned long post = atom(d, "_SWF_PostMessageAtom", 0);
     select(d, root(d), atom(d, "CLIPBOARD", 0), SELECTION_OWNER_NOTIFY_MASK);
+    struct pollfd quiet = { .fd = connection(d), .events = POLLIN };
     for (x_event e;;) {
         next(d, &e);
+        while (pending(d) || poll(&quiet, 1, 50) > 0)
+            if (pending(d)) next(d, &e);
         void *hwnd = viewer;
         if (e.type != event_base || !hwnd) continue;
         x_event m = { .c = { .type = CLIENT_MESSAGE, .window = (unsigned long)hwnd, .message_type = post,

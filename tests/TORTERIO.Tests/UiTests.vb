@@ -241,5 +241,8 @@ Public Class UiTests
         watcher.RaiseChangeEvent = True
         Clipboard.SetText("T22 copied")
         Assert.True(Pump(Function() texts.Contains("T22 copied")))
+        ' One change of the clipboard raises the event once, as on Windows.
+        Pump(Function() False, 500)
+        Assert.Equal({"T22 copied"}, texts)
     End Sub
 End Class
