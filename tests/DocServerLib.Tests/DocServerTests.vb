@@ -52,9 +52,12 @@ Public Class DocServerTests
     End Function
 
     Private Sub WriteJob(name As String, action As String, src As String, dest As String, working As String, Optional verify As Boolean = False)
-        File.WriteAllText(Path.Combine(m_Watch, name & ".job.xml"),
+        ' Written beside and moved in whole, as the watcher reads a job file as soon as it appears.
+        Dim tmp = Path.GetTempFileName()
+        File.WriteAllText(tmp,
             "<DocJob><Action>" & action & "</Action><Src>" & src & "</Src><Dest>" & dest & "</Dest><WorkingFile>" & working &
             "</WorkingFile><Verify>" & verify.ToString.ToLower & "</Verify><Status>Begin</Status></DocJob>")
+        File.Move(tmp, Path.Combine(m_Watch, name & ".job.xml"))
     End Sub
 
     Private Function Done() As Integer
