@@ -200,11 +200,11 @@ Public Class RoundListTests
                 Send(rg, &H201, 1, r.X + 5, r.Y + r.Height \ 2) : Send(rg, &H202, 0, r.X + 5, r.Y + r.Height \ 2)
                 Application.DoEvents()
             Next
-            Dim picker = CType(rg.EditingControl, DateTimePicker), day = Today.Day Mod 28 + 1
+            Dim picker = CType(rg.EditingControl, DateTimePicker), shown = picker.Value, day = shown.Day Mod 28 + 1
             Send(picker, &H201, 1, 5, picker.Height \ 2) ' the day part
             For Each c In day.ToString("00") : Send(picker, &H102, AscW(c), 0, 0) : Next
             picker.PreProcessMessage(Message.Create(picker.Handle, &H100, New IntPtr(Windows.Forms.Keys.Enter), IntPtr.Zero))
-            Assert.Equal(New Date(Today.Year, Today.Month, day), db.Scalar("SELECT BEGINN_DT FROM BGH.RG WHERE RG_ID = @p0", db.Rg(1)))
+            Assert.Equal(New Date(shown.Year, shown.Month, day), CDate(db.Scalar("SELECT BEGINN_DT FROM BGH.RG WHERE RG_ID = @p0", db.Rg(1))).Date)
         End Using
     End Sub
 
