@@ -71,6 +71,12 @@ Public Class LayerAndSnapTests
         c1.SelectMe()
         DirectCast(doc.GripPoints("C1CIRC_0"), ISHGGripPoint).Move(mouse)
         Assert.Equal(53.0, c1.X)
+
+        ' an owner without its own grip handling (a text) is placed at the snap point too
+        Dim text = doc.AddText("T", New TORTERIOPoint(0, 0), "Raum")
+        text.SelectMe()
+        DirectCast(doc.GripPoints("TTXT_0"), ISHGGripPoint).Move(mouse)
+        Assert.Equal(53.0, text.X)
     End Sub
 
     Private Shared Function Flatten(node As Windows.Forms.TreeNode) As String()

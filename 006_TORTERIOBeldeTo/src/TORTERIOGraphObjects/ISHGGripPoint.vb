@@ -265,8 +265,8 @@ Namespace TORTERIOGraphObjects
                     If TypeOf pBaseObject Is IGripPointMove Then
                         CType(pBaseObject, IGripPointMove).MoveGripPoint(Me, tPoint)
                     ElseIf pBaseObject IsNot Nothing Then
-                        pBaseObject.X = Point.X
-                        pBaseObject.Y = Point.Y
+                        pBaseObject.X = tPoint.X
+                        pBaseObject.Y = tPoint.Y
                     End If
                 End If
                 If Document IsNot Nothing Then
