@@ -66,7 +66,7 @@ Friend Class ColType
         Select Case c.Type
             Case &H28
             Case &H26, &H68, &H6D, &H6F, &H24 : c.Len = r.ReadByte()
-            Case &H6A : c.Len = r.ReadByte() : c.Prec = r.ReadByte() : c.Scale = r.ReadByte()
+            Case &H6A, &H6C : c.Len = r.ReadByte() : c.Prec = r.ReadByte() : c.Scale = r.ReadByte()
             Case &H2A : c.Scale = r.ReadByte()
             Case &HE7 : c.Len = r.ReadUInt16() : r.ReadBytes(5)
             Case &HA5 : c.Len = r.ReadUInt16()
@@ -159,7 +159,7 @@ Friend Class ColType
                 If b.Length = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
                 Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddTicks(CLng(BitConverter.ToUInt32(b, 4)) * 100000 \ 3)
             Case &H24 : Return New Guid(b)
-            Case &H6A
+            Case &H6A, &H6C
                 Dim v As Decimal = 0
                 For i = b.Length - 1 To 1 Step -1
                     v = v * 256 + b(i)
