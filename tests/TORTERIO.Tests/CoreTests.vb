@@ -141,13 +141,17 @@ Public Class CoreTests
         Assert.StartsWith("<Markiert", xml)
     End Sub
 
-    ' T5: a text with XML's special characters comes back from the round trip.
+    ' T5: a text with XML's special characters and umlauts comes back from the round trip,
+    ' through the stream and through the string overload.
     <Fact>
     Public Sub T5_Serializer_SpecialCharacters()
         Dim ms As New MemoryStream()
-        SerializerFacade.Serialize(New Adresse With {.Strasse = "A & B <""7"">"}, ms)
+        SerializerFacade.Serialize(New Adresse With {.Strasse = "Müller & Söhne <""7"">"}, ms)
         ms.Position = 0
-        Assert.Equal("A & B <""7"">", SerializerFacade.Deserialize(Of Adresse)(ms).Strasse)
+        Dim xml = New StreamReader(ms).ReadToEnd()
+        ms.Position = 0
+        Assert.Equal("Müller & Söhne <""7"">", SerializerFacade.Deserialize(Of Adresse)(ms).Strasse)
+        Assert.Equal("Müller & Söhne <""7"">", SerializerFacade.Deserialize(Of Adresse)(xml).Strasse)
     End Sub
 
     ' T6

@@ -13,7 +13,7 @@ Public Class XmlHelpers
     Public Shared Function GetElements(ByVal XmlFragement As String) As XmlElement
         Dim nodeElements As XmlElements = New XmlElements()
 
-        Dim byteArray As Byte() = System.Text.Encoding.ASCII.GetBytes(XmlFragement)
+        Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(XmlFragement)
         Dim mem_stream As Stream = New MemoryStream(byteArray)
 
         Dim reader As XmlReader = XmlReader.Create(mem_stream)
@@ -84,7 +84,7 @@ Public Class XmlHelpers
     Public Shared Function GetFlattenedElements(ByVal XmlFragement As String) As XmlElements
         Dim nodeElements As XmlElements = New XmlElements
 
-        Dim byteArray As Byte() = System.Text.Encoding.ASCII.GetBytes(XmlFragement)
+        Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(XmlFragement)
         Dim mem_stream As Stream = New MemoryStream(byteArray)
 
         Dim reader As XmlReader = XmlReader.Create(mem_stream)
