@@ -22,11 +22,13 @@ Public Class GenericDataGridView
         DataGridViewHelpers.AddDeleteColumn(dg)
 
         ' Set once the window is loaded: Mono's grid fails to bind its columns while a new-row line is shown.
-        AddHandler Load, Sub() dg.AllowUserToAddRows = canAddRows
-        ' Mono ends a cell's edit in the new-row line without ending the row's, and then cancels the row as it adds
-        ' the next new-row line; there the row's edit ends with the cell's (Windows ends it when the row is left).
-        If Type.GetType("Mono.Runtime") IsNot Nothing Then
-            AddHandler dg.CellEndEdit, Sub(s, e) If e.RowIndex = dg.NewRowIndex Then dg.BindingContext(dg.DataSource).EndCurrentEdit()
+        If Type.GetType("Mono.Runtime") Is Nothing Then
+            AddHandler Load, Sub() dg.AllowUserToAddRows = canAddRows
+        ElseIf canAddRows Then
+            ' Mono's grid mixes up the rows of a bound new-row line (it adds empty rows and keeps Tab in the cell), so there
+            ' the line is an empty row of the table; once it is typed into, the next one follows. Save leaves it out.
+            AddHandler Load, Sub() m_dt.Rows.Add()
+            AddHandler dg.CellValueChanged, Sub(s, e) If NewRowLines().Count = 0 Then m_dt.Rows.Add()
         End If
 
         'Wenn Zellen geändert werden, dann muss gspeichert werden!
@@ -242,7 +244,16 @@ Public Class GenericDataGridView
 
     End Sub
 
+    ''' <summary>
+    ''' The empty added rows, which stand for the new-row line under Mono (see New).
+    ''' </summary>
+    Private Function NewRowLines() As List(Of DataRow)
+        Return m_dt.Select("", "", DataViewRowState.Added).Where(Function(r) r.ItemArray.All(AddressOf IsDBNull)).ToList()
+    End Function
+
     Private Sub Save()
+        Dim lines = If(Type.GetType("Mono.Runtime") Is Nothing, New List(Of DataRow), NewRowLines())
+        lines.ForEach(AddressOf m_dt.Rows.Remove)
         ' All inserts, updates and deletes run in one transaction.
         m_ds.BeginTransaction()
         Try
@@ -304,6 +315,8 @@ Public Class GenericDataGridView
             ' Reverts the grid to its last accepted state.
             m_dt.RejectChanges()
             Throw New Exception($"Fehler beim Speichern der Daten: {ex}")
+        Finally
+            If lines.Count > 0 Then m_dt.Rows.Add()
         End Try
     End Sub
 End Class

@@ -12,34 +12,66 @@ Public Class CommonUIControlsTests
         Return String.Join(",", ds.RunQuery("SELECT ORT FROM T_ORT ORDER BY ID").Rows.Cast(Of DataRow).Select(Function(r) r("ORT").ToString()))
     End Function
 
-    Private Shared Sub ClickDelete(dg As DataGridView, row As Integer)
-        Dim m = GetType(DataGridView).GetMethod("OnCellContentClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        m.Invoke(dg, {New DataGridViewCellEventArgs(dg.Columns("delete").Index, row)})
+    ' Each step runs on a timer tick inside the form's own message loop; keys are posted to the focused window as
+    ' the windowing system posts typed keys, so the loop hands them on (Mono's DoEvents hands no Tab or Return on).
+    Private Shared Sub RunSteps(f As Form, steps As IEnumerable(Of Action))
+        Dim queue As New Queue(Of Action)(steps), t As New Timer With {.Interval = 60}
+        AddHandler t.Tick, Sub()
+                               If queue.Count = 0 Then t.Stop() : f.Close() Else queue.Dequeue()()
+                           End Sub
+        t.Start()
+        Application.Run(f)
     End Sub
 
-    ''' <summary>C1: the editable grid shows the table; an edit, a new row and a deleted row are saved together.</summary>
+    Private Shared Sub Post(msg As Integer, wParam As Integer, Optional target As Control = Nothing, Optional lParam As Integer = 0)
+        Dim xplat = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI")
+        Dim hwnd = If(target IsNot Nothing, target.Handle, CType(xplat.GetMethod("GetFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing), IntPtr))
+        Dim post = xplat.GetMethods(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).First(Function(m) m.Name = "PostMessage" AndAlso m.GetParameters().Length = 4)
+        post.Invoke(Nothing, {hwnd, [Enum].ToObject(post.GetParameters()(1).ParameterType, msg), New IntPtr(wParam), New IntPtr(lParam)})
+    End Sub
+
+    Private Shared Sub Press(k As Integer)
+        Post(&H100, k) : Post(&H101, k)
+    End Sub
+
+    Private Shared Function Key(k As Keys) As Action
+        Return Sub() Press(k)
+    End Function
+
+    Private Shared Function TypeText(text As String) As IEnumerable(Of Action)
+        Return text.Select(Function(c) CType(Sub() Press(AscW(Char.ToUpper(c))), Action))
+    End Function
+
+    Private Shared Function Click(dg As DataGridView, column As String, row As Func(Of Integer)) As Action
+        Return Sub()
+                   Dim r = dg.GetCellDisplayRectangle(dg.Columns(column).Index, row(), False), lp = (r.Y + r.Height \ 2) << 16 Or (r.X + 5)
+                   Post(&H201, 1, dg, lp) : Post(&H202, 0, dg, lp)
+               End Sub
+    End Function
+
+    ''' <summary>C1: the editable grid shows the table; an edit, a row typed into the new-row line (ID, Tab, ORT, Tab,
+    ''' PLZ, Return) and a deleted row are saved together; the new-row line left untouched adds nothing.</summary>
     <Fact>
     Public Sub C1_GenericDataGridView_SavesEditInsertDeleteInOneTransaction()
         Dim ds = TestDatabase.Create("ui_c1", Schema)
         Using f As New GenericDataGridView(ds, "T_ORT", True, {"ID"})
-            f.Show()
-            Application.DoEvents()
-            Dim dg = f.Datagrid
-            Assert.Equal(3, dg.Rows.Cast(Of DataGridViewRow).Count(Function(r) Not r.IsNewRow))
-            Dim view = CType(dg.DataSource, DataView)
-            view(0)("ORT") = "Linz-Urfahr" : view(0).EndEdit()
-            ' a new row typed into the grid's new-row line, each cell committed as by Enter, the row left for another
-            dg.CurrentCell = dg.Rows(dg.NewRowIndex).Cells("ID")
-            dg.BeginEdit(True) : dg.EditingControl.Text = "4" : dg.EndEdit()
-            dg.CurrentCell = dg.Rows(3).Cells("ORT")
-            dg.BeginEdit(True) : dg.EditingControl.Text = "Enns" : dg.EndEdit()
-            dg.CurrentCell = dg.Rows(0).Cells("ORT")
-            ClickDelete(dg, 1)
-            Assert.True(f.SaveButton.Enabled)
-            f.SaveButton.PerformClick()
-            Assert.False(f.SaveButton.Enabled)
+            Dim dg = f.Datagrid, saved As Boolean?
+            Dim steps As New List(Of Action) From {Click(dg, "ORT", Function() 2), Key(Keys.F2)}
+            steps.AddRange(TypeText("enns"))
+            steps.Add(Key(Keys.Return))
+            steps.Add(Click(dg, "ID", Function() dg.Rows.Count - 1))
+            For Each typed In {"5", "ried", "4910"}
+                steps.AddRange(TypeText(typed))
+                steps.Add(Key(If(typed = "4910", Keys.Return, Keys.Tab)))
+            Next
+            steps.Add(Click(dg, "delete", Function() 1))
+            steps.Add(Sub() f.SaveButton.PerformClick())
+            steps.Add(Sub() saved = Not f.SaveButton.Enabled)
+            RunSteps(f, steps)
+            Assert.True(saved)
         End Using
-        Assert.Equal("Linz-Urfahr,Steyr,Enns", Names(ds))
+        Assert.Equal("Linz,enns,ried", Names(ds))
+        Assert.Equal(4910, CInt(ds.RunQuery("SELECT PLZ FROM T_ORT WHERE ID = 5").Rows(0)(0)))
     End Sub
 
     ''' <summary>A save that fails part-way leaves the database and the grid as they were.</summary>
