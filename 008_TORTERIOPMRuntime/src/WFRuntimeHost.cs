@@ -28,6 +28,8 @@ namespace TORTERIO.PM.Runtime
 
 		private bool m_IsInitialized;
 
+		private bool m_HandlersAttached;
+
 		private EventHandler<WFRuntimeHost.WorkflowStateEventArgs> WorkflowStateChangedEvent;
 
 		private EventHandler StartUpErrorEvent;
@@ -201,18 +203,22 @@ namespace TORTERIO.PM.Runtime
 				new AutoResetEvent(initialState: false);
 				// Handlers are attached on the worker thread before StartRuntime, so no lifecycle
 				// event from the start-up is missed.
-				m_WFRuntime.WorkflowCompleted += new EventHandler<WorkflowCompletedEventArgs>(OnWorkflowCompleted);
-				m_WFRuntime.WorkflowTerminated += new EventHandler<WorkflowTerminatedEventArgs>(OnWorkflowTerminated);
-				m_WFRuntime.WorkflowIdled += new EventHandler<WorkflowEventArgs>(OnWorkflowIdled);
-				m_WFRuntime.WorkflowPersisted += new EventHandler<WorkflowEventArgs>(OnWorkflowPersisted);
-				m_WFRuntime.WorkflowLoaded += new EventHandler<WorkflowEventArgs>(OnWorkflowLoaded);
-				m_WFRuntime.WorkflowResumed += new EventHandler<WorkflowEventArgs>(OnWorkflowResumed);
-				m_WFRuntime.WorkflowStarted += new EventHandler<WorkflowEventArgs>(OnWorkflowStarted);
-				m_WFRuntime.WorkflowUnloaded += new EventHandler<WorkflowEventArgs>(OnWorkflowUnloaded);
-				m_WFRuntime.WorkflowAborted += new EventHandler<WorkflowEventArgs>(OnWorkflowAborted);
-				m_WFRuntime.WorkflowCreated += new EventHandler<WorkflowEventArgs>(OnWorkflowCreated);
-				m_WFRuntime.WorkflowSuspended += new EventHandler<WorkflowSuspendedEventArgs>(OnWorkflowSuspended);
-				m_WFRuntime.ServicesExceptionNotHandled += new EventHandler<ServicesExceptionNotHandledEventArgs>(OnWorkflowServiceExceptionNotHandled);
+				if (!m_HandlersAttached)
+				{
+					m_WFRuntime.WorkflowCompleted += new EventHandler<WorkflowCompletedEventArgs>(OnWorkflowCompleted);
+					m_WFRuntime.WorkflowTerminated += new EventHandler<WorkflowTerminatedEventArgs>(OnWorkflowTerminated);
+					m_WFRuntime.WorkflowIdled += new EventHandler<WorkflowEventArgs>(OnWorkflowIdled);
+					m_WFRuntime.WorkflowPersisted += new EventHandler<WorkflowEventArgs>(OnWorkflowPersisted);
+					m_WFRuntime.WorkflowLoaded += new EventHandler<WorkflowEventArgs>(OnWorkflowLoaded);
+					m_WFRuntime.WorkflowResumed += new EventHandler<WorkflowEventArgs>(OnWorkflowResumed);
+					m_WFRuntime.WorkflowStarted += new EventHandler<WorkflowEventArgs>(OnWorkflowStarted);
+					m_WFRuntime.WorkflowUnloaded += new EventHandler<WorkflowEventArgs>(OnWorkflowUnloaded);
+					m_WFRuntime.WorkflowAborted += new EventHandler<WorkflowEventArgs>(OnWorkflowAborted);
+					m_WFRuntime.WorkflowCreated += new EventHandler<WorkflowEventArgs>(OnWorkflowCreated);
+					m_WFRuntime.WorkflowSuspended += new EventHandler<WorkflowSuspendedEventArgs>(OnWorkflowSuspended);
+					m_WFRuntime.ServicesExceptionNotHandled += new EventHandler<ServicesExceptionNotHandledEventArgs>(OnWorkflowServiceExceptionNotHandled);
+					m_HandlersAttached = true;
+				}
 				// The type provider is added with the BasicActivities assembly so workflow types
 				// based on BaseSequentialWorkflowActivity can be resolved; it is added before
 				// StartRuntime because services are added to a runtime that is not yet running.
