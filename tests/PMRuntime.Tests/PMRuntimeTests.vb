@@ -139,6 +139,16 @@ Public Class PMRuntimeTests
         WaitState(second, WorkflowStates.Started)
     End Sub
 
+    <Fact>
+    Public Sub HostStoppedAndStartedAgainTellsEachWorkflowEventOnce()
+        f.Service.Host.Stop()
+        f.Service.Host.Start()
+        Dim wfId = WaitState(NewEvent(GetType(RecordingWorkflow), Nothing, WorkflowStates.Unhandled), WorkflowStates.Started)("WFID")
+        WaitStateEvent(EventType.Completed, wfId)
+        Dim instanceId As New Guid(wfId.ToString)
+        Assert.Equal(1, f.StateEvents.Where(Function(e) e.EventType = EventType.Created AndAlso e.EventArgs.WorkflowInstance.InstanceId = instanceId).Count)
+    End Sub
+
     Private Function NewEvent(workflow As Object, xoml As String, state As WorkflowStates, Optional params As String = Nothing, Optional wfId As String = Nothing) As Integer
         Dim sender = Guid.NewGuid.ToString
         Dim typeName As Object = If(TypeOf workflow Is Type, DirectCast(workflow, Type).AssemblyQualifiedName, If(workflow, DBNull.Value))
