@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Configuration;
 using System.Linq;
 using System.Reflection;
-using System.Runtime.CompilerServices;
 using System.Threading;
 using System.Workflow.ComponentModel;
 using System.Workflow.ComponentModel.Compiler;
@@ -245,7 +244,7 @@ namespace TORTERIO.PM.Runtime
 			Log.InfoFormat("{0} : Workflow {1}, ID: {2} has been completed.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowDefinition.Name, e.WorkflowInstance.InstanceId);
 			// Listeners get the runtime as sender and the original workflow arguments wrapped with
 			// an event type; all handlers here run on runtime threads, not on the caller's thread.
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Completed, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Completed, e));
 		}
 
 		private void OnWorkflowTerminated(object sender, WorkflowTerminatedEventArgs e)
@@ -253,19 +252,19 @@ namespace TORTERIO.PM.Runtime
 			// e.Exception is assumed non-null; a null would throw inside the handler before
 			// listeners are told.
 			Log.InfoFormat("{0} : Workflow, ID: {1} has been terminated. Exception: {2}", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId, e.Exception.ToString());
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Terminated, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Terminated, e));
 		}
 
 		private void OnWorkflowIdled(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} idled.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Idled, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Idled, e));
 		}
 
 		private void OnWorkflowPersisted(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} persisted.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Persisted, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Persisted, e));
 		}
 
 		private void OnWorkflowLoaded(object sender, WorkflowEventArgs e)
@@ -280,15 +279,15 @@ namespace TORTERIO.PM.Runtime
 				Log.InfoFormat("{0} : Workflow, ID: {1} loaded.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
 				// Listeners are told about the load before the event parameters are refreshed, so
 				// they see the instance as it came out of storage.
-				WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Loaded, e));
+				WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Loaded, e));
 				try
 				{
 					// Reads the root activity through non-public members of WorkflowInstance and
 					// its resource; if those members are absent, a null reference or reflection
 					// error is raised, caught below, and only logged, so the workflow still loads
 					// without refreshed parameters.
-					object objectValue = RuntimeHelpers.GetObjectValue(e.WorkflowInstance.GetType().GetMethod("GetWorkflowResourceUNSAFE", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(e.WorkflowInstance, null));
-					object objectValue2 = RuntimeHelpers.GetObjectValue(objectValue.GetType().GetProperty("RootActivity", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(RuntimeHelpers.GetObjectValue(objectValue), null));
+					object objectValue = e.WorkflowInstance.GetType().GetMethod("GetWorkflowResourceUNSAFE", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(e.WorkflowInstance, null);
+					object objectValue2 = objectValue.GetType().GetProperty("RootActivity", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(objectValue, null);
 					// The cast assumes every reloaded workflow derives from
 					// BaseSequentialWorkflowActivity; any other root type fails the cast and lands
 					// in the log-only catch.
@@ -311,37 +310,37 @@ namespace TORTERIO.PM.Runtime
 		private void OnWorkflowResumed(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} resumed.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Resumed, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Resumed, e));
 		}
 
 		private void OnWorkflowStarted(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} started.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Started, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Started, e));
 		}
 
 		private void OnWorkflowUnloaded(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} unloaded.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Unloaded, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Unloaded, e));
 		}
 
 		private void OnWorkflowAborted(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} aborted.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Aborted, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Aborted, e));
 		}
 
 		private void OnWorkflowCreated(object sender, WorkflowEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} created.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Created, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Created, e));
 		}
 
 		private void OnWorkflowSuspended(object sender, WorkflowSuspendedEventArgs e)
 		{
 			Log.InfoFormat("{0} : Workflow, ID: {1} suspended. Error reason: {2}", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId, e.Error);
-			WorkflowStateChangedEvent?.Invoke(RuntimeHelpers.GetObjectValue(sender), new WorkflowStateEventArgs(WorkflowEventType.Suspended, e));
+			WorkflowStateChangedEvent?.Invoke(sender, new WorkflowStateEventArgs(WorkflowEventType.Suspended, e));
 		}
 
 		private void OnWorkflowServiceExceptionNotHandled(object sender, ServicesExceptionNotHandledEventArgs e)
