@@ -155,12 +155,10 @@ namespace TORTERIO.PM.Runtime
 				}
 				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
-					Log.Error("Error while initializing WFRuntimeHost.", ex2);
+					Log.Error("Error while initializing WFRuntimeHost.", ex);
 					// The error is logged and rethrown, so m_IsInitialized stays false and the
 					// next Start calls Initialize again with a new runtime.
-					throw ex2;
+					throw ex;
 				}
 			}
 		}
@@ -199,7 +197,6 @@ namespace TORTERIO.PM.Runtime
 		{
 			try
 			{
-				new AutoResetEvent(initialState: false);
 				// Handlers are attached on the worker thread before StartRuntime, so no lifecycle
 				// event from the start-up is missed.
 				if (!m_HandlersAttached)
@@ -231,11 +228,8 @@ namespace TORTERIO.PM.Runtime
 			}
 			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
-				Log.Error("PM Runtime StartThread error.", ex2);
+				Log.Error("PM Runtime StartThread error.", ex);
 				StartUpErrorEvent?.Invoke(this, EventArgs.Empty);
-				ProjectData.ClearProjectError();
 			}
 		}
 
@@ -295,10 +289,7 @@ namespace TORTERIO.PM.Runtime
 				}
 				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
-					Log.Error(string.Format("{0} : Workflow, ID: {1} failed running.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId), ex2);
-					ProjectData.ClearProjectError();
+					Log.Error(string.Format("{0} : Workflow, ID: {1} failed running.", DateAndTime.Now.ToString("yyyyMMdd, HHmmss"), e.WorkflowInstance.InstanceId), ex);
 				}
 			}
 			finally
