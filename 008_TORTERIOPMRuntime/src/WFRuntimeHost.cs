@@ -280,12 +280,12 @@ namespace TORTERIO.PM.Runtime
 					// its resource; if those members are absent, a null reference or reflection
 					// error is raised, caught below, and only logged, so the workflow still loads
 					// without refreshed parameters.
-					object objectValue = e.WorkflowInstance.GetType().GetMethod("GetWorkflowResourceUNSAFE", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(e.WorkflowInstance, null);
-					object objectValue2 = objectValue.GetType().GetProperty("RootActivity", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(objectValue, null);
+					object workflowResource = e.WorkflowInstance.GetType().GetMethod("GetWorkflowResourceUNSAFE", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(e.WorkflowInstance, null);
+					object rootActivity = workflowResource.GetType().GetProperty("RootActivity", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(workflowResource, null);
 					// The cast assumes every reloaded workflow derives from
 					// BaseSequentialWorkflowActivity; any other root type fails the cast and lands
 					// in the log-only catch.
-					WorkflowHelper.ReloadEventParam(WorkflowHelper.m_ds, (BaseSequentialWorkflowActivity)objectValue2);
+					WorkflowHelper.ReloadEventParam(WorkflowHelper.m_ds, (BaseSequentialWorkflowActivity)rootActivity);
 				}
 				catch (Exception ex)
 				{
