@@ -48,7 +48,7 @@ namespace TORTERIO.PM.Runtime
 				do
 				{
 					eventHandler2 = eventHandler;
-					EventHandler<WFRuntimeHost.WorkflowStateEventArgs> value2 = (EventHandler<WFRuntimeHost.WorkflowStateEventArgs>)Delegate.Combine((Delegate)(object)eventHandler2, (Delegate)(object)value);
+					EventHandler<WFRuntimeHost.WorkflowStateEventArgs> value2 = (EventHandler<WFRuntimeHost.WorkflowStateEventArgs>)Delegate.Combine(eventHandler2, value);
 					eventHandler = Interlocked.CompareExchange<EventHandler<WFRuntimeHost.WorkflowStateEventArgs>>(ref WorkflowStateChangedEvent, value2, eventHandler2);
 				}
 				while ((object)eventHandler != (object)eventHandler2);
@@ -60,7 +60,7 @@ namespace TORTERIO.PM.Runtime
 				do
 				{
 					eventHandler2 = eventHandler;
-					EventHandler<WFRuntimeHost.WorkflowStateEventArgs> value2 = (EventHandler<WFRuntimeHost.WorkflowStateEventArgs>)(object)Delegate.Remove((Delegate)(object)eventHandler2, (Delegate)(object)value);
+					EventHandler<WFRuntimeHost.WorkflowStateEventArgs> value2 = (EventHandler<WFRuntimeHost.WorkflowStateEventArgs>)Delegate.Remove(eventHandler2, value);
 					eventHandler = Interlocked.CompareExchange(ref WorkflowStateChangedEvent, value2, eventHandler2);
 				}
 				while ((object)eventHandler != (object)eventHandler2);
@@ -76,7 +76,7 @@ namespace TORTERIO.PM.Runtime
 				do
 				{
 					eventHandler2 = eventHandler;
-					EventHandler value2 = (EventHandler)Delegate.Combine((Delegate)(object)eventHandler2, (Delegate)(object)value);
+					EventHandler value2 = (EventHandler)Delegate.Combine(eventHandler2, value);
 					eventHandler = Interlocked.CompareExchange(ref StartUpErrorEvent, value2, eventHandler2);
 				}
 				while ((object)eventHandler != (object)eventHandler2);
@@ -88,7 +88,7 @@ namespace TORTERIO.PM.Runtime
 				do
 				{
 					eventHandler2 = eventHandler;
-					EventHandler value2 = (EventHandler)Delegate.Remove((Delegate)(object)eventHandler2, (Delegate)(object)value);
+					EventHandler value2 = (EventHandler)Delegate.Remove(eventHandler2, value);
 					eventHandler = Interlocked.CompareExchange(ref StartUpErrorEvent, value2, eventHandler2);
 				}
 				while ((object)eventHandler != (object)eventHandler2);
