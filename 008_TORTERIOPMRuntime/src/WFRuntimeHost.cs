@@ -110,56 +110,53 @@ namespace TORTERIO.PM.Runtime
 		/// </summary>
 		public void Initialize()
 		{
-			checked
+			try
 			{
-				try
+				m_WFRuntime = new WorkflowRuntime("WF");
+				DefaultConfigurationService service = WFRuntime.GetService<DefaultConfigurationService>();
+				if (service == null)
 				{
-					m_WFRuntime = new WorkflowRuntime("WF");
-					DefaultConfigurationService service = WFRuntime.GetService<DefaultConfigurationService>();
-					if (service == null)
-					{
-						throw new ConfigurationErrorsException("Default Configuration Service is not configured.");
-					}
-					// One connection string, "WFS", is shared by persistence, tracking and commit
-					// batching, so they all work against the same database.
-					string connectionString = service.GetConnStr("WFS");
-					// Sets a static data source used later by OnWorkflowLoaded when reloading
-					// event parameters.
-					WorkflowHelper.m_ds = service.GetOrCreateDatasource("FM");
-					if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "usePersistenceService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["usePersistenceService"]))
-					{
-						// Idle instances are unloaded to the database; the lock on an instance is
-						// held for 2 hours, and the store is polled for expired timers every 10
-						// seconds.
-						SqlWorkflowPersistenceService sqlWorkflowPersistenceService = new SqlWorkflowPersistenceService(connectionString, unloadOnIdle: true, new TimeSpan(2, 0, 0), new TimeSpan(0, 0, 10));
-						sqlWorkflowPersistenceService.EnableRetries = true;
-						m_WFRuntime.AddService(sqlWorkflowPersistenceService);
-					}
-					if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useTrackingService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useTrackingService"]))
-					{
-						SqlTrackingService service2 = new SqlTrackingService(connectionString);
-						m_WFRuntime.AddService(service2);
-					}
-					if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useCommitWorkBatchService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useCommitWorkBatchService"]))
-					{
-						SharedConnectionWorkflowCommitWorkBatchService service3 = new SharedConnectionWorkflowCommitWorkBatchService(connectionString);
-						m_WFRuntime.AddService(service3);
-					}
-					if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useManualWorkflowSchedulerService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useManualWorkflowSchedulerService"]))
-					{
-						// The manual scheduler: the watcher runs each started workflow on its own thread.
-						ManualWorkflowSchedulerService service4 = new ManualWorkflowSchedulerService();
-						m_WFRuntime.AddService(service4);
-					}
-					m_IsInitialized = true;
+					throw new ConfigurationErrorsException("Default Configuration Service is not configured.");
 				}
-				catch (Exception ex)
+				// One connection string, "WFS", is shared by persistence, tracking and commit
+				// batching, so they all work against the same database.
+				string connectionString = service.GetConnStr("WFS");
+				// Sets a static data source used later by OnWorkflowLoaded when reloading
+				// event parameters.
+				WorkflowHelper.m_ds = service.GetOrCreateDatasource("FM");
+				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "usePersistenceService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["usePersistenceService"]))
 				{
-					Log.Error("Error while initializing WFRuntimeHost.", ex);
-					// The error is logged and rethrown, so m_IsInitialized stays false and the
-					// next Start calls Initialize again with a new runtime.
-					throw ex;
+					// Idle instances are unloaded to the database; the lock on an instance is
+					// held for 2 hours, and the store is polled for expired timers every 10
+					// seconds.
+					SqlWorkflowPersistenceService sqlWorkflowPersistenceService = new SqlWorkflowPersistenceService(connectionString, unloadOnIdle: true, new TimeSpan(2, 0, 0), new TimeSpan(0, 0, 10));
+					sqlWorkflowPersistenceService.EnableRetries = true;
+					m_WFRuntime.AddService(sqlWorkflowPersistenceService);
 				}
+				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useTrackingService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useTrackingService"]))
+				{
+					SqlTrackingService service2 = new SqlTrackingService(connectionString);
+					m_WFRuntime.AddService(service2);
+				}
+				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useCommitWorkBatchService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useCommitWorkBatchService"]))
+				{
+					SharedConnectionWorkflowCommitWorkBatchService service3 = new SharedConnectionWorkflowCommitWorkBatchService(connectionString);
+					m_WFRuntime.AddService(service3);
+				}
+				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useManualWorkflowSchedulerService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useManualWorkflowSchedulerService"]))
+				{
+					// The manual scheduler: the watcher runs each started workflow on its own thread.
+					ManualWorkflowSchedulerService service4 = new ManualWorkflowSchedulerService();
+					m_WFRuntime.AddService(service4);
+				}
+				m_IsInitialized = true;
+			}
+			catch (Exception ex)
+			{
+				Log.Error("Error while initializing WFRuntimeHost.", ex);
+				// The error is logged and rethrown, so m_IsInitialized stays false and the
+				// next Start calls Initialize again with a new runtime.
+				throw ex;
 			}
 		}
 
@@ -183,14 +180,11 @@ namespace TORTERIO.PM.Runtime
 		/// </summary>
 		public void Stop()
 		{
-			checked
-			{
-				// The runtime is stopped before the worker thread is released, then the join waits
-				// at most 10 seconds (10000 ms) and returns whether or not the thread has ended.
-				m_WFRuntime.StopRuntime();
-				m_WaitHandle.Set();
-				m_WFRuntimeThread.Join(10000);
-			}
+			// The runtime is stopped before the worker thread is released, then the join waits
+			// at most 10 seconds (10000 ms) and returns whether or not the thread has ended.
+			m_WFRuntime.StopRuntime();
+			m_WaitHandle.Set();
+			m_WFRuntimeThread.Join(10000);
 		}
 
 		private void StartThread()
