@@ -135,19 +135,16 @@ namespace TORTERIO.PM.Runtime
 				}
 				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useTrackingService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useTrackingService"]))
 				{
-					SqlTrackingService service2 = new SqlTrackingService(connectionString);
-					m_WFRuntime.AddService(service2);
+					m_WFRuntime.AddService(new SqlTrackingService(connectionString));
 				}
 				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useCommitWorkBatchService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useCommitWorkBatchService"]))
 				{
-					SharedConnectionWorkflowCommitWorkBatchService service3 = new SharedConnectionWorkflowCommitWorkBatchService(connectionString);
-					m_WFRuntime.AddService(service3);
+					m_WFRuntime.AddService(new SharedConnectionWorkflowCommitWorkBatchService(connectionString));
 				}
 				if (System.Linq.Enumerable.Contains(ConfigurationManager.AppSettings.AllKeys, "useManualWorkflowSchedulerService") && Conversions.ToBoolean(ConfigurationManager.AppSettings["useManualWorkflowSchedulerService"]))
 				{
 					// The manual scheduler: the watcher runs each started workflow on its own thread.
-					ManualWorkflowSchedulerService service4 = new ManualWorkflowSchedulerService();
-					m_WFRuntime.AddService(service4);
+					m_WFRuntime.AddService(new ManualWorkflowSchedulerService());
 				}
 				m_IsInitialized = true;
 			}
