@@ -285,9 +285,9 @@ Public MustInherit Class SecurityProviderBase
             ' Projects covered by at least one combined group. All other projects fall back to
             ' the merged group policies below.
             Dim currentProjects As New HashSet(Of String)
-            For Each tmp In secPoliciesCurrentUser
-                If Not currentProjects.Contains(tmp.projectKey) Then
-                    currentProjects.Add(tmp.projectKey)
+            For Each entry In secPoliciesCurrentUser
+                If Not currentProjects.Contains(entry.projectKey) Then
+                    currentProjects.Add(entry.projectKey)
                 End If
             Next
 
@@ -297,40 +297,40 @@ Public MustInherit Class SecurityProviderBase
                 ' Every policy is paired with every project, so each name;project key is
                 ' reached once per policy of that name.
                 For Each rkvKey In m_Projects.Keys
-                    Dim secPolicyGroupLevel As String = secPolicy.ProvidedName & ";" & rkvKey
-                    If OrderedSecPolicies.ContainsKey(secPolicyGroupLevel) Then
-                        If m_SecPoliciesProjectDependend.ContainsKey(secPolicyGroupLevel) Then
+                    Dim policyKey As String = secPolicy.ProvidedName & ";" & rkvKey
+                    If OrderedSecPolicies.ContainsKey(policyKey) Then
+                        If m_SecPoliciesProjectDependend.ContainsKey(policyKey) Then
                             ' An existing entry is replaced only when the combined-group match
                             ' has a higher GroupLevel.
-                            If m_SecPoliciesProjectDependend(secPolicyGroupLevel).GroupLevel _
-                            < OrderedSecPolicies(secPolicyGroupLevel).secpol.GroupLevel Then
-                                m_SecPoliciesProjectDependend(secPolicyGroupLevel) = OrderedSecPolicies(secPolicyGroupLevel).secpol
+                            If m_SecPoliciesProjectDependend(policyKey).GroupLevel _
+                            < OrderedSecPolicies(policyKey).secpol.GroupLevel Then
+                                m_SecPoliciesProjectDependend(policyKey) = OrderedSecPolicies(policyKey).secpol
                             End If
                         Else
-                            m_SecPoliciesProjectDependend.Add(secPolicyGroupLevel, OrderedSecPolicies(secPolicyGroupLevel).secpol)
+                            m_SecPoliciesProjectDependend.Add(policyKey, OrderedSecPolicies(policyKey).secpol)
                         End If
                     ElseIf Not currentProjects.Contains(rkvKey) Then
                         ' Reached only for projects with no combined-group match at all. A
                         ' covered project gets no entry for names its combined group lacks, so
                         ' the lookup for those returns Empty.
-                        If Not m_SecPoliciesProjectDependend.ContainsKey(secPolicyGroupLevel) Then
+                        If Not m_SecPoliciesProjectDependend.ContainsKey(policyKey) Then
                             ' The first visit seeds the entry with the merge of all same-named
                             ' policies. Later visits fold each same-named policy in again.
                             Dim inheritedSecPolicy As ISecurityPolicy = InternalInheritedSecPolicyProjectDependend(secPolicy.ProvidedName, rkvKey)
-                            m_SecPoliciesProjectDependend.Add(secPolicyGroupLevel, inheritedSecPolicy)
+                            m_SecPoliciesProjectDependend.Add(policyKey, inheritedSecPolicy)
                         Else
-                            Dim tmp As ISecurityPolicy = m_SecPoliciesProjectDependend(secPolicyGroupLevel)
+                            Dim existingPolicy As ISecurityPolicy = m_SecPoliciesProjectDependend(policyKey)
 
-                            Dim write As Boolean = tmp.AllowWrite Or secPolicy.AllowWrite
-                            Dim read As Boolean = tmp.AllowRead Or secPolicy.AllowRead
+                            Dim write As Boolean = existingPolicy.AllowWrite Or secPolicy.AllowWrite
+                            Dim read As Boolean = existingPolicy.AllowRead Or secPolicy.AllowRead
                             ' IIf returns Object, hence CInt. Both branches are evaluated.
-                            Dim group As Integer = CInt(IIf(tmp.GroupLevel > secPolicy.GroupLevel, secPolicy.GroupLevel, tmp.GroupLevel))
+                            Dim groupLevel As Integer = CInt(IIf(existingPolicy.GroupLevel > secPolicy.GroupLevel, secPolicy.GroupLevel, existingPolicy.GroupLevel))
 
                             ' Keeps the existing entry's Id, name, description and group; only
                             ' the rights and level change.
-                            Dim combinedPolicy As New SecurityPolicy(tmp.Id, tmp.ProvidedName, read, write, group, tmp.Description, tmp.Group)
+                            Dim combinedPolicy As New SecurityPolicy(existingPolicy.Id, existingPolicy.ProvidedName, read, write, groupLevel, existingPolicy.Description, existingPolicy.Group)
 
-                            m_SecPoliciesProjectDependend(secPolicyGroupLevel) = combinedPolicy
+                            m_SecPoliciesProjectDependend(policyKey) = combinedPolicy
 
                         End If
                     End If
