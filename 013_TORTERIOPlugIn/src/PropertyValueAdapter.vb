@@ -64,29 +64,29 @@ Public Class PropertyValueAdapter
     Private Sub SaveData()
 
         If m_SaveData Is Nothing Then Exit Sub
-        Dim t1 As DataTable = GetEmptySaveTable()
+        Dim saveTable As DataTable = GetEmptySaveTable()
 
         ' Only the outer dictionary is copied; the inner dictionaries are still the caller's.
         For Each data As KeyValuePair(Of String, Dictionary(Of String, TORTERIO.PropertyValue)) In New Dictionary(Of String, Dictionary(Of String, TORTERIO.PropertyValue))(m_SaveData)
-            Dim r As DataRow = t1.NewRow()
+            Dim r As DataRow = saveTable.NewRow()
             Dim sw As StringWriter = New StringWriter()
-            Dim xmlString As XmlTextWriter = New XmlTextWriter(sw)
+            Dim xmlWriter As XmlTextWriter = New XmlTextWriter(sw)
 
             Dim rkvid As String = data.Key
-            xmlString.WriteStartElement("Items")
+            xmlWriter.WriteStartElement("Items")
 
             For Each item As KeyValuePair(Of String, TORTERIO.PropertyValue) In data.Value
 
                 Dim pv As TORTERIO.PropertyValue = item.Value
 
-                xmlString.WriteStartElement("Item")
-                    xmlString.WriteAttributeString("Name", pv.Name)
-                xmlString.WriteAttributeString("Value", If(pv.Value Is Nothing, "", pv.Value.ToString()))
-                xmlString.WriteAttributeString("Category", If(pv.CategoryDisplayName <> "", pv.Category, pv.CategoryDisplayName))
-                xmlString.WriteAttributeString("DataType", pv.DataTypeName)
-                xmlString.WriteAttributeString("DisplayName", pv.DisplayName)
+                xmlWriter.WriteStartElement("Item")
+                    xmlWriter.WriteAttributeString("Name", pv.Name)
+                xmlWriter.WriteAttributeString("Value", If(pv.Value Is Nothing, "", pv.Value.ToString()))
+                xmlWriter.WriteAttributeString("Category", If(pv.CategoryDisplayName <> "", pv.Category, pv.CategoryDisplayName))
+                xmlWriter.WriteAttributeString("DataType", pv.DataTypeName)
+                xmlWriter.WriteAttributeString("DisplayName", pv.DisplayName)
 
-                xmlString.WriteEndElement() 'Item
+                xmlWriter.WriteEndElement() 'Item
                 ' An item named "rkvid" (any case) with a value overrides the dictionary key as
                 ' the row's ElementKey.
                 If pv.Name.ToLower() = "rkvid" Then
@@ -94,8 +94,8 @@ Public Class PropertyValueAdapter
                 End If
             Next
 
-            xmlString.WriteEndElement()
-            Dim t As String = sw.ToString()
+            xmlWriter.WriteEndElement()
+            Dim itemsXml As String = sw.ToString()
 
             ' An empty key from the rkvid item falls back to the dictionary key.
             If rkvid Is Nothing Or rkvid = "" Or rkvid Is String.Empty Then
@@ -106,10 +106,10 @@ Public Class PropertyValueAdapter
             r("PlanPath") = Me.Plan
             r("TimeStamp") = DBLayer.ToX14Date(Now)
             r("ElementKey") = rkvid
-            r("Value") = t
+            r("Value") = itemsXml
             ' Apostrophes are stripped so the key cannot close the quoted literal in the filter
             ' expression.
-            Dim lstExisting = t1.Select("ElementKey = '" & rkvid.Replace("'", "") & "'").ToList()
+            Dim lstExisting = saveTable.Select("ElementKey = '" & rkvid.Replace("'", "") & "'").ToList()
             If (lstExisting IsNot Nothing AndAlso lstExisting.Count > 0) Then
 
                 ' Two entries that resolve to the same ElementKey share one row. The new Item
@@ -117,20 +117,20 @@ Public Class PropertyValueAdapter
                 ' A/></Items>" plus "<Item B/>" gives "<Items><Item A/><Item B/></Items>". The
                 ' first row's TimeStamp is kept.
                 Dim existing As String = lstExisting(0)("Value")
-                Dim insert = t.Replace("<Items>", "").Replace("</Items>", "")
+                Dim insert = itemsXml.Replace("<Items>", "").Replace("</Items>", "")
                 Dim v As Object = existing.Substring(0, existing.LastIndexOf(New String("</Items>".ToCharArray()))) + insert +
                                   existing.Substring(existing.LastIndexOf(New String("</Items>".ToCharArray())), existing.Length - existing.LastIndexOf(New String("</Items>".ToCharArray())))
 
                 lstExisting(0)("Value") = v
             Else
-                t1.Rows.Add(r)
+                saveTable.Rows.Add(r)
             End If
 
         Next
 
         ' The delete runs before the insert, so it cannot remove the rows just written.
         DBLayer.DeletePropertyData(DataSource, User, Me.Plan)
-        DBLayer.BulkInsert(DataSource, "T_FM_PROPERTYDATA", t1)
+        DBLayer.BulkInsert(DataSource, "T_FM_PROPERTYDATA", saveTable)
 
     End Sub
 
@@ -145,15 +145,15 @@ Public Class PropertyValueAdapter
 
     Private Function GetEmptySaveTable() As DataTable
         ' Column names must match T_FM_PROPERTYDATA for the bulk insert.
-        Dim t1 As DataTable = New DataTable("T_FM_PROPERTYDATA")
+        Dim table As DataTable = New DataTable("T_FM_PROPERTYDATA")
 
-        t1.Columns.Add("PlanPath", GetType(String))
-        t1.Columns.Add("Benutzer", GetType(String))
-        t1.Columns.Add("ElementKey", GetType(String))
-        t1.Columns.Add("Value", GetType(String))
-        t1.Columns.Add("TimeStamp", GetType(String))
+        table.Columns.Add("PlanPath", GetType(String))
+        table.Columns.Add("Benutzer", GetType(String))
+        table.Columns.Add("ElementKey", GetType(String))
+        table.Columns.Add("Value", GetType(String))
+        table.Columns.Add("TimeStamp", GetType(String))
 
-        Return t1
+        Return table
     End Function
 
     Public Function GetPropertyValuesTable() As DataTable
@@ -200,11 +200,11 @@ Public Class PropertyValueAdapter
     Public Function GetPropertyValues(plan As String, user As String, Optional rkvIDs As List(Of String) = Nothing) As Dictionary(Of String, Dictionary(Of String, TORTERIO.PropertyValue))
 
         Dim result As Dictionary(Of String, Dictionary(Of String, TORTERIO.PropertyValue)) = New Dictionary(Of String, Dictionary(Of String, TORTERIO.PropertyValue))
-        Dim t1 As DataTable = GetPropertyValuesTable(plan, user, rkvIDs)
+        Dim table As DataTable = GetPropertyValuesTable(plan, user, rkvIDs)
 
-        If t1 Is Nothing Then Return result
+        If table Is Nothing Then Return result
 
-        For Each r As DataRow In t1.Rows
+        For Each r As DataRow In table.Rows
 
             ' Each row with an empty key gets a new Guid, so it forms its own group with a
             ' different key on every load.
@@ -230,7 +230,7 @@ Public Class PropertyValueAdapter
                         Dim pvDataTypeName As String = If(xmlReader.GetAttribute("DataType"), xmlReader.GetAttribute("DataTypeName"))
                         Dim pvDisplayName As String = xmlReader.GetAttribute("DisplayName")
 
-                        Dim pvColoniInt As Integer = If(xmlReader.GetAttribute("Color_Int") = Nothing, 0, xmlReader.GetAttribute("Color_Int"))
+                        Dim pvColorInt As Integer = If(xmlReader.GetAttribute("Color_Int") = Nothing, 0, xmlReader.GetAttribute("Color_Int"))
                         Dim pvDescription As String = xmlReader.GetAttribute("Description")
                         Dim pvEnabled As Boolean = If(xmlReader.GetAttribute("Enabled") = Nothing, False, xmlReader.GetAttribute("Enabled"))
                         Dim pvHatchStyle As Integer = If(xmlReader.GetAttribute("HatchStyle") = Nothing, 0, xmlReader.GetAttribute("HatchStyle"))
@@ -243,7 +243,7 @@ Public Class PropertyValueAdapter
                                                                     pvCategory,
                                                                     pvDescription,
                                                                     pvDataTypeName)
-                        pv.Color_Int = pvColoniInt
+                        pv.Color_Int = pvColorInt
                         pv.Enabled = pvEnabled
                         pv.HatchStyle = pvHatchStyle
                         pv.Publisher = pvPublisher
