@@ -318,7 +318,7 @@ Keinschnitt:
     ''' edge's start.
     ''' </summary>
     Public Function IntersectionAreaWithArea(ByVal areaOne() As TORTERIOPoint, ByVal areaTwo() As TORTERIOPoint) As List(Of TORTERIOPoint)
-        Dim ist As TORTERIOPoint
+        Dim intersection As TORTERIOPoint
         Dim result As New List(Of TORTERIOPoint)
         For i = 0 To areaOne.Length - 1
             Dim pntArray(1) As TORTERIOPoint
@@ -328,9 +328,9 @@ Keinschnitt:
             Else
                 pntArray(1) = areaOne(i + 1)
             End If
-            ist = IntersectionWithArea(pntArray, areaTwo)
-            If Not ist Is Nothing Then
-                result.Add(ist)
+            intersection = IntersectionWithArea(pntArray, areaTwo)
+            If Not intersection Is Nothing Then
+                result.Add(intersection)
             End If
         Next
         Return result
@@ -421,13 +421,13 @@ Keinschnitt:
     ''' falls off the segment, returns -1 and vPoint is Nothing.
     ''' </summary>
     Public Function NormalDist(ByRef gp1 As TORTERIOPoint, ByRef gp2 As TORTERIOPoint, ByRef Pnt As TORTERIOPoint, ByRef vPoint As TORTERIOPoint) As Double
-        Dim g3p As TORTERIOPoint
-        Dim gnDech3 As Double
-        gnDech3 = AngleFromXAxis(gp1, gp2)
-        ' A helper point 1 unit perpendicular to the segment's direction, so Pnt-g3p is the normal
+        Dim normalPoint As TORTERIOPoint
+        Dim segmentAngle As Double
+        segmentAngle = AngleFromXAxis(gp1, gp2)
+        ' A helper point 1 unit perpendicular to the segment's direction, so Pnt-normalPoint is the normal
         ' line.
-        g3p = PointNormalDist(Pnt, gnDech3, 1)
-        vPoint = IntersectionVector(Pnt, g3p, gp1, gp2, True, False, False)
+        normalPoint = PointNormalDist(Pnt, segmentAngle, 1)
+        vPoint = IntersectionVector(Pnt, normalPoint, gp1, gp2, True, False, False)
         If Not vPoint Is Nothing Then
             If PointOnLine(gp1, gp2, vPoint) Then
                 Return GetDist2d(Pnt, vPoint)
@@ -591,28 +591,28 @@ Keinschnitt:
     ''' only if the polygon repeats its first point.
     ''' </summary>
     Public Function PointOnArea(ByVal Area() As TORTERIOPoint, ByVal pnt As TORTERIOPoint) As Boolean
-        Dim tempbol As Boolean = False
+        Dim isOnArea As Boolean = False
         For i = 0 To Area.Length - 2
             If PointOnLine(Area(i), Area(i + 1), pnt) Then
-                tempbol = True
+                isOnArea = True
                 Exit For
             End If
         Next
-        Return tempbol
+        Return isOnArea
     End Function
 
     ''' <summary>
     ''' True when p1 matches a vertex i in 0..Length-2 and p2 matches one of its neighbours.
     ''' </summary>
     Public Function LineOnArea(ByVal Area As ISHGPolyLine, ByVal p1 As ISHGPoint, ByVal p2 As ISHGPoint) As Boolean
-        Dim tempbol As Boolean = False
+        Dim isOnArea As Boolean = False
         For i = 0 To Area.Points.Length - 2
             If CmpPoint(p1, Area.Points(i)) AndAlso _
                 ((i > 0 AndAlso CmpPoint(p2, Area.Points(i - 1))) OrElse CmpPoint(p2, Area.Points(i + 1))) Then
-                tempbol = True
+                isOnArea = True
             End If
         Next
-        Return tempbol
+        Return isOnArea
     End Function
 
     Public Function AreaOverLapArea(ByVal Area1 As ISHGPolyLine, ByVal Area2 As ISHGPolyLine) As Boolean
@@ -624,36 +624,36 @@ Keinschnitt:
     ''' returns 0 on an edge, a final pass looks for Area1 vertices lying on Area2's boundary.
     ''' </summary>
     Public Function AreaOverLapArea(ByVal Area1() As TORTERIOPoint, ByVal Area2() As TORTERIOPoint) As Boolean
-        Dim tempbol As Boolean = False
+        Dim overlaps As Boolean = False
         For i = 0 To Area1.Length - 2
             If PointInArea(Area1(i), Area2) <> 0 OrElse PointInArea(Math.GetMidPoint(Area1(i), Area1(i + 1)), Area2) <> 0 Then
-                tempbol = True
+                overlaps = True
                 Exit For
             End If
         Next
         If PointInArea(Area1(Area1.Length - 1), Area2) <> 0 Then
             Return True
         End If
-        If Not tempbol Then
+        If Not overlaps Then
             For i = 0 To Area2.Length - 2
                 If PointInArea(Area2(i), Area1) <> 0 OrElse PointInArea(Math.GetMidPoint(Area2(i), Area2(i + 1)), Area1) <> 0 Then
-                    tempbol = True
+                    overlaps = True
                     Exit For
                 End If
             Next
             If PointInArea(Area2(Area2.Length - 1), Area1) <> 0 Then
                 Return True
             End If
-            If Not tempbol Then
+            If Not overlaps Then
                 For Each pnt As TORTERIOPoint In Area1
                     If PointOnArea(Area2, pnt) Then
-                        tempbol = True
+                        overlaps = True
                         Exit For
                     End If
                 Next
             End If
         End If
-        Return tempbol
+        Return overlaps
     End Function
 
 
