@@ -950,14 +950,14 @@ Namespace TORTERIOGraphObjects
             ' For a subclass type, GetFields returns public and protected fields inherited from
             ' base classes, but private fields only from the type itself. Private base-class
             ' fields are therefore never written or read here.
-            Dim fielfinfoarray() As FieldInfo = type.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+            Dim fieldInfos() As FieldInfo = type.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
             Dim fieldDict As New Dictionary(Of String, FieldInfo)
-            For j As Integer = 0 To fielfinfoarray.Length - 1
+            For j As Integer = 0 To fieldInfos.Length - 1
                 ' Static fields and fields marked NonSerialized are left out. That is how the
                 ' layer object, document, selection and parent/child links are kept out of the
                 ' data.
-                If fielfinfoarray(j).IsNotSerialized = False AndAlso fielfinfoarray(j).IsStatic = False Then
-                    fieldDict.Add(fielfinfoarray(j).Name, fielfinfoarray(j))
+                If fieldInfos(j).IsNotSerialized = False AndAlso fieldInfos(j).IsStatic = False Then
+                    fieldDict.Add(fieldInfos(j).Name, fieldInfos(j))
                 End If
             Next
             Return fieldDict

@@ -412,8 +412,8 @@ Namespace TORTERIOGraphObjects
 
             For i As Integer = 0 To myFields.Length - 1 Step 1
                 Try
-                    Dim AA As Object = info.GetValue(myFields(i).Name, myFields(i).FieldType)
-                    myFields(i).SetValue(Me, AA)
+                    Dim fieldValue As Object = info.GetValue(myFields(i).Name, myFields(i).FieldType)
+                    myFields(i).SetValue(Me, fieldValue)
                 Catch ex As Exception
                     Trace.WriteLine(Reflection.MethodBase.GetCurrentMethod().Name & " " & ex.ToString)
                 End Try
@@ -427,8 +427,8 @@ Namespace TORTERIOGraphObjects
             Dim myFields = myType.GetFields(Reflection.BindingFlags.Public + Reflection.BindingFlags.NonPublic + Reflection.BindingFlags.Instance)
 
             For i As Integer = 0 To myFields.Length - 1 Step 1
-                Dim AA As Object = myFields(i).GetValue(Me)
-                info.AddValue(myFields(i).Name, AA)
+                Dim fieldValue As Object = myFields(i).GetValue(Me)
+                info.AddValue(myFields(i).Name, fieldValue)
             Next
         End Sub
 
