@@ -127,7 +127,7 @@ Namespace TORTERIOGraphObjects
                     Dim pTopLeftct As TORTERIOPoint = Me.pTopLeft
                     Dim pBottomRightct As TORTERIOPoint = Me.pBottomRight
                     Dim pcenterct As TORTERIOPoint = Me.pCenter
-                    Dim pel As PointF
+                    Dim screenCenter As PointF
                     Dim radRotation As Double
                     radRotation = Me.EllipsRotation
 
@@ -143,7 +143,7 @@ Namespace TORTERIOGraphObjects
                         pcenterct = Me.Matrix.ConvertPoint(Me.pCenter)
                     End If
 
-                    pel = Me.Document.TransformPoint(pcenterct)
+                    screenCenter = Me.Document.TransformPoint(pcenterct)
 
                     ' A fixed-screen ellipse uses the screen point for every corner, so its box
                     ' has zero size.
@@ -157,16 +157,16 @@ Namespace TORTERIOGraphObjects
                         p4 = pDocument.TransformPoint(pBottomRightct)
                     End If
 
-                    Dim g_t1 As System.Drawing.Drawing2D.Matrix
-                    Dim g_t2 As System.Drawing.Drawing2D.Matrix
-                    ' Two clones: g_t1 restores the caller's transform, and g_t2 carries this
+                    Dim callerTransform As System.Drawing.Drawing2D.Matrix
+                    Dim rotatedTransform As System.Drawing.Drawing2D.Matrix
+                    ' Two clones: callerTransform restores the caller's transform, and rotatedTransform carries this
                     ' ellipse's rotation.
-                    g_t1 = g.Transform.Clone
-                    g_t2 = g.Transform.Clone
+                    callerTransform = g.Transform.Clone
+                    rotatedTransform = g.Transform.Clone
 
-                    g_t2.RotateAt(-radRotation, New PointF(pel.X, pel.Y))
+                    rotatedTransform.RotateAt(-radRotation, New PointF(screenCenter.X, screenCenter.Y))
 
-                    g.Transform = g_t2
+                    g.Transform = rotatedTransform
                     ' The box is stored as computed, with no normalization of negative width or
                     ' height.
                     pRectangle = RectangleF.FromLTRB(p1.X, p1.Y, p4.X, p4.Y)
@@ -181,7 +181,7 @@ Namespace TORTERIOGraphObjects
                     End If
 
                     g.ResetTransform()
-                    g.Transform = g_t1
+                    g.Transform = callerTransform
 
                 End If
             Catch ex As Exception

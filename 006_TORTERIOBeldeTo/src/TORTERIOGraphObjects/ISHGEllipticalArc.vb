@@ -204,7 +204,7 @@ Namespace TORTERIOGraphObjects
                     Dim pBottomRightct As TORTERIOPoint = Me.pBottomRight
                     Dim pcenterct As TORTERIOPoint = Me.pCenter
 
-                    Dim pel As PointF
+                    Dim screenCenter As PointF
 
                     Dim radRotation As Double
 
@@ -281,7 +281,7 @@ Namespace TORTERIOGraphObjects
 
                     ' Screen position of the center, used as the pivot for the shape's own
                     ' rotation.
-                    pel = Me.Document.TransformPoint(pcenterct)
+                    screenCenter = Me.Document.TransformPoint(pcenterct)
 
                     If pFixedScreen Then
                     Else
@@ -293,12 +293,12 @@ Namespace TORTERIOGraphObjects
                     ' the bottom above the top; the block below normalizes this.
                     pRectangle = RectangleF.FromLTRB(p2.X, p2.Y, p3.X, p3.Y)
 
-                    Dim g_t1 As System.Drawing.Drawing2D.Matrix
-                    Dim g_t2 As System.Drawing.Drawing2D.Matrix
-                    ' Two clones: g_t1 restores the caller's transform afterwards, and g_t2
+                    Dim callerTransform As System.Drawing.Drawing2D.Matrix
+                    Dim rotatedTransform As System.Drawing.Drawing2D.Matrix
+                    ' Two clones: callerTransform restores the caller's transform afterwards, and rotatedTransform
                     ' collects the rotations for this arc only.
-                    g_t1 = g.Transform.Clone
-                    g_t2 = g.Transform.Clone
+                    callerTransform = g.Transform.Clone
+                    rotatedTransform = g.Transform.Clone
 
                     Try
                         ' Example: Y 100 with Height -40 becomes Y 60 with Height 40, which is the
@@ -315,12 +315,12 @@ Namespace TORTERIOGraphObjects
                         ' The matrix rotation pivots on the screen position of the matrix origin.
                         ' It is applied before the arc's own rotation about its center.
                         If pRotate_JRTP <> 0 Then
-                            g_t2.RotateAt(-pRotate_JRTP, pDocument.TransformPoint(New TORTERIOPoint(mtx.OffsetX, mtx.OffsetY)))
+                            rotatedTransform.RotateAt(-pRotate_JRTP, pDocument.TransformPoint(New TORTERIOPoint(mtx.OffsetX, mtx.OffsetY)))
                         End If
 
-                        g_t2.RotateAt(-radRotation, New PointF(pel.X, pel.Y))
+                        rotatedTransform.RotateAt(-radRotation, New PointF(screenCenter.X, screenCenter.Y))
 
-                        g.Transform = g_t2
+                        g.Transform = rotatedTransform
                         ' GDI+ measures angles clockwise in screen space; negating both makes
                         ' positive start and sweep run counterclockwise.
                         g.DrawArc(Me.Document.BrushManager.GetPenForElement(Me), pRectangle, -pStartAngle, -pSweepAngle)
@@ -329,7 +329,7 @@ Namespace TORTERIOGraphObjects
                         ' Restored in Finally, so a failure in DrawArc cannot leave this arc's
                         ' rotation on g for the shapes drawn after it.
                         g.ResetTransform()
-                        g.Transform = g_t1
+                        g.Transform = callerTransform
                     End Try
 
                 End If

@@ -627,17 +627,17 @@ Namespace TORTERIOGraphObjects
         ''' Attached objects are copied through ICopyAble.
         ''' </summary>
         Public Overrides Function Copy() As Object
-            Dim tmpObj As ISHGIcon
+            Dim iconCopy As ISHGIcon
             If pIcon IsNot Nothing Then
-                tmpObj = pDocument.AddIcon("", Me, pIcon)
+                iconCopy = pDocument.AddIcon("", Me, pIcon)
             Else
-                tmpObj = pDocument.AddIcon("", Me, Image)
+                iconCopy = pDocument.AddIcon("", Me, Image)
             End If
 
             If pAttachedObjects IsNot Nothing Then
-                tmpObj.pAttachedObjects = DirectCast(pAttachedObjects, ICopyAble).Copy
+                iconCopy.pAttachedObjects = DirectCast(pAttachedObjects, ICopyAble).Copy
             End If
-            Return tmpObj
+            Return iconCopy
         End Function
 
 #End Region

@@ -172,11 +172,11 @@ Namespace TORTERIOGraphObjects
         ''' base data onto it.
         ''' </summary>
         Public Overrides Function Copy() As Object
-            Dim tmpObj As ISHGLinie
-            tmpObj = Document.AddLine(CopyName(Name, 0), StartPoint, EndPoint)
+            Dim lineCopy As ISHGLinie
+            lineCopy = Document.AddLine(CopyName(Name, 0), StartPoint, EndPoint)
             'also copy the attached objects
-            CopyBase(tmpObj)
-            Return tmpObj
+            CopyBase(lineCopy)
+            Return lineCopy
         End Function
 
     End Class

@@ -543,11 +543,11 @@ Namespace TORTERIOGraphObjects
                             If pMoveDelta Is Nothing Then
                                 scrpnts = Me.Document.TransformPoints(points)
                             Else
-                                Dim pmdp(points.Length - 1) As TORTERIOGeometrics.TORTERIOPoint
+                                Dim movedPoints(points.Length - 1) As TORTERIOGeometrics.TORTERIOPoint
                                 For i As Integer = 0 To points.Length - 1
-                                    pmdp(i) = New TORTERIOGeometrics.TORTERIOPoint(points(i).X + Me.pMoveDelta.X, points(i).Y + Me.pMoveDelta.Y)
+                                    movedPoints(i) = New TORTERIOGeometrics.TORTERIOPoint(points(i).X + Me.pMoveDelta.X, points(i).Y + Me.pMoveDelta.Y)
                                 Next
-                                scrpnts = Me.Document.TransformPoints(pmdp)
+                                scrpnts = Me.Document.TransformPoints(movedPoints)
                             End If
                         End If
                         Dim pn As Pen = Me.Document.BrushManager.GetPenForElement(Me)
@@ -633,24 +633,24 @@ Namespace TORTERIOGraphObjects
                     ' dragged by hand keeps its offset across rebuilds, matched by name.
                     If Me.pM_Show = False OrElse RegenArea Then
                         If Not Me.pM_AreaObjects Is Nothing Then
-                            For Each dum As ISHGText In Me.pM_AreaObjects
-                                Me.pDocument.GraphObjects.Remove(dum.Name)
+                            For Each label As ISHGText In Me.pM_AreaObjects
+                                Me.pDocument.GraphObjects.Remove(label.Name)
                             Next
                             Me.pM_AreaObjects.Clear()
                         End If
                     End If
                     If Me.pM_Show = False OrElse RegenPntLens Then
                         If Not Me.pM_PntObjects Is Nothing Then
-                            For Each dum As ISHGText In Me.pM_PntObjects
-                                Me.pDocument.GraphObjects.Remove(dum.Name)
+                            For Each label As ISHGText In Me.pM_PntObjects
+                                Me.pDocument.GraphObjects.Remove(label.Name)
                             Next
                             Me.pM_PntObjects.Clear()
                         End If
                     End If
                     If Me.pM_Show = False OrElse RegenLineLens Then
                         If Not Me.pM_LineObjects Is Nothing Then
-                            For Each dum As ISHGText In Me.pM_LineObjects
-                                Me.pDocument.GraphObjects.Remove(dum.Name)
+                            For Each label As ISHGText In Me.pM_LineObjects
+                                Me.pDocument.GraphObjects.Remove(label.Name)
                             Next
                             Me.pM_LineObjects.Clear()
                         End If
@@ -853,17 +853,17 @@ Namespace TORTERIOGraphObjects
             Dim txt As ISHGText
             Dim pnt As TORTERIOGeometrics.TORTERIOPoint
             Dim offset As ISHGPoint
-            Dim dum As ISHGText
+            Dim label As ISHGText
             If Me.pDocument Is Nothing Then
                 Exit Sub
             End If
             Dim i As Integer = 0
             If Me.pM_AreaObjects IsNot Nothing Then
-                For Each dum In Me.pM_AreaObjects
-                    If pDocument.GraphObjects.ContainsKey(dum.Name) Then
-                        txt = Me.pDocument.GraphObjects(dum.Name)
+                For Each label In Me.pM_AreaObjects
+                    If pDocument.GraphObjects.ContainsKey(label.Name) Then
+                        txt = Me.pDocument.GraphObjects(label.Name)
                         pnt = Me.pPoints(0)
-                        offset = Me.pM_AreaObjOffsets(dum.Name)
+                        offset = Me.pM_AreaObjOffsets(label.Name)
                         offset.X = txt.X - pnt.X
                         offset.Y = txt.Y - pnt.Y
                     End If
@@ -872,10 +872,10 @@ Namespace TORTERIOGraphObjects
 
             If Me.pM_PntObjects IsNot Nothing Then
                 For i = 0 To Me.pM_PntObjects.Count - 1
-                    dum = Me.pM_PntObjects(i)
-                    txt = Me.pDocument.GraphObjects(dum.Name)
+                    label = Me.pM_PntObjects(i)
+                    txt = Me.pDocument.GraphObjects(label.Name)
                     pnt = Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, i + 1))
-                    offset = Me.pM_PntObjOffsets(dum.Name)
+                    offset = Me.pM_PntObjOffsets(label.Name)
                     offset.X = txt.X - pnt.X
                     offset.Y = txt.Y - pnt.Y
                 Next
@@ -884,10 +884,10 @@ Namespace TORTERIOGraphObjects
 
             If Me.pM_LineObjects IsNot Nothing Then
                 For i = 0 To Me.pM_LineObjects.Count - 1
-                    dum = Me.pM_LineObjects(i)
-                    txt = Me.pDocument.GraphObjects(dum.Name)
+                    label = Me.pM_LineObjects(i)
+                    txt = Me.pDocument.GraphObjects(label.Name)
                     pnt = Math.GetMidPoint(Me.pPoints(i), Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, IIf(i = Me.pPoints.Length - 1, 0, i + 1))))
-                    offset = Me.pM_LineObjOffsets(dum.Name)
+                    offset = Me.pM_LineObjOffsets(label.Name)
                     offset.X = txt.X - pnt.X
                     offset.Y = txt.Y - pnt.Y
                 Next
@@ -896,20 +896,20 @@ Namespace TORTERIOGraphObjects
 
         Private Sub RemoveMeasuringObjs()
             If Not Me.pM_AreaObjects Is Nothing Then
-                For Each dum As ISHGText In Me.pM_AreaObjects
-                    Me.pDocument.GraphObjects.Remove(dum.Name)
+                For Each label As ISHGText In Me.pM_AreaObjects
+                    Me.pDocument.GraphObjects.Remove(label.Name)
                 Next
                 Me.pM_AreaObjects.Clear()
             End If
             If Not Me.pM_PntObjects Is Nothing Then
-                For Each dum As ISHGText In Me.pM_PntObjects
-                    Me.pDocument.GraphObjects.Remove(dum.Name)
+                For Each label As ISHGText In Me.pM_PntObjects
+                    Me.pDocument.GraphObjects.Remove(label.Name)
                 Next
                 Me.pM_PntObjects.Clear()
             End If
             If Not Me.pM_LineObjects Is Nothing Then
-                For Each dum As ISHGText In Me.pM_LineObjects
-                    Me.pDocument.GraphObjects.Remove(dum.Name)
+                For Each label As ISHGText In Me.pM_LineObjects
+                    Me.pDocument.GraphObjects.Remove(label.Name)
                 Next
                 Me.pM_LineObjects.Clear()
             End If
