@@ -131,31 +131,31 @@ Namespace Tools
         End Sub
 
         Private Shared Sub GetScrollBars(ByVal dgv As DataGridView)
-            Dim docKey As String = GetOrRegisterDGVKey(dgv)
+            Dim gridKey As String = GetOrRegisterDGVKey(dgv)
             ' Old entries and their handlers are dropped first; otherwise Dictionary.Add below
             ' would throw on a second registration.
-            If m_HScrollBars.ContainsKey(docKey) Then
-                RemoveHandler m_HScrollBars(docKey).VisibleChanged, AddressOf OnScrollBarVisibleChanged
-                m_HScrollBars.Remove(docKey)
+            If m_HScrollBars.ContainsKey(gridKey) Then
+                RemoveHandler m_HScrollBars(gridKey).VisibleChanged, AddressOf OnScrollBarVisibleChanged
+                m_HScrollBars.Remove(gridKey)
             End If
-            If m_VScrollBars.ContainsKey(docKey) Then
-                RemoveHandler m_VScrollBars(docKey).VisibleChanged, AddressOf OnScrollBarVisibleChanged
-                m_VScrollBars.Remove(docKey)
+            If m_VScrollBars.ContainsKey(gridKey) Then
+                RemoveHandler m_VScrollBars(gridKey).VisibleChanged, AddressOf OnScrollBarVisibleChanged
+                m_VScrollBars.Remove(gridKey)
             End If
 
             For Each ctrl As Object In dgv.Controls
                 If TypeOf ctrl Is HScrollBar Then
                     ' The Tag holds the grid key for OnScrollBarVisibleChanged.
-                    m_HScrollBars.Add(docKey, CType(ctrl, HScrollBar))
-                    m_HScrollBars(docKey).Tag = docKey
+                    m_HScrollBars.Add(gridKey, CType(ctrl, HScrollBar))
+                    m_HScrollBars(gridKey).Tag = gridKey
                     AddHandler DirectCast(ctrl, HScrollBar).VisibleChanged, AddressOf OnScrollBarVisibleChanged
                 End If
                 If TypeOf ctrl Is VScrollBar Then
-                    m_VScrollBars.Add(docKey, CType(ctrl, VScrollBar))
-                    m_VScrollBars(docKey).Tag = docKey
+                    m_VScrollBars.Add(gridKey, CType(ctrl, VScrollBar))
+                    m_VScrollBars(gridKey).Tag = gridKey
                     AddHandler DirectCast(ctrl, VScrollBar).VisibleChanged, AddressOf OnScrollBarVisibleChanged
                 End If
-                If m_HScrollBars.ContainsKey(docKey) AndAlso m_VScrollBars.ContainsKey(docKey) Then
+                If m_HScrollBars.ContainsKey(gridKey) AndAlso m_VScrollBars.ContainsKey(gridKey) Then
                     Exit For
                 End If
             Next
@@ -167,18 +167,18 @@ Namespace Tools
         ''' them up by its height.
         ''' </summary>
         Private Shared Sub GetScrollBarOffsets(ByVal dgv As DataGridView, ByRef horizontal As Integer, ByRef vertical As Integer)
-            Dim docKey As String = GetOrRegisterDGVKey(dgv)
-            If m_VScrollBars.ContainsKey(docKey) AndAlso m_VScrollBars(docKey).Visible Then
-                horizontal = m_VScrollBars(docKey).Width
+            Dim gridKey As String = GetOrRegisterDGVKey(dgv)
+            If m_VScrollBars.ContainsKey(gridKey) AndAlso m_VScrollBars(gridKey).Visible Then
+                horizontal = m_VScrollBars(gridKey).Width
             End If
-            If m_HScrollBars.ContainsKey(docKey) AndAlso m_HScrollBars(docKey).Visible Then
-                vertical = m_HScrollBars(docKey).Height
+            If m_HScrollBars.ContainsKey(gridKey) AndAlso m_HScrollBars(gridKey).Visible Then
+                vertical = m_HScrollBars(gridKey).Height
             End If
         End Sub
 
         Private Shared Sub AddExtControlButton(ByVal dgv As DataGridView)
             Dim extBtn As Button = Nothing
-            Dim docKey As String = GetOrRegisterDGVKey(dgv)
+            Dim gridKey As String = GetOrRegisterDGVKey(dgv)
             Dim horizontalOffset As Integer = 0
             Dim verticalOffset As Integer = 0
 
@@ -187,7 +187,7 @@ Namespace Tools
             RemoveExtControlButton(dgv)
 
             extBtn = New Button
-            m_GridExtControlsButtons.Add(docKey, extBtn)
+            m_GridExtControlsButtons.Add(gridKey, extBtn)
             GetScrollBarOffsets(dgv, horizontalOffset, verticalOffset)
             extBtn.Size = New Size(15, 15)
             ' Example: grid 400 x 300 with a visible 17 px vertical bar and no horizontal bar puts
@@ -197,7 +197,7 @@ Namespace Tools
             ' The anchor keeps the corner position when the grid is resized; scroll bar changes
             ' are handled in OnScrollBarVisibleChanged.
             extBtn.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
-            extBtn.Tag = docKey
+            extBtn.Tag = gridKey
             ' Stays hidden until the mouse enters the bottom right corner zone (see OnMouseMove).
             extBtn.Visible = False
             AddHandler extBtn.Click, AddressOf OnExtControlButtonClick
@@ -205,18 +205,18 @@ Namespace Tools
         End Sub
 
         Private Shared Sub RemoveExtControlButton(ByVal dgv As DataGridView)
-            Dim docKey As String = GetOrRegisterDGVKey(dgv)
-            If m_GridExtControlsButtons.ContainsKey(docKey) Then
-                Dim btn As Button = m_GridExtControlsButtons(docKey)
+            Dim gridKey As String = GetOrRegisterDGVKey(dgv)
+            If m_GridExtControlsButtons.ContainsKey(gridKey) Then
+                Dim btn As Button = m_GridExtControlsButtons(gridKey)
                 dgv.Controls.Remove(btn)
                 RemoveHandler btn.Click, AddressOf OnExtControlButtonClick
-                m_GridExtControlsButtons.Remove(docKey)
+                m_GridExtControlsButtons.Remove(gridKey)
             End If
         End Sub
 
         Private Shared Sub AddExtControl(ByVal dgv As DataGridView)
             Dim extCtrl As ucDGVSPFunc = Nothing
-            Dim docKey As String = GetOrRegisterDGVKey(dgv)
+            Dim gridKey As String = GetOrRegisterDGVKey(dgv)
             Dim horizontalOffset As Integer = 0
             Dim verticalOffset As Integer = 0
 
@@ -224,12 +224,12 @@ Namespace Tools
             RemoveExtControl(dgv)
 
             extCtrl = New ucDGVSPFunc()
-            m_GridExtControls.Add(docKey, extCtrl)
+            m_GridExtControls.Add(gridKey, extCtrl)
             GetScrollBarOffsets(dgv, horizontalOffset, verticalOffset)
             extCtrl.Location = New Point(dgv.Width - extCtrl.Width - horizontalOffset,
                                          dgv.Height - extCtrl.Height - verticalOffset - 15)
             extCtrl.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
-            extCtrl.Tag = docKey
+            extCtrl.Tag = gridKey
             AddHandler extCtrl.ExportDGV, AddressOf OnExportDGV
             AddHandler extCtrl.PrintDGV, AddressOf OnPrintDGV
             AddHandler extCtrl.Close, AddressOf OnCloseFunctionPanel
@@ -238,22 +238,22 @@ Namespace Tools
         End Sub
 
         Private Shared Sub RemoveExtControl(ByVal dgv As DataGridView)
-            Dim docKey As String = GetOrRegisterDGVKey(dgv)
-            If m_GridExtControls.ContainsKey(docKey) Then
-                Dim extCtrl As ucDGVSPFunc = CType(m_GridExtControls(docKey), ucDGVSPFunc)
+            Dim gridKey As String = GetOrRegisterDGVKey(dgv)
+            If m_GridExtControls.ContainsKey(gridKey) Then
+                Dim extCtrl As ucDGVSPFunc = CType(m_GridExtControls(gridKey), ucDGVSPFunc)
                 dgv.Controls.Remove(extCtrl)
                 RemoveHandler extCtrl.ExportDGV, AddressOf OnExportDGV
                 RemoveHandler extCtrl.PrintDGV, AddressOf OnPrintDGV
                 RemoveHandler extCtrl.Close, AddressOf OnCloseFunctionPanel
-                m_GridExtControls.Remove(docKey)
+                m_GridExtControls.Remove(gridKey)
             End If
         End Sub
 
         Private Shared Sub OnExtControlButtonClick(ByVal sender As Object, ByVal e As EventArgs)
-            Dim docKey As String = CType(CType(sender, Button).Tag, String)
-            Dim dgv As DataGridView = m_Grids(docKey)
+            Dim gridKey As String = CType(CType(sender, Button).Tag, String)
+            Dim dgv As DataGridView = m_Grids(gridKey)
             ' The button toggles the panel: a second click closes it.
-            If m_GridExtControls.ContainsKey(docKey) Then
+            If m_GridExtControls.ContainsKey(gridKey) Then
                 RemoveExtControl(dgv)
             Else
                 AddExtControl(dgv)
@@ -263,9 +263,9 @@ Namespace Tools
         Private Shared Sub OnMouseMove(sender As Object, ByVal e As MouseEventArgs)
             If TypeOf sender Is DataGridView Then
                 Dim dgv As DataGridView = sender
-                Dim docKey As String = GetOrRegisterDGVKey(sender)
-                If m_GridExtControlsButtons.ContainsKey(docKey) Then
-                    Dim btn As Button = m_GridExtControlsButtons(docKey)
+                Dim gridKey As String = GetOrRegisterDGVKey(sender)
+                If m_GridExtControlsButtons.ContainsKey(gridKey) Then
+                    Dim btn As Button = m_GridExtControlsButtons(gridKey)
                     ' The zone is the last 100 px in both directions, in grid coordinates; for a
                     ' 400 px wide grid, X must exceed 300.
                     If e.X > (dgv.Width - 100) AndAlso e.Y > (dgv.Height - 100) Then
@@ -273,7 +273,7 @@ Namespace Tools
                     Else
                         ' While the panel is open the button stays visible, so it can be used to
                         ' close the panel.
-                        If Not m_GridExtControls.ContainsKey(docKey) Then
+                        If Not m_GridExtControls.ContainsKey(gridKey) Then
                             btn.Visible = False
                         End If
                     End If
@@ -302,19 +302,19 @@ Namespace Tools
         Private Shared Sub OnScrollBarVisibleChanged(sender As Object, ByVal e As EventArgs)
             If TypeOf sender Is ScrollBar Then
                 ' Tag holds the grid key set in GetScrollBars.
-                Dim docKey As String = CType(CType(sender, ScrollBar).Tag, String)
+                Dim gridKey As String = CType(CType(sender, ScrollBar).Tag, String)
                 Dim extCtrlBtn As Button = Nothing
                 Dim extCtrl As ucDGVSPFunc = Nothing
 
-                If m_GridExtControlsButtons.ContainsKey(docKey) Then
-                    extCtrlBtn = m_GridExtControlsButtons(docKey)
+                If m_GridExtControlsButtons.ContainsKey(gridKey) Then
+                    extCtrlBtn = m_GridExtControlsButtons(gridKey)
                 End If
-                If m_GridExtControls.ContainsKey(docKey) Then
-                    extCtrl = CType(m_GridExtControls(docKey), ucDGVSPFunc)
+                If m_GridExtControls.ContainsKey(gridKey) Then
+                    extCtrl = CType(m_GridExtControls(gridKey), ucDGVSPFunc)
                 End If
                 Dim horizontalOffset As Integer = 0
                 Dim verticalOffset As Integer = 0
-                Dim dgv As DataGridView = m_Grids(docKey)
+                Dim dgv As DataGridView = m_Grids(gridKey)
                 GetScrollBarOffsets(dgv, horizontalOffset, verticalOffset)
                 If Not extCtrlBtn Is Nothing Then
                     extCtrlBtn.Location = New Point(dgv.Width - extCtrlBtn.Width - horizontalOffset,
@@ -329,10 +329,10 @@ Namespace Tools
         End Sub
 
         Private Shared Sub OnCloseFunctionPanel(sender As Object, ByVal e As EventArgs)
-            Dim docKey As String = CType(CType(sender, ucDGVSPFunc).Tag, String)
-            Dim grid As DataGridView = m_Grids(docKey)
+            Dim gridKey As String = CType(CType(sender, ucDGVSPFunc).Tag, String)
+            Dim grid As DataGridView = m_Grids(gridKey)
             If Not grid Is Nothing Then
-                RemoveExtControl(m_Grids(docKey))
+                RemoveExtControl(m_Grids(gridKey))
             End If
         End Sub
 
