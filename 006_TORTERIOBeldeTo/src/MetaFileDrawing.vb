@@ -266,10 +266,10 @@ Public Class MetaFileDrawing
         Dim penWidth As UInteger = EmfRecord.GetUInt32(data, 24)
         Dim penHatchType As UInteger = EmfRecord.GetUInt32(data, 28)
 
-        Dim flr = Color.FromArgb(data(32), data(33), data(34))
+        Dim penColor = Color.FromArgb(data(32), data(33), data(34))
         Dim hs = CType(CInt(EmfRecord.GetUInt32(data, 36)), HatchStyle)
 
-        Dim p As New Pen(flr, penWidth)
+        Dim p As New Pen(penColor, penWidth)
 
         If Not m_ObjectTable.ContainsKey(ihPen) Then
             m_ObjectTable.Add(ihPen, p)
@@ -494,8 +494,8 @@ Public Class MetaFileDrawing
         For y As Integer = 0 To cScans - 1
             For x As Integer = 0 To biWidth - 1
                 Dim startIdx As Integer = bitsStart + y * biWidth * 4 + x * 4
-                Dim flr = Color.FromArgb(data(startIdx), data(startIdx + 1), data(startIdx + 2))
-                bm.SetPixel(x, y, flr)
+                Dim pixelColor = Color.FromArgb(data(startIdx), data(startIdx + 1), data(startIdx + 2))
+                bm.SetPixel(x, y, pixelColor)
             Next
         Next
         m_Graphics.DrawImage(bm, xDest, yDest, cxSrc, cySrc)
