@@ -53,7 +53,7 @@ Public Class TORTERIO_TreeView
     Private Sub TORTERIO_TreeView_HandleCreated(sender As Object, e As EventArgs) Handles MyBase.HandleCreated
         Theming.SetWindowTheme(Me.Handle, "explorer", Nothing)
 
-        Theming.SendMessage(Me.Handle, &H1100 + 44, CType(4, IntPtr), CType(4, IntPtr))
+        Theming.SendMessage(Me.Handle, Theming.TVM_SETEXTENDEDSTYLE, CType(Theming.TVS_EX_DOUBLEBUFFER, IntPtr), CType(Theming.TVS_EX_DOUBLEBUFFER, IntPtr))
         ' The settings are reapplied after the native calls on the new handle.
         SetDefaultSettings()
     End Sub

@@ -421,7 +421,7 @@ Public Class ucPrinterSettings
             Dim result As Integer = 2
             If (dwNeeded > 0) Then
                 newDevMode = Marshal.AllocHGlobal(dwNeeded)
-                dwReturned = 14
+                dwReturned = DM_OUT_BUFFER_ALL
                 result = DocumentProperties(pHandle, IntPtr.Zero, printerSettings.PrinterName, newDevMode, pc, dwReturned)
             Else
                 ' Other errors may occur.

@@ -223,7 +223,7 @@ Namespace NET.POP3
             Return value IsNot Nothing AndAlso value.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}) >= 0
         End Function
 
-        Private bufferReceive(1024) As Byte
+        Private bufferReceive(BufferLength) As Byte
         Private bufferSend() As Byte
         Private Function SendCommand(Command As String) As Byte()
             Try
