@@ -11,15 +11,15 @@ Public Class AttributeInfoReflectionPropertyCache
 
   Public Function GetCachedObjectInfo(source As Object, sourceType As System.Type, serializer As ReflectionTools.Interfaces.ISimpleSerializer, basicTypes As IBasicTypes) As ReflectionTools.ObjectInfo _
       Implements Serialization.Interfaces.IReflectionPropertyCache.GetCachedObjectInfo
-    Dim objectInfo1 As ReflectionTools.ObjectInfo = Nothing
+    Dim objectInfo As ReflectionTools.ObjectInfo = Nothing
     If objectInfoList.ContainsKey(sourceType) Then
-      objectInfo1 = objectInfoList(sourceType)
+      objectInfo = objectInfoList(sourceType)
     Else
       ' Built once per type from the first call's source and serializer. Later calls reuse it
       ' whatever they pass.
-      objectInfo1 = New ReflectionTools.AttributeInfoObjectInfo(sourceType, source, serializer, basicTypes)
-      objectInfoList.Add(sourceType, objectInfo1)
+      objectInfo = New ReflectionTools.AttributeInfoObjectInfo(sourceType, source, serializer, basicTypes)
+      objectInfoList.Add(sourceType, objectInfo)
     End If
-    Return objectInfo1
+    Return objectInfo
   End Function
 End Class

@@ -49,9 +49,9 @@ Public Class AttributeInfoReflectiveProperty
         If isAttributeSerializable Then
           serializer.WriteXmlAttribute(stringStream, Me, strValue, info.Name)
         Else
-          Dim instance1 As Object = getter.objectGetter(source)
-          If instance1 IsNot Nothing Then
-            serializer.Serialize(stringStream, instance1)
+          Dim propertyValue As Object = getter.objectGetter(source)
+          If propertyValue IsNot Nothing Then
+            serializer.Serialize(stringStream, propertyValue)
           End If
         End If
       End If

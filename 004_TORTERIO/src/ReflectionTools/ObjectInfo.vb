@@ -27,15 +27,15 @@ Namespace ReflectionTools
       For intPropIndex = 0 To properties.Length() - 1
         ' String is excluded explicitly because it implements IEnumerable(Of Char) and would
         ' otherwise count as a list.
-        Dim property1 As ReflectiveProperty = CreatePropertyType(properties(intPropIndex), (properties(intPropIndex).PropertyType.IsSubclassOf(GetType(System.Collections.IList)) _
+        Dim reflectedProperty As ReflectiveProperty = CreatePropertyType(properties(intPropIndex), (properties(intPropIndex).PropertyType.IsSubclassOf(GetType(System.Collections.IList)) _
                                                   OrElse IsIEnumerableOfT(properties(intPropIndex).PropertyType)) AndAlso properties(intPropIndex).PropertyType IsNot GetType(String),
                                                   New Attributes(properties(intPropIndex)),
                                                   New GetterMethod(properties(intPropIndex), source),
                                                   New SetterMethod(properties(intPropIndex)))
         If Not serializer.GetAttributeTypes.Contains(properties(intPropIndex).PropertyType) Then
-          advancedTypes.Add(property1)
+          advancedTypes.Add(reflectedProperty)
         Else
-          propertyInfoDic.Add(property1.info.Name, property1)
+          propertyInfoDic.Add(reflectedProperty.info.Name, reflectedProperty)
         End If
       Next
       ' Needs at least one attribute-type property. With none, Last throws
@@ -53,17 +53,17 @@ Namespace ReflectionTools
     ''' </summary>
     Public Sub New(ByVal source As Object, ByVal sourceType As System.Type)
       usedNonSerializerCtor = True
-      For Each info1 As PropertyInfo In sourceType.GetProperties
+      For Each propertyInfo As PropertyInfo In sourceType.GetProperties
 
-        Dim isList1 As Boolean = (info1.PropertyType.IsSubclassOf(GetType(System.Collections.IList)) OrElse
-                                           IsIEnumerableOfT(info1.PropertyType)) AndAlso info1.PropertyType IsNot GetType(String)
-        Dim attributes1 = New Attributes(info1.GetCustomAttributes(True))
+        Dim isList As Boolean = (propertyInfo.PropertyType.IsSubclassOf(GetType(System.Collections.IList)) OrElse
+                                           IsIEnumerableOfT(propertyInfo.PropertyType)) AndAlso propertyInfo.PropertyType IsNot GetType(String)
+        Dim propertyAttributes = New Attributes(propertyInfo.GetCustomAttributes(True))
         ' The getter is Nothing for write-only properties and the setter is Nothing for read-only
         ' ones, so callers must check before use.
-        Dim getter1 As GetterMethod = If(info1.CanRead, New GetterMethod(info1, source), Nothing)
-        Dim setter1 As SetterMethod = If(info1.CanWrite, New SetterMethod(info1), Nothing)
-        Dim property1 = CreatePropertyType(info1, isList1, attributes1, getter1, setter1)
-        propertyInfoDic.Add(property1.info.Name, property1)
+        Dim getter As GetterMethod = If(propertyInfo.CanRead, New GetterMethod(propertyInfo, source), Nothing)
+        Dim setter As SetterMethod = If(propertyInfo.CanWrite, New SetterMethod(propertyInfo), Nothing)
+        Dim reflectedProperty = CreatePropertyType(propertyInfo, isList, propertyAttributes, getter, setter)
+        propertyInfoDic.Add(reflectedProperty.info.Name, reflectedProperty)
       Next
       ' Here the flag marks the last property of any type. Throws if the type has no public
       ' properties.

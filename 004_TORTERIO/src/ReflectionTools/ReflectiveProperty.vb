@@ -127,9 +127,9 @@ Namespace ReflectionTools
 
     Public Overridable Sub WriteObject(ByVal stringStream As StringBuilder, ByVal source As Object, ByVal serializer As ISimpleSerializer)
       ' A Nothing value writes no output at all.
-      Dim instance1 As Object = getter.objectGetter(source)
-      If instance1 IsNot Nothing Then
-        serializer.Serialize(stringStream, instance1)
+      Dim propertyValue As Object = getter.objectGetter(source)
+      If propertyValue IsNot Nothing Then
+        serializer.Serialize(stringStream, propertyValue)
       End If
     End Sub
 
