@@ -168,21 +168,21 @@ Public Class AsyncTreeView
         If Not e.Node.TreeView Is Nothing Then
             Dim DirCount As Integer = e.DirList.Length
             ' With no subfolders, DirCount - 1 is -1, which gives an empty array.
-            Dim Nl(DirCount - 1) As TreeNode
+            Dim dirNodes(DirCount - 1) As TreeNode
             For i As Integer = 0 To DirCount - 1
-                Nl(i) = New TreeNode(IO.Path.GetFileName(e.DirList(i)))
-                Nl(i).Tag = New NodeInfo(False, e.DirList(i))
-                Nl(i).ImageKey = "DirClosed"
-                Nl(i).SelectedImageKey = Nl(i).ImageKey
+                dirNodes(i) = New TreeNode(IO.Path.GetFileName(e.DirList(i)))
+                dirNodes(i).Tag = New NodeInfo(False, e.DirList(i))
+                dirNodes(i).ImageKey = "DirClosed"
+                dirNodes(i).SelectedImageKey = dirNodes(i).ImageKey
             Next
-            e.Node.Nodes.AddRange(Nl)
+            e.Node.Nodes.AddRange(dirNodes)
             ' Files are listed here on the UI thread. Any failure, including a missing
             ' ImageList, leaves the folder without file nodes and keeps its subfolders.
             Try
                 Dim FileList As String() = IO.Directory.GetFiles(IO.Path.Combine(mDir, e.Node.FullPath.TrimStart(IO.Path.DirectorySeparatorChar)))
                 Array.Sort(FileList)
                 Dim FileCount As Integer = FileList.Length
-                Dim Nf As List(Of TreeNode) = New List(Of TreeNode)
+                Dim fileNodes As List(Of TreeNode) = New List(Of TreeNode)
                 Dim Ext As String
                 For i As Integer = 0 To FileCount - 1 Step 1
                     ' Example: "a.txt" gives the key "txt". Extensions without an image use
@@ -190,19 +190,19 @@ Public Class AsyncTreeView
                     Ext = IO.Path.GetExtension(FileList(i)).TrimStart(".")
                     If CheckExtWithUserFilter(FileList(i)) Then
                         If CheckDateiInfo(FileList(i), pFileInfoFilter) Then
-                            Nf.Add(New TreeNode(IO.Path.GetFileName(FileList(i))))
+                            fileNodes.Add(New TreeNode(IO.Path.GetFileName(FileList(i))))
                             If Me.ImageList.Images.ContainsKey(Ext) Then
-                                Nf(Nf.Count - 1).ImageKey = Ext
-                                Nf(Nf.Count - 1).SelectedImageKey = Nf(Nf.Count - 1).ImageKey
+                                fileNodes(fileNodes.Count - 1).ImageKey = Ext
+                                fileNodes(fileNodes.Count - 1).SelectedImageKey = fileNodes(fileNodes.Count - 1).ImageKey
                             Else
-                                Nf(Nf.Count - 1).ImageKey = "default"
-                                Nf(Nf.Count - 1).SelectedImageKey = Nf(Nf.Count - 1).ImageKey
+                                fileNodes(fileNodes.Count - 1).ImageKey = "default"
+                                fileNodes(fileNodes.Count - 1).SelectedImageKey = fileNodes(fileNodes.Count - 1).ImageKey
                             End If
-                            Nf(Nf.Count - 1).Tag = New NodeInfo(True, FileList(i))
+                            fileNodes(fileNodes.Count - 1).Tag = New NodeInfo(True, FileList(i))
                         End If
                     End If
                 Next
-                e.Node.Nodes.AddRange(Nf.ToArray)
+                e.Node.Nodes.AddRange(fileNodes.ToArray)
             Catch ex As Exception
 
             End Try
@@ -229,19 +229,19 @@ Public Class AsyncTreeView
     ''' empty exclude list excludes nothing.
     ''' </summary>
     Private Function CheckExt(ByVal filename As String) As Boolean
-        Dim sl As String() = pFilesInclude.Split(";"c)
-        Dim sl_ As String() = pFilesExclude.Split(";"c)
+        Dim includePatterns As String() = pFilesInclude.Split(";"c)
+        Dim excludePatterns As String() = pFilesExclude.Split(";"c)
         CheckExt = False
-        For i As Integer = 0 To sl.Length - 1
-            If filename.ToLower Like sl(i).ToLower Then
+        For i As Integer = 0 To includePatterns.Length - 1
+            If filename.ToLower Like includePatterns(i).ToLower Then
                 CheckExt = True
                 Exit For
             End If
         Next
         If CheckExt Then
             CheckExt = True
-            For i As Integer = 0 To sl_.Length - 1
-                If filename.ToLower Like sl_(i).ToLower Then
+            For i As Integer = 0 To excludePatterns.Length - 1
+                If filename.ToLower Like excludePatterns(i).ToLower Then
                     CheckExt = False
                     Exit For
                 End If
@@ -259,9 +259,9 @@ Public Class AsyncTreeView
                 CheckExtWithUserFilter = True
             Else
                 CheckExtWithUserFilter = False
-                Dim sl As String() = pFileFilter.Split(";"c)
-                For i As Integer = 0 To sl.Length - 1
-                    If Filename.ToLower Like sl(i).ToLower Then
+                Dim filterPatterns As String() = pFileFilter.Split(";"c)
+                For i As Integer = 0 To filterPatterns.Length - 1
+                    If Filename.ToLower Like filterPatterns(i).ToLower Then
                         CheckExtWithUserFilter = True
                         Exit For
                     End If
@@ -277,9 +277,9 @@ Public Class AsyncTreeView
     ''' </summary>
     Private Function CheckFolderName(Foldername As String) As Boolean
         CheckFolderName = False
-        Dim sl As String() = pFileFilter.Split(";"c)
-        For i As Integer = 0 To sl.Length - 1
-            If Foldername.ToLower Like sl(i).ToLower Then
+        Dim filterPatterns As String() = pFileFilter.Split(";"c)
+        For i As Integer = 0 To filterPatterns.Length - 1
+            If Foldername.ToLower Like filterPatterns(i).ToLower Then
                 CheckFolderName = True
                 Exit For
             End If

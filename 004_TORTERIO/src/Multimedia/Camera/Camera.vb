@@ -26,21 +26,21 @@ Public Class Camera
 
     Private Sub Camera_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         MF.MFStartup(&H20070, MF.MFStartupEnum.Full)
-        Dim f As New MFVideoCapture()
+        Dim videoCapture As New MFVideoCapture()
 
         ' Binding selects the first device and starts its capture. The loop below may then switch
         ' to a rear camera.
-        cmdSources.DataSource = f.Devices
+        cmdSources.DataSource = videoCapture.Devices
 
         Try
-            If f IsNot Nothing Then
+            If videoCapture IsNot Nothing Then
                 Dim e_Back As New List(Of String)
                 e_Back.Add("back")
                 e_Back.Add("hinten")
                 e_Back.Add("rear")
                 ' The first device whose name contains any keyword, ignoring case, wins. With no
                 ' match, the first device stays selected.
-                For Each eKamera As MFDevice In f.Devices
+                For Each eKamera As MFDevice In videoCapture.Devices
                     Dim b_Found As Boolean = False
                     For Each eBack As String In e_Back
                         If eKamera.Name.ToLower.Contains(eBack.ToLower) Then

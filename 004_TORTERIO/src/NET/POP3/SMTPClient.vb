@@ -98,7 +98,7 @@ Namespace NET.POP3
         End Sub
 
         Public Function SendMail(MailToSend As EMail) As Short
-            Dim por_ As Integer
+            Dim index As Integer
             Dim Repertoire() As String = MailToSend.To.Split(";")
             Dim answer() As Byte, messageText As String
             If ContainsLineBreak(MailToSend.From) Then
@@ -110,49 +110,49 @@ Namespace NET.POP3
                 Throw New Exception("Invalid MailFrom address")
             End If
 
-            For por_ = 0 To Repertoire.Length - 1
-                If ContainsLineBreak(Repertoire(por_)) Then
+            For index = 0 To Repertoire.Length - 1
+                If ContainsLineBreak(Repertoire(index)) Then
                     Me.Reset()
                     Throw New Exception("Invalid MailTo address or MailTo address not allowed")
                 End If
-                answer = SendCommand("RCPT TO:" + Repertoire(por_))
+                answer = SendCommand("RCPT TO:" + Repertoire(index))
                 messageText = ""
                 If CorrectedResponse(answer) = False Then
                     Me.Reset()
                     Throw New Exception("Invalid MailTo address or MailTo address not allowed")
                 End If
-            Next por_
+            Next index
 
             If MailToSend.Cc <> "" Then
                 Dim copies() As String = MailToSend.Cc.Split(";")
-                For por_ = 0 To copies.Length - 1
-                    If ContainsLineBreak(copies(por_)) Then
+                For index = 0 To copies.Length - 1
+                    If ContainsLineBreak(copies(index)) Then
                         Me.Reset()
                         Throw New Exception("Invalid MailCc address")
                     End If
-                    answer = SendCommand("RCPT TO:" + copies(por_))
+                    answer = SendCommand("RCPT TO:" + copies(index))
                     messageText = ""
                     If CorrectedResponse(answer) = False Then
                         Me.Reset()
                         Throw New Exception("Invalid MailCc address")
                     End If
-                Next por_
+                Next index
             End If
 
             If MailToSend.Bcc <> "" Then
                 Dim bcopies() As String = MailToSend.Bcc.Split(";")
-                For por_ = 0 To bcopies.Length - 1
-                    If ContainsLineBreak(bcopies(por_)) Then
+                For index = 0 To bcopies.Length - 1
+                    If ContainsLineBreak(bcopies(index)) Then
                         Me.Reset()
                         Throw New Exception("Invalid MailBcc address")
                     End If
-                    answer = SendCommand("RCPT TO:" + bcopies(por_))
+                    answer = SendCommand("RCPT TO:" + bcopies(index))
                     messageText = ""
                     If CorrectedResponse(answer) = False Then
                         Me.Reset()
                         Throw New Exception("Invalid MailBcc address")
                     End If
-                Next por_
+                Next index
             End If
 
             answer = Me.SendCommand("DATA")
@@ -238,9 +238,9 @@ Namespace NET.POP3
             End Try
         End Function
         Private Function CorrectedResponse(ReceivedBytes() As Byte, Optional ByRef Message As String = "") As Boolean
-            Dim tmp As String = Encoding.ASCII.GetString(ReceivedBytes)
-            Message = tmp
-            Dim head As String = tmp.Substring(0, 1)
+            Dim responseText As String = Encoding.ASCII.GetString(ReceivedBytes)
+            Message = responseText
+            Dim head As String = responseText.Substring(0, 1)
 
             If head = "1" OrElse head = "2" OrElse head = "3" Then
                 Return True
