@@ -75,9 +75,9 @@ Public Class BooleanConverter
     Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
 
         ' The standard values are Booleans. ConvertTo turns them into pYes and pNo for the list.
-        Dim strDescriptions() As Boolean = {True, False}
+        Dim standardValues() As Boolean = {True, False}
 
-        Return New StandardValuesCollection(strDescriptions)
+        Return New StandardValuesCollection(standardValues)
 
     End Function
 

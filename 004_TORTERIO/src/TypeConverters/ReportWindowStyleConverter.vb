@@ -73,9 +73,9 @@ Public Class ReportWindowStyleConverter
     Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
 
         ' The list offers 0 and 1, displayed through ConvertTo as pMenu and pButtons.
-        Dim strDescriptions() As Integer = {0, 1}
+        Dim standardValues() As Integer = {0, 1}
 
-        Return New StandardValuesCollection(strDescriptions)
+        Return New StandardValuesCollection(standardValues)
 
     End Function
 
