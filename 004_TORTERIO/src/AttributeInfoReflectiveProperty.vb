@@ -23,8 +23,7 @@ Public Class AttributeInfoReflectiveProperty
       stringStream.AppendFormat("<{0}>", Me.ClassMarkUpAttributesXml.GetXmlArrayAttributeValue(xmlAttributeForThisInstance))
       Dim collectionInstance As Object = getter.objectGetter(source)
       For Each element As Object In (CType(collectionInstance, IEnumerable))
-        Dim item As Object = element
-        serializer.Serialize(stringStream, item)
+        serializer.Serialize(stringStream, element)
       Next
       ' Reset to 0 so the closing tag uses the same lookup input as the opening tag.
       xmlAttributeForThisInstance = 0

@@ -139,8 +139,7 @@ Namespace ReflectionTools
       stringStream.AppendFormat("<{0}>", info.Name)
       Dim collectionInstance As Object = getter.objectGetter(source)
       For Each element As Object In (CType(collectionInstance, IEnumerable))
-        Dim item As Object = element
-        serializer.Serialize(stringStream, item)
+        serializer.Serialize(stringStream, element)
       Next
       stringStream.AppendFormat("</{0}>", info.Name)
     End Sub

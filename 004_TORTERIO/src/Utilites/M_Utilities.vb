@@ -168,7 +168,7 @@ Public Class M_Utilities
         Array.Sort(versionPaths)
 
         For Each versionPath As String In versionPaths
-            If CStr(versionPath.Substring(0, 2)) > "2." Then
+            If versionPath.Substring(0, 2) > "2." Then
                 ' Only one file per folder is read: the first that exists, in this order.
                 If IO.File.Exists(IO.Path.Combine(versionPath, "mscorwks.dll")) Then
                     versions.Add(FileVersionInfo.GetVersionInfo(IO.Path.Combine(versionPath, "mscorwks.dll")))
