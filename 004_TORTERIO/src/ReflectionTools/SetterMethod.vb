@@ -52,11 +52,11 @@ Namespace ReflectionTools
     ''' Only for UnDefinedObject properties. It sets the value through reflection, not a compiled
     ''' delegate, and throws ArgumentException for any other quick type.
     ''' </summary>
-    Public Sub SetValue(ByVal reflectiveProperty__1 As ReflectiveProperty, ByVal parentObject As Object, value As Object)
-      If reflectiveProperty__1.type <> ReflectiveProperty.QuickType.UnDefinedObject Then
+    Public Sub SetValue(ByVal targetProperty As ReflectiveProperty, ByVal parentObject As Object, value As Object)
+      If targetProperty.type <> ReflectiveProperty.QuickType.UnDefinedObject Then
         Throw New ArgumentException
       End If
-      reflectiveProperty__1.info.SetValue(parentObject, value, Nothing)
+      targetProperty.info.SetValue(parentObject, value, Nothing)
     End Sub
 
     ''' <summary>
