@@ -8,7 +8,7 @@ Public Class FMain
     Const m_IMG As String = "\img"
 #End Region
 
-    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub FMain_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         ttInfo.SetToolTip(bBrowse, "RKV- Ordner auswählen")
         ttInfo.SetToolTip(bExplorer, "RKV- Ordner öffnen")
         ttInfo.SetToolTip(bReloadAll, "Aktualisieren")
@@ -113,7 +113,7 @@ Public Class FMain
         GetDBs(False)
     End Sub
 
-    Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles bExplorer.Click
+    Private Sub bExplorer_Click(sender As System.Object, e As System.EventArgs) Handles bExplorer.Click
         Try
             ' The quotes keep a path containing spaces as one argument.
             Dim stCommandLine As String = """" & tbRKVPath.Text & """"
