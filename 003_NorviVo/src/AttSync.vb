@@ -214,15 +214,15 @@ Public Class AttSync
         Try
             ' This is a side database without a document, used only to read block definitions from
             ' the template file.
-            Using acCurDb As Database = New Database(False, True)
+            Using templateDb As Database = New Database(False, True)
                 ' The template drawing must lie in the same folder as the active drawing.
                 Dim OeNormName = Path.Combine(Path.GetDirectoryName(doc.Name), OeNormDwg)
                 Dim objECol As ObjectIdCollection = New ObjectIdCollection()
 
                 ' FileShare.ReadWrite lets the template be read while someone else has it open.
-                acCurDb.ReadDwgFile(OeNormName, FileShare.ReadWrite, True, "")
-                Using ta As Transaction = acCurDb.TransactionManager.StartTransaction()
-                    Dim bt As BlockTable = ta.GetObject(acCurDb.BlockTableId, OpenMode.ForRead)
+                templateDb.ReadDwgFile(OeNormName, FileShare.ReadWrite, True, "")
+                Using ta As Transaction = templateDb.TransactionManager.StartTransaction()
+                    Dim bt As BlockTable = ta.GetObject(templateDb.BlockTableId, OpenMode.ForRead)
                     If bt.Has(blockName) Then
                         objECol.Add(bt(blockName))
                     End If
@@ -319,11 +319,11 @@ Public Class AttSync
         Dim attuebersetzungTab As DataTable = GetAttUebersetzung()
         If attuebersetzungTab IsNot Nothing Then
             For Each r As DataRow In attuebersetzungTab.Rows
-                Dim grewerk As Integer = CInt(r.Item("GEWERK"))
+                Dim gewerk As Integer = CInt(r.Item("GEWERK"))
                 ' Every GEWERK in the table gets an entry, even when all of its rows are skipped
                 ' below.
-                If Not GetAttUebersetzungDic.ContainsKey(grewerk) Then
-                    GetAttUebersetzungDic.Add(grewerk, New Dictionary(Of String, String))
+                If Not GetAttUebersetzungDic.ContainsKey(gewerk) Then
+                    GetAttUebersetzungDic.Add(gewerk, New Dictionary(Of String, String))
                 End If
 
                 ' Rows with a null or empty SOURCE_NAME or DEST_NAME are ignored.
@@ -332,8 +332,8 @@ Public Class AttSync
                     Dim sourceName As String = CStr(r.Item("SOURCE_NAME"))
                     Dim destName As String = CStr(r.Item("DEST_NAME"))
                     ' With duplicate SOURCE_NAME values for one GEWERK, the first row wins.
-                    If Not GetAttUebersetzungDic.Item(grewerk).ContainsKey(sourceName) Then
-                        GetAttUebersetzungDic.Item(grewerk).Add(sourceName, destName)
+                    If Not GetAttUebersetzungDic.Item(gewerk).ContainsKey(sourceName) Then
+                        GetAttUebersetzungDic.Item(gewerk).Add(sourceName, destName)
                     End If
                 End If
             Next
