@@ -44,7 +44,7 @@ Public Class BriraLorImport
             End If
         Next
         ' New instances are placed on the active view's level.
-        Dim lEV As Level = doc.GetElement(doc.ActiveView.LevelId)
+        Dim viewLevel As Level = doc.GetElement(doc.ActiveView.LevelId)
 
         ' The left joins also return items without a position; their x is null and they are
         ' skipped below.
@@ -65,7 +65,7 @@ Public Class BriraLorImport
                 If IsDBNull(rkvrow("x")) = False Then
                     ' Multiplying by 3.33 reverses the export's division; a stored 10 becomes
                     ' 33.3.
-                    Dim elIns As FamilyInstance = doc.Create.NewFamilyInstance(New XYZ((rkvrow("x") * 3.33), rkvrow("Y") * 3.33, rkvrow("Z_REL") * 3.33), FeuerloeschEl, lEV, StructuralType.NonStructural)
+                    Dim elIns As FamilyInstance = doc.Create.NewFamilyInstance(New XYZ((rkvrow("x") * 3.33), rkvrow("Y") * 3.33, rkvrow("Z_REL") * 3.33), FeuerloeschEl, viewLevel, StructuralType.NonStructural)
                     SetParamVal(elIns, "ELDATIA_DESCRIPTION", rkvrow("DESCRIPTION").ToString)
                     SetParamVal(elIns, "ELDATIA_SERIAL", rkvrow("SERIALNR").ToString)
                     SetParamVal(elIns, "ELDATIA_NAME", rkvrow("NAME").ToString)

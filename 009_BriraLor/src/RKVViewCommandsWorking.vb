@@ -200,12 +200,12 @@ Public Class RKVViewCommandsWorking
       Private Sub SelectionFromRKVView(rkvids As List(Of String), selectElements As Boolean)
             If rkvids IsNot Nothing AndAlso rkvids.Count > 0 Then
                   Dim doc As Document = m_UiApp.ActiveUIDocument.Document
-                  Dim tmp = GetElementByParamValue(rkvids)
+                  Dim matchedElements = GetElementByParamValue(rkvids)
 
                   'Auswahl aufheben
                   'Elemente selektieren/deselektieren
                   If selectElements Then
-                        SelectElement(tmp)
+                        SelectElement(matchedElements)
                   Else
                         DeSelectAllElements()
                   End If
@@ -213,14 +213,14 @@ Public Class RKVViewCommandsWorking
             End If
       End Sub
 
-      Private Sub SelectElement(elemets As List(Of Element))
+      Private Sub SelectElement(elements As List(Of Element))
             DeSelectAllElements()
-            SelectElementAdd(elemets)
+            SelectElementAdd(elements)
       End Sub
 
-      Private Sub SelectElementAdd(elemets As List(Of Element))
+      Private Sub SelectElementAdd(elements As List(Of Element))
             Dim ids As ICollection(Of ElementId) = m_UiApp.ActiveUIDocument.Selection.GetElementIds()
-            For Each e As Element In elemets
+            For Each e As Element In elements
                   If Not ids.Contains(e.Id) Then ids.Add(e.Id)
             Next
             m_UiApp.ActiveUIDocument.Selection.SetElementIds(ids)
@@ -229,9 +229,9 @@ Public Class RKVViewCommandsWorking
             m_UiApp.ActiveUIDocument.Selection.SetElementIds(New List(Of ElementId))
       End Sub
 
-      Private Sub DeSelectElement(elemets As List(Of Element))
+      Private Sub DeSelectElement(elements As List(Of Element))
             Dim ids As ICollection(Of ElementId) = m_UiApp.ActiveUIDocument.Selection.GetElementIds()
-            For Each e As Element In elemets
+            For Each e As Element In elements
                   ids.Remove(e.Id)
             Next
             m_UiApp.ActiveUIDocument.Selection.SetElementIds(ids)
