@@ -104,14 +104,14 @@ Public Class CheckSpende
                 ' now minus 31, 24, 17, 10 and 3 days give five calls.
                 Dim min As DateTime = Now.AddDays(-31)
                 Dim max As DateTime = Now
-                Dim minl As DateTime = min
-                Dim maxl As DateTime = min.AddDays(7)
+                Dim windowFrom As DateTime = min
+                Dim windowTo As DateTime = min.AddDays(7)
 
                 Dim TResults As New List(Of CheckSpende.Result)
                 Dim TDbResults As New List(Of CheckSpende.Result)
-                While minl <= max
-                    uebermittlungsInfo.TsZustVon = minl
-                    uebermittlungsInfo.TsZustBis = maxl
+                While windowFrom <= max
+                    uebermittlungsInfo.TsZustVon = windowFrom
+                    uebermittlungsInfo.TsZustBis = windowTo
                     ' The last window would reach past the present, so its end is cut back to the
                     ' current time.
                     If uebermittlungsInfo.TsZustBis > Now Then
@@ -123,8 +123,8 @@ Public Class CheckSpende
                     ' still queried.
                     If Not res.Success Then Error_ = True
 
-                    minl = minl.AddDays(7)
-                    maxl = maxl.AddDays(7)
+                    windowFrom = windowFrom.AddDays(7)
+                    windowTo = windowTo.AddDays(7)
                 End While
 
                 'Wurden Informationen zurückgegeben?

@@ -287,7 +287,7 @@ Public Class FMain
                                            "Mehrfachspenden sind nicht möglich!" & vbNewLine &
                                            vbNewLine &
                                            "Sind Sie sicher das Sie die Spende ans BMF senden möchten?", MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo, "Spenden...") = MsgBoxResult.Yes Then
-                                        Dim DialogResult As Boolean
+                                        Dim submitConfirmed As Boolean
                                         ' Matching real/test pairs go straight through: real data
                                         ' (BMITEST 0) with live submission and test data (BMITEST
                                         ' 1) with test submission. Real data bound for the test
@@ -298,15 +298,15 @@ Public Class FMain
                                             My.Settings.IsTestFreigabe) AndAlso
                                             (DBrow("BMITEST") <> 1 OrElse Not My.Settings.IsTestFreigabe) Then
                                             If DBrow("BMITEST") = 0 AndAlso My.Settings.IsTestFreigabe Then
-                                                DialogResult = MsgBox("Sind Sie sicher das Sie Echtdaten ins Testsystem übermitteln wollen?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Spenden...") = MsgBoxResult.Yes
+                                                submitConfirmed = MsgBox("Sind Sie sicher das Sie Echtdaten ins Testsystem übermitteln wollen?", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "Spenden...") = MsgBoxResult.Yes
                                             Else
-                                                DialogResult = False
+                                                submitConfirmed = False
                                             End If
                                         Else
-                                            DialogResult = True
+                                            submitConfirmed = True
                                         End If
 
-                                        If DialogResult Then
+                                        If submitConfirmed Then
 
                                             Dim result As Boolean = SpendeFreigeben(DBrow, True)
 
@@ -1016,19 +1016,19 @@ Public Class FMain
     Private Sub CheckDoublePerson()
         Try
             Dim dt As DataTable = dgvSpenden.DataSource
-            Dim addedRows As New List(Of DataRow)
+            Dim groupedRows As New List(Of DataRow)
             For Each Row In dt.Rows
-                If Not addedRows.Contains(Row) Then
-                    Dim removedRows As List(Of DataRow) = CheckDoublePersonTest(Row, dt)
-                    If Not removedRows Is Nothing AndAlso removedRows.Count > 0 Then
-                        addedRows.Add(Row)
-                        addedRows.AddRange(removedRows)
+                If Not groupedRows.Contains(Row) Then
+                    Dim duplicateRows As List(Of DataRow) = CheckDoublePersonTest(Row, dt)
+                    If Not duplicateRows Is Nothing AndAlso duplicateRows.Count > 0 Then
+                        groupedRows.Add(Row)
+                        groupedRows.AddRange(duplicateRows)
                     End If
                 End If
             Next
 
             For Each Row In dt.Rows
-                If Not addedRows.Contains(Row) Then
+                If Not groupedRows.Contains(Row) Then
                     Row("DOUBLE") = False
                 End If
             Next
@@ -1038,7 +1038,7 @@ Public Class FMain
     End Sub
 
     Private Function CheckDoublePersonTest(row As DataRow, dt As DataTable) As List(Of DataRow)
-        Dim removedRows As New List(Of DataRow)
+        Dim duplicateRows As New List(Of DataRow)
         Try
             Dim resultList As List(Of DataRow)
 
@@ -1056,7 +1056,7 @@ Public Class FMain
                 ' matches anything, or when the single match is some other row object. An attached
                 ' row always finds itself, so one hit on itself alone means no duplicate.
                 If resultList.Count > 1 OrElse (row.RowState = DataRowState.Detached AndAlso resultList.Count > 0) OrElse (resultList.Count = 1 AndAlso Not resultList(0) Is row) Then
-                    removedRows.AddRange(resultList)
+                    duplicateRows.AddRange(resultList)
                     For Each doubleRow In resultList
                         ' Rows sharing row's UID are never flagged, so a row never marks itself
                         ' through its own grid copy.
@@ -1071,7 +1071,7 @@ Public Class FMain
             DBLayer.Log("Fehler beim Suchen nach doppelten Spenden!", NameOf(CheckDoublePersonTest), ex, DBLayer.LogType.Info, False)
         End Try
 
-        Return removedRows
+        Return duplicateRows
     End Function
 
     ''' <summary>
@@ -1111,17 +1111,17 @@ Public Class FMain
     Private Sub CheckBMF()
         Try
             'Abgeschlossene Spenden auslesen
-            Dim e1 = From tRow As DataRow In CType(dgvSpenden.DataSource, DataTable).Rows
+            Dim completedRows = From tRow As DataRow In CType(dgvSpenden.DataSource, DataTable).Rows
                      Where tRow("DURCHGEFUEHRT") = True AndAlso tRow("DELETED") = False AndAlso
                      tRow("BMFCHECK") = False AndAlso
                      DBLayer.GetValueOrDefault(tRow("REFNR"), String.Empty) <> String.Empty
                      Select tRow
 
-            If Not e1 Is Nothing AndAlso e1.Count > 0 Then
-                Dim e1l As New List(Of DataRow)
-                e1l.AddRange(e1.ToList)
+            If Not completedRows Is Nothing AndAlso completedRows.Count > 0 Then
+                Dim completedRowList As New List(Of DataRow)
+                completedRowList.AddRange(completedRows.ToList)
 
-                Dim res As CheckSpende.Result = CheckSpende.CheckDonationRows(e1l)
+                Dim res As CheckSpende.Result = CheckSpende.CheckDonationRows(completedRowList)
                 ' Success covers the call itself, DateiSuccess the result file, and DataFound
                 ' whether the DataBox held any data yet.
                 If res.Success Then

@@ -73,14 +73,14 @@ Public Class WebSoap
             End If
 
             'WebService Auth Zertifikate laden
-            Dim m_store As X509Store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            Dim store As X509Store = New X509Store(StoreName.My, StoreLocation.CurrentUser)
             'Mit den Rechten 'Key lesen' geöffnet
-            m_store.Open(OpenFlags.ReadOnly)
+            store.Open(OpenFlags.ReadOnly)
 
             'zert holen
-            Dim certs As X509Certificate2Collection = m_store.Certificates.Find(X509FindType.FindBySubjectName, "@spendentool", True)
+            Dim certs As X509Certificate2Collection = store.Certificates.Find(X509FindType.FindBySubjectName, "@spendentool", True)
             'Close the Store to prevent large certificate stores from degrading performance
-            m_store.Close()
+            store.Close()
             ' Find is called with validOnly True, so an expired or untrusted certificate counts as
             ' not found. When several certificates match, the first one in the collection is used.
             If certs IsNot Nothing Then
@@ -238,11 +238,11 @@ Public Class WebSoap
             ' unchanged counts as failure.
             Dim status As Integer = 1
             'Login
-            Dim loginSucc = SpendenLoginWebsvc.login(login.TId, login.BenId, login.Pin, login.HerstellerId, status, msg)
+            Dim sessionId = SpendenLoginWebsvc.login(login.TId, login.BenId, login.Pin, login.HerstellerId, status, msg)
 
             If status = 0 Then
                 'Übergabe der SessionID
-                login.SessionID = loginSucc
+                login.SessionID = sessionId
 
                 'Übergabe an das Spendenverwaltungstool
                 Dim SpendenWebsvc As New SpendenWebService.FileUpload.fileuploadService
@@ -310,11 +310,11 @@ Public Class WebSoap
             Dim msg As String = String.Empty
             Dim status As Integer = 1
             'Login
-            Dim loginSucc = SpendenLoginWebsvc.login(info.TId, info.BenId, info.Pin, info.HerstellerId, status, msg)
+            Dim sessionId = SpendenLoginWebsvc.login(info.TId, info.BenId, info.Pin, info.HerstellerId, status, msg)
 
             If status = 0 Then
                 'Übergabe der SessionID
-                info.SessionID = loginSucc
+                info.SessionID = sessionId
 
                 'Übergabe an das Spendenverwaltungstool
                 Dim databoxWebsvc As New SpendenWebService.DataboxService.databoxService
@@ -382,11 +382,11 @@ Public Class WebSoap
             Dim msg As String = String.Empty
             Dim status As Integer = 1
             'Login
-            Dim loginSucc = SpendenLoginWebsvc.login(info.TId, info.BenId, info.Pin, info.HerstellerId, status, msg)
+            Dim sessionId = SpendenLoginWebsvc.login(info.TId, info.BenId, info.Pin, info.HerstellerId, status, msg)
 
             If status = 0 Then
                 'Übergabe der SessionID
-                info.SessionID = loginSucc
+                info.SessionID = sessionId
 
                 'Übergabe an das Spendenverwaltungstool
                 Dim databoxWebsvc As New SpendenWebService.DataboxService.databoxService
