@@ -164,7 +164,6 @@ Public Class WebSoap
                 vbPKResult.IsError = True
                 vbPKResult.ErrorText = "Person konnte nicht gefunden werden!"
             End If
-            '#2678, #2680: Fix für Spenden ohne vbPK
             ' vbPkAbfrageID wird im Anlassfall abgefragt -> Abbruch
             ' nur neue Meldungen an vbPKWebservice müssen vbPK abfragen
             If Not vbPKResult.IsError AndAlso vbPKResult.vbPK = String.Empty Then
