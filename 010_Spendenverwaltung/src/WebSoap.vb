@@ -257,8 +257,7 @@ Public Class WebSoap
                     SpendenResult.Success = True
                 Else
                     SpendenResult.Success = False
-                    Dim stat_text As String = SpendenSubmit.Result.GetErrorText(stat)
-                    SpendenResult.ErrorText = stat_text & vbNewLine & message
+                    SpendenResult.ErrorText = SpendenSubmit.Result.GetErrorText(stat) & vbNewLine & message
                 End If
 
                 'Session Logout
@@ -272,8 +271,7 @@ Public Class WebSoap
 
             Else
                 SpendenResult.Success = False
-                Dim stat_text As String = SpendenSubmit.Result.GetErrorText(status)
-                SpendenResult.ErrorText = stat_text & vbNewLine & msg
+                SpendenResult.ErrorText = SpendenSubmit.Result.GetErrorText(status) & vbNewLine & msg
             End If
         Catch ex As Exception
             SpendenResult.Success = False
@@ -333,8 +331,7 @@ Public Class WebSoap
                     End If
                 Else
                     result.Success = False
-                    Dim stat_text As String = CheckSpende.Result.GetErrorText(stat)
-                    result.ErrorText = stat_text & vbNewLine & message
+                    result.ErrorText = CheckSpende.Result.GetErrorText(stat) & vbNewLine & message
                 End If
 
                 'Session Logout
@@ -346,8 +343,7 @@ Public Class WebSoap
 
             Else
                 result.Success = False
-                Dim stat_text As String = CheckSpende.Result.GetErrorText(status)
-                result.ErrorText = stat_text & vbNewLine & msg
+                result.ErrorText = CheckSpende.Result.GetErrorText(status) & vbNewLine & msg
             End If
         Catch ex As Exception
             result.Success = False
@@ -494,8 +490,7 @@ Public Class WebSoap
                     End If
                 Else
                     result.Success = False
-                    Dim stat_text As String = CheckSpende.Result.GetErrorText(stat)
-                    result.ErrorText = stat_text & vbNewLine & message
+                    result.ErrorText = CheckSpende.Result.GetErrorText(stat) & vbNewLine & message
                 End If
 
                 'Session Logout
@@ -507,8 +502,7 @@ Public Class WebSoap
 
             Else
                 result.Success = False
-                Dim stat_text As String = CheckSpende.Result.GetErrorText(status)
-                result.ErrorText = stat_text & vbNewLine & msg
+                result.ErrorText = CheckSpende.Result.GetErrorText(status) & vbNewLine & msg
             End If
         Catch ex As Exception
             result.Success = False
