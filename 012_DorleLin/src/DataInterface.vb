@@ -66,12 +66,12 @@ Public Class DataInterface
     End Function
 
     Public Shared Function GetSourceInfo(SourceId As Integer) As DataRow
-        Dim ds1 As DataTable = Nothing
+        Dim table As DataTable = Nothing
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT * FROM LogSource WHERE SourceId=" & SourceId)
+        table = m_ds.RunQuery("SELECT * FROM LogSource WHERE SourceId=" & SourceId)
         ' Rows(0) throws IndexOutOfRangeException when no source has this SourceId.
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
 
@@ -448,9 +448,9 @@ Public Class DataInterface
     ''' </summary>
     Public Shared Sub BulkInsert(TableName As String, Table As DataTable)
 
-        Dim Cmd As New SqlBulkCopy(CType(m_ds.Connection, SqlConnection), SqlBulkCopyOptions.TableLock, Nothing)
-        Cmd.DestinationTableName = TableName
-        Cmd.WriteToServer(Table)
+        Dim bulkCopy As New SqlBulkCopy(CType(m_ds.Connection, SqlConnection), SqlBulkCopyOptions.TableLock, Nothing)
+        bulkCopy.DestinationTableName = TableName
+        bulkCopy.WriteToServer(Table)
 
     End Sub
 
@@ -460,9 +460,9 @@ Public Class DataInterface
     ''' </summary>
     Public Shared Sub BulkInsert(TableName As String, reader As System.Data.IDataReader)
 
-        Dim Cmd As New SqlBulkCopy(CType(m_ds.Connection, SqlConnection), SqlBulkCopyOptions.TableLock, Nothing)
-        Cmd.DestinationTableName = TableName
-        Cmd.WriteToServer(reader)
+        Dim bulkCopy As New SqlBulkCopy(CType(m_ds.Connection, SqlConnection), SqlBulkCopyOptions.TableLock, Nothing)
+        bulkCopy.DestinationTableName = TableName
+        bulkCopy.WriteToServer(reader)
 
     End Sub
 
@@ -607,7 +607,7 @@ Public Class DataInterface
     ''' to Nothing. HID is not filled here.
     ''' </summary>
     Public Shared Function GetNodeInfo(SourceId As Integer, NodeId As Integer) As Node
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim Info As Node = Nothing
         Dim params(1) As DbParameter
 
@@ -616,10 +616,10 @@ Public Class DataInterface
         params(0) = m_ds.GetNewParameter("@sourceid", SourceId)
         params(1) = m_ds.GetNewParameter("@nodeid", NodeId)
 
-        ds1 = m_ds.ExcecuteProcedureQuery("spGetNodeInfo", params)
+        table = m_ds.ExcecuteProcedureQuery("spGetNodeInfo", params)
 
-        If ds1.Rows.Count > 0 Then
-            Dim Row = ds1.Rows(0)
+        If table.Rows.Count > 0 Then
+            Dim Row = table.Rows(0)
             Info = New Node(SourceId, CStr(Row!Name), Row!DisplayName.ToString, Row!Description.ToString, CType(Row!NodeType, NodeTypes))
             Info.NodeId = NodeId
             If Not IsDBNull(Row!ParentNodeId) Then Info.ParentNodeId = CInt(Row!ParentNodeId)
@@ -647,7 +647,7 @@ Public Class DataInterface
     ''' empty array when the source has no rows.
     ''' </summary>
     Public Shared Function GetNodesInfo(SourceId As Integer) As Node()
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim Params(0) As DbParameter
         Dim Nodes As New List(Of Node)
 
@@ -655,9 +655,9 @@ Public Class DataInterface
 
         Params(0) = m_ds.GetNewParameter("@sourceid", SourceId)
 
-        ds1 = m_ds.ExcecuteProcedureQuery("spGetNodesInfo", Params)
+        table = m_ds.ExcecuteProcedureQuery("spGetNodesInfo", Params)
 
-        For Each Row As DataRow In ds1.Rows
+        For Each Row As DataRow In table.Rows
 
             Dim Info As Node
             Info = New Node(SourceId, CStr(Row!Name), Row!DisplayName.ToString, Row!Description.ToString, CType(Row!NodeType, NodeTypes))
@@ -690,26 +690,26 @@ Public Class DataInterface
     End Function
 
     Public Shared Function GetNodeStateText(state As NodeStates) As String
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim Params(0) As DbParameter
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
         Params(0) = m_ds.GetNewParameter("@state", state)
-        ds1 = m_ds.ExcecuteProcedureQuery("spGetNodeStateText", Params)
+        table = m_ds.ExcecuteProcedureQuery("spGetNodeStateText", Params)
 
         ' Throws when the procedure returns no row for the state, or when Text is DBNull.
-        Return CStr(ds1.Rows(0)!Text)
+        Return CStr(table.Rows(0)!Text)
     End Function
 
     Public Shared Function GetStateProperties(state As NodeStates) As DataTable
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim Params(0) As DbParameter
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
         Params(0) = m_ds.GetNewParameter("@state", state)
-        ds1 = m_ds.ExcecuteProcedureQuery("spGetStateProperties", Params)
+        table = m_ds.ExcecuteProcedureQuery("spGetStateProperties", Params)
 
-        Return ds1
+        Return table
     End Function
 
     Public Shared Sub AssignNodeToHID(SourceGUID As Guid, NodeName As String, HID As String)
@@ -786,23 +786,23 @@ Public Class DataInterface
     ''' the node has no logged values, Max and Min hold DBNull.
     ''' </summary>
     Public Shared Function GetNodeLogTimeMinMax(SourceId As Integer, NodeId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Max(LogTime) as 'Max', Min(LogTime) as 'Min' FROM LogValues WHERE SourceId=" & SourceId & " and NodeId=" & NodeId)
+        table = m_ds.RunQuery("SELECT Max(LogTime) as 'Max', Min(LogTime) as 'Min' FROM LogValues WHERE SourceId=" & SourceId & " and NodeId=" & NodeId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
     Public Shared Function GetNodeLogTimeMax(SourceId As Integer, NodeId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Max(LogTime) as 'Max' FROM LogValues WHERE SourceId=" & SourceId & " and NodeId=" & NodeId)
+        table = m_ds.RunQuery("SELECT Max(LogTime) as 'Max' FROM LogValues WHERE SourceId=" & SourceId & " and NodeId=" & NodeId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
     ''' <summary>
@@ -810,33 +810,33 @@ Public Class DataInterface
     ''' values.
     ''' </summary>
     Public Shared Function GetNodeLogTimeMax(SourceId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Max(LogTime) as 'Max' FROM LogValues WHERE SourceId=" & SourceId)
+        table = m_ds.RunQuery("SELECT Max(LogTime) as 'Max' FROM LogValues WHERE SourceId=" & SourceId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
     Public Shared Function GetNodeLogTimeMin(SourceId As Integer, NodeId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Min(LogTime) as 'Min' FROM LogValues WHERE SourceId=" & SourceId & " and NodeId=" & NodeId)
+        table = m_ds.RunQuery("SELECT Min(LogTime) as 'Min' FROM LogValues WHERE SourceId=" & SourceId & " and NodeId=" & NodeId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
     Public Shared Function GetNodeLogTimeMin(SourceId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Min(LogTime) as 'Min' FROM LogValues WHERE SourceId=" & SourceId)
+        table = m_ds.RunQuery("SELECT Min(LogTime) as 'Min' FROM LogValues WHERE SourceId=" & SourceId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
     ''' <summary>
@@ -844,23 +844,23 @@ Public Class DataInterface
     ''' column has no alias and is read by index.
     ''' </summary>
     Public Shared Function GetLogValuesMax(SourceId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Max(ValueFloat) FROM LogValues WHERE SourceId=" & SourceId)
+        table = m_ds.RunQuery("SELECT Max(ValueFloat) FROM LogValues WHERE SourceId=" & SourceId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
     Public Shared Function GetLogValuesMin(SourceId As Integer) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT Min(ValueFloat) FROM LogValues WHERE SourceId=" & SourceId)
+        table = m_ds.RunQuery("SELECT Min(ValueFloat) FROM LogValues WHERE SourceId=" & SourceId)
 
-        Return ds1.Rows(0)
+        Return table.Rows(0)
     End Function
 
 
@@ -870,14 +870,14 @@ Public Class DataInterface
     ''' no ORDER BY. Returns Nothing when no node matches.
     ''' </summary>
     Public Shared Function GetSourceId(NodeName As String) As DataRow
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT SourceId FROM Nodes WHERE Name='" & Replace(NodeName, "'", "''") & "'")
+        table = m_ds.RunQuery("SELECT SourceId FROM Nodes WHERE Name='" & Replace(NodeName, "'", "''") & "'")
 
-        If ds1.Rows.Count > 0 Then
-            Return ds1.Rows(0)
+        If table.Rows.Count > 0 Then
+            Return table.Rows(0)
         Else
             Return Nothing
         End If
@@ -886,14 +886,14 @@ Public Class DataInterface
 
 
     Public Shared Function GetNodes(SourceId As Integer) As DataTable
-        Dim ds1 As DataTable
+        Dim table As DataTable
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
 
-        ds1 = m_ds.RunQuery("SELECT * FROM Nodes where SourceId = " & SourceId & " order by DisplayName")
+        table = m_ds.RunQuery("SELECT * FROM Nodes where SourceId = " & SourceId & " order by DisplayName")
 
-        Return ds1
+        Return table
     End Function
 
     ''' <summary>
@@ -902,7 +902,7 @@ Public Class DataInterface
     ''' inner count groups all of LogValues before the source filter is applied.
     ''' </summary>
     Public Shared Function GetStatisticsNodes(SourceId As Integer) As DataTable
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim Sql As String
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
@@ -924,9 +924,9 @@ Public Class DataInterface
         Sql &= "where nn.SourceId = " & SourceId & vbCrLf
         Sql &= "order by nn.DisplayName" & vbCrLf
 
-        ds1 = m_ds.RunQuery(Sql)
+        table = m_ds.RunQuery(Sql)
 
-        Return ds1
+        Return table
     End Function
 
     ''' <summary>
@@ -934,17 +934,17 @@ Public Class DataInterface
     ''' Nothing or no rows.
     ''' </summary>
     Public Shared Function GetNodeLogValueCount(SourceId As Integer, NodeId As Integer) As Integer
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim retVal As Integer = 0
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
 
-        ds1 = m_ds.RunQuery("SELECT count(*) as Anzahl FROM [LogValues] where SourceId = " & SourceId & " and NodeId = " & NodeId)
+        table = m_ds.RunQuery("SELECT count(*) as Anzahl FROM [LogValues] where SourceId = " & SourceId & " and NodeId = " & NodeId)
 
-        If ds1 IsNot Nothing AndAlso ds1.Rows.Count > 0 Then
+        If table IsNot Nothing AndAlso table.Rows.Count > 0 Then
 
-            Dim row As DataRow = ds1.Rows(0)
+            Dim row As DataRow = table.Rows(0)
             retVal = CInt(row(0))
 
         End If
@@ -953,16 +953,16 @@ Public Class DataInterface
     End Function
 
     Public Shared Function GetSourcesCount() As Integer
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim retVal As Integer = 0
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
-        ds1 = m_ds.RunQuery("SELECT count(*) as Anzahl FROM [LogSource]")
+        table = m_ds.RunQuery("SELECT count(*) as Anzahl FROM [LogSource]")
 
-        If ds1 IsNot Nothing AndAlso ds1.Rows.Count > 0 Then
+        If table IsNot Nothing AndAlso table.Rows.Count > 0 Then
 
-            Dim row As DataRow = ds1.Rows(0)
+            Dim row As DataRow = table.Rows(0)
             retVal = CInt(row(0))
 
         End If
@@ -971,17 +971,17 @@ Public Class DataInterface
     End Function
 
     Public Shared Function GetNodesCount(SourceId As Integer) As Integer
-        Dim ds1 As DataTable
+        Dim table As DataTable
         Dim retVal As Integer = 0
 
         If m_ds Is Nothing Then Throw New Exception("Datasource not initialized")
 
 
-        ds1 = m_ds.RunQuery("SELECT count(*) as Anzahl FROM [Nodes] where SourceId = " & SourceId)
+        table = m_ds.RunQuery("SELECT count(*) as Anzahl FROM [Nodes] where SourceId = " & SourceId)
 
-        If ds1 IsNot Nothing AndAlso ds1.Rows.Count > 0 Then
+        If table IsNot Nothing AndAlso table.Rows.Count > 0 Then
 
-            Dim row As DataRow = ds1.Rows(0)
+            Dim row As DataRow = table.Rows(0)
             retVal = CInt(row(0))
 
         End If
