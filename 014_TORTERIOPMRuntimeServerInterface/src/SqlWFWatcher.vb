@@ -291,8 +291,8 @@ Public Class SqlWFWatcher
         ' the rest of the batch is skipped for this pass.
         args.Item("CreateUserId") = CInt(dr("CRUID"))
         If dr("Params").ToString <> String.Empty Then
-            Dim tmpPara As New Specialized.NameValueCollection
-            Dim tmpPara_key As String = String.Empty
+            Dim eventParams As New Specialized.NameValueCollection
+            Dim paramName As String = String.Empty
             Using SReader As New IO.StringReader(dr("Params").ToString)
                 Using xreader As New XmlTextReader(SReader)
                     ' With no resolver, no external DTD or entity is fetched while the
@@ -309,13 +309,13 @@ Public Class SqlWFWatcher
                         nt = xreader.NodeType
 
                         If (nt = XmlNodeType.Element) Then
-                            tmpPara_key = xreader.Name
+                            paramName = xreader.Name
                         ElseIf nt = XmlNodeType.EndElement Then
-                            tmpPara_key = String.Empty
+                            paramName = String.Empty
                         ElseIf (nt = XmlNodeType.Text) Then
-                            If tmpPara_key <> String.Empty Then
+                            If paramName <> String.Empty Then
                                 ' & "" turns a Nothing value into an empty string.
-                                tmpPara.Add(tmpPara_key, xreader.Value & "")
+                                eventParams.Add(paramName, xreader.Value & "")
                             End If
                         End If
                     End While
@@ -323,7 +323,7 @@ Public Class SqlWFWatcher
             End Using
             ' Only set when Params is non-empty; otherwise the dictionary has no EventParam
             ' key.
-            args.Item("EventParam") = tmpPara
+            args.Item("EventParam") = eventParams
         End If
         Return args
     End Function
