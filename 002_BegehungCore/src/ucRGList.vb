@@ -6,7 +6,7 @@ Imports TORTERIO.ADGV
 
 Imports Begehung.Core.DBLayer
 
-' DesignerGenerated stands on ucRGList.3.vb
+' DesignerGenerated stands on ucRGList.PropertiesAndLoad.vb
 Partial Public Class ucRGList
     Inherits System.Windows.Forms.UserControl
 

@@ -16,7 +16,7 @@ Partial Public Class ucRGList
     ''' for Nothing before reading any column. DataRow is a reference type, so edits made through
     ''' this property change the row inside its own DataTable.
     ''' </summary>
-#If False Then ' repeat of ucRGList.5.vb's m_rgabschn, out of the build
+#If False Then ' repeat of ucRGList.RoomsAndPersons.vb's m_rgabschn, out of the build
     Public Property m_rgabschn As DataRow
 #End If
 
