@@ -522,8 +522,8 @@ Partial Public Class ElementTree
 
             ' Runs after the due-date test on purpose. Existing check data always overrides it, so
             ' a checked element is never shown as due.
-            Dim tdt2 As DataTable = DBLayer.SelectEPruefData(ds, retItem.ElemHistId)
-            If tdt2 IsNot Nothing AndAlso tdt2.Rows.Count > 0 Then
+            Dim ePruefTable As DataTable = DBLayer.SelectEPruefData(ds, retItem.ElemHistId)
+            If ePruefTable IsNot Nothing AndAlso ePruefTable.Rows.Count > 0 Then
                 retItem.Checked = True
                 retItem.MustChecked = False
             End If
@@ -602,20 +602,20 @@ Partial Public Class ElementTree
             End If
 
             If TypeOf TreeItem Is RundgangElement Then
-                Dim xy As RundgangElement = CType(TreeItem, RundgangElement)
+                Dim targetElement As RundgangElement = CType(TreeItem, RundgangElement)
                 If TypeOf o Is HierachicalTemplateElementFlaeche Then
                     Dim ds As TORTERIODataSource = DBLayer.DataSource
                     Dim DOXTemplate As HierachicalTemplateElementFlaeche = CType(o, HierachicalTemplateElementFlaeche)
                     Dim InsertParent As RundgangElement = Nothing
-                    If xy.RGElementType = DBLayer.RGElementType.FLKat Then
-                        If xy.FK_ElementTyp = 10 Then
+                    If targetElement.RGElementType = DBLayer.RGElementType.FLKat Then
+                        If targetElement.FK_ElementTyp = 10 Then
                             e.Effects = DragDropEffects.Copy
                             Exit Sub
                         Else
-                            InsertParent = xy
+                            InsertParent = targetElement
                         End If
-                    ElseIf xy.RGElementType = DBLayer.RGElementType.FMSClass AndAlso xy.FK_ElementTyp = "4" Then
-                        InsertParent = CType(xy.Parent, RundgangElement)
+                    ElseIf targetElement.RGElementType = DBLayer.RGElementType.FMSClass AndAlso targetElement.FK_ElementTyp = "4" Then
+                        InsertParent = CType(targetElement.Parent, RundgangElement)
                     End If
 
                     ' A Feststellung may be dropped only where the parent's BEW_ELEMENT_SOURCE and
@@ -629,7 +629,7 @@ Partial Public Class ElementTree
                         End If
                     End If
                 Else
-                    If xy.RGElementType = DBLayer.RGElementType.DOXElem OrElse (xy.RGElementType = DBLayer.RGElementType.DOXAPPSPACE AndAlso TypeOf xy.Parent Is Rundgang) OrElse xy.RGElementType = DBLayer.RGElementType.RKVElem OrElse xy.RGElementType = DBLayer.RGElementType.LINKElement Then
+                    If targetElement.RGElementType = DBLayer.RGElementType.DOXElem OrElse (targetElement.RGElementType = DBLayer.RGElementType.DOXAPPSPACE AndAlso TypeOf targetElement.Parent Is Rundgang) OrElse targetElement.RGElementType = DBLayer.RGElementType.RKVElem OrElse targetElement.RGElementType = DBLayer.RGElementType.LINKElement Then
                         e.Effects = DragDropEffects.Copy
                     End If
                 End If

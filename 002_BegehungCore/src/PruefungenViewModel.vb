@@ -709,8 +709,8 @@ Public Class PruefungenViewModel
                     ' Example: 1000 × 750 gives scale 0.25 and height 187.5, which becomes 188 as
                     ' the Integer height.
                     Dim scale As Double = newWidth / image.Size.Width
-                    Dim newHeidht = scale * image.Size.Height
-                    Dim bitmap As New System.Drawing.Bitmap(image, New System.Drawing.Size(newWidth, newHeidht))
+                    Dim newHeight = scale * image.Size.Height
+                    Dim bitmap As New System.Drawing.Bitmap(image, New System.Drawing.Size(newWidth, newHeight))
                     image.Dispose()
 
                     ' This stream is the BitmapImage's source and is left open.

@@ -63,10 +63,10 @@ Public Class ReportSOLVALIX
 
             ' The employee clause is built whatever tab is selected, so checked employees also
             ' narrow the workplace and month reports.
-            Dim itmegMitarbeiter As DataRow() = m_Mitarbeiter.Select("Checked  = 1")
-            If itmegMitarbeiter IsNot Nothing AndAlso itmegMitarbeiter.Count > 0 Then
+            Dim checkedRows As DataRow() = m_Mitarbeiter.Select("Checked  = 1")
+            If checkedRows IsNot Nothing AndAlso checkedRows.Count > 0 Then
                 mitarbeiter = "and ixu.Id IN ("
-                For Each dr As DataRow In itmegMitarbeiter
+                For Each dr As DataRow In checkedRows
                     ' Single quotes are doubled; two checked rows give "and ixu.Id IN ('a','b')".
                     mitarbeiter &= "'" & Replace(dr("CRUID").ToString(), "'", "''") & "',"
                 Next
@@ -87,10 +87,10 @@ Public Class ReportSOLVALIX
                     order = "order by rgs.NAME, convert(nvarchar(20),BEGINN_DT,102) desc, rgs.ErstellerName, convert(nvarchar(200), rgs.BESCHREIBUNG)"
 
                 Case tabMitarbeiter.Name
-                    itmegMitarbeiter = m_Mitarbeiter.Select("Checked  = 1")
-                    If itmegMitarbeiter IsNot Nothing AndAlso itmegMitarbeiter.Count > 0 Then
+                    checkedRows = m_Mitarbeiter.Select("Checked  = 1")
+                    If checkedRows IsNot Nothing AndAlso checkedRows.Count > 0 Then
                         mitarbeiter = "and ixu.Id IN ("
-                        For Each dr As DataRow In itmegMitarbeiter
+                        For Each dr As DataRow In checkedRows
                             mitarbeiter &= "'" & Replace(dr("CRUID").ToString(), "'", "''") & "',"
                         Next
                         mitarbeiter = mitarbeiter.TrimEnd(",")
@@ -103,10 +103,10 @@ Public Class ReportSOLVALIX
                 Case tabMonat.Name
 
                     ' Filterung nach Monat
-                    itmegMitarbeiter = m_Monat.Select("Checked = 1")
-                    If itmegMitarbeiter IsNot Nothing AndAlso itmegMitarbeiter.Count > 0 Then
+                    checkedRows = m_Monat.Select("Checked = 1")
+                    If checkedRows IsNot Nothing AndAlso checkedRows.Count > 0 Then
                         monat = "and ("
-                        For Each dr As DataRow In itmegMitarbeiter
+                        For Each dr As DataRow In checkedRows
                             ' Only entries after the first get " or ", so two months give "and (
                             ' (…) or  (…))".
                             If monat <> "and (" Then

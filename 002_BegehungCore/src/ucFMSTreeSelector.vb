@@ -105,29 +105,29 @@ Public Class ucFMSTreeSelector
         End If
 
         If TypeOf e.Node Is cFMSTreeNode Then
-            Dim node2 As cFMSTreeNode = CType(e.Node, cFMSTreeNode)
+            Dim fmsNode As cFMSTreeNode = CType(e.Node, cFMSTreeNode)
 
             ' Only these classes are collected, keyed by RKVId. A second node with the same key is
             ' not added.
-            If {2, 3, 4, 100}.Contains(node2.ClassId) Then
-                If node2.Checked Then
-                    If Not m_SelectedNodes.ContainsKey(node2.RKVId) Then m_SelectedNodes.Add(node2.RKVId, node2)
+            If {2, 3, 4, 100}.Contains(fmsNode.ClassId) Then
+                If fmsNode.Checked Then
+                    If Not m_SelectedNodes.ContainsKey(fmsNode.RKVId) Then m_SelectedNodes.Add(fmsNode.RKVId, fmsNode)
                 Else
-                    If m_SelectedNodes.ContainsKey(node2.RKVId) Then m_SelectedNodes.Remove(node2.RKVId)
+                    If m_SelectedNodes.ContainsKey(fmsNode.RKVId) Then m_SelectedNodes.Remove(fmsNode.RKVId)
                 End If
             End If
 
             ' Together with m_CheckedByTree and m_CheckedByRaumListe, this breaks the loop between
             ' tree and grid. A tick from the grid sets Node.Checked, which raises AfterCheck
             ' again, and that must not write back into the row it came from.
-            If Not m_CheckedByRaumListe AndAlso node2.ClassId = 100 AndAlso Not m_RaumListe Is Nothing Then
+            If Not m_CheckedByRaumListe AndAlso fmsNode.ClassId = 100 AndAlso Not m_RaumListe Is Nothing Then
                 'aktuallisieren der Raum-Liste
-                Dim rows() As DataRow = m_RaumListe.Select("RKV_ID='" & Replace(node2.RKVId, "'", "''") & "'")
+                Dim rows() As DataRow = m_RaumListe.Select("RKV_ID='" & Replace(fmsNode.RKVId, "'", "''") & "'")
                 If Not rows Is Nothing AndAlso rows.Length > 0 Then
                     ' The flag is set so OnRaumListeChanged ignores the RowChanged event this
                     ' assignment raises.
                     m_CheckedByTree = True
-                    rows(0)("IsChecked") = node2.Checked
+                    rows(0)("IsChecked") = fmsNode.Checked
                     m_CheckedByTree = False
                 End If
             End If

@@ -32,8 +32,8 @@ Partial Public Class ucRGList
                     ' A folder is opened only when exactly one round row is selected; otherwise
                     ' the click does nothing.
                     If dgRGList.SelectedRows.Count = 1 Then
-                        Dim dateII = CType(drv("CRDAT"), Date)
-                        Dim metaTitle As String = System.Enum.GetName(GetType(TORTERIO.BLL.FMBegehung.RundgangArt), drv("RG_TYP_ID")) & "_" & TORTERIO.BLL.FMCommon.ToX14Date(dateII)
+                        Dim createdDate = CType(drv("CRDAT"), Date)
+                        Dim metaTitle As String = System.Enum.GetName(GetType(TORTERIO.BLL.FMBegehung.RundgangArt), drv("RG_TYP_ID")) & "_" & TORTERIO.BLL.FMCommon.ToX14Date(createdDate)
                         Dim doc As TORTERIO.BLL.DRARALIO.FDoc
                         If Me.cmbListType.SelectedValue = ListTypes.Liegenschaftsliste Then
                             ' The key "RKVID-RG_ID" ties the folder to the selected property. This
