@@ -602,7 +602,7 @@ Partial Public Class ElementTree
             End If
 
             If TypeOf TreeItem Is RundgangElement Then
-                Dim targetElement As RundgangElement = CType(TreeItem, RundgangElement)
+                Dim targetElement As RundgangElement = TreeItem
                 If TypeOf o Is HierachicalTemplateElementFlaeche Then
                     Dim ds As TORTERIODataSource = DBLayer.DataSource
                     Dim DOXTemplate As HierachicalTemplateElementFlaeche = CType(o, HierachicalTemplateElementFlaeche)
