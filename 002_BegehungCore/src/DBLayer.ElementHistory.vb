@@ -297,10 +297,10 @@ Partial Public Class DBLayer
     End Function
 
     Public Shared Function SelectRG_EL_HIST_PID(ds As TORTERIODataSource, RG_EL_HIST_ID As Guid) As Guid
-        Dim rgid As Object = ds.GetValue(PrepareSql("SELECT RG_EL_HIST_PID FROM @schema.@table WHERE RG_EL_HIST_ID = @histid", Table_ELEMENTE_HISTORIE), {ds.GetNewParameter("@histid", RG_EL_HIST_ID)})
+        Dim parentId As Object = ds.GetValue(PrepareSql("SELECT RG_EL_HIST_PID FROM @schema.@table WHERE RG_EL_HIST_ID = @histid", Table_ELEMENTE_HISTORIE), {ds.GetNewParameter("@histid", RG_EL_HIST_ID)})
         ' When no row is found, Nothing for a Guid function returns Guid.Empty.
-        If rgid Is Nothing Then Return Nothing
-        Return DirectCast(rgid, Guid)
+        If parentId Is Nothing Then Return Nothing
+        Return DirectCast(parentId, Guid)
     End Function
 
     Public Shared Sub DeleteRGElement(ds As TORTERIODataSource, rgHistId As Guid)
