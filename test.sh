@@ -22,6 +22,10 @@ for proj in $(dotnet sln Enterprise.sln list | grep -E '^tests/.*\.(vb|cs)proj$'
   name=$(basename "$proj" | sed 's/\.[a-z]*proj$//')
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
   out=$(xvfb-run -a -s "-screen 0 1280x1024x24" timeout 1200 mono "$runner" "$dll" -noshadow 2>&1)
+  # Now and then the new Xvfb can't be opened yet when the runner starts: such a run is repeated once.
+  if echo "$out" | grep -q "initializer for 'System.Windows.Forms.XplatUI' threw"; then
+    out=$(xvfb-run -a -s "-screen 0 1280x1024x24" timeout 1200 mono "$runner" "$dll" -noshadow 2>&1)
+  fi
   echo "$out" | grep -E -A2 '\[FAIL\]' | head -60
   echo "$out" | grep -E 'Total:' 
   line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
