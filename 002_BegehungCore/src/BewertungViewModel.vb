@@ -210,7 +210,7 @@ Partial Public Class BewertungViewModel
                         ' At most four names are listed. With 6 assignments the text reads
                         ' "A;B;C;D;+2 weitere". Assigned elements without a name are skipped
                         ' but still count toward the limit.
-                        If i > 2 Then
+                        If i > 2 AndAlso i < assignRows.Length - 1 Then
                             elemNames &= "+" & (assignRows.Length - i - 1).ToString & " weitere"
                             Exit For
                         End If
@@ -266,6 +266,9 @@ Partial Public Class BewertungViewModel
                 ' Index 1 exists because the table had at least one row before "Keine" was
                 ' inserted.
                 SelectedPRMassnahme = PruefungsMassnahmen(1)
+            Else
+                PruefungsMassnahmen = Nothing
+                SelectedPRMassnahme = Nothing
             End If
 
         Else
@@ -280,52 +283,55 @@ Partial Public Class BewertungViewModel
         Dim addedRowsMassnahmen As DataView
         Dim elemPruefView As DataView
         Dim noElement As Boolean = True
-        If Not Massnahmen Is Nothing Then
-            ' Only new and edited measure rows are saved; deleted and unchanged rows are left
-            ' out.
-            addedRowsMassnahmen = New DataView(Massnahmen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-            If addedRowsMassnahmen.Count > 0 Then
-                noElement = False
-                For Each drv As DataRowView In addedRowsMassnahmen
-                    If IsDBNull(drv("RG_EL_HIST_ID")) Then
-                        drv("RG_EL_HIST_ID") = ElementHistID
-                    End If
-                    If IsDBNull(drv("RG_PRUEF_KATALOG_ID")) Then
-                        drv("RG_PRUEF_KATALOG_ID") = SelectedPruefung("RG_PRUEF_KATALOG_ID")
-                    End If
-                    ' Marking the selected check as having measures modifies its row, so the
-                    ' check loop further down saves it in this same call.
-                    If Not SelectedPruefung("HasMassnahmen") Then
-                        SelectedPruefung("HasMassnahmen") = True
-                    End If
-                    If IsDBNull(drv("Status")) Then
-                        ' If Stati is empty, the indexing throws and the status stays DBNull.
-                        Try 'if nothing selected assign the first value
-                            drv("Status") = Stati(0)("ID")
-                            drv("Status_Text") = Stati(0)("VALUE_STR")
-                        Catch ex As Exception
-                            'nichts
-                        End Try
-                    End If
-                    Dim newId As Guid = DBLayer.SaveMassnahme(DBLayer.DataSource, drv.Row)
-                    ' The returned ID is stored only for rows that had none.
-                    If IsDBNull(drv("ID")) Then drv("ID") = newId
-                Next
-                ' Resets the row states so the next save does not pick up the same rows again.
-                Massnahmen.Table.AcceptChanges()
+        Try
+            If Not Massnahmen Is Nothing Then
+                ' Only new and edited measure rows are saved; deleted and unchanged rows are left
+                ' out.
+                addedRowsMassnahmen = New DataView(Massnahmen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+                If addedRowsMassnahmen.Count > 0 Then
+                    noElement = False
+                    For Each drv As DataRowView In addedRowsMassnahmen
+                        If IsDBNull(drv("RG_EL_HIST_ID")) Then
+                            drv("RG_EL_HIST_ID") = ElementHistID
+                        End If
+                        If IsDBNull(drv("RG_PRUEF_KATALOG_ID")) Then
+                            drv("RG_PRUEF_KATALOG_ID") = SelectedPruefung("RG_PRUEF_KATALOG_ID")
+                        End If
+                        ' Marking the selected check as having measures modifies its row, so the
+                        ' check loop further down saves it in this same call.
+                        If Not SelectedPruefung("HasMassnahmen") Then
+                            SelectedPruefung("HasMassnahmen") = True
+                        End If
+                        If IsDBNull(drv("Status")) Then
+                            ' If Stati is empty, the indexing throws and the status stays DBNull.
+                            Try 'if nothing selected assign the first value
+                                drv("Status") = Stati(0)("ID")
+                                drv("Status_Text") = Stati(0)("VALUE_STR")
+                            Catch ex As Exception
+                                'nichts
+                            End Try
+                        End If
+                        Dim newId As Guid = DBLayer.SaveMassnahme(DBLayer.DataSource, drv.Row)
+                        ' The returned ID is stored only for rows that had none.
+                        If IsDBNull(drv("ID")) Then drv("ID") = newId
+                    Next
+                    ' Resets the row states so the next save does not pick up the same rows again.
+                    Massnahmen.Table.AcceptChanges()
+                End If
             End If
-        End If
-        elemPruefView = New DataView(Pruefungen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-        If elemPruefView.Count > 0 Then
-            For Each drv As DataRowView In elemPruefView
-                DBLayer.SaveElementPruefung(DBLayer.DataSource, drv.Row, ElementHistID)
-                ' Sets the element ID on the local row after it has been saved.
-                drv("RG_EL_HIST_ID") = ElementHistID
-            Next
-            Pruefungen.Table.AcceptChanges()
-        End If
-        RaiseElementSaved()
-        m_RejectEvents = False
+            elemPruefView = New DataView(Pruefungen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+            If elemPruefView.Count > 0 Then
+                For Each drv As DataRowView In elemPruefView
+                    DBLayer.SaveElementPruefung(DBLayer.DataSource, drv.Row, ElementHistID)
+                    ' Sets the element ID on the local row after it has been saved.
+                    drv("RG_EL_HIST_ID") = ElementHistID
+                Next
+                Pruefungen.Table.AcceptChanges()
+            End If
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
         ' Measures are reloaded only when no measure was saved, so a change to the selected
         ' check, such as its NEIN value, shows or clears the measure list.
         If noElement Then LoadMassnahmen()
@@ -383,7 +389,7 @@ Partial Public Class BewertungViewModel
             For Each dr As DataRow In pruefAssigns
                 ' The check's own element already got its row above, so an assignment to that
                 ' element is skipped.
-                If Guid.Parse(dr("id2")) <> CType(SelectedPruefung("RG_EL_HIST_ID"), Guid) Then
+                If Not SelectedPRMassnahme Is Nothing AndAlso Guid.Parse(dr("id2")) <> CType(SelectedPruefung("RG_EL_HIST_ID"), Guid) Then
                     Dim ElemID As Guid = New Guid(dr("ID2").ToString)
                     Dim newRow As DataRowView = Massnahmen.AddNew
                     If Not SelectedPRMassnahme Is Nothing Then
