@@ -126,7 +126,7 @@ Partial Public Class DBLayer
         SQL = PrepareSql(SQL, Table_RG_Templates)
         Dim ergebnis As Object
         ergebnis = ds.GetValue(SQL, ds.GetNewParameter("@uid", TEMPL_UID), ds.GetNewParameter("@rgid", RG_ID))
-        Return ergebnis.ToString
+        Return If(ergebnis Is Nothing, Nothing, ergebnis.ToString)
     End Function
 
     Public Shared Function SelectELTEMPLGIDByELTEMPLID(ds As TORTERIODataSource, TEMPL_UID As Guid, RG_ID As Guid) As Guid
