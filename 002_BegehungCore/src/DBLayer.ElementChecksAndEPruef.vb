@@ -74,7 +74,7 @@ Partial Public Class DBLayer
         Dim kid As Object = ds.GetValue(PrepareSql(sql, Table_ELEMENTE_PRUEFUNGEN), New System.Data.Common.DbParameter() {ds.GetNewParameter("@pruefid", RG_PRUEF_ID)})
 
         ' A DBNull value makes the function return Nothing.
-        If Not IsDBNull(kid) Then
+        If kid IsNot Nothing AndAlso Not IsDBNull(kid) Then
             Return kid.ToString
         End If
     End Function
@@ -328,6 +328,7 @@ Partial Public Class DBLayer
 
                 im.PerformInsert()
             Next
+            result = True
 
 
         End If
