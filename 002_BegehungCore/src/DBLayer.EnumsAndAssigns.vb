@@ -150,8 +150,8 @@ Partial Public Class DBLayer
 
                     ' A ParentHID that is not a Guid is an existing HID and is used as it stands.
                     ' A Guid means the parent was itself recorded during the tour.
-                    If Not Guid.TryParse(tRow("ParentHID"), parentHistID) Then
-                        parentHID = tRow("ParentHID")
+                    If Not Guid.TryParse(tRow("ParentHID").ToString, parentHistID) Then
+                        parentHID = tRow("ParentHID").ToString
                     Else
                         If dicParentMapping.ContainsKey(parentHistID) Then
                             parentHID = dicParentMapping.Item(parentHistID)
