@@ -181,16 +181,17 @@ Partial Public Class DBLayer
         sql &= "inner join ATV_Auftrag a on zuw.AuftragID = a.ID" & vbNewLine
         sql &= "inner join ATV_Status astat on a.StatusNum=astat.StatusNum" & vbNewLine
         sql &= "left join T_FIRMENVERWALTUNG firma on a.Firma=firma.AutoId" & vbNewLine
-        ' hist is not limited to the two rounds. One assignment yields a row for each history
-        ' entry of the element, and each row carries that entry's RG_ID.
-        sql &= "left join bgh.RG_ELEMENTE_HISTORIE hist on zuw.HID = hist.EL_ID" & vbNewLine
+        ' hist is limited to the two rounds (a prev_id of Guid.Empty matches none). One assignment
+        ' yields a row for each history entry of the element in them, and each row carries that
+        ' entry's RG_ID.
+        sql &= "left join bgh.RG_ELEMENTE_HISTORIE hist on zuw.HID = hist.EL_ID and hist.RG_ID in (@rgid, @previd)" & vbNewLine
         sql &= "where zuw.hid in" & vbNewLine
         ' Only elements with el_typ_id 30 in the current or previous round are considered.
         sql &= String.Format("(select EL_ID from bgh.rg_elemente_historie where el_typ_id=30 and (rg_id='{0}' ", RG_ID.ToString)
         If prev_id <> Guid.Empty Then sql &= String.Format(" or rg_id='{0}'", prev_id)
         sql &= "))"
 
-        DataSource.ExcecuteNonQuery(sql)
+        DataSource.ExcecuteNonQuery(sql, DataSource.GetNewParameter("@rgid", RG_ID), DataSource.GetNewParameter("@previd", prev_id))
 
     End Function
 #End Region
