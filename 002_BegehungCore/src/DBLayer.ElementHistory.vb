@@ -93,8 +93,8 @@ Partial Public Class DBLayer
 
     Public Shared Sub InsertElementHistDataBulk(ds As TORTERIODataSource)
         If m_ElementHistDataBulkTable IsNot Nothing Then
-            ' The buffer is cleared whether or not the copy succeeded. BulkInsert only logs a
-            ' failure, so the buffered data rows are gone after this call either way.
+            ' The buffer is cleared only after the copy succeeded. BulkInsert logs and rethrows a
+            ' failure, so the buffered data rows are kept in that case.
             BulkInsert(ds, "BGH.RG_ELEMENTE_HISTORIE_DATEN", m_ElementHistDataBulkTable)
             m_ElementHistDataBulkTable.Dispose()
             m_ElementHistDataBulkTable = Nothing
@@ -133,8 +133,8 @@ Partial Public Class DBLayer
 
     Public Shared Sub InsertElementHistBulk(ds As TORTERIODataSource)
         If m_ElementHistBulkTable IsNot Nothing Then
-            ' The buffer is cleared whether or not the copy succeeded. BulkInsert only logs a
-            ' failure, so the buffered history rows are gone after this call either way.
+            ' The buffer is cleared only after the copy succeeded. BulkInsert logs and rethrows a
+            ' failure, so the buffered history rows are kept in that case.
             BulkInsert(ds, "BGH.RG_ELEMENTE_HISTORIE", m_ElementHistBulkTable)
             m_ElementHistBulkTable.Dispose()
             m_ElementHistBulkTable = Nothing
@@ -158,8 +158,8 @@ Partial Public Class DBLayer
     End Sub
 
     ''' <summary>
-    ''' Any exception is logged and turned into a False result. This function never throws to its
-    ''' caller.
+    ''' Any exception is logged and then thrown again to the caller, so the caller keeps its
+    ''' buffered rows.
     ''' </summary>
     Private Shared Function BulkInsert(ds As TORTERIODataSource, TableName As String, Table As DataTable) As Boolean
         Dim success As Boolean = False
@@ -180,6 +180,7 @@ Partial Public Class DBLayer
             success = True
         Catch ex As Exception
             TORTERIO.LogHandler.LogError(GetType(DBLayer), "Fehler beim Bulkinsert!" & vbNewLine & ex.ToString, ex)
+            Throw
         End Try
         Return success
     End Function
@@ -354,8 +355,8 @@ Partial Public Class DBLayer
         Dim iu As New InsertUpateManager(ds, PrepareSql("@schema.@table", Table_ELEMENTE_BEWERTUNG))
         iu.AddDataParameter("RG_EL_HIST_ID", elemtHistId)
         iu.AddDataParameter("RG_BEWERTUNGSART_SKALA_ID", evalScaleId)
-        ' A kosten value of -1 means no cost and is stored as NULL. UpdateElementBewertung writes
-        ' kosten unchanged, including -1.
+        ' A kosten value of -1 means no cost and is stored as NULL. UpdateElementBewertung does
+        ' the same.
         iu.AddDataParameter("KOSTEN", If(kosten = -1, DBNull.Value, kosten))
         iu.AddDataParameter("BEMERKUNG", bemerkung)
         iu.AddDataParameter("ANZAHL", anzahl)
@@ -370,7 +371,7 @@ Partial Public Class DBLayer
     Public Shared Sub UpdateElementBewertung(ds As TORTERIODataSource, elemtHistId As Guid, evalScaleId As Integer, bemerkung As String, kosten As Single, _
                                              anzahl As String, ort As String, mangel As String, ort_text As String, ort_bem As String)
         Dim iu As New InsertUpateManager(ds, PrepareSql("@schema.@table", Table_ELEMENTE_BEWERTUNG))
-        iu.AddDataParameter("KOSTEN", kosten)
+        iu.AddDataParameter("KOSTEN", If(kosten = -1, DBNull.Value, kosten))
         iu.AddDataParameter("BEMERKUNG", bemerkung)
         iu.AddDataParameter("ANZAHL", anzahl)
         iu.AddDataParameter("ORT", ort)
