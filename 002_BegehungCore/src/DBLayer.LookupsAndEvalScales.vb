@@ -193,6 +193,7 @@ Partial Public Class DBLayer
             im.PerformUpdate()
             Return evalScalePartId.Value
         Else
+            im.AddDataParameter("RG_BEWERTUNGSART_ID", evalScaleId)
             im.PerformInsert()
             Return im.SelectMaxId("RG_BEWERTUNGSART_SKALA_ID")
         End If
@@ -303,7 +304,7 @@ Partial Public Class DBLayer
         ' Unlike SelectPruefungenByDOXElement, these ids are matched against RG_EL_HIST_ID itself,
         ' and no EL_TYP_ID filter is applied.
         Dim elIds = SelectRG_EL_HIST_IDs(ds, RG_EL_HIST_ID)
-        Dim sql As String = "SELECT rg.RG_ID, rg.BESCHREIBUNG, el.RG_EL_HIST_ID, datname.EL_DATEN_WERT as Name, datinta.EL_DATEN_WERT as Intervallname, datint.EL_DATEN_WERT as Intervall, dattaet.EL_DATEN_WERT as Taetigkeit,datdefnum.EL_DATEN_WERT as DEF_NUMBER,el.EL_TYP,el.EL_ID as ASSIGN_UID,el.EL_TYP as DEF_UID,el.EL_TEMPL_UID as TYPE_UID, pr.*, convert(nvarchar,datint.EL_DATEN_WERT) + ' x ' + convert(nvarchar,datinta.EL_DATEN_WERT) + ' ' + convert(nvarchar,datname.EL_DATEN_WERT) as DisplayName, datrel.EL_DATEN_WERT as IS_RELEVANT,el.BEWERTET" & vbNewLine
+        Dim sql As String = "SELECT rg.RG_ID, rg.BESCHREIBUNG, el.RG_EL_HIST_ID, datname.EL_DATEN_WERT as Name, datinta.EL_DATEN_WERT as Intervallname, datint.EL_DATEN_WERT as Intervall, dattaet.EL_DATEN_WERT as Taetigkeit,datdefnum.EL_DATEN_WERT as DEF_NUMBER,el.EL_TYP,el.EL_ID as ASSIGN_UID,el.EL_TYP as DEF_UID,el.EL_TEMPL_UID as TYPE_UID, pr.*, convert(nvarchar(4000),datint.EL_DATEN_WERT) + ' x ' + convert(nvarchar(4000),datinta.EL_DATEN_WERT) + ' ' + convert(nvarchar(4000),datname.EL_DATEN_WERT) as DisplayName, datrel.EL_DATEN_WERT as IS_RELEVANT,el.BEWERTET" & vbNewLine
         sql &= "FROM @schema.@table2 as el" & vbNewLine
         sql &= "left join @schema.@table1 as datname on el.RG_EL_HIST_ID = datname.RG_EL_HIST_ID And datname.EL_DATEN_NAME = 'DEF_NAME'" & vbNewLine
         sql &= "left join @schema.@table1 as datdefnum on el.RG_EL_HIST_ID = datdefnum.RG_EL_HIST_ID AND datdefnum.EL_DATEN_NAME = 'DEF_NUMBER'" & vbNewLine
