@@ -272,10 +272,11 @@ Partial Public Class DBLayer
         SQL &= ",raum.Anmerk_Datum,raum.Stoffe,raum.Inventar" & vbCrLf
         SQL &= "FROM @schema.@table0 as elem" & vbCrLf
         SQL &= "LEFT JOIN @schema.@table1 as raum on elem.RG_EL_HIST_ID = raum.RG_EL_HIST_ID" & vbCrLf
-        SQL &= "WHERE CASE WHEN raum.RG_ABSCHN_ID IS NULL THEN '" & RG_ABSCHN_ID.ToString & "' ELSE raum.RG_ABSCHN_ID END = '" & RG_ABSCHN_ID.ToString & "'"
+        SQL &= "WHERE elem.RG_ID IN (SELECT el0.RG_ID FROM @schema.@table0 as el0 INNER JOIN @schema.@table1 as ra0 on el0.RG_EL_HIST_ID = ra0.RG_EL_HIST_ID WHERE ra0.RG_ABSCHN_ID = @abid)" & vbCrLf
+        SQL &= "AND CASE WHEN raum.RG_ABSCHN_ID IS NULL THEN '" & RG_ABSCHN_ID.ToString & "' ELSE raum.RG_ABSCHN_ID END = '" & RG_ABSCHN_ID.ToString & "'"
         ' This reads the whole section, which can be large, so the timeout is raised to 60
         ' seconds.
-        Return ds.RunQueryTimeOut(PrepareSql(SQL, Table_ELEMENTE_HISTORIE, Table_Raumdaten), 60)
+        Return ds.RunQueryTimeOut(PrepareSql(SQL, Table_ELEMENTE_HISTORIE, Table_Raumdaten), 60, ds.GetNewParameter("@abid", RG_ABSCHN_ID))
     End Function
 
 
