@@ -37,6 +37,8 @@ Public Class DataGridSingleClickEditBehavior
             AddHandler m_DataGrid.CellEditEnding, AddressOf DataGrid_CellEditEnding
         Else
             RemoveHandler m_DataGrid.PreviewMouseLeftButtonDown, AddressOf DataGrid_PreviewMouseLeftButtonDown
+            RemoveHandler m_DataGrid.BeginningEdit, AddressOf DataGrid_BeginningEdit
+            RemoveHandler m_DataGrid.CellEditEnding, AddressOf DataGrid_CellEditEnding
         End If
     End Sub
 
@@ -123,19 +125,20 @@ Public Class DataGridSingleClickEditBehavior
 
     Private Shared Sub DataGrid_BeginningEdit(sender As Object, e As DataGridBeginningEditEventArgs)
         ' Remembers the selection before editing, so CellEditEnding can reselect it.
-        m_TempSelectedItem = m_DataGrid.SelectedItem
+        m_TempSelectedItem = DirectCast(sender, DataGrid).SelectedItem
     End Sub
 
     Private Shared Sub DataGrid_CellEditEnding(sender As Object, e As DataGridCellEditEndingEventArgs)
         If e.EditAction = DataGridEditAction.Commit Then
-            m_DataGrid.CommitEdit()
+            Dim dataGrid As DataGrid = DirectCast(sender, DataGrid)
+            dataGrid.CommitEdit()
 
             Dim tempItem = m_TempSelectedItem
             If tempItem IsNot Nothing Then
                 ' Setting Nothing first makes the reassignment a real change, so selection
                 ' notifications fire even when the item is the same.
-                m_DataGrid.SelectedItem = Nothing
-                m_DataGrid.SelectedItem = tempItem
+                dataGrid.SelectedItem = Nothing
+                dataGrid.SelectedItem = tempItem
             End If
         End If
     End Sub
