@@ -68,7 +68,16 @@ Public Class EPruefViewModel
 
 
     Private m_PrueferQuickSelected As DataRowView
+    Private m_PrueferQuickSelect As DataView
     Public Property PrueferQuickSelect As DataView
+        Get
+            Return m_PrueferQuickSelect
+        End Get
+        Set(value As DataView)
+            m_PrueferQuickSelect = value
+            OnPropertyChanged(NameOf(PrueferQuickSelect))
+        End Set
+    End Property
 
     Public Property PruefArt As Object
         Get
@@ -149,11 +158,13 @@ Public Class EPruefViewModel
     Private Sub OnSave(param As Object)
         ' Any row change raised during saving must not re-enter OnSave.
         m_RejectEvents = True
-        SaveEPruef(DataSource, EPruefData.Row, ElementHistID)
+        Try
+            SaveEPruef(DataSource, EPruefData.Row, ElementHistID)
 
-        RaiseElementSaved()
-
-        m_RejectEvents = False
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
 
     End Sub
 
