@@ -376,9 +376,11 @@ Public Class ElementBeurteilungViewModel
 					cost = CSng(eltemplPruefungen.Rows(0)("KOSTEN"))
 				End If
 
-				DBLayer.InsertElementBewertung(DBLayer.DataSource, m_ElemHistId,
-									   bwSkalaRow(0)("RG_BEWERTUNGSART_SKALA_ID"), String.Empty, cost,
-									   String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, tmpl_id)
+				If bwSkalaRow.Length > 0 Then
+					DBLayer.InsertElementBewertung(DBLayer.DataSource, m_ElemHistId,
+										   bwSkalaRow(0)("RG_BEWERTUNGSART_SKALA_ID"), String.Empty, cost,
+										   String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, tmpl_id)
+				End If
 
 			End If
 
