@@ -157,6 +157,9 @@ Public Class ElementBewertungViewModel
         m_Pruef_Ja = SelectElementDaten(Of Boolean)(DataSource, ElementHistID, "BGH_PRUEF_JA")
         m_Pruef_Nein = SelectElementDaten(Of Boolean)(DataSource, ElementHistID, "BGH_PRUEF_NEIN")
         m_KeinePruefung = SelectElementDaten(Of Boolean)(DataSource, ElementHistID, "BGH_PRUEF_KEINE")
+        OnPropertyChanged(NameOf(Pruef_Ja))
+        OnPropertyChanged(NameOf(Pruef_Nein))
+        OnPropertyChanged(NameOf(KeinePruefung))
 
         ' Must follow the flags, since measures depend on m_Pruef_Nein.
         LoadMassnahmen()
@@ -190,44 +193,47 @@ Public Class ElementBewertungViewModel
         ' Keeps the row edits below (history id, status, id, AcceptChanges) from re-entering
         ' OnSave through RowChanged.
         m_RejectEvents = True
-        UpdateElementDaten(DataSource, ElementHistID, "BGH_PRUEF_JA", Pruef_Ja.ToString())
-        UpdateElementDaten(DataSource, ElementHistID, "BGH_PRUEF_NEIN", Pruef_Nein.ToString())
-        UpdateElementDaten(DataSource, ElementHistID, "BGH_PRUEF_KEINE", KeinePruefung.ToString())
-
         ' Stays True when no rows are pending. The measures are then reloaded, for example so the
         ' list appears after "no" is ticked.
         Dim reloadData As Boolean = True
-        If Massnahmen IsNot Nothing Then
-            ' A separate filtered view sends only added or modified rows. Deleted rows are not in
-            ' this filter.
-            Dim rowsToSave = New DataView(Massnahmen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-            For Each rowView As DataRowView In rowsToSave
-                reloadData = False
-                If IsDBNull(rowView("RG_EL_HIST_ID")) Then
-                    rowView("RG_EL_HIST_ID") = ElementHistID
-                End If
-                ' The first lookup entry is the default status. If Stati is empty or missing,
-                ' Status stays DBNull.
-                If IsDBNull(rowView("Status")) Then
-                    Try
-                        rowView("Status") = Stati(0)("ID")
-                    Catch ex As Exception
+        Try
+            UpdateElementDaten(DataSource, ElementHistID, "BGH_PRUEF_JA", Pruef_Ja.ToString())
+            UpdateElementDaten(DataSource, ElementHistID, "BGH_PRUEF_NEIN", Pruef_Nein.ToString())
+            UpdateElementDaten(DataSource, ElementHistID, "BGH_PRUEF_KEINE", KeinePruefung.ToString())
 
-                    End Try
+            If Massnahmen IsNot Nothing Then
+                ' A separate filtered view sends only added or modified rows. Deleted rows are not
+                ' in this filter.
+                Dim rowsToSave = New DataView(Massnahmen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+                For Each rowView As DataRowView In rowsToSave
+                    reloadData = False
+                    If IsDBNull(rowView("RG_EL_HIST_ID")) Then
+                        rowView("RG_EL_HIST_ID") = ElementHistID
+                    End If
+                    ' The first lookup entry is the default status. If Stati is empty or
+                    ' missing, Status stays DBNull.
+                    If IsDBNull(rowView("Status")) Then
+                        Try
+                            rowView("Status") = Stati(0)("ID")
+                        Catch ex As Exception
 
-                End If
+                        End Try
 
-                Dim id As Guid = SaveMassnahme(DataSource, rowView.Row)
-                ' Only new rows take the returned id.
-                If IsDBNull(rowView("ID")) Then
-                    rowView("ID") = id
-                End If
-            Next
-            ' Accepted rows are not sent again on the next save.
-            Massnahmen.Table.AcceptChanges()
-        End If
-        RaiseElementSaved()
-        m_RejectEvents = False
+                    End If
+
+                    Dim id As Guid = SaveMassnahme(DataSource, rowView.Row)
+                    ' Only new rows take the returned id.
+                    If IsDBNull(rowView("ID")) Then
+                        rowView("ID") = id
+                    End If
+                Next
+                ' Accepted rows are not sent again on the next save.
+                Massnahmen.Table.AcceptChanges()
+            End If
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
 
         If reloadData Then
             LoadMassnahmen()
