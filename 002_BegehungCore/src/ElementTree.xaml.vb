@@ -248,6 +248,8 @@ Partial Public Class ElementTree
             Me.trvRundgaenge.ItemsSource = Rundgaenge
             lstRundgaenge.ItemsSource = Rundgaenge
 
+            m_BCButtonDict.Clear()
+            wpBreadCrumb.Children.Clear()
             Me.AddButtonToBreadCrumb(Me.Rundgaenge, TORTERIOResourceManager.SR.GetResource("BGH.Text$RUNDGAENGE"))
 
             If trvRundgaenge.Items.Count > 0 Then
@@ -743,6 +745,7 @@ Partial Public Class ElementTree
             If ElTypID = DBLayer.RGElementType.LINKElement Then
                 If RootElement IsNot Nothing Then
                     'Element welches verlinkt wird suchen
+                    ' A link's ElemHistId already holds the id of the element it links to.
                     Dim fe As RundgangElement = FindOriginalElement(RootElement, App_ParentElemHistId)
                     If fe IsNot Nothing Then
                         'ElementHistID
@@ -805,7 +808,7 @@ Partial Public Class ElementTree
                             Dim newGewerkHistID As Guid = DBLayer.InsertElementHist(ds, parentAppSpaceRG.RgId, parentAppSpaceRG.ElemHistId, "0", TemplateGewerk.UID.ToString, DBLayer.RGElementType.DOXElem, 0, String.Empty)
                             DBLayer.InsertElementHistData(ds, newGewerkHistID, "NAME", "Name", TemplateGewerk.Name, Item.RgId)
 
-                            usedGewerk = New RundgangElement(parentAppSpaceRG.RgId, parentAppSpaceRG.AbschnId, newGewerkHistID, TemplateGewerk.Name, DBLayer.RGElementType.DOXElem, "0", TemplateGewerk.UID.ToString, String.Empty, False, False, App_ParentItem, True)
+                            usedGewerk = New RundgangElement(parentAppSpaceRG.RgId, parentAppSpaceRG.AbschnId, newGewerkHistID, TemplateGewerk.Name, DBLayer.RGElementType.DOXElem, "0", TemplateGewerk.UID.ToString, String.Empty, False, False, parentAppSpaceRG, True)
                             parentAppSpaceRG.Items.Add(usedGewerk)
 
                             Dim ContainerItem = ModTreeViewExtensions.ContainerFromItem(trvRundgaenge, usedGewerk)
@@ -824,7 +827,7 @@ Partial Public Class ElementTree
                         ' The content sits under Gewerk in the round-level appspace, and the
                         ' target room's appspace receives only a link to it.
                         Dim linkRGDOXElemHistID As Guid = DBLayer.InsertElementHist(ds, roomAppSpaceRG.RgId, roomAppSpaceRG.ElemHistId, TempElement.DOX_TYPE_UID.ToString, Guid.NewGuid.ToString, DBLayer.RGElementType.LINKElement, 0, DOXContentname, TempElement.UID, newRGDOXElemHistID)
-                        NewElementToSelect = New RundgangElement(roomAppSpaceRG.RgId, roomAppSpaceRG.AbschnId, linkRGDOXElemHistID, TempElement.Name, DBLayer.RGElementType.LINKElement, "0", TempElement.UID.ToString, DOXContentname, False, False, TempElement.UID, "", newRGDOXElemHistID, App_ParentItem, TempElement.IsRelevant)
+                        NewElementToSelect = New RundgangElement(roomAppSpaceRG.RgId, roomAppSpaceRG.AbschnId, linkRGDOXElemHistID, TempElement.Name, DBLayer.RGElementType.LINKElement, "0", TempElement.UID.ToString, DOXContentname, False, False, TempElement.UID, "", newRGDOXElemHistID, roomAppSpaceRG, TempElement.IsRelevant)
 
                         roomAppSpaceRG.Items.Add(NewElementToSelect)
                         NewElementToSelect.IsSelected = True
@@ -1197,7 +1200,7 @@ Partial Public Class ElementTree
             If item.Header.ToLower Like "*" & filter.ToLower & "*" Then
                 m_FoundElements.Add(item, parents)
             End If
-            FindElement(item, filter, parents)
+            FindElement(item, filter, New List(Of RundgangBase)(parents))
         Next
     End Sub
 
@@ -1422,7 +1425,13 @@ Partial Public Class ElementTree
         ' initial text and no results exist.
         If Not m_CurrentSearchText = txtFilter.Text Then
             m_CurrentSearchText = txtFilter.Text
-            FindElement(m_CurrentSearchText)
+            Try
+                FindElement(m_CurrentSearchText)
+            Catch ex As ArgumentException
+                m_FoundElements = Nothing
+                m_CurrentFoundItem = Nothing
+                lFoundCount.Content = "0 gefunden"
+            End Try
         ElseIf Not m_FoundElements Is Nothing AndAlso m_FoundElements.Count > 0 Then
             Dim newIndex As Integer = 0
             If Not m_CurrentFoundItem Is Nothing AndAlso m_FoundElements.ContainsKey(m_CurrentFoundItem) Then
@@ -1476,6 +1485,7 @@ Partial Public Class ElementTree
 
             trvRundgaenge.ItemsSource = Rundgaenge
             lstRundgaenge.ItemsSource = Rundgaenge
+            m_BCButtonDict.Clear()
             wpBreadCrumb.Children.Clear()
             Me.AddButtonToBreadCrumb(Me.Rundgaenge, TORTERIOResourceManager.SR.GetResource("BGH.Text$RUNDGAENGE"))
 
