@@ -275,6 +275,7 @@ Public Class FNewRG
         ' is not overwritten.
         m_AllowChanges = False
         LoadRundgangsarten()
+        lcbArt.SelectedValue = Me.Art
         m_AllowChanges = True
 
         Me.BeginnDatum = beginnDatum
