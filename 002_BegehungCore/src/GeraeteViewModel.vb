@@ -43,9 +43,11 @@ Partial Public Class GeraeteViewModel
         ' With an empty ID nothing is loaded, and the flags are left as they were.
         If ElementHistID <> Guid.Empty Then
             Dim geraeteTABLE As DataTable = DBLayer.SelectGeraeteByElementID(DBLayer.DataSource, ElementHistID)
-            ' When no row is found, GeraeteDaten keeps the previous row.
+            ' When no row is found, GeraeteDaten is cleared.
             If Not geraeteTABLE Is Nothing AndAlso geraeteTABLE.Rows.Count > 0 Then
                 GeraeteDaten = geraeteTABLE.DefaultView.Item(0)
+            Else
+                GeraeteDaten = Nothing
             End If
             m_IsDirty = False
             RaiseCanExecuteChanged()
