@@ -107,7 +107,7 @@ Public Class Katalog
     Private Sub btnOK_Click(sender As Object, e As Windows.RoutedEventArgs)
         ' Prüfungen die neu hinzugefügt wurden, den Abweichungen anfügen
         For Each r As DataRow In m_Pruefungen.Rows
-            If CBool(r("IsChecked")) Then
+            If r.RowState <> DataRowState.Deleted AndAlso CBool(r("IsChecked")) Then
                 ' A failing row is logged and the loop goes on, and the dialog still closes with
                 ' DialogResult True.
                 Try
@@ -204,7 +204,7 @@ Public Class Katalog
             End If
             ' The "Alle Obergruppen" entry means no group condition.
             If cmbObergruppenFilter.SelectedValue <> "Alle Obergruppen" Then
-                filter.Add("Obergruppe = '" & cmbObergruppenFilter.SelectedValue & "'")
+                filter.Add("Obergruppe = '" & CStr(cmbObergruppenFilter.SelectedValue).Replace("'", "''") & "'")
             End If
             ' Conditions are joined with "and"; with none set, the filter string is empty.
             dvfPruefungen.ManualFilter = String.Join(" and ", filter)
