@@ -256,7 +256,6 @@ DependencyProperty.Register("ItemsSource", _
     Public Sub New()
         MyBase.New()
         Me.InitializeComponent()
-        DependencyPropertyDescriptor.FromProperty(SelectedValueProperty, GetType(LookupComboBox)).AddValueChanged(Me, AddressOf OnSelectedValueChanged)
 
         SelectItemCommand = New DelegateCommand(Of Object)(AddressOf OnAddItemToText)
 
@@ -264,6 +263,7 @@ DependencyProperty.Register("ItemsSource", _
     End Sub
     ''' <summary>Wird in Loaded geladen, um DependencyProperties zu prüfen</summary>
     Private Sub LookupComboBox_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        DependencyPropertyDescriptor.FromProperty(SelectedValueProperty, GetType(LookupComboBox)).AddValueChanged(Me, AddressOf OnSelectedValueChanged)
         ' IsMultiSelect is only read here on Loaded, so it must be set before the control
         ' loads. Setting it later changes neither the template nor the text handler.
         If m_IsMultiSelect Then
@@ -284,6 +284,14 @@ DependencyProperty.Register("ItemsSource", _
             LoadData()
         End If
 
+    End Sub
+
+    Private Sub LookupComboBox_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        DependencyPropertyDescriptor.FromProperty(SelectedValueProperty, GetType(LookupComboBox)).RemoveValueChanged(Me, AddressOf OnSelectedValueChanged)
+        Dim d As DependencyPropertyDescriptor = DependencyPropertyDescriptor.FromProperty(ComboBox.TextProperty, GetType(ComboBox))
+        If d IsNot Nothing Then
+            d.RemoveValueChanged(cmbInternal, AddressOf OnTextBoxTextChanged)
+        End If
     End Sub
 
     ''' <summary>
@@ -332,9 +340,11 @@ DependencyProperty.Register("ItemsSource", _
     Public Sub LoadData()
         Try
             ' The add button is reset to visible on every load and hidden again further down
-            ' for skala texts or missing lookup keys. Nothing here makes btnSearch visible
-            ' again once it has been collapsed.
+            ' for skala texts or missing lookup keys. btnSearch is shown again only when this
+            ' method hid it, so a caller that hides it (FNewRG) keeps it hidden.
             btnAddLookupValue.Visibility = Visibility.Visible
+            If m_SearchHiddenByLoad Then btnSearch.Visibility = Visibility.Visible
+            m_SearchHiddenByLoad = False
             ' Without a data source ItemsSource stays as it was, but DataLoaded is still
             ' raised.
             If DBLayer.DataSource IsNot Nothing Then
@@ -395,6 +405,7 @@ DependencyProperty.Register("ItemsSource", _
             If LookupBereich = String.Empty OrElse LookupSubBereich = String.Empty Then
                 btnAddLookupValue.Visibility = Visibility.Collapsed
                 btnSearch.Visibility = Visibility.Collapsed
+                m_SearchHiddenByLoad = True
             End If
 
             ' Raised only when loading succeeds. Exceptions are logged and swallowed, so
@@ -406,15 +417,14 @@ DependencyProperty.Register("ItemsSource", _
     End Sub
 
     Private Shared Sub OnFileNameChanged(d As LookupComboBox, e As DependencyPropertyChangedEventArgs)
-        ' The list reloads only for a non-empty name that differs from m_OldFileName. When a
-        ' previous name exists, the field then ends up holding that previous name: changing
-        ' "a" to "b" loads and leaves "a".
+        ' The list reloads only for a non-empty name that differs from m_OldFileName. After
+        ' a load the field holds the loaded name: changing "a" to "b" loads and leaves "b".
+        If e.OldValue <> String.Empty Then
+            d.m_OldFileName = e.OldValue
+        End If
         If e.NewValue <> String.Empty AndAlso e.NewValue <> d.m_OldFileName Then
             d.LoadData()
             d.m_OldFileName = e.NewValue
-        End If
-        If e.OldValue <> String.Empty Then
-            d.m_OldFileName = e.OldValue
         End If
     End Sub
 
@@ -450,6 +460,7 @@ DependencyProperty.Register("ItemsSource", _
     End Sub
 
     Private m_OldFileName As String
+    Private m_SearchHiddenByLoad As Boolean
 
     ''' <summary>Command:AddItemCommand -> Wählt ein Item aus und fügt es als Wert der Combobox hinzu. (Function: add selected-item to value)</summary>
     ''' <param name="param">DataRowView -> ItemDataTemplate</param>
