@@ -22,8 +22,10 @@ Public Class LookupComboBoxAttached
             ' The path is copied once when the attached value is set, so a later change of
             ' DisplayMemberPath is not followed. It binds against the TextBlock's own
             ' DataContext.
-            Dim binding As Binding = New Binding(dmp.DisplayMemberPath)
-            textBlock.SetBinding(TextBlock.TextProperty, binding)
+            If dmp IsNot Nothing Then
+                Dim binding As Binding = New Binding(dmp.DisplayMemberPath)
+                textBlock.SetBinding(TextBlock.TextProperty, binding)
+            End If
         End If
 
     End Sub
