@@ -42,6 +42,7 @@ Partial Public Class LookupWindow
 
     Private m_ComboBox As ComboBox
     Private m_LookupComboBox As LookupComboBox
+    Private m_DeferAccept As Boolean = False
 
     ''' <summary>
     ''' Cmb must not be Nothing, because its InternalComboBox is read below. ItemsSource may be
@@ -93,13 +94,21 @@ Partial Public Class LookupWindow
                 ' Throws if the folder does not exist.
                 Dim files As String() = IO.Directory.GetFiles(DBPath, "*.sdf")
                 If files.Length > 0 Then
-                    For Each iFile In files
-                        Dim ds As New TORTERIOSqlCEServerDS(iFile)
-                        ' Files that fail to open or report an error are skipped without notice.
-                        If ds.OpenConnection() AndAlso ds.LastError Is Nothing Then
-                            SaveChanges(ds)
-                        End If
-                    Next
+                    Dim saved As Boolean = False
+                    m_DeferAccept = True
+                    Try
+                        For Each iFile In files
+                            Dim ds As New TORTERIOSqlCEServerDS(iFile)
+                            ' Files that fail to open or report an error are skipped without notice.
+                            If ds.OpenConnection() AndAlso ds.LastError Is Nothing Then
+                                SaveChanges(ds)
+                                saved = True
+                            End If
+                        Next
+                    Finally
+                        m_DeferAccept = False
+                    End Try
+                    If saved Then ItemsSource.Table.AcceptChanges()
                 Else
                     SaveChanges(DBLayer.DataSource)
                 End If
@@ -180,7 +189,7 @@ Partial Public Class LookupWindow
             Next
 
             ' Marks all rows unchanged and removes deleted rows from the table.
-            ItemsSource.Table.AcceptChanges()
+            If Not m_DeferAccept Then ItemsSource.Table.AcceptChanges()
         End If
     End Sub
 
