@@ -157,7 +157,7 @@ Public Class MTListViewModel
     End Function
 
     Public Sub LoadInstances()
-        MTInstances = CType(SelectedDefinition("INSTANCES"), DataTable).DefaultView
+        MTInstances = If(SelectedDefinition Is Nothing, Nothing, CType(SelectedDefinition("INSTANCES"), DataTable).DefaultView)
     End Sub
 
 #End Region
