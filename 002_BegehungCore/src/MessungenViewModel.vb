@@ -97,15 +97,18 @@ Public Class MessungenViewModel
     ''' </summary>
     Private Sub OnSave(ByVal param As Object)
         m_RejectEvents = True
-        Dim ChangedRowsView As New DataView(Messungen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-        For Each drv As DataRowView In ChangedRowsView
-            drv.Item("RG_EL_HIST_ID") = ElementHistID
-            drv.Item("RG_ABSCHN_ID") = m_AbschnittID
-            drv.Item("ID") = DBLayer.SaveMessung(DBLayer.DataSource, drv.Row)
-        Next
-        Messungen.Table.AcceptChanges()
-        RaiseElementSaved()
-        m_RejectEvents = False
+        Try
+            Dim ChangedRowsView As New DataView(Messungen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+            For Each drv As DataRowView In ChangedRowsView
+                drv.Item("RG_EL_HIST_ID") = ElementHistID
+                drv.Item("RG_ABSCHN_ID") = m_AbschnittID
+                drv.Item("ID") = DBLayer.SaveMessung(DBLayer.DataSource, drv.Row)
+            Next
+            Messungen.Table.AcceptChanges()
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
     End Sub
 
 #Region "INOTIFYPROPERTYCHANGED IMPLEMENTATION"
