@@ -163,7 +163,7 @@ Public Module ModDBSync
         For Each row As DataRow In tableNames.Rows
             Dim sTableName As String = "BGH." & row("NAME")
             Dim adapter As SqlDataAdapter = New SqlDataAdapter("select * from " & sTableName, ds.Connection)
-            adapter.FillSchema(selectedTables, SchemaType.Source, row("NAME"))
+            adapter.FillSchema(selectedTables, SchemaType.Source, sTableName)
         Next
 
         Return New SyncSchema(selectedTables)
