@@ -1,3 +1,4 @@
+Imports System.Windows
 Imports System.Windows.Controls
 
 Public Module ModTreeViewExtensions
@@ -32,21 +33,23 @@ Public Module ModTreeViewExtensions
     ''' Nothing when no level matches.
     ''' </summary>
     Function ItemFromContainer(ByVal treeView As TreeView, ByVal container As TreeViewItem) As Object
-        Dim treeViewItem As TreeViewItem = CType(treeView.ItemContainerGenerator.ItemFromContainer(container), TreeViewItem)
-        If Not treeViewItem Is Nothing Then Return treeViewItem
+        Dim treeViewItem As Object = treeView.ItemContainerGenerator.ItemFromContainer(container)
+        If Not treeViewItem Is Nothing AndAlso treeViewItem IsNot DependencyProperty.UnsetValue Then Return treeViewItem
         Return ItemFromContainer(treeView.ItemContainerGenerator, treeView.Items, container)
     End Function
 
     Private Function ItemFromContainer(ByVal parentItemContainerGenerator As ItemContainerGenerator, ByVal itemCollection As ItemCollection, ByVal container As TreeViewItem) As Object
         For Each curItem In itemCollection
             Dim parentContainer As TreeViewItem = CType(parentItemContainerGenerator.ContainerFromItem(curItem), TreeViewItem)
-            Dim item As TreeViewItem = CType(parentContainer.ItemContainerGenerator.ItemFromContainer(container), TreeViewItem)
-            If Not item Is Nothing Then
-                Return item
-            End If
-            Dim recursionResult = TryCast(ItemFromContainer(parentContainer.ItemContainerGenerator, parentContainer.Items, container), TreeViewItem)
-            If Not recursionResult Is Nothing
-                Return recursionResult
+            If Not parentContainer Is Nothing Then
+                Dim item As Object = parentContainer.ItemContainerGenerator.ItemFromContainer(container)
+                If Not item Is Nothing AndAlso item IsNot DependencyProperty.UnsetValue Then
+                    Return item
+                End If
+                Dim recursionResult = ItemFromContainer(parentContainer.ItemContainerGenerator, parentContainer.Items, container)
+                If Not recursionResult Is Nothing
+                    Return recursionResult
+                End If
             End If
         Next
         Return Nothing
