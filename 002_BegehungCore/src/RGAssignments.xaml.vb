@@ -65,7 +65,7 @@ Public Class RGAssignments
             End If
 
             ' Without ORIG_HID and TYPE_UID no element filter can be written. In that case the
-            ' else branch only stores the HID entries, numbered from HID_0.
+            ' else branch only stores the new HID entries, numbered on from the highest HID_n.
             If m_ElementsTable.Columns.Contains("ORIG_HID") AndAlso
                m_ElementsTable.Columns.Contains("TYPE_UID") Then
                 Dim RGElements = (From dr As System.Data.DataRow In m_ElementsTable.Rows
@@ -126,7 +126,16 @@ Public Class RGAssignments
                                   Select HID = dr("HID").ToString).Distinct()
 
                 Dim ElNr As Integer = 0
+                Dim ElDatenTable = DBLayer.SelectElementDatenHistorieByElementId(m_ds, m_RG_ID)
+                If ElDatenTable IsNot Nothing Then
+                    For Each hidRow In ElDatenTable.Select("EL_DATEN_NAME like 'HID_%'")
+                        ElNr = Math.Max(ElNr, CInt(hidRow("EL_DATEN_NAME").ToString.Replace("HID_", "")) + 1)
+                    Next
+                End If
                 For Each el In RGElements
+                    If ElDatenTable IsNot Nothing AndAlso ElDatenTable.Select($"EL_DATEN_WERT = '{el.Replace("'", "''")}'").Length > 0 Then
+                        Continue For
+                    End If
 
                     DBLayer.InsertElementHistData(m_ds, m_RG_ID, "HID_" & ElNr, "HID", el, m_RG_ID)
                     ElNr = ElNr + 1
@@ -206,7 +215,7 @@ Public Class RGAssignments
         ' Per-row read checks apply only above group level 100. At lower levels all rows are kept.
         If secPolicy.GroupLevel > 100 Then
 
-            For Each dr As DataRow In tblObjLiegList.Rows
+            For Each dr As DataRow In tblObjLiegList.Select()
                 Dim secPolicyDataset As Secure.Interface.ISecurityPolicy = mgr.GetInheritedSecPolicyProjectDependend("Begehung", dr.Item("RKVID").ToString)
                 If secPolicyDataset.AllowRead = False Then
                     dr.Delete()
