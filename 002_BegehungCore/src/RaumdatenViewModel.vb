@@ -104,6 +104,8 @@ Partial Public Class RaumdatenViewModel
             End If
             ' Only the first returned row is shown and edited.
             Raumdaten = dt.DefaultView(0)
+         Else
+            Raumdaten = Nothing
          End If
 
          Dim RaumID As String = DBLayer.SelectRaumID(DBLayer.DataSource, ElementHistID)
@@ -121,11 +123,14 @@ Partial Public Class RaumdatenViewModel
       m_RejectEvents = True
       ' The flag stays set until after AcceptChanges, so column changes made while saving cannot
       ' start a second save.
-      DBLayer.SaveRaumdaten(DBLayer.DataSource, Raumdaten.Row)
-      Raumdaten.Row.AcceptChanges()
-      m_IsDirty = False
-      RaiseElementSaved()
-      m_RejectEvents = False
+      Try
+         DBLayer.SaveRaumdaten(DBLayer.DataSource, Raumdaten.Row)
+         Raumdaten.Row.AcceptChanges()
+         m_IsDirty = False
+         RaiseElementSaved()
+      Finally
+         m_RejectEvents = False
+      End Try
    End Sub
 
    Private m_CommandBewertet As Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object) = New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnBewertet, AddressOf OnCanBewertet)
@@ -138,14 +143,16 @@ Partial Public Class RaumdatenViewModel
    Private Sub OnBewertet(param As Object)
       ' No explicit save: the column change raises PropertyChanged on the row view, and the
       ' handler below saves it.
+      If Raumdaten Is Nothing Then Return
       Raumdaten.Row("Bewertet") = Now
    End Sub
 
    Private Function OnCanBewertet(param As Object) As Boolean
-      Return True
+      Return Raumdaten IsNot Nothing
    End Function
 
    Private Sub RaiseCanExecuteChanged()
+      m_CommandBewertet.RaiseCanExecuteChanged()
    End Sub
 
    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
