@@ -61,8 +61,8 @@ Public Class ReportSOLVALIX
 
             rptManager.Filter = FReports.FilterScope.BGH
 
-            ' The employee clause is built whatever tab is selected, so checked employees also
-            ' narrow the workplace and month reports.
+            ' The employee clause is built whatever tab is selected; the workplace and month
+            ' tabs clear it again below.
             Dim checkedRows As DataRow() = m_Mitarbeiter.Select("Checked  = 1")
             If checkedRows IsNot Nothing AndAlso checkedRows.Count > 0 Then
                 mitarbeiter = "and ixu.Id IN ("
@@ -77,6 +77,7 @@ Public Class ReportSOLVALIX
             ' month tab with nothing checked, all of them stay empty.
             Select Case tabconReport.SelectedTab.Name
                 Case tabAst.Name
+                    mitarbeiter = ""
 
                     filter_ast = "Alle Arbeitsstätten"
                     ' A checked box leaves ast empty, so no workplace restriction is added.
@@ -101,6 +102,7 @@ Public Class ReportSOLVALIX
 
                     End If
                 Case tabMonat.Name
+                    mitarbeiter = ""
 
                     ' Filterung nach Monat
                     checkedRows = m_Monat.Select("Checked = 1")
