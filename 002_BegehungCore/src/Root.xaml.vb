@@ -365,7 +365,16 @@ Partial Public Class Root
 
     Private Sub Root_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) _
         Handles Me.Unloaded
+        ' The watcher is recreated in Root_Loaded, so it is stopped and released here.
+        Try
+            If ModernMain.ManagementEventWatcher IsNot Nothing Then
+                RemoveHandler ModernMain.ManagementEventWatcher.EventArrived, AddressOf ManagementEventWatcher_EventArrived
+                ModernMain.ManagementEventWatcher.Stop()
+                ModernMain.ManagementEventWatcher.Dispose()
+            End If
+        Catch ex As Exception
 
+        End Try
     End Sub
 
 
