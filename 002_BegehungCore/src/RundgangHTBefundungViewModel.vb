@@ -391,7 +391,7 @@ Public Class RundgangHTBefundungViewModel
 
 
         Catch e As Exception
-
+            TORTERIO.LogHandler.ShowError(GetType(RundgangHTBefundungViewModel), "Die Daten konnten nicht gespeichert werden: " & e.Message, e)
         End Try
         ' This runs after the Try block, so events are enabled again even when a step inside it
         ' throws.
