@@ -68,10 +68,11 @@ Partial Public Class StoffeViewModel
         If ElementHistID <> Nothing Then
             Dim dt_Raumdaten As DataTable = DBLayer.SelectGeraeteByElementID(DBLayer.DataSource, ElementHistID)
             If dt_Raumdaten IsNot Nothing AndAlso dt_Raumdaten.Rows.Count > 0 Then
-                ' Only the first device row is edited, and with no rows the previous row stays
-                ' bound.
+                ' Only the first device row is edited; with no rows, none is bound.
                 Me.GeraeteDaten = dt_Raumdaten.DefaultView.Item(0)
 
+            Else
+                Me.GeraeteDaten = Nothing
             End If
             Me.m_IsDirty = False
             RaiseCanExecuteChanged()
