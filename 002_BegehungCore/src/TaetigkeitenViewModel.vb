@@ -117,21 +117,24 @@ Partial Public Class TaetigkeitenViewModel
 
    Private Sub OnSave(param As Object)
       m_RejectEvents = True
-      ' Only new or changed rows are sent. The flag is set, so assigning these columns does not
-      ' raise another save.
-      For Each v As DataRowView In New DataView(TaetigkeitenListe.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-         ' The element and section keys are stamped on every saved row, replacing any values
-         ' already there.
-         v("RG_EL_HIST_ID") = ElementHistID
-         v("RG_ABSCHN_ID") = m_AbschnittID
-         ' The ID returned by the save is written back into the row.
-         v("ID") = DBLayer.SaveTaetigkeit(DBLayer.DataSource, v.Row)
-      Next
-      ' Called once after all rows are saved; it clears the row states, so the next save sends
-      ' only later edits.
-      TaetigkeitenListe.Table.AcceptChanges()
-      RaiseElementSaved()
-      m_RejectEvents = False
+      Try
+         ' Only new or changed rows are sent. The flag is set, so assigning these columns does not
+         ' raise another save.
+         For Each v As DataRowView In New DataView(TaetigkeitenListe.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+            ' The element and section keys are stamped on every saved row, replacing any values
+            ' already there.
+            v("RG_EL_HIST_ID") = ElementHistID
+            v("RG_ABSCHN_ID") = m_AbschnittID
+            ' The ID returned by the save is written back into the row.
+            v("ID") = DBLayer.SaveTaetigkeit(DBLayer.DataSource, v.Row)
+         Next
+         ' Called once after all rows are saved; it clears the row states, so the next save sends
+         ' only later edits.
+         TaetigkeitenListe.Table.AcceptChanges()
+         RaiseElementSaved()
+      Finally
+         m_RejectEvents = False
+      End Try
    End Sub
 
    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
