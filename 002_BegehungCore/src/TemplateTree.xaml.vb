@@ -32,7 +32,9 @@ Public Class TemplateTree
 	Private m_SearchCommand As New DelegateCommand(Of Object)(Sub(param) Search())
 	Private m_SearchDirty As Boolean
 	Private m_SearchTaskHelper As TaskHelper(Of Object)
-	Private m_SearchCancellationToken As CancellationToken
+	' Token of the search task running on the current thread.
+	<ThreadStatic>
+	Private Shared m_SearchCancellationToken As CancellationToken
 	Private m_CurrentSearchText As String = ""
 
 	Private m_CurrentFoundItem As HierachicalTemplateElement
@@ -207,8 +209,8 @@ Public Class TemplateTree
 
 	''' <summary>
 	''' Returns True if the node or any descendant matches Name or HID as a case-insensitive
-	''' substring. Ancestors of a hit therefore stay visible. An empty filter gives "**", which
-	''' shows everything.
+	''' substring. Ancestors of a hit therefore stay visible. An empty filter matches every
+	''' node, so everything is shown.
 	''' </summary>
 	Private Function FilterTreeNodesWithMaintains(node As HierachicalTemplateElement, searchString As String) As Boolean
 		Dim FoundMatch As Boolean = False
@@ -218,7 +220,7 @@ Public Class TemplateTree
 			Next
 		End If
 		If FoundMatch = False Then
-			If node.Name.ToLower Like "*" + LCase(searchString) + "*" = False AndAlso node.HID?.ToLower Like "*" + LCase(searchString) + "*" = False Then
+			If node.Name.ToLower.Contains(LCase(searchString)) = False AndAlso If(node.HID, "").ToLower.Contains(LCase(searchString)) = False Then
 				node.IsVisible = False
 				Return False
 			Else
@@ -277,13 +279,13 @@ Public Class TemplateTree
 		m_CurrentFoundItem = Nothing
 		m_FoundElements = New Dictionary(Of HierachicalTemplateElement, List(Of HierachicalTemplateElement))
 
-		For Each node As HierachicalTemplateElement In trvTemplates.Items
+		For Each node As HierachicalTemplateElement In m_Templates
 
 			If m_SearchCancellationToken.IsCancellationRequested Then Return
 
 			' Only visible nodes count, so the search works inside the current filter. Unlike
 			' the filter, only Name is compared.
-			If node.IsVisible AndAlso node.Name.ToLower Like "*" & Filter.ToLower & "*" Then
+			If node.IsVisible AndAlso node.Name.ToLower.Contains(Filter.ToLower) Then
 				m_FoundElements.Add(node, New List(Of HierachicalTemplateElement) From {node})
 				' This runs inside the task, so the first hit is shown through the dispatcher
 				' right away.
@@ -292,14 +294,14 @@ Public Class TemplateTree
 			FindElement(node, Filter)
 
 		Next
-		txtSearch.Focus()
+		Me.Dispatcher.Invoke(Sub() txtSearch.Focus())
 	End Sub
 
 	Private Sub FindElement(Element As HierachicalTemplateElement, filter As String, Optional parents As List(Of HierachicalTemplateElement) = Nothing)
 		If m_SearchCancellationToken.IsCancellationRequested Then Return
 
 		For Each subElement In Element.Items
-			If subElement.IsVisible AndAlso subElement.Name.ToLower Like "*" & filter.ToLower & "*" Then
+			If subElement.IsVisible AndAlso subElement.Name.ToLower.Contains(filter.ToLower) Then
 				m_FoundElements.Add(subElement, Nothing)
 				If m_CurrentFoundItem Is Nothing Then Me.Dispatcher.Invoke(Sub() ShowItem(subElement, m_FoundElements(subElement)))
 			End If
