@@ -46,8 +46,15 @@ Public Class ViewModelBase
 
     Public Shared Sub OnRegisteredDataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs)
         ' The new DataContext must be a ViewModelBase and Tag must still hold the handler from
-        ' RegisterClosed. Each DataContext change attaches the handler to the new view model.
-        AddHandler CType(sender.DataContext, ViewModelBase).CloseDialog, CType(sender.Tag, EventHandler)
+        ' RegisterClosed. Each DataContext change detaches the handler from the old view model
+        ' and attaches it to the new one.
+        Dim oldVm As ViewModelBase = TryCast(e.OldValue, ViewModelBase)
+        If oldVm IsNot Nothing Then
+            RemoveHandler oldVm.CloseDialog, CType(sender.Tag, EventHandler)
+        End If
+        If sender.DataContext IsNot Nothing Then
+            AddHandler CType(sender.DataContext, ViewModelBase).CloseDialog, CType(sender.Tag, EventHandler)
+        End If
     End Sub
 
     ''' <summary>
