@@ -67,9 +67,11 @@ Public Class WindowManager
 
     Private Shared Sub m_WindowContainer_SizeChanged(sender As Object, e As SizeChangedEventArgs) Handles m_WindowContainer.SizeChanged
 
+        If m_WindowGrid Is Nothing Then Return
+
         ' Keeps a 200 margin; a 900-high container allows at most 700.
-        m_WindowGrid.MaxHeight = m_WindowContainer.ActualHeight - 200
-        m_WindowGrid.MaxWidth = m_WindowContainer.ActualWidth - 200
+        m_WindowGrid.MaxHeight = System.Math.Max(0, m_WindowContainer.ActualHeight - 200)
+        m_WindowGrid.MaxWidth = System.Math.Max(0, m_WindowContainer.ActualWidth - 200)
 
     End Sub
 
