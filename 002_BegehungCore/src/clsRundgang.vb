@@ -35,9 +35,10 @@ Public Class HideableGridViewColumn
 
         If Column.Visibility = Visibility.Collapsed OrElse Column.Visibility = Visibility.Hidden Then
             ' The width is saved before it is zeroed so that a later switch back to Visible can
-            ' restore it. A switch between Hidden and Collapsed also runs this branch and reads
-            ' ActualWidth again.
-            Column.m_OriginalWidth = Column.ActualWidth
+            ' restore it. A switch between Hidden and Collapsed keeps the width saved earlier.
+            If CType(e.OldValue, Visibility) = Visibility.Visible Then
+                Column.m_OriginalWidth = Column.ActualWidth
+            End If
             Column.Width = 0
         Else
             ' If the column becomes Visible without an earlier hide, m_OriginalWidth is still 0
