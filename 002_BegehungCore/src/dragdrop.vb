@@ -148,9 +148,8 @@ Public Class DragDropHandler
                             src = New DataObject(GetType(IEnumerable), src)
                         End If
                     End If
-                    ' Any nonzero result counts as True, so with Effects other than None
-                    ' DragCompleted is raised even when the drop was refused.
-                    If src IsNot Nothing AndAlso (DragDrop.DoDragDrop(m_DragElement, src, DragDropEffects.Copy) Or m_Effects) Then
+                    ' DragCompleted is raised only when the drop target accepted the data.
+                    If src IsNot Nothing AndAlso DragDrop.DoDragDrop(m_DragElement, src, DragDropEffects.Copy) <> DragDropEffects.None Then
                         AfterDrag(New DragCompletedEventArgs(Me, src))
                     End If
                     ' Both flags are reset after every finished drag, dropped or not.
