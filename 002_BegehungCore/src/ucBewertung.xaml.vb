@@ -22,19 +22,27 @@ Public Class ucBewertung
         ' Dieser Aufruf ist für den Designer erforderlich.
         InitializeComponent()
 
-        If (Application.Current IsNot Nothing) Then
-            ' Each CommitEdit call closes one edit level, cell then row, so pending grid edits
-            ' reach the rows when the application loses focus.
-            AddHandler Application.Current.Deactivated, Sub(s, e)
-                                                            dgMassnahmen.CommitEdit()
-                                                            dgMassnahmen.CommitEdit()
-                                                            dgMassnahmen.CommitEdit()
-                                                        End Sub
-        End If
+    End Sub
 
+    Private Sub Application_Deactivated(sender As Object, e As EventArgs)
+        ' Each CommitEdit call closes one edit level, cell then row, so pending grid edits
+        ' reach the rows when the application loses focus.
+        dgMassnahmen.CommitEdit()
+        dgMassnahmen.CommitEdit()
+        dgMassnahmen.CommitEdit()
     End Sub
 
     Private Sub ucBewertung_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        If (Application.Current IsNot Nothing) Then
+            RemoveHandler Application.Current.Deactivated, AddressOf Application_Deactivated
+            AddHandler Application.Current.Deactivated, AddressOf Application_Deactivated
+        End If
+    End Sub
+
+    Private Sub ucBewertung_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        If (Application.Current IsNot Nothing) Then
+            RemoveHandler Application.Current.Deactivated, AddressOf Application_Deactivated
+        End If
     End Sub
 
     Private Sub CheckBox_Click(sender As Object, e As RoutedEventArgs)
