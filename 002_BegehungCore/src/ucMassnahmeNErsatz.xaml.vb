@@ -23,8 +23,8 @@ Public Class ucMassnahmenErsatz
     End Sub
 
     Private Sub CloseView(result As DialogResult)
-        ' CBool turns None into False and every other DialogResult into True.
-        Me.DialogResult = CBool(result)
+        ' OK and Yes become True; every other DialogResult becomes False.
+        Me.DialogResult = (result = System.Windows.Forms.DialogResult.OK OrElse result = System.Windows.Forms.DialogResult.Yes)
         Me.Close()
     End Sub
 End Class
