@@ -109,6 +109,14 @@ Public Class ucPruefungen
                 End If
                 If auftraglink = String.Empty Then
                     MsgBox("Es wurde kein Auftragslink gefunden!")
+                Else
+                    ' The clicked link's DataContext is the row view, and Row is resolved late-bound.
+                    Dim AuftragsNr As String = sender.DataContext.Row("AuftragID").ToString
+                    If AuftragsNr <> String.Empty Then
+                        Process.Start(auftraglink + AuftragsNr)
+                    Else
+                        MsgBox("Es wurde kein AuftragsID gefunden!")
+                    End If
                 End If
             End If
 
