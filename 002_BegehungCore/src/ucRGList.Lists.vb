@@ -24,7 +24,7 @@ Partial Public Class ucRGList
             End If
 
         Catch ex As Exception
-
+            TORTERIO.LogHandler.ShowError(GetType(ucRGList), "Fehler beim Laden der Rundgangsliste.", ex)
         End Try
     End Sub
 
@@ -112,7 +112,7 @@ Partial Public Class ucRGList
             End If
 
         Catch ex As Exception
-
+            TORTERIO.LogHandler.ShowError(GetType(ucRGList), "Fehler beim Laden der Rundgangsliste.", ex)
         End Try
     End Sub
 
@@ -251,111 +251,115 @@ Partial Public Class ucRGList
     ' Rundgangsliste laden und aktuellen Status berücksichtigen
     Private Sub LoadRGList()
         ' Suppresses the grid's selection and cell events while the table is rebuilt. It is
-        ' cleared again only on the path that binds a new table, just before OnSelectedRGChanged.
+        ' cleared again before OnSelectedRGChanged, and in any case when loading ends.
         m_RejectEvents = True
-        If (Not m_RgTable Is Nothing) Then
-            ' Detach the handler before disposing so the old table can no longer reach
-            ' m_RgTable_RowChanged.
-            RemoveHandler m_RgTable.RowChanged, AddressOf m_RgTable_RowChanged
-            m_RgTable.Dispose()
-            m_RgTable = Nothing
-        End If
+        Try
+            If (Not m_RgTable Is Nothing) Then
+                ' Detach the handler before disposing so the old table can no longer reach
+                ' m_RgTable_RowChanged.
+                RemoveHandler m_RgTable.RowChanged, AddressOf m_RgTable_RowChanged
+                m_RgTable.Dispose()
+                m_RgTable = Nothing
+            End If
         
 
-        If m_LastListType = ListTypes.Liegenschaftsliste Then
-            If (Me.dgLiegObjList.SelectedRows.Count > 0) Then
-                Dim liegObjRow As DataRowView = CType(Me.dgLiegObjList.SelectedRows(0).DataBoundItem, System.Data.DataRowView)
-                ' Rundgangsliste laden
-                m_RgTable = DBLayer.SelectRundgangListe(_dataSource, liegObjRow("rkvid").ToString)
-            End If
-
-        Else
-            If m_LastListType = ListTypes.Rundgangsliste Then
-
-                ' Rundgangsliste laden
-                Me.m_RgTable = DBLayer.SelectRundgangListe(_dataSource)
-
-            ElseIf m_LastListType = ListTypes.Anlagenliste Then
-                If (Me.dgAnlagenList.SelectedRows.Count > 0) Then
-                    Dim anlagenRow As DataRowView = CType(Me.dgAnlagenList.SelectedRows(0).DataBoundItem, System.Data.DataRowView)
+            If m_LastListType = ListTypes.Liegenschaftsliste Then
+                If (Me.dgLiegObjList.SelectedRows.Count > 0) Then
+                    Dim liegObjRow As DataRowView = CType(Me.dgLiegObjList.SelectedRows(0).DataBoundItem, System.Data.DataRowView)
                     ' Rundgangsliste laden
-                    Me.m_RgTable = DBLayer.SelectRundgangListeForHID(_dataSource, anlagenRow("hid").ToString, SelectedAnlagenList)
+                    m_RgTable = DBLayer.SelectRundgangListe(_dataSource, liegObjRow("rkvid").ToString)
                 End If
-            End If
 
-        End If
+            Else
+                If m_LastListType = ListTypes.Rundgangsliste Then
 
-        ' Apply visibility and closed filter flags for initial load
-        If (Not m_RgTable Is Nothing) Then
-            If Not m_RgTable.Columns.Contains("Information") Then
-                m_RgTable.Columns.Add("Information", GetType(String))
-            End If
-            If Not m_RgTable.Columns.Contains("IS_CHECKED") Then
-                m_RgTable.Columns.Add("IS_CHECKED", GetType(Boolean))
-            End If
-            If Not m_RgTable.Columns.Contains("StatusImg") Then
-                m_RgTable.Columns.Add("StatusImg", GetType(Bitmap))
-            End If
+                    ' Rundgangsliste laden
+                    Me.m_RgTable = DBLayer.SelectRundgangListe(_dataSource)
 
-            Dim concatColsArePresent = (m_RgTable.Columns.Contains("Information") AndAlso m_RgTable.Columns.Contains("Ast_Name") AndAlso m_RgTable.Columns.Contains("Description"))
-
-            For Each drwRg As DataRow In Me.m_RgTable.Rows
-                ' Get current RG state
-                Dim rgState As Object = drwRg("STATUSNUM")
-
-                ' Row deleted, closed and invisible ?
-                If (Not Me.chkShowDeleted.Checked OrElse Not Me.chkShowClosed.Checked) Then
-                    ' Yes -> Delete row
-                    If ((rgState = DBLayer.RGStates.Deleted AndAlso Not Me.chkShowDeleted.Checked) OrElse (rgState = DBLayer.RGStates.Closed AndAlso Not Me.chkShowClosed.Checked)) Then
-                        ' Delete only marks the row here. The AcceptChanges below removes the
-                        ' marked rows once the loop has finished.
-                        drwRg.Delete()
+                ElseIf m_LastListType = ListTypes.Anlagenliste Then
+                    If (Me.dgAnlagenList.SelectedRows.Count > 0) Then
+                        Dim anlagenRow As DataRowView = CType(Me.dgAnlagenList.SelectedRows(0).DataBoundItem, System.Data.DataRowView)
+                        ' Rundgangsliste laden
+                        Me.m_RgTable = DBLayer.SelectRundgangListeForHID(_dataSource, anlagenRow("hid").ToString, SelectedAnlagenList)
                     End If
                 End If
 
-                ' A row marked as deleted cannot be read or written, so enrichment is limited to
-                ' rows that survive the filter.
-                If (drwRg.RowState <> DataRowState.Deleted) Then
-                    ' Rundgang ausgecheckt -> Namen des Bearbeiters aufbereiten
-                    If ((rgState = DBLayer.RGStates.CheckedOut) AndAlso Not CBool(IsDBNull(drwRg("CheckoutUID")))) Then
-                        If (IsNumeric(drwRg("CheckoutUID"))) Then
-                            drwRg("LastUpdateUser") = m_UIDNameConverter.Convert(drwRg("CheckoutUID"), Nothing, Nothing, Nothing)
-                            drwRg("LastUpdateDate") = drwRg("CheckoutDAT")
+            End If
+
+            ' Apply visibility and closed filter flags for initial load
+            If (Not m_RgTable Is Nothing) Then
+                If Not m_RgTable.Columns.Contains("Information") Then
+                    m_RgTable.Columns.Add("Information", GetType(String))
+                End If
+                If Not m_RgTable.Columns.Contains("IS_CHECKED") Then
+                    m_RgTable.Columns.Add("IS_CHECKED", GetType(Boolean))
+                End If
+                If Not m_RgTable.Columns.Contains("StatusImg") Then
+                    m_RgTable.Columns.Add("StatusImg", GetType(Bitmap))
+                End If
+
+                Dim concatColsArePresent = (m_RgTable.Columns.Contains("Information") AndAlso m_RgTable.Columns.Contains("Ast_Name") AndAlso m_RgTable.Columns.Contains("Description"))
+
+                For Each drwRg As DataRow In Me.m_RgTable.Rows
+                    ' Get current RG state
+                    Dim rgState As Object = drwRg("STATUSNUM")
+
+                    ' Row deleted, closed and invisible ?
+                    If (Not Me.chkShowDeleted.Checked OrElse Not Me.chkShowClosed.Checked) Then
+                        ' Yes -> Delete row
+                        If ((rgState = DBLayer.RGStates.Deleted AndAlso Not Me.chkShowDeleted.Checked) OrElse (rgState = DBLayer.RGStates.Closed AndAlso Not Me.chkShowClosed.Checked)) Then
+                            ' Delete only marks the row here. The AcceptChanges below removes the
+                            ' marked rows once the loop has finished.
+                            drwRg.Delete()
                         End If
                     End If
 
-                    If (concatColsArePresent) Then
-                        ' With Ast_Name "Pumpe" and Description "Nord" this gives "Pumpe,Nord".
-                        ' With a null Description it gives just "Pumpe".
-                        drwRg("Information") = drwRg("Ast_Name") & (If(Not IsDBNull(drwRg("Description")), "," & drwRg("Description"), ""))
+                    ' A row marked as deleted cannot be read or written, so enrichment is limited to
+                    ' rows that survive the filter.
+                    If (drwRg.RowState <> DataRowState.Deleted) Then
+                        ' Rundgang ausgecheckt -> Namen des Bearbeiters aufbereiten
+                        If ((rgState = DBLayer.RGStates.CheckedOut) AndAlso Not CBool(IsDBNull(drwRg("CheckoutUID")))) Then
+                            If (IsNumeric(drwRg("CheckoutUID"))) Then
+                                drwRg("LastUpdateUser") = m_UIDNameConverter.Convert(drwRg("CheckoutUID"), Nothing, Nothing, Nothing)
+                                drwRg("LastUpdateDate") = drwRg("CheckoutDAT")
+                            End If
+                        End If
+
+                        If (concatColsArePresent) Then
+                            ' With Ast_Name "Pumpe" and Description "Nord" this gives "Pumpe,Nord".
+                            ' With a null Description it gives just "Pumpe".
+                            drwRg("Information") = drwRg("Ast_Name") & (If(Not IsDBNull(drwRg("Description")), "," & drwRg("Description"), ""))
+                        End If
+
+                        ' One database call per row. A non-empty result replaces the Information value
+                        ' built above.
+                        Dim RgInfoFromXML As String = DBLayer.SelectRundgangInformation(_dataSource, CType(drwRg("RG_ID"), Guid), CType(drwRg("RG_TYP_ID"), Integer))
+                        If (RgInfoFromXML <> String.Empty) Then
+                            drwRg("Information") = RgInfoFromXML
+                        End If
+
+                        SetRowImage(drwRg)
                     End If
+                Next
 
-                    ' One database call per row. A non-empty result replaces the Information value
-                    ' built above.
-                    Dim RgInfoFromXML As String = DBLayer.SelectRundgangInformation(_dataSource, CType(drwRg("RG_ID"), Guid), CType(drwRg("RG_TYP_ID"), Integer))
-                    If (RgInfoFromXML <> String.Empty) Then
-                        drwRg("Information") = RgInfoFromXML
-                    End If
+                Me.m_RgTable.AcceptChanges()
 
-                    SetRowImage(drwRg)
-                End If
-            Next
+                ' Datasource an List binden
+                Tools.DataGridViewServiceProvider.Fill(Me.dgRGList, Me.m_RgTable)
 
-            Me.m_RgTable.AcceptChanges()
+                ' Handler für Änderungen im RG-Table erstellen
+                AddHandler m_RgTable.RowChanged, AddressOf Me.m_RgTable_RowChanged
 
-            ' Datasource an List binden
-            Tools.DataGridViewServiceProvider.Fill(Me.dgRGList, Me.m_RgTable)
-
-            ' Handler für Änderungen im RG-Table erstellen
-            AddHandler m_RgTable.RowChanged, AddressOf Me.m_RgTable_RowChanged
-
-            ' Must be cleared before OnSelectedRGChanged, because RaiseSelectedRGChanged does
-            ' nothing while it is set.
+                ' Must be cleared before OnSelectedRGChanged, because RaiseSelectedRGChanged does
+                ' nothing while it is set.
+                m_RejectEvents = False
+                OnSelectedRGChanged()
+            Else
+                Me.dgRGList.DataSource = Nothing
+            End If
+        Finally
             m_RejectEvents = False
-            OnSelectedRGChanged()
-        Else
-            Me.dgRGList.DataSource = Nothing
-        End If
+        End Try
     End Sub
 
     Private Sub dgRGList_CellValueChanged(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgRGList.CellValueChanged
@@ -386,6 +390,7 @@ Partial Public Class ucRGList
                     End If
                 End If
             Catch ex As Exception
+                TORTERIO.LogHandler.ShowError(GetType(ucRGList), "Fehler beim Speichern des Rundgangs.", ex)
             End Try
 
             m_RejectEvents = False
@@ -439,9 +444,9 @@ Partial Public Class ucRGList
                         If dtr("PERSON_PNR").ToString.Trim <> String.Empty Then
                             personenIsPresent = True
                         End If
-                        ' Case-insensitive substring match. A PNR that merely contains the user's
-                        ' PNR also grants access.
-                        If dtr("PERSON_PNR").ToString.ToLower.Contains(TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.PNR.ToLower) Then
+                        ' PERSON_PNR holds PNRs separated by ";". Case-insensitive match on one of
+                        ' them; an empty PNR matches none.
+                        If TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.PNR <> String.Empty AndAlso Array.IndexOf(dtr("PERSON_PNR").ToString.ToLower.Split(";"c), TORTERIOPlugIn.DRARALIOSecurityProvider.CurrentUser.PNR.ToLower) >= 0 Then
                             ' That is me
                             tabPersons.Enabled = True
                             Me.dgRGList.ReadOnly = False
