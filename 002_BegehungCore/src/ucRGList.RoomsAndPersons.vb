@@ -139,9 +139,9 @@ Partial Public Class ucRGList
     Private Sub PersonAddPNRToTextBox(textBox As TextBox, pnr As String)
         If textBox.Tag = String.Empty Then
             textBox.Tag = pnr
-        ElseIf textBox.Tag.ToString.EndsWith(";") AndAlso Not textBox.Tag.ToString.Contains(pnr) Then
+        ElseIf textBox.Tag.ToString.EndsWith(";") AndAlso Array.IndexOf(textBox.Tag.ToString.Split(";"c), pnr) < 0 Then
             textBox.Tag = textBox.Tag & pnr & ";"
-        ElseIf Not textBox.Tag.ToString.Contains(pnr) Then
+        ElseIf Array.IndexOf(textBox.Tag.ToString.Split(";"c), pnr) < 0 Then
             textBox.Tag = textBox.Tag & ";" & pnr & ";"
         End If
         ' Names are rebuilt from every PNR in Tag, not only the new one.
