@@ -87,7 +87,7 @@ Partial Public Class ucRGList
                                 ' name, gets the sanitized copy.
                                 Dim Caption = drv("BESCHREIBUNG").ToString
                                 r.Text = Caption
-                                For Each c As Char In IO.Path.InvalidPathChars
+                                For Each c As Char In IO.Path.GetInvalidFileNameChars()
                                     Caption = Caption.Replace(c, "_"c)
                                 Next
 
@@ -101,6 +101,7 @@ Partial Public Class ucRGList
                             End If
                         End If
                     Catch ex As Exception
+                        TORTERIO.LogHandler.ShowError(GetType(ucRGList), "Fehler beim Öffnen des Berichts.", ex)
                     End Try
 
                 End If
