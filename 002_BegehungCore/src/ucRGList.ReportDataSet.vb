@@ -63,7 +63,7 @@ Partial Public Class ucRGList
 
                         ' The timestamp in the name keeps reports created at different seconds
                         ' from overwriting each other in the user's documents folder.
-                        Dim targetPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), outpath & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
+                        Dim targetPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), outpath & "_" & Now.ToString("yyyyMMddHHmmss") & ".docx")
 
                         TORTERIO.BLL.Report.Word.NewWordFromTemplate(_dataSource, vorlagenPfad, targetPath, dsWordData.Tables("BGH"))
 
@@ -87,7 +87,7 @@ Partial Public Class ucRGList
 
                         Dim vorlagenPfad As String = e.ReportPath
 
-                        Dim targetPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), e.ReportName & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
+                        Dim targetPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), e.ReportName & "_" & Now.ToString("yyyyMMddHHmmss") & ".docx")
 
                         TORTERIO.BLL.Report.Word.NewWordFromTemplate(_dataSource, vorlagenPfad, targetPath, dsWordData.Tables("BGH"))
 
@@ -235,7 +235,6 @@ Partial Public Class ucRGList
                         Dim bytes() As Byte = dtImages.Rows(i)("DATA")
                         Dim Stream As New IO.MemoryStream(bytes)
                         Dim ImageOrig As Image = Image.FromStream(Stream)
-                        Stream.Dispose()
 
                         Dim width As Double = ImageOrig.Size.Width
                         Dim height As Double = ImageOrig.Size.Height
@@ -248,11 +247,12 @@ Partial Public Class ucRGList
 
                         Dim resized As Bitmap = New Bitmap(ImageOrig, New Size(CInt(targetWidth), CInt(ImageOrig.Size.Height * ratioresize)))
                         ImageOrig.Dispose()
+                        Stream.Dispose()
 
                         Stream = New IO.MemoryStream
                         resized.Save(Stream, System.Drawing.Imaging.ImageFormat.Jpeg)
 
-                        Dim barrImg(CInt(Stream.Length)) As Byte
+                        Dim barrImg(CInt(Stream.Length) - 1) As Byte
                         Stream.Position = 0
                         Stream.Read(barrImg, 0, barrImg.Length)
                         Stream.Dispose()
@@ -337,7 +337,6 @@ Partial Public Class ucRGList
                             Dim bytes() As Byte = dtImages.Rows(i)("DATA")
                             Dim Stream As New IO.MemoryStream(bytes)
                             Dim ImageOrig As Image = Image.FromStream(Stream)
-                            Stream.Dispose()
 
                             Dim width As Double = ImageOrig.Size.Width
                             Dim height As Double = ImageOrig.Size.Height
@@ -350,11 +349,12 @@ Partial Public Class ucRGList
 
                             Dim resized As Bitmap = New Bitmap(ImageOrig, New Size(CInt(targetWidth), CInt(ImageOrig.Size.Height * ratioresize)))
                             ImageOrig.Dispose()
+                            Stream.Dispose()
 
                             Stream = New IO.MemoryStream
                             resized.Save(Stream, System.Drawing.Imaging.ImageFormat.Jpeg)
 
-                            Dim barrImg(CInt(Stream.Length)) As Byte
+                            Dim barrImg(CInt(Stream.Length) - 1) As Byte
                             Stream.Position = 0
                             Stream.Read(barrImg, 0, barrImg.Length)
                             Stream.Dispose()
