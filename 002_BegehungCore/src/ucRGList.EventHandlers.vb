@@ -377,6 +377,7 @@ Partial Public Class ucRGList
         Next
 
         report.ShowDialog()
+        report.Dispose()
     End Sub
     Private Sub mnuReportEinsatzSFK_Click(sender As Object, e As System.EventArgs) Handles mnuReportEinsatzSFK.Click
 
@@ -421,7 +422,7 @@ Partial Public Class ucRGList
             _Report.RunReport()
 
         Catch ex As Exception
-
+            LogHandler.ShowError(GetType(ucRGList), "Fehler beim Erstellen des Berichts.", ex)
         End Try
 
     End Sub
