@@ -278,25 +278,24 @@ Public Class AttSync
                     For Each info_single As String In infos
                         If info_single.Contains(":") Then
                             ' The name ends at the first colon. Later parts are joined back
-                            ' without their colons, so "Zeit:12:30" gives name "Zeit" and value
-                            ' "1230".
+                            ' with their colons, so "Zeit:12:30" gives name "Zeit" and value
+                            ' "12:30".
                             Dim sinfo_split As String() = info_single.Split(":"c)
                             Dim sinfo_name As String = sinfo_split(0)
                             Dim sinfo_value As String = sinfo_split(1)
                             If sinfo_split.Count > 2 Then
                                 For i = 2 To sinfo_split.Count - 1
-                                    sinfo_value = sinfo_value & sinfo_split(i)
+                                    sinfo_value = sinfo_value & ":" & sinfo_split(i)
                                 Next
                             End If
                             If attuebersetzung(gewerk).ContainsKey(sinfo_name) Then
                                 For Each objId As ObjectId In blk.AttributeCollection
                                     Dim attref As AttributeReference = ta.GetObject(objId, OpenMode.ForWrite)
                                     If attref IsNot Nothing Then
-                                        ' This is a substring test on DEST_NAME, not an equality
-                                        ' test. DEST_NAME "RAUMNR" matches tags "RAUMNR", "RAUM"
-                                        ' and "NR". Only the first matching attribute gets the
-                                        ' value.
-                                        If attuebersetzung(gewerk)(sinfo_name).Contains(attref.Tag) Then
+                                        ' This is an equality test on DEST_NAME. DEST_NAME
+                                        ' "RAUMNR" matches only the tag "RAUMNR". Only the first
+                                        ' matching attribute gets the value.
+                                        If attuebersetzung(gewerk)(sinfo_name) = attref.Tag Then
                                             Try
                                                 attref.TextString = sinfo_value
                                             Catch ex As System.Exception
