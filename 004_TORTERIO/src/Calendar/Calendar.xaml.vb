@@ -66,7 +66,7 @@ Partial Public Class Calendar
     Public Shared ReadOnly YearProperty As DependencyProperty = DependencyProperty.Register("Year", GetType(Integer), GetType(Calendar), New PropertyMetadata(Now.Year))
     Public Shared ReadOnly ActiveDayBrushProperty As DependencyProperty = DependencyProperty.Register("ActiveDayBrush", GetType(Brush), GetType(Calendar), New PropertyMetadata(New SolidColorBrush(Color.FromRgb(205, 230, 247))))
     Public Shared ReadOnly InActiveDayBrushProperty As DependencyProperty = DependencyProperty.Register("InActiveDayBrush", GetType(Brush), GetType(Calendar), New PropertyMetadata(New SolidColorBrush(Color.FromRgb(230, 242, 251))))
-    Public Shared ReadOnly ActiveFontBrushProperty As DependencyProperty = DependencyProperty.Register("ActivFontBrush", GetType(Brush), GetType(Calendar), New PropertyMetadata(Brushes.Black))
+    Public Shared ReadOnly ActiveFontBrushProperty As DependencyProperty = DependencyProperty.Register("ActiveFontBrush", GetType(Brush), GetType(Calendar), New PropertyMetadata(Brushes.Black))
     Public Shared ReadOnly InActiveFontBrushProperty As DependencyProperty = DependencyProperty.Register("InActiveFontBrush", GetType(Brush), GetType(Calendar), New PropertyMetadata(Brushes.Gray))
     Public Shared ReadOnly DefaultAppointmentBrushProperty As DependencyProperty = DependencyProperty.Register("DefaultAppointmentBrush", GetType(Brush), GetType(Calendar), New PropertyMetadata(New SolidColorBrush(Color.FromRgb(205, 230, 247))))
     Public Shared ReadOnly MinRowHeightProperty As DependencyProperty = DependencyProperty.Register("MinRowHeight", GetType(Double), GetType(Calendar), New PropertyMetadata(26.0))
@@ -272,8 +272,7 @@ Partial Public Class Calendar
     Public ReadOnly Property SelectedDayAppointments As List(Of Appointment)
         Get
             ' Keys are the 42 midnight dates of the shown grid. A selected date outside the grid,
-            ' or one carrying a time of day (as after selecting an appointment by its StartDate),
-            ' finds no key, and this returns Nothing.
+            ' or one carrying a time of day, finds no key, and this returns Nothing.
             If m_DayAppointments.ContainsKey(SelectedDate) Then
                 Return m_DayAppointments(SelectedDate)
             Else
@@ -285,6 +284,7 @@ Partial Public Class Calendar
 
     Public Sub New()
         InitializeComponent()
+        SetCurrentValue(AppointmentsProperty, New ObservableCollection(Of Appointment))
         ' Used as a one-shot delay. Each size change of the details list restarts it, so the view
         ' refreshes one second after the last resize.
         m_Timer.Interval = 1000
@@ -600,9 +600,8 @@ Partial Public Class Calendar
                 End If
 
                 SelectedAppointment = selAppointment
-                ' Uses the full StartDate, including time of day, which SelectedDayAppointments
-                ' then looks up.
-                SelectedDate = selAppointment.StartDate
+                ' Uses the date part of StartDate, which SelectedDayAppointments then looks up.
+                SelectedDate = selAppointment.StartDate.Date
 
                 Dim tList = New List(Of Object)
                 tList.Add(SelectedAppointment.ContentData)
