@@ -1,3 +1,5 @@
+Imports System.Runtime.InteropServices
+
 ''' <summary>
 ''' Provides a small icon next to the control to indicate to the user that the content of the control was changed
 ''' </summary>
@@ -20,25 +22,40 @@ Public Class ControlContentChangedProvider
 
     Public Sub New(control As Control)
         MyClass.New()
-        ' The marker is placed in the control's parent.
-        Me.ContainerControl = control.Parent
+        ' The nearest container control of the control is used.
+        Me.ContainerControl = TryCast(control.GetContainerControl(), ContainerControl)
     End Sub
 
     Public Sub New(iconSize As Size)
         MyClass.New()
         ' Width and height must be greater than zero, because Bitmap rejects empty sizes. The
         ' resource icon from the default constructor is redrawn at this size.
-        Dim source As New Bitmap(iconSize.Width, iconSize.Height)
-        Using g As Graphics = Graphics.FromImage(source)
-            g.InterpolationMode = Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
-            g.PixelOffsetMode = Drawing.Drawing2D.PixelOffsetMode.HighQuality
-            g.DrawImage(Me.Icon.ToBitmap, 0, 0, iconSize.Width, iconSize.Height)
+        Using source As New Bitmap(iconSize.Width, iconSize.Height)
+            Using g As Graphics = Graphics.FromImage(source)
+                g.InterpolationMode = Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
+                g.PixelOffsetMode = Drawing.Drawing2D.PixelOffsetMode.HighQuality
+                Using original As Bitmap = Me.Icon.ToBitmap
+                    g.DrawImage(original, 0, 0, iconSize.Width, iconSize.Height)
+                End Using
+            End Using
+            Dim hIcon As IntPtr = source.GetHicon
+            Try
+                Using temp As Icon = Drawing.Icon.FromHandle(hIcon)
+                    Me.Icon = CType(temp.Clone, Icon)
+                End Using
+            Finally
+                DestroyIcon(hIcon)
+            End Try
         End Using
-        Me.Icon = Drawing.Icon.FromHandle(source.GetHicon)
     End Sub
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Private Shared Function DestroyIcon(hIcon As IntPtr) As Boolean
+    End Function
+
     Public Sub New(control As Control, iconSize As Size)
         MyClass.New(iconSize)
-        Me.ContainerControl = control.Parent
+        Me.ContainerControl = TryCast(control.GetContainerControl(), ContainerControl)
     End Sub
 
     Public Sub SetPadding(size As Integer)
