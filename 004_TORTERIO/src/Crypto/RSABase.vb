@@ -95,8 +95,9 @@ Namespace Crypto
         ''' <returns>True, wenn erfolgreich, sonst False.</returns>
         ''' <remarks></remarks>
         Public Function LoadKey(rsaKeyOrFileName As String) As Boolean
-            ' This overwrites any previously loaded key without Clear(), even when loading fails.
+            ' Any previously loaded key is released first, even when loading fails.
             ' The result is judged only by whether the field is Nothing.
+            UnloadKey()
             InstanceRSAcsp = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, "", False)
             Return CBool(InstanceRSAcsp IsNot Nothing)
         End Function
@@ -109,6 +110,7 @@ Namespace Crypto
         ''' <returns>True, wenn erfolgreich, sonst False.</returns>
         ''' <remarks></remarks>
         Public Function LoadKey(rsaKeyOrFileName As String, privateKeyPassword As String) As Boolean
+            UnloadKey()
             InstanceRSAcsp = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, False)
             Return CBool(InstanceRSAcsp IsNot Nothing)
         End Function
@@ -121,6 +123,7 @@ Namespace Crypto
         ''' <remarks></remarks>
         Public Function LoadPrivateKey(rsaKeyOrFileName As String) As Boolean
             ' True demands a key that includes the private part.
+            UnloadKey()
             InstanceRSAcsp = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, "", True)
             Return CBool(InstanceRSAcsp IsNot Nothing)
         End Function
@@ -133,6 +136,7 @@ Namespace Crypto
         ''' <returns>True, wenn erfolgreich, sonst False.</returns>
         ''' <remarks></remarks>
         Public Function LoadPrivateKey(rsaKeyOrFileName As String, privateKeyPassword As String) As Boolean
+            UnloadKey()
             InstanceRSAcsp = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, True)
             Return CBool(InstanceRSAcsp IsNot Nothing)
         End Function
@@ -163,11 +167,12 @@ Namespace Crypto
                 Dim cipher As String = AESCrypto.EncryptByPassword(rsaKey, newPrivateKeyPassword, "Dornelin.Crypto")
 
                 'Schlüssel schreiben
-                Dim sw As StreamWriter = File.CreateText(privateKeyFileName)
-                ' File.CreateText has already truncated the original file at this point. The new
-                ' content replaces it completely.
-                sw.Write(cipher)
-                sw.Close()
+                Using sw As StreamWriter = File.CreateText(privateKeyFileName)
+                    ' File.CreateText has already truncated the original file at this point. The new
+                    ' content replaces it completely.
+                    sw.Write(cipher)
+                    sw.Close()
+                End Using
                 Return True
 
             Catch
@@ -216,37 +221,38 @@ Namespace Crypto
             Try
                 ' keySize must be a size the provider accepts, from 384 to 16384 bits in steps of
                 ' 8. Otherwise the constructor throws and the result is False.
-                Dim RSA As New RSACryptoServiceProvider(keySize)
+                Using RSA As New RSACryptoServiceProvider(keySize)
 
-                'Privater Schlüssel
-                Dim rsaString As String = RSA.ToXmlString(True)
+                    'Privater Schlüssel
+                    Dim rsaString As String = RSA.ToXmlString(True)
 
-                ' Nothing and "" both mean the private key is stored as plain XML.
-                If String.IsNullOrEmpty(privateKeyPassword) Then
-                    'Unverschlüsselter lesbarer XML-Code
+                    ' Nothing and "" both mean the private key is stored as plain XML.
+                    If String.IsNullOrEmpty(privateKeyPassword) Then
+                        'Unverschlüsselter lesbarer XML-Code
+                        rsaString = rsaString.Replace("<", vbCrLf & "<")
+                        ' A line break goes before every '<' and after every '>', so each tag and
+                        ' value stands on its own line. The encrypted variant keeps the single-line
+                        ' XML.
+                        rsaString = rsaString.Replace(">", ">" & vbCrLf)
+                    Else
+                        'Verschlüsselt mit Benutzer-Passwort
+                        rsaString = AESCrypto.EncryptByPassword(rsaString, privateKeyPassword, "Dornelin.Crypto")
+                    End If
+
+                    ' An existing file is overwritten.
+                    Dim sw As StreamWriter = File.CreateText(privateKeyFileName)
+                    sw.Write(rsaString)
+                    sw.Close()
+
+                    'Öffentlicher Schlüssel - unverschlüsselt
+                    sw = File.CreateText(publicKeyFileName)
+                    ' False exports only the modulus and exponent.
+                    rsaString = RSA.ToXmlString(False)
                     rsaString = rsaString.Replace("<", vbCrLf & "<")
-                    ' A line break goes before every '<' and after every '>', so each tag and
-                    ' value stands on its own line. The encrypted variant keeps the single-line
-                    ' XML.
                     rsaString = rsaString.Replace(">", ">" & vbCrLf)
-                Else
-                    'Verschlüsselt mit Benutzer-Passwort
-                    rsaString = AESCrypto.EncryptByPassword(rsaString, privateKeyPassword, "Dornelin.Crypto")
-                End If
-
-                ' An existing file is overwritten.
-                Dim sw As StreamWriter = File.CreateText(privateKeyFileName)
-                sw.Write(rsaString)
-                sw.Close()
-
-                'Öffentlicher Schlüssel - unverschlüsselt
-                sw = File.CreateText(publicKeyFileName)
-                ' False exports only the modulus and exponent.
-                rsaString = RSA.ToXmlString(False)
-                rsaString = rsaString.Replace("<", vbCrLf & "<")
-                rsaString = rsaString.Replace(">", ">" & vbCrLf)
-                sw.Write(rsaString)
-                sw.Close()
+                    sw.Write(rsaString)
+                    sw.Close()
+                End Using
 
                 ' The private key file is written first. A failure while writing the public key
                 ' returns False but leaves that file on disk.
@@ -304,8 +310,10 @@ Namespace Crypto
                                            privateKeyPassword As String,
                                            isPrivateKey As Boolean) As Boolean
             ' The key counts as valid when GetRSACsp returns a provider. That provider is then
-            ' discarded.
-            Return CBool(RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, isPrivateKey) IsNot Nothing)
+            ' released.
+            Using csp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, isPrivateKey)
+                Return CBool(csp IsNot Nothing)
+            End Using
         End Function
 
 #End Region
