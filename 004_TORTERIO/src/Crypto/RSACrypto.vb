@@ -52,11 +52,12 @@ Public Class RSACrypto
         End If
 
         ' asymmetrischer Krypto-Provider (Instanz holen)
-        Dim RSAcsp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, "", False)
-        If RSAcsp Is Nothing Then Throw New Exception("Kein gültiger Schlüssel vorhanden.")
+        Using RSAcsp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, "", False)
+            If RSAcsp Is Nothing Then Throw New Exception("Kein gültiger Schlüssel vorhanden.")
 
-        ' verschlüsseln
-        Return Encrypt(data, RSAcsp)
+            ' verschlüsseln
+            Return Encrypt(data, RSAcsp)
+        End Using
 
     End Function
 
@@ -71,10 +72,11 @@ Public Class RSACrypto
     Public Shared Function Decrypt(ByVal cipherData As String, ByVal rsaKeyOrFileName As String, ByVal privateKeyPassword As String) As String
 
         ' asymmetrischer Krypto-Provider (Instanz holen)
-        Dim RSAcsp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, True)
+        Using RSAcsp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, True)
 
-        ' entschlüsseln
-        Return Decrypt(cipherData, RSAcsp)
+            ' entschlüsseln
+            Return Decrypt(cipherData, RSAcsp)
+        End Using
 
     End Function
 
