@@ -92,10 +92,12 @@ Friend Class RSAKeyManager
             RSAcsp = New RSACryptoServiceProvider
             RSAcsp.FromXmlString(rsaKey)
         Catch
+            If RSAcsp IsNot Nothing Then RSAcsp.Clear()
             Return Nothing
         End Try
 
         If isPrivateKey AndAlso RSAcsp.PublicOnly Then
+            RSAcsp.Clear()
             Return Nothing
         Else
             Return RSAcsp
