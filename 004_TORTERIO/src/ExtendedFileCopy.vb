@@ -268,6 +268,9 @@ Public Class ExtendedFileCopy
                     ' element's own paths.
                     If Directory.Exists(source) Then
                         Directory.Move(source, destination)
+                        For Each movedElement In m_Elements
+                            movedElement.OriginalPath = movedElement.OriginalPath.Replace(source, destination)
+                        Next
                     End If
                 ElseIf File.Exists(source) Then
                     File.Move(source, destination)
@@ -409,6 +412,7 @@ Public Class ExtendedFileCopy
             MsgBox("Fehler beim Kopieren der Daten!" & vbNewLine & ex.ToString, MsgBoxStyle.Exclamation)
             m_bwCopy.CancelAsync()
         End Try
+        e.Cancel = m_bwCopy.CancellationPending
     End Sub
 
     Private Sub m_bwCopy_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles m_bwCopy.ProgressChanged
