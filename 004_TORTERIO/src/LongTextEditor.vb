@@ -63,18 +63,19 @@ Public Class LongTextEditorClass
             Try
 
                 ' create custom control and give value to display
-                Dim editor As New LongTextEditor
+                Using editor As New LongTextEditor
 
-                ' value is assigned uncast, so a non-string value goes through implicit
-                ' conversion, and a failure there returns the original value.
-                editor.Text = value
+                    ' value is assigned uncast, so a non-string value goes through implicit
+                    ' conversion, and a failure there returns the original value.
+                    editor.Text = value
 
-                ' display drop-down editor
-                editorService.DropDownControl(editor)
+                    ' display drop-down editor
+                    editorService.DropDownControl(editor)
 
-                ' when returning, the editor holds the edited text
-                ' return this text as new value
-                Return editor.Text
+                    ' when returning, the editor holds the edited text
+                    ' return this text as new value
+                    Return editor.Text
+                End Using
 
             Catch ex As Exception
 
