@@ -15,9 +15,9 @@ Public Class MultiSelectEditor
             ' With no selection, the bounds are 0 To -1, an empty array, so the getter returns "".
             Dim Keys(0 To pSelectedItemsDict.Count - 1) As String
 
-            pSelectedItemsDict.Keys.CopyTo(Keys, 0)
-            ' StringDictionary stores keys in lower case, so the joined string comes back
-            ' lower-cased and in no fixed order.
+            pSelectedItemsDict.Values.CopyTo(Keys, 0)
+            ' StringDictionary stores keys in lower case, so the values hold each item as given;
+            ' the joined string comes back in no fixed order.
             pSelectedItems = String.Join(";", Keys)
             Return pSelectedItems
         End Get
@@ -25,10 +25,13 @@ Public Class MultiSelectEditor
             Dim Items() As String
 
             pSelectedItems = value
+            pSelectedItemsDict.Clear()
             If Not String.IsNullOrEmpty(pSelectedItems) Then
                 Items = pSelectedItems.Split(";")
                 For Each Item As String In Items
-                    pSelectedItemsDict.Add(Item, "")
+                    If Not pSelectedItemsDict.ContainsKey(Item) Then
+                        pSelectedItemsDict.Add(Item, Item)
+                    End If
                 Next
             End If
         End Set
@@ -64,8 +67,8 @@ Public Class MultiSelectEditor
     Private Sub trvValues_NodeMouseClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles trvValues.NodeMouseClick
 
         If e.Node.Checked AndAlso Not pSelectedItemsDict.ContainsKey(e.Node.Text) Then
-            pSelectedItemsDict.Add(e.Node.Text, "")
-        ElseIf pSelectedItemsDict.ContainsKey(e.Node.Text) Then
+            pSelectedItemsDict.Add(e.Node.Text, e.Node.Text)
+        ElseIf Not e.Node.Checked AndAlso pSelectedItemsDict.ContainsKey(e.Node.Text) Then
             pSelectedItemsDict.Remove(e.Node.Text)
         End If
 
