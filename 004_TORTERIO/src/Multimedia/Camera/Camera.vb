@@ -57,6 +57,7 @@ Public Class Camera
                 Next
             End If
         Catch ex As Exception
+            MsgBox(ex.ToString)
 
         End Try
 
@@ -105,6 +106,9 @@ Public Class Camera
     Private Sub FrameCapturedSync(sender As Object, e As MFFrameCapturedEventArgs)
         ' This is checked on the UI thread, so frames queued before the click are dropped as well.
         If m_CaptureFrozen Then
+            If e.Image IsNot Nothing Then
+                e.Image.Dispose()
+            End If
             Exit Sub
         End If
         If e.Exception Is Nothing Then
