@@ -67,8 +67,8 @@ Namespace ReflectionTools
       ElseIf type_ Is GetType(ULong) Then
         Me.type = QuickType.UInt64
       ElseIf type_ Is GetType(Short) Then
-        Me.type = QuickType.UInt16
-      ElseIf type_ Is GetType(Short) Then
+        Me.type = QuickType.Int16
+      ElseIf type_ Is GetType(UShort) Then
         Me.type = QuickType.UInt16
       ElseIf type_ Is GetType(Short) Then
         Me.type = QuickType.UInt16
