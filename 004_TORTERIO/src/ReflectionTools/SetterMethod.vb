@@ -27,7 +27,7 @@ Namespace ReflectionTools
       uint16Setter = GetValueSetter(Of UShort)(info)
       stringSetter = GetValueSetter(Of String)(info)
       dateTimeSetter = GetValueSetter(Of Date)(info)
-      ' Always built for any property type. It casts the value to the setter's parameter type at
+      ' Built for any property type with a public setter. It casts the value to the setter's parameter type at
       ' call time.
       objectSetter = GetValueSetter(Of Object)(info)
     End Sub
@@ -64,6 +64,8 @@ Namespace ReflectionTools
     ''' For example, "300" overflows Byte.
     ''' </summary>
     Public Sub SetValue(ByVal type As ReflectiveProperty.QuickType, ByVal parentObject As Object, value As String)
+      ' A property without a public setter has no delegates and keeps its value.
+      If objectSetter Is Nothing Then Return
       If type = ReflectiveProperty.QuickType.Boolean Then
         boolSetter(parentObject, Boolean.Parse(value))
       ElseIf type = ReflectiveProperty.QuickType.Int32 Then
@@ -88,12 +90,12 @@ Namespace ReflectionTools
         uInt32Setter(parentObject, UInteger.Parse(value))
       ElseIf type = ReflectiveProperty.QuickType.Int64 Then
         int64Setter(parentObject, Int64.Parse(value))
-      ElseIf type = ReflectiveProperty.QuickType.Int64 Then
-        int64Setter(parentObject, Int64.Parse(value))
+      ElseIf type = ReflectiveProperty.QuickType.UInt64 Then
+        objectSetter(parentObject, UInt64.Parse(value))
       ElseIf type = ReflectiveProperty.QuickType.Int16 Then
         int16Setter(parentObject, Int16.Parse(value))
       ElseIf type = ReflectiveProperty.QuickType.UInt16 Then
-        int16Setter(parentObject, Int16.Parse(value))
+        uint16Setter(parentObject, UInt16.Parse(value))
       ElseIf type = ReflectiveProperty.QuickType.String Then
         stringSetter(parentObject, value)
       ElseIf type = ReflectiveProperty.QuickType.DateTime Then
@@ -115,6 +117,7 @@ Namespace ReflectionTools
       ' Only a public set accessor is returned. A read-only or non-public setter gives Nothing
       ' here.
       Dim method As MethodInfo = info.GetSetMethod()
+      If method Is Nothing Then Return Nothing
 
       Dim instanceParameter = Expression.Parameter(GetType(Object), "instance")
       Dim valueParameter = Expression.Parameter(GetType(T), "parameters")
