@@ -79,7 +79,8 @@ Namespace TORTERIOGeometrics
 
         End Property
         Public Sub New()
-
+            pLL = New TORTERIOPoint()
+            pUR = New TORTERIOPoint()
         End Sub
         Public Sub New(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double)
             pLL = New TORTERIOPoint()
