@@ -11,8 +11,7 @@ Public Class TORTERIOPropertyGrid
     Private m_PropertyGrid As New PropertyGridEx.PropertyGridEx
 
     ''' <summary>
-    ''' Shared across the process. Entries are only ever added, so a name keeps pointing to the
-    ''' first grid registered under it.
+    ''' Shared across the process. A name points to the grid most recently registered under it.
     ''' </summary>
     Private Shared m_Instances As New Dictionary(Of String, TORTERIOPropertyGrid)
 
@@ -102,9 +101,10 @@ Public Class TORTERIOPropertyGrid
 
         'Instanz Dictionary anlegen und übernehmen
         If Not m_Instances.ContainsKey(Name) Then
-            ' If the name is already registered, the earlier instance stays in the table and this
-            ' one is not added.
             m_Instances.Add(Name, Me)
+        Else
+            ' If the name is already registered, this instance replaces the earlier one.
+            m_Instances(Name) = Me
         End If
 
         AddHandler m_PropertyGrid.PropertyValueChanged, AddressOf m_PropertyGrid_PropertyValueChanged
