@@ -139,7 +139,8 @@ Public Class TORTERIO_DataGridView
 
     Protected Overrides Sub OnCellFormatting(e As DataGridViewCellFormattingEventArgs)
         MyBase.OnCellFormatting(e)
-        If TypeOf Columns(e.ColumnIndex) Is DataGridViewLinkColumn Then
+        If e.ColumnIndex < 0 Then Return
+        If e.RowIndex >= 0 AndAlso TypeOf Columns(e.ColumnIndex) Is DataGridViewLinkColumn Then
             Dim linkCell As DataGridViewLinkCell = DirectCast(Rows(e.RowIndex).Cells(e.ColumnIndex), DataGridViewLinkCell)
             ' A selected link cell always shows the underline in SelectedLinkColor. Unselected
             ' cells are reset to the theme's LinkColor, overriding the column's own LinkColor.
