@@ -21,6 +21,10 @@ Public Class TORTERIO_ListView
         End Get
         Set(value As TORTERIO_Theme)
             m_Theme = value
+            m_AccentBrush.Dispose()
+            m_AccentBrush = New SolidBrush(Theme.AccentColorADGV)
+            m_HeaderTextBrush.Dispose()
+            m_HeaderTextBrush = New SolidBrush(Theme.TextColorHeaderADGV)
             SetDefaultSettings()
         End Set
     End Property
