@@ -5,6 +5,8 @@ Public Class TORTERIO_TabControl
     Implements IISH_Control
 
     Private m_ImageListSize As Size
+    ' The list this control built last; only this one is disposed when it is rebuilt.
+    Private m_OwnImageList As ImageList
 
 #Region "TORTERIO_Theme"
     Private m_Theme As TORTERIO_Theming.TORTERIO_Theme
@@ -46,7 +48,7 @@ Public Class TORTERIO_TabControl
 
     ''' <summary>
     ''' Each call creates a fresh ImageList holding only the built-in icon under the key
-    ''' "AI_Content_Changed", replacing the previous list.
+    ''' "AI_Content_Changed", replacing the previous list; a list this control built is disposed.
     ''' </summary>
     Private Sub TORTERIO_CreateImageListIcons() Implements IISH_Control.SetDefaultSettings
         Dim imageList As New ImageList
@@ -57,14 +59,16 @@ Public Class TORTERIO_TabControl
         imageList.Images.Add("AI_Content_Changed", My.Resources.Resources.AI_ContentChanged)
 
         Me.ImageList = imageList
+        If m_OwnImageList IsNot Nothing Then m_OwnImageList.Dispose()
+        m_OwnImageList = imageList
     End Sub
 
     ''' <summary>
-    ''' The list is rebuilt when the handle is created, so icons added before that are lost.
+    ''' The list is only built when the handle is created if none exists yet, so icons added before that are kept.
     ''' </summary>
     Private Sub TORTERIO_PropertyGrid_HandleCreated(sender As Object, e As EventArgs) Handles Me.HandleCreated
         TORTERIO_Theming.Theming.SetWindowTheme(Handle, "explorer", Nothing)
-        TORTERIO_CreateImageListIcons()
+        If ImageList Is Nothing Then TORTERIO_CreateImageListIcons()
     End Sub
 
     ''' <summary>
