@@ -134,6 +134,7 @@ Public Class ExpandableStringToArrayConverter
     End Function
     Public Overrides Function ConvertFrom(ByVal context As ITypeDescriptorContext, ByVal culture As CultureInfo, ByVal value As Object) As Object
 
+        If TypeOf value Is String Then Return value
         Return MyBase.ConvertFrom(context, culture, value)
 
     End Function
