@@ -85,11 +85,17 @@ Public Class UIFileBrowse
         If (editorService IsNot Nothing) AndAlso context.Instance IsNot Nothing Then
 
             Dim Form As New DummyForm
-            editorService.ShowDialog(Form)
-            ' Cancel or closing the dialog falls through and keeps the old value.
-            If Form.FileDialogResult = System.Windows.Forms.DialogResult.OK Then
-                Return Form.FileDialog.FileName
-            End If
+            Try
+                Form.FileDialog.Filter = pFilter
+                editorService.ShowDialog(Form)
+                ' Cancel or closing the dialog falls through and keeps the old value.
+                If Form.FileDialogResult = System.Windows.Forms.DialogResult.OK Then
+                    Return Form.FileDialog.FileName
+                End If
+            Finally
+                Form.FileDialog.Dispose()
+                Form.Dispose()
+            End Try
 
         End If
 
