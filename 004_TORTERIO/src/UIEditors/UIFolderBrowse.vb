@@ -85,12 +85,15 @@ Public Class UIFolderBrowse
          System.Windows.Forms.Design.IWindowsFormsEditorService)
         If (editorService IsNot Nothing) AndAlso context.Instance IsNot Nothing Then
 
-            Dim Form As New DummyForm
-            editorService.ShowDialog(Form)
-            ' Any result other than OK returns the incoming value unchanged.
-            If Form.FileDialogResult = System.Windows.Forms.DialogResult.OK Then
-                Return Form.FolderDialog.SelectedPath
-            End If
+            Using Form As New DummyForm
+                Using Form.FolderDialog
+                    editorService.ShowDialog(Form)
+                    ' Any result other than OK returns the incoming value unchanged.
+                    If Form.FileDialogResult = System.Windows.Forms.DialogResult.OK Then
+                        Return Form.FolderDialog.SelectedPath
+                    End If
+                End Using
+            End Using
 
         End If
 
