@@ -21,7 +21,10 @@ Public Class FIpyIW
             ' scripts.
             Dim assemblies As System.Reflection.Assembly() = System.AppDomain.CurrentDomain.GetAssemblies()
             For Each asm As System.Reflection.Assembly In assemblies
-                Me.IpyConsole.Scope.Engine.Runtime.LoadAssembly(asm)
+                Try
+                    Me.IpyConsole.Scope.Engine.Runtime.LoadAssembly(asm)
+                Catch asmEx As Exception
+                End Try
             Next
         Catch ex As Exception
         End Try
