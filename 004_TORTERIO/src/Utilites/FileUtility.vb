@@ -23,6 +23,10 @@ Public Class FileUtility
         GetFileInfo = ""
         'Create a Shell folder object
         Dim folder As Shell32.Folder = objShell.NameSpace(IO.Path.GetDirectoryName(FileName))
+        If folder Is Nothing Then
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(objShell)
+            Return ""
+        End If
         For Each folderItem As Shell32.FolderItem In folder.Items()
             ' Names are compared case-insensitively.
             If UCase(IO.Path.GetFileName(FileName)) = UCase(folderItem.Name) Then
