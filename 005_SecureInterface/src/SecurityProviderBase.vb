@@ -267,7 +267,7 @@ Public MustInherit Class SecurityProviderBase
             Dim secPolicyGroupsCurrentUser =
                 From secpol In secPolicyAdvancedMaxReadWritePrivileges
                 From Group In GroupsCombined
-                Where secpol.GroupIds.IndexOf(Group.GID & ",") >= 0
+                Where ("," & secpol.GroupIds).IndexOf("," & Group.GID & ",") >= 0
                 Select secpol, Group
 
             'Then get the current user's rkvs or bzvs
