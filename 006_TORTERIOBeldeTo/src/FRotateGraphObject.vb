@@ -7,9 +7,10 @@ Imports TORTERIO.BeldeTo.TORTERIOGraphObjects
 Public Class FRotateGraphObject
     Property Document As ISHGDocument
     Property BoundControl As Control
+    Private rotationEnded As Boolean
 
     Private Sub FRotateGraphObject_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim pt As Point = Me.BoundControl.PointToScreen(New Point(Me.BoundControl.Location.X + Me.BoundControl.Width, Me.BoundControl.Location.Y))
+        Dim pt As Point = Me.BoundControl.PointToScreen(New Point(Me.BoundControl.Width, 0))
         Me.Location = New Point(pt.X - Me.Width, pt.Y)
         Me.numRot.Focus()
         ' Selects all text so a typed angle replaces the old one.
@@ -54,6 +55,7 @@ Public Class FRotateGraphObject
 
             Dim GraphObj As ISHGBase = CType(Document.CMDActiveObject, ISHGBase)
             GraphObj.RotateEnd(False)
+            Me.rotationEnded = True
             Me.Document.NotifySubscribers(Nothing, New RequestRedrawEventArgs("numRot_ValueChanged"))
             Me.DialogResult = DialogResult.OK
             Me.Close()
@@ -68,9 +70,22 @@ Public Class FRotateGraphObject
             ' Resets to zero before ending, returning the object to its starting angle.
             GraphObj.RotateDelta(0)
             GraphObj.RotateEnd(True)
+            Me.rotationEnded = True
             Me.Document.NotifySubscribers(Nothing, New RequestRedrawEventArgs("numRot_ValueChanged"))
             Me.DialogResult = DialogResult.Cancel
             Me.Close()
+        End If
+    End Sub
+
+    Private Sub FRotateGraphObject_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+        If Not Me.rotationEnded AndAlso (TypeOf (Me.Document.CMDActiveObject) Is ISHGGroupInstance OrElse
+          TypeOf (Me.Document.CMDActiveObject) Is ISHGAttribute) Then
+
+            Dim GraphObj As ISHGBase = CType(Document.CMDActiveObject, ISHGBase)
+            GraphObj.RotateDelta(0)
+            GraphObj.RotateEnd(True)
+            Me.rotationEnded = True
+            Me.Document.NotifySubscribers(Nothing, New RequestRedrawEventArgs("numRot_ValueChanged"))
         End If
     End Sub
 End Class
