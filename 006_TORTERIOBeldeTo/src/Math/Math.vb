@@ -52,7 +52,7 @@ Public Module Math
 
     Public Function PointNormalDist(ByVal P1 As TORTERIOPoint, ByVal PointRotation As Double, ByVal dist As Double) As TORTERIOPoint
         Dim res As TORTERIOPoint
-        res = New TORTERIOPoint(CSng(P1.X + dist * System.Math.Cos(PointRotation + System.Math.PI / 2)), CSng(P1.Y + dist * System.Math.Sin(PointRotation + System.Math.PI / 2)))
+        res = New TORTERIOPoint(P1.X + dist * System.Math.Cos(PointRotation + System.Math.PI / 2), P1.Y + dist * System.Math.Sin(PointRotation + System.Math.PI / 2))
         Return res
     End Function
 
@@ -667,7 +667,7 @@ Keinschnitt:
             For Each line As ISHGPolyLine In tLines
                 For j = 0 To line.Points.Length - 2
                     If LineOnArea(tPoly, line.Points(j), line.Points(j + 1)) Then
-                        Dim tLine(2) As TORTERIOPoint
+                        Dim tLine(1) As TORTERIOPoint
 
                         tLine(0) = line.Points(j)
                         tLine(1) = line.Points(j + 1)
