@@ -3,7 +3,7 @@ Imports System.IO
 
 Public Class SaveMetaFile
     Public Declare Function DeleteEnhMetaFile Lib "gdi32" (ByVal hemf As Integer) As Integer
-    Public Declare Function GetEnhMetaFileBits Lib "gdi32" (ByVal hemf As System.IntPtr, ByVal cbBuffer As Integer, ByRef lpbBuffer As Byte()) As Integer
+    Public Declare Function GetEnhMetaFileBits Lib "gdi32" (ByVal hemf As System.IntPtr, ByVal cbBuffer As Integer, ByVal lpbBuffer As Byte()) As Integer
     Public Sub SaveMetafile(ByVal metaimage As Metafile, ByVal path As String)
         Dim buffer(10000) As Byte
         Dim hEmf As System.IntPtr = metaimage.GetHenhmetafile()
@@ -11,6 +11,7 @@ Public Class SaveMetaFile
         ReDim buffer(bufferSize)
 
         If GetEnhMetaFileBits(hEmf, bufferSize, buffer) <= 0 Then
+            DeleteEnhMetaFile(hEmf.ToInt32)
             Throw New SystemException("DoTheTrick.GetEnhMetaFileBits")
         End If
         DeleteEnhMetaFile(hEmf.ToInt32)
