@@ -206,6 +206,7 @@ Namespace TORTERIOGraphObjects
                             ' Only ScaleX scales the radius, so a non-uniform scale still draws a
                             ' circular arc.
                             rx = CInt(rx * Matrix.ScaleX)
+                            rx = System.Math.Abs(rx)
                             sa += -Matrix.RotateAngle
                         End If
                     End If
@@ -221,8 +222,8 @@ Namespace TORTERIOGraphObjects
 
 
                     rct = New RectangleF(CInt(tpt.X) - rx, CInt(tpt.Y) - rx, CInt(rx * 2), CInt(rx * 2))
-                    ' Nothing is drawn when the scaled radius is zero or below, because the
-                    ' rectangle size check fails.
+                    ' Nothing is drawn when the scaled radius is zero, because the rectangle
+                    ' size check fails.
                     If rct.Width > 0 AndAlso rct.Height > 0 Then g.DrawArc(Document.BrushManager.GetPenForElement(Me), rct, sa, sw)
                 Else
                     Dim sa2 As Single
