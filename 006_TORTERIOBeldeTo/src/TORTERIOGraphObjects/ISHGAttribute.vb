@@ -152,12 +152,13 @@ Public Class ISHGAttribute
         If Not g Is Nothing And Not Invisible Then
             ' The renderer may change the transform. It is restored after the renderer is disposed
             ' so later objects draw in the original coordinate system.
-            Dim TrOld As System.Drawing.Drawing2D.Matrix = g.Transform.Clone
-            Using ntr As New NativeTextRenderer(g, Document.IsPrinting)
+            Dim TrOld As System.Drawing.Drawing2D.Matrix = g.Transform
+            Using ntr As New NativeTextRenderer(g, Document IsNot Nothing AndAlso Document.IsPrinting)
                 Me.Draw(ntr)
             End Using
             g.ResetTransform()
             g.Transform = TrOld
+            TrOld.Dispose()
         End If
     End Sub
 
