@@ -444,6 +444,7 @@ Namespace TORTERIOGraphObjects
                 ' new parent's.
                 If pParent IsNot Nothing Then
                     pParent.RemoveChild(Me)
+                    pParent = Nothing
                 End If
                 If value IsNot Nothing Then
                     pParent = value
