@@ -104,13 +104,14 @@ Namespace TORTERIOGraphObjects
                         tpoint = pDocument.TransformPoint(tCenter)
                     End If
 
-                    ' The original transform is cloned before rotating about the on-screen center
+                    ' The original transform is copied before rotating about the on-screen center
                     ' and restored afterwards, so later objects are not drawn rotated. RotateAt
                     ' takes degrees.
-                    Dim orgmatrix As Drawing2D.Matrix = g.Transform.Clone
-                    Dim rotMatrix As Drawing2D.Matrix = g.Transform.Clone
+                    Dim orgmatrix As Drawing2D.Matrix = g.Transform
+                    Dim rotMatrix As Drawing2D.Matrix = g.Transform
                     rotMatrix.RotateAt(-tRot, New Drawing.PointF(tpoint.X, tpoint.Y))
                     g.Transform = rotMatrix
+                    rotMatrix.Dispose()
 
                     ' This is the bounding square centered on tpoint. Center (200,150) with width
                     ' 40 gives (180,130,40,40).
@@ -122,6 +123,7 @@ Namespace TORTERIOGraphObjects
                     End If
                     g.ResetTransform()
                     g.Transform = orgmatrix
+                    orgmatrix.Dispose()
                 End If
             Catch ex As Exception
             End Try
@@ -279,6 +281,7 @@ Namespace TORTERIOGraphObjects
             Else
                 X = Point.X
                 Y = Point.Y
+                pCenter = New TORTERIOPoint(X, Y, 0)
             End If
 
             'Mittelpunkt verschieben und Griffpunkte anpassen
