@@ -188,8 +188,8 @@ Namespace TORTERIOGraphObjects
       End If
     End Sub
     Public Overrides Sub AddChild(ByVal Child As ISHGBase)
-      ' The child's name serves as both key and value. SetAEInfo runs after every change.
-      pGraphObjects.Add(Child.Name, Child.Name)
+      ' The child's name serves as key and the child itself as value. SetAEInfo runs after every change.
+      pGraphObjects.Add(Child, Child.Name)
       SetAEInfo()
     End Sub
 
@@ -617,7 +617,9 @@ Namespace TORTERIOGraphObjects
         ' The square is centered on the transformed point. Example: at (100, 50) with size 10 it
         ' spans (95, 45) to (105, 55). CInt rounds halves to even.
         Dim pt_rect As New Rectangle(CInt(ptf.X - pSize.Width / 2), CInt(ptf.Y - pSize.Height / 2), pSize.Width, pSize.Height)
-        g.DrawRectangle(New Pen(System.Drawing.Color.Orange, LineWidth), pt_rect)
+        Using pen As New Pen(System.Drawing.Color.Orange, LineWidth)
+          g.DrawRectangle(pen, pt_rect)
+        End Using
 
       End If
     End Sub
@@ -643,6 +645,7 @@ Namespace TORTERIOGraphObjects
         ' of PI/2 turns the graphics by -90 degrees about the clip center.
         myMatrixT.RotateAt(-CSng((pDocument.Rotation / (2 * System.Math.PI)) * 360), Center)
         g.Transform = myMatrixT
+        myMatrixT.Dispose()
       End If
 
       Dim bln_Return As Boolean = False
