@@ -388,8 +388,12 @@ Public Class ISHGGroupInstance
                         BlockRectArea(i) = Math.Math.RotateVector(basePoint, TORTERIOPoint.FromPointF(BlockRectArea(i)), Math.Math.DegreeToRad(Rotation * -1)).ToPointF
                     Next
 
-                    g.FillPolygon(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), BlockRectArea)
-                    g.DrawPolygon(New Pen(Color.Red, 2), BlockRectArea)
+                    Using fillBrush As New SolidBrush(Color.FromArgb(128, 200, 0, 0))
+                        g.FillPolygon(fillBrush, BlockRectArea)
+                    End Using
+                    Using borderPen As New Pen(Color.Red, 2)
+                        g.DrawPolygon(borderPen, BlockRectArea)
+                    End Using
                 End If
             End If
         Catch ex As Exception
@@ -410,7 +414,7 @@ Public Class ISHGGroupInstance
             Dim height As Double = Math.Math.GetDist2d(Bounds(3), Bounds(0))
             Return (New RectangleF(Bounds(0).X, Bounds(0).Y, width, height))
         Else
-            Return New RectangleF(CSng(pBasePoint.X), CSng(pBasePoint.Y), CSng(pBasePoint.X), CSng(pBasePoint.Y))
+            Return New RectangleF(CSng(X), CSng(Y), 0, 0)
         End If
     End Function
 
@@ -742,6 +746,7 @@ Public Class ISHGGroupInstance
         End If
 
         pRotateDelta = radDegree
+        Matrix = Nothing
 
         For Each textElement As ISHGSingleText In TextElements
             ' Rotation is about (0,0), the origin the text positions are measured from.
