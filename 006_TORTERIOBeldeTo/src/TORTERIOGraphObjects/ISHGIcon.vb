@@ -215,6 +215,8 @@ Namespace TORTERIOGraphObjects
         ''' symbol does not stop the rest of the drawing.
         ''' </summary>
         Public Overrides Sub Draw(ByVal g As System.Drawing.Graphics)
+            Dim oldMatrix As Drawing.Drawing2D.Matrix = Nothing
+            Dim keyedImage As Drawing.Image = Nothing
             Try
                 If Layer.Frozen = False And LayerPlotable = True Then
                     Dim drawPoint As Drawing.PointF
@@ -246,12 +248,13 @@ Namespace TORTERIOGraphObjects
                     End If
 
                     ' Kept so the transform can be restored after the rotated draw.
-                    Dim oldMatrix As Drawing.Drawing2D.Matrix = g.Transform.Clone
-                    Dim newMatrix As System.Drawing.Drawing2D.Matrix = g.Transform.Clone
+                    oldMatrix = g.Transform
+                    Dim newMatrix As System.Drawing.Drawing2D.Matrix = g.Transform
                     ' Radians to degrees, negated, turning about the drawing point; e.g. tempRot =
                     ' π/2 gives -90°.
                     newMatrix.RotateAt(-360.0 * (tempRot / (2 * System.Math.PI)), New Drawing.PointF(drawPoint.X, drawPoint.Y))
                     g.Transform = newMatrix
+                    newMatrix.Dispose()
 
                     Dim drawObj As Object = Nothing
                     Dim drawImg As Boolean = True
@@ -283,6 +286,7 @@ Namespace TORTERIOGraphObjects
                             If pTransparentColor <> COLOR_TRANS AndAlso pTransparentColor <> COLOR_BLACK AndAlso Image.GetType.Name = GetType(Drawing.Bitmap).Name Then
                                 pMadeTransparent = True
                                 myImage = New Drawing.Bitmap(Image)
+                                keyedImage = myImage
                                 Dim TransColor As Drawing.Color = Drawing.Color.FromArgb(pTransparentColor)
                                 ' An opaque key colour gets alpha 0 with the same R, G and B; e.g.
                                 ' FF00FF00 becomes 0000FF00.
@@ -322,8 +326,8 @@ Namespace TORTERIOGraphObjects
                         End If
                         If drawImg Then
                             If Matrix IsNot Nothing AndAlso Not Matrix.IsIdentity Then
-                                imgHeight *= Matrix.ScaleX
-                                imgWidth *= Matrix.ScaleY
+                                imgHeight *= Matrix.ScaleY
+                                imgWidth *= Matrix.ScaleX
                             End If
                             g.DrawImage(drawObj, drawPoint.X, drawPoint.Y, imgWidth, imgHeight)
                         Else
@@ -336,6 +340,12 @@ Namespace TORTERIOGraphObjects
                     g.Transform = oldMatrix
                 End If
             Catch ex As Exception
+            Finally
+                If oldMatrix IsNot Nothing Then
+                    g.Transform = oldMatrix
+                    oldMatrix.Dispose()
+                End If
+                If keyedImage IsNot Nothing Then keyedImage.Dispose()
             End Try
         End Sub
 
@@ -384,8 +394,12 @@ Namespace TORTERIOGraphObjects
         ''' Translucent red fill (alpha 128), framed by a 2 px red border 2 px outside the box.
         ''' </summary>
         Private Sub DrawSelectionBorder(ByVal g As System.Drawing.Graphics, ByVal origin As Drawing.PointF, ByVal boxWidth As Single, ByVal boxHeight As Single)
-            g.FillRectangle(New Drawing.SolidBrush(Drawing.Color.FromArgb(128, 200, 0, 0)), origin.X, origin.Y, boxWidth, boxHeight)
-            g.DrawRectangle(New System.Drawing.Pen(Drawing.Color.Red, 2), origin.X - 2, origin.Y - 2, boxWidth + 4, boxHeight + 4)
+            Using fillBrush As New Drawing.SolidBrush(Drawing.Color.FromArgb(128, 200, 0, 0))
+                g.FillRectangle(fillBrush, origin.X, origin.Y, boxWidth, boxHeight)
+            End Using
+            Using borderPen As New System.Drawing.Pen(Drawing.Color.Red, 2)
+                g.DrawRectangle(borderPen, origin.X - 2, origin.Y - 2, boxWidth + 4, boxHeight + 4)
+            End Using
         End Sub
 #End Region
 
@@ -420,16 +434,19 @@ Namespace TORTERIOGraphObjects
                 If pIsMetaFile Then
                     imgWidth /= pImage.HorizontalResolution
                     imgHeight /= pImage.VerticalResolution
+                    size = New Drawing.Size(imgWidth, imgHeight)
                 End If
             End If
             ' The hit box uses size, scaled the same way Draw scales the image.
             If pScaled = True Then
                 size.Width = pDocument.TransformDist2d(pWidth * System.Math.Abs(pScale))
                 size.Height = pDocument.TransformDist2d(pHeight * System.Math.Abs(pScale))
-                If imgWidth = 0 Then
-                    imgWidth = imgHeight * (pImage.Width / pImage.Height)
-                ElseIf imgHeight = 0 Then
-                    imgHeight = imgWidth * (pImage.Height / pImage.Width)
+                If Image IsNot Nothing Then
+                    If size.Width = 0 Then
+                        size.Width = size.Height * (Image.Width / Image.Height)
+                    ElseIf size.Height = 0 Then
+                        size.Height = size.Width * (Image.Height / Image.Width)
+                    End If
                 End If
             End If
             If pRot <> 0.0 Then
