@@ -69,8 +69,8 @@ Namespace TORTERIOGraphObjects
                 Me.SetAEInfo()
                 Me.Document.NotifySubscribers(Nothing, New TORTERIODocuments.RequestRedrawEventArgs("Poly Prop Closed Set"))
                 ' Opening or closing adds or removes the closing segment, so all three label
-                ' groups are rebuilt. The area flag is switched on in both directions.
-                Me.pM_Area = True
+                ' groups are rebuilt. The area flag follows the closed state.
+                Me.pM_Area = Value
                 Me.GenerateMeasuringObjects(True, True, True)
             End Set
         End Property
@@ -567,12 +567,15 @@ Namespace TORTERIOGraphObjects
                         If scrpnts.Length > 0 AndAlso Not Me.pBeginDraw AndAlso Me.pClosed Then
                             If Filled AndAlso Not Me.pBeginDraw Then
                                 Dim b As Brush = Me.Document.BrushManager.GetBrushForElement(Me)
+                                Dim ownBrush As Boolean = False
                                 ' When area, point lengths and single lengths are all shown, the
                                 ' fill becomes a fixed light grey instead of the element brush.
                                 If Filled And Me.M_Area And Me.M_PointLengths And Me.M_SingleLengths Then
                                     b = New SolidBrush(Color.FromArgb(230, 230, 230))
+                                    ownBrush = True
                                 End If
                                 g.FillPolygon(b, scrpnts)
+                                If ownBrush Then b.Dispose()
 
                             End If
                             g.DrawPolygon(Me.Document.BrushManager.GetPenForElement(Me), scrpnts)
@@ -594,12 +597,12 @@ Namespace TORTERIOGraphObjects
         ''' <summary>
         ''' Without a matrix, or with an identity matrix, the input array is returned as it is.
         ''' Otherwise the coordinates are always read from pPoints and written into the
-        ''' pMatrixTransformedPoints buffer. That buffer is sized when it is first allocated and
+        ''' pMatrixTransformedPoints buffer. That buffer is sized to pPoints when it is first allocated or the point count changes, and
         ''' overwritten on every call. Callers must not keep the returned array across calls.
         ''' </summary>
         Protected Overloads Overrides Function ApplyMatrix(ByVal points As TORTERIOGeometrics.TORTERIOPoint()) As TORTERIOGeometrics.TORTERIOPoint()
             If Me.Matrix IsNot Nothing AndAlso Not Me.Matrix.IsIdentity Then
-                If pMatrixTransformedPoints Is Nothing Then
+                If pMatrixTransformedPoints Is Nothing OrElse pMatrixTransformedPoints.Length <> Me.pPoints.Length Then
                     ReDim pMatrixTransformedPoints(0 To Me.pPoints.Length - 1)
                 End If
                 For i As Integer = 0 To pMatrixTransformedPoints.Length - 1
@@ -746,7 +749,7 @@ Namespace TORTERIOGraphObjects
                                             txt.Text = Format(ges * Me.pM_PntFaktor, Me.pM_PntLenFormat)
                                         End If
                                     Else
-                                        txt = New ISHGText(Me.pName + "_PntLen_" + ((i + 1).ToString()), New TORTERIOGeometrics.TORTERIOPoint(Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, i + 1)).X, Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, IIf(i = Me.pPoints.Length - 1, 0, i + 1))).Y, 0, 0), Format(ges * Me.pM_PntFaktor, Me.pM_PntLenFormat))
+                                        txt = New ISHGText(Me.pName + "_PntLen_" + ((i + 1).ToString()), New TORTERIOGeometrics.TORTERIOPoint(Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, i + 1)).X, Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, IIf(i = Me.pPoints.Length - 1, 0, i + 1))).Y, 0, 0), If(i = Me.pPoints.Length - IIf(Me.pClosed, 1, 2), Format(ges * Me.pM_GesLenFaktor, Me.pM_GesLenFormat), Format(ges * Me.pM_PntFaktor, Me.pM_PntLenFormat)))
 
                                         offset = Me.pM_PntObjOffsets(Me.pName + "_PntLen_" + ((i + 1).ToString()))
                                         If offset Is Nothing Then
@@ -758,6 +761,8 @@ Namespace TORTERIOGraphObjects
                                         End If
 
 
+                                        txt.X = Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, i + 1)).X + offset.X
+                                        txt.Y = Me.pPoints(IIf(i = Me.pPoints.Length - 1, 0, i + 1)).Y + offset.Y
                                         txt.Document = Me.pDocument
                                         txt.Parent = Me
                                         txt.LayerName = Me.pLayerName
@@ -943,6 +948,8 @@ Namespace TORTERIOGraphObjects
                         path = New GraphicsPath(screenPoints, types)
                         reg = New Region(path)
                         PointInObject = reg.IsVisible(Point.ToPointF)
+                        reg.Dispose()
+                        path.Dispose()
                         If Not PointInObject Then
                             PointInObject = Me.PointOnObject(Point) >= 0
                         End If
