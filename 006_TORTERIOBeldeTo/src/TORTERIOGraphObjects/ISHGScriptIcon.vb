@@ -137,7 +137,11 @@ Namespace TORTERIOGraphObjects
             Document.NotifySubscribers(Nothing, Nothing)
         End Sub
         Public Overrides Sub MoveEnd()
-            ' Unlike SingleText, X and Y are not moved by the delta here.
+            ' As in SingleText, X and Y are moved by the delta here.
+            If pMoveDelta IsNot Nothing Then
+                X += pMoveDelta.X
+                Y += pMoveDelta.Y
+            End If
             pMoveDelta = Nothing
         End Sub
         ''' <summary>
