@@ -38,9 +38,13 @@ Namespace TORTERIOGraphObjects
         ''' </summary>
         Private Sub DrawSelectionBorder(g As Graphics, basePoint As PointF, width As Single, height As Single)
             ' fill rectangle
-            g.FillRectangle(New SolidBrush(Color.FromArgb(128, 200, 0, 0)), basePoint.X, basePoint.Y, width, height)
+            Using fillBrush As New SolidBrush(Color.FromArgb(128, 200, 0, 0))
+                g.FillRectangle(fillBrush, basePoint.X, basePoint.Y, width, height)
+            End Using
             ' draw sides
-            g.DrawRectangle(New Pen(Color.Red, 2), basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+            Using sidePen As New Pen(Color.Red, 2)
+                g.DrawRectangle(sidePen, basePoint.X - 2, basePoint.Y - 2, width + 4, height + 4)
+            End Using
         End Sub
 
         ''' <summary>
@@ -160,24 +164,27 @@ Namespace TORTERIOGraphObjects
 
             Dim width As Single, height As Single
 
-            If Image IsNot Nothing Then
-                width = Image.Width
-                height = Image.Height
+            If tmpImage IsNot Nothing Then
+                width = tmpImage.Width
+                height = tmpImage.Height
             End If
             ' Images narrower or lower than 2 px are skipped.
             If width >= 2 AndAlso height >= 2 AndAlso tmpImage IsNot Nothing Then
+
+                If icon.Matrix IsNot Nothing AndAlso Not icon.Matrix.IsIdentity() Then
+                    height = height * icon.Matrix.ScaleY
+                    width = width * icon.Matrix.ScaleX
+                End If
 
                 If icon.Selected Then
                     DrawSelectionBorder(g, point1, width, height)
                 End If
 
-                If icon.Matrix IsNot Nothing AndAlso Not icon.Matrix.IsIdentity() Then
-                    height = height * icon.Matrix.ScaleX
-                    width = width * icon.Matrix.ScaleY
-                End If
-
                 g.DrawImage(tmpImage, point1.X, point1.Y, width, height)
 
+            End If
+            If tmpImage IsNot Nothing Then
+                tmpImage.Dispose()
             End If
             g.ResetTransform()
             g.Transform = transformA
@@ -194,9 +201,11 @@ Namespace TORTERIOGraphObjects
                 newRect.X = icon.X
                 newRect.Y = icon.Y
 
-                If Image IsNot Nothing Then
-                    Dim w As Single = Image.Width
-                    Dim h As Single = Image.Height
+                Dim img As System.Drawing.Image = Image
+                If img IsNot Nothing Then
+                    Dim w As Single = img.Width
+                    Dim h As Single = img.Height
+                    img.Dispose()
 
                     newRect.Width = icon.Document.TransformDist2d(New Point(0, 0), New Point(w, 0)).X
                     newRect.Height = icon.Document.TransformDist2d(New Point(0, 0), New Point(0, h)).Y
@@ -218,7 +227,8 @@ Namespace TORTERIOGraphObjects
         ''' position, with no rotation or scale. Points on the edges count as inside.
         ''' </summary>
         Public Overrides Function PointInObject(Point As TORTERIOPoint, icon As ISHGScriptIcon) As Boolean
-            If Image Is Nothing Then
+            Dim img As System.Drawing.Image = Image
+            If img Is Nothing Then
                 Return False
             End If
 
@@ -233,15 +243,16 @@ Namespace TORTERIOGraphObjects
 
             PointInObject = False
 
-            If Image IsNot Nothing Then
-                imageSize = New Size(Image.Width, Image.Height)
+            If img IsNot Nothing Then
+                imageSize = New Size(img.Width, img.Height)
 
                 PointInObject = True
 
-                Dim width As Single = Image.Width
-                Dim height As Single = Image.Height
+                Dim width As Single = img.Width
+                Dim height As Single = img.Height
 
             End If
+            img.Dispose()
 
             If PointInObject Then
                 If Point.X >= basePoint.X AndAlso Point.X <= basePoint.X + imageSize.Width AndAlso
@@ -277,7 +288,7 @@ Namespace TORTERIOGraphObjects
                     'create one magnetic point
 
                     If icon.FixedScreen Then
-                        icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y), icon.Document, -1, CObj(Me), icon.IsReadonly), Name & "ICO_" & CStr(0))
+                        icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.ScreenPoint.X, icon.ScreenPoint.Y), icon.Document, -1, CObj(icon), icon.IsReadonly), Name & "ICO_" & CStr(0))
                         CType(icon.Document.GripPoints(Name & "ICO_" & CStr(0)), ISHGGripPoint).FixedScreen = icon.FixedScreen
                     Else
                         icon.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(icon.X, icon.Y), icon.Document, -1, CObj(icon), icon.IsReadonly), Name & "ICO_" & CStr(0))
