@@ -110,7 +110,7 @@ Namespace TORTERIOGraphObjects
                 pCADBounds = value
             End Set
         End Property
-        <System.ComponentModel.DisplayName("Ausrichtung"), System.ComponentModel.CategoryAttribute("Textinfo"), System.ComponentModel.TypeConverterAttribute(GetType(TORTERIO.TypeConverters.BooleanConverter))>
+        <System.ComponentModel.DisplayName("Ausrichtung"), System.ComponentModel.CategoryAttribute("Textinfo"), System.ComponentModel.TypeConverterAttribute(GetType(System.ComponentModel.EnumConverter))>
         Public Property Alignment As TextAlign
             Get
                 Return pAlignment
@@ -120,7 +120,7 @@ Namespace TORTERIOGraphObjects
                 pAlignment = value
             End Set
         End Property
-        <System.ComponentModel.DisplayName("Texthöhe"), System.ComponentModel.CategoryAttribute("Textinfo"), System.ComponentModel.TypeConverterAttribute(GetType(TORTERIO.TypeConverters.BooleanConverter))>
+        <System.ComponentModel.DisplayName("Texthöhe"), System.ComponentModel.CategoryAttribute("Textinfo"), System.ComponentModel.TypeConverterAttribute(GetType(System.ComponentModel.DoubleConverter))>
         Public Property TextHeight As Double
             Get
                 Return pTextHeight
@@ -130,7 +130,7 @@ Namespace TORTERIOGraphObjects
                 pTextHeight = value
             End Set
         End Property
-        <System.ComponentModel.DisplayName("Breitenfaktor"), System.ComponentModel.CategoryAttribute("Textinfo"), System.ComponentModel.TypeConverterAttribute(GetType(TORTERIO.TypeConverters.BooleanConverter))>
+        <System.ComponentModel.DisplayName("Breitenfaktor"), System.ComponentModel.CategoryAttribute("Textinfo"), System.ComponentModel.TypeConverterAttribute(GetType(System.ComponentModel.DoubleConverter))>
         Public Property WidthFactor As Double
             Get
                 Return pWidthFactor
@@ -198,8 +198,9 @@ Namespace TORTERIOGraphObjects
                 ' pFont.Size. Only the family and style are taken from pFont. A TextHeight that
                 ' transforms to 10 gives a font of size 10.
                 fSize = CSng(Document.TransformDist2d(Me.TextHeight))
-                ' A new Font is created on every read, so callers should not keep an earlier
-                ' result to compare against.
+                ' A new Font is created on every read and the previous one is disposed, so
+                ' callers should not keep an earlier result.
+                If pScaledFont IsNot Nothing Then pScaledFont.Dispose()
                 pScaledFont = New Font(pFont.FontFamily, fSize, pFont.Style)
                 Return pScaledFont
             End Get
@@ -250,7 +251,7 @@ Namespace TORTERIOGraphObjects
                 ' The transform is cloned before the native renderer runs and assigned back
                 ' afterwards, so anything the renderer leaves on g does not carry into later
                 ' drawing.
-                Dim m As Drawing2D.Matrix = g.Transform.Clone
+                Dim m As Drawing2D.Matrix = g.Transform
 
                 Using ntr As New NativeTextRenderer(g, Me.Document.IsPrinting)
                     Draw(ntr)
@@ -258,6 +259,7 @@ Namespace TORTERIOGraphObjects
                 g.ResetTransform()
 
                 g.Transform = m
+                m.Dispose()
 
             End If
         End Sub
