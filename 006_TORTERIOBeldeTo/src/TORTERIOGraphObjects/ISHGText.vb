@@ -92,7 +92,7 @@ Public Class ISHGText
     Private pCadHeight As Double = 1
     Private pScaled As Boolean = False
     ''' <summary>
-    ''' Cache for the scaled font. It is rebuilt only when the computed size changes.
+    ''' Cache for the scaled font. It is rebuilt only when the computed size, family or style changes.
     ''' </summary>
     <NonSerialized()> Private pScaledFont As Font
 
@@ -177,7 +177,9 @@ Public Class ISHGText
                     For l As Integer = 0 To sa.Length - 1
                         ' The two-character sequence backslash t becomes a real tab.
                         sa(l) = sa(l).Replace("\t", vbTab)
-                        g.DrawString(sa(l), drawFont, New SolidBrush(myCol), basePoint.X, basePoint.Y + (l * size.Height) - (l * 3))
+                        Using textBrush As New SolidBrush(myCol)
+                            g.DrawString(sa(l), drawFont, textBrush, basePoint.X, basePoint.Y + (l * size.Height) - (l * 3))
+                        End Using
                     Next
                 End If
                 g.ResetTransform()
@@ -196,7 +198,7 @@ Public Class ISHGText
     Public Function Rot_TextLesb() As Single
         'Text vorne positionieren
         Dim rot As Double
-        rot = (pRot + Math.Math.RadToDegree(Document.Rotation)) Mod 360
+        rot = (((pRot + Math.Math.RadToDegree(Document.Rotation)) Mod 360) + 360) Mod 360
         If rot > 90 AndAlso rot < 270 Then
             Return CSng(pRot - 180)
         Else
@@ -211,7 +213,8 @@ Public Class ISHGText
             If pScaled Then
                 Dim size As Integer = CInt(Document.TransformDist2d(pCadHeight))
                 If size > 2 Then
-                    If pScaledFont Is Nothing OrElse pScaledFont.Size <> size Then
+                    If pScaledFont Is Nothing OrElse pScaledFont.Size <> size OrElse pScaledFont.FontFamily.Name <> pFont.FontFamily.Name OrElse pScaledFont.Style <> pFont.Style Then
+                        If pScaledFont IsNot Nothing Then pScaledFont.Dispose()
                         pScaledFont = New Font(pFont.FontFamily.Name, size, pFont.Style)
                     End If
                     Return pScaledFont
@@ -231,7 +234,7 @@ Public Class ISHGText
             Dim basePoint As PointF = Document.TransformPoint(Me)
 
             'TORTERIOPoint mit Rotationswinkel zurückrechnen
-            Point = Math.Math.RotateVector(TORTERIOPoint.FromPointF(basePoint), Point, pRot * System.Math.PI / 180.0)
+            Point = Math.Math.RotateVector(TORTERIOPoint.FromPointF(basePoint), Point, Rot_TextLesb() * System.Math.PI / 180.0)
 
             Dim measureFont As Font = ScaledFont
 
@@ -359,7 +362,7 @@ Public Class ISHGText
     End Function
 
     ''' <summary>
-    ''' Size is written and parsed with the current culture's decimal separator.
+    ''' Size is written with the current culture's decimal separator and read with either a comma or a dot.
     ''' </summary>
     Private Function Str2Font() As System.Drawing.Font
         Dim style As System.Drawing.FontStyle
@@ -371,7 +374,7 @@ Public Class ISHGText
             ' The leading "0" turns an empty style field into 0, which is Regular.
             style = CInt("0" & flds(11))
             Dim ff As System.Drawing.Font
-            ff = New System.Drawing.Font(Name, CSng(Size), style)
+            ff = New System.Drawing.Font(Name, Single.Parse(Size.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture), style)
             Return ff
         Else
             ' An empty font string falls back to Arial 12.
