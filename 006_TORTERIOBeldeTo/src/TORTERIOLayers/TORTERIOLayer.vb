@@ -74,8 +74,8 @@ Namespace TORTERIOLayers
         End Property
         ''' <summary>
         ''' These drawing objects are built on demand, and the layer owns and disposes them. The
-        ''' setters of Color, Alpha and LineWidth dispose them, so callers must not dispose them or
-        ''' keep them across such a change.
+        ''' setters of Color, Alpha, LineWidth and InheritFromParent dispose them, so callers must
+        ''' not dispose them or keep them across such a change.
         ''' </summary>
         <NonSerialized()> Private pPenAlpha As Pen
         <NonSerialized()> Private pPenSolid As Pen
@@ -120,6 +120,7 @@ Namespace TORTERIOLayers
                 ' The change is stamped on every set, even when the value stays the same.
                 SetAEInfo()
                 pInheritFromParent = value
+                ClearTempPensBrush()
             End Set
         End Property
 
@@ -350,7 +351,7 @@ Namespace TORTERIOLayers
                 ' Walks up from the direct parent and collects names nearest first. The reverse
                 ' loop then puts the root first. Example: layer C under B under A gives "A__B".
                 ' The layer's own name is not included.
-                If pParentLayerID IsNot Nothing Then
+                If pParentLayerID IsNot Nothing AndAlso pLayerManager IsNot Nothing Then
                     ActHandle = pLayerManager.AllLayers(pParentLayerID)
                 Else
                     ActHandle = Nothing
@@ -748,6 +749,7 @@ Namespace TORTERIOLayers
             End If
             ' Later entries are shifted down one place to keep their order, then the last slot is
             ' dropped.
+            If pRefImages Is Nothing OrElse Not pRefImages.Any(Function(r) r.Key = name) Then Exit Sub
             If pRefImages.Length > 1 Then
                 For i = 0 To pRefImages.Length - 1
                     If pRefImages(i).Key = name Then
@@ -775,7 +777,10 @@ Namespace TORTERIOLayers
                     Dim b() As Byte = Convert.FromBase64String(base64String)
                     memoryStream.Write(b, 0, b.Length)
                     memoryStream.Position = 0
-                    Dim retval As Image = Image.FromStream(memoryStream)
+                    Dim retval As Image
+                    Using streamImage As Image = Image.FromStream(memoryStream)
+                        retval = New Bitmap(streamImage)
+                    End Using
                     pRefImagesDic.Add(pRefImages(i).Key, retval)
                     memoryStream.Close()
                     memoryStream.Dispose()
@@ -795,7 +800,7 @@ Namespace TORTERIOLayers
         Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
             ' While suspended, neither this layer's stamp nor the layer manager's is updated.
             If Me._AESuspended = False Then
-                AEDateTime = Format(Now(), "yyyyMMddhhmmss")
+                AEDateTime = Format(Now(), "yyyyMMddHHmmss")
                 AEUser = My.User.Name
                 AEComputer = My.Computer.Name
                 If pLayerManager IsNot Nothing Then
@@ -807,7 +812,7 @@ Namespace TORTERIOLayers
         End Sub
         Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
             ' Also stamps change info through SetAEInfo.
-            CreateDateTime = Format(Now(), "yyyyMMddhhmmss")
+            CreateDateTime = Format(Now(), "yyyyMMddHHmmss")
             CreateUser = My.User.Name
             CreateComputer = My.Computer.Name
             SetAEInfo()
