@@ -224,6 +224,9 @@ Namespace TORTERIOLayers
             End If
             Me.ChangeGraphObjectLayer(OldName, NewName)
             myLayer.SetNewName(NewName)
+            If pCurrentLayerName = OldName Then
+                pCurrentLayerName = NewName
+            End If
             ret = myLayer
             Return ret
         End If
@@ -341,6 +344,7 @@ Namespace TORTERIOLayers
         pStdLayer = New TORTERIOLayer(RootLayer, Drawing.Color.Black, Nothing, Me)
         pAllLayers.Add(pStdLayer, pStdLayer.Name)
         pCurrentLayer = pStdLayer
+        pCurrentLayerName = pStdLayer.Name
     End Sub
 
 
@@ -366,7 +370,7 @@ Namespace TORTERIOLayers
             ' A non-system layer without a parent ID is given the root as parent.
             If myL.SystemLayer = False AndAlso (myL.ParentLayerID Is Nothing OrElse myL.ParentLayerID.Length = 0) Then
                 myL.SetParentLayer(TORTERIOLayerManager.RootLayer)
-            Else
+            ElseIf Not myL Is myStdLayer Then
                 Dim myParent As TORTERIOLayer = pAllLayers.Item(myL.ParentLayerID)
                 If myParent Is Nothing Then
                     myStdLayer.SubLayers.Add(String.Copy(myL.Name), "")
@@ -459,7 +463,7 @@ Namespace TORTERIOLayers
         If _AESuspended Then
             Exit Sub
         End If
-        _AEDateTime = Format(Now, "yyyyMMddhhmmss")
+        _AEDateTime = Format(Now, "yyyyMMddHHmmss")
         _AEUser = My.User.Name
         _AEComputer = My.Computer.Name
         If Not pDocument Is Nothing Then
@@ -473,7 +477,7 @@ Namespace TORTERIOLayers
     ''' </summary>
 
     Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
-        _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
+        _CreateDateTime = Format(Now, "yyyyMMddHHmmss")
         _CreateUser = My.User.Name
         _CreateComputer = My.Computer.Name
         ' Creation also sets change info, unless change info is suspended.
