@@ -104,6 +104,7 @@ Public Class RKVViewProperties
                   ' started transaction is disposed uncommitted, so Revit rolls back any
                   ' parameter changes.
                   ta.Commit()
+                  ta.Dispose()
                   Return Result.Succeeded
             Catch ex As Exception
                   If ta IsNot Nothing Then
@@ -121,7 +122,7 @@ Public Class RKVViewProperties
       Private Sub WriteData(elements As List(Of Element), param As String)
             For Each e In elements
                   Dim p = GetParameterToCompare(e, param)
-                  If p IsNot Nothing AndAlso m_CurrentRkvViewData.ContainsKey(p.AsString) Then
+                  If p IsNot Nothing AndAlso p.AsString IsNot Nothing AndAlso m_CurrentRkvViewData.ContainsKey(p.AsString) Then
                         For Each pa As Parameter In e.Parameters
                               If pa.Definition.ParameterGroup = BuiltInParameterGroup.PG_DATA And m_CurrentRkvViewData(p.AsString).ContainsKey(pa.Definition.Name) Then
                                     pa.Set(m_CurrentRkvViewData(p.AsString).Item(pa.Definition.Name).Value)
