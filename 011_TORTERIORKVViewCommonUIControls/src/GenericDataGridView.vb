@@ -278,7 +278,7 @@ Public Class GenericDataGridView
                                 ' The key columns are moved from the SET values into the WHERE
                                 ' clause.
                                 dm.DataParameters.Remove(cons.ToLower())
-                                dm.AddWhereParameter(cons, row(cons))
+                                dm.AddWhereParameter(cons, row(cons, DataRowVersion.Original))
                             Next
 
                             dm.PerformUpdate()
@@ -305,11 +305,11 @@ Public Class GenericDataGridView
                 Next
             End If
 
+            m_ds.CommitTransaction()
+
             ' Clears the row states so the same changes are not sent again.
             m_dt.AcceptChanges()
             btnSave.Enabled = False
-
-            m_ds.CommitTransaction()
         Catch ex As Exception
             m_ds.RollbackTransaction()
             ' Reverts the grid to its last accepted state.
