@@ -83,4 +83,13 @@ Public Class DBLayerElementTests
         DBLayer.UpdateLookupValue(db.Ds, row("ID"), "erledigt", "")
         Assert.Equal("erledigt", DBLayer.SelectLookupValues(db.Ds, "Begehung", "Stati").Rows(0)("VALUE_STR"))
     End Sub
+
+    ''' <summary>A cost of -1 means no cost: the update stores it as NULL, as the insert does.</summary>
+    <Fact>
+    Public Sub RatingCostIsClearedByUpdate()
+        Dim el = Guid.NewGuid
+        DBLayer.InsertElementBewertung(db.Ds, el, 1, "Riss", 150, "2", "Nord", "Mauerwerk", "", "", Guid.Empty)
+        DBLayer.UpdateElementBewertung(db.Ds, el, 1, "Riss", -1, "2", "Nord", "Mauerwerk", "", "")
+        Assert.Equal(DBNull.Value, db.Scalar("SELECT KOSTEN FROM BGH.RG_ELEMENTE_BEWERTUNG WHERE RG_EL_HIST_ID = @p0", el))
+    End Sub
 End Class
