@@ -80,25 +80,28 @@ Partial Public Class ArbeitsmittelViewModel
         ' Writing ID and AMOUNT below raises RowChanged, and without this flag that would call
         ' OnSave again from inside itself.
         m_RejectEvents = True
-        'New Rows
-        For Each row As DataRowView In New DataView(Me.ArbeitsmittelListe.Table, "", "", DataViewRowState.Added)
-            ' A new row with no AMOUNT is stored with 1.
-            If IsDBNull(row("AMOUNT")) Then row("AMOUNT") = 1
-            ' The ID returned by the insert is written back, so the row is updated by ID from then
-            ' on.
-            row("ID") = DBLayer.InsertArbeitsmittel(DBLayer.DataSource, ElementHistID, row("NAME").ToString, CStr(row("AMOUNT")), CBool(If(IsDBNull(row("CE")), False, row("CE"))), row("Bemerkung").ToString, row("AM"))
-        Next row
+        Try
+            'New Rows
+            For Each row As DataRowView In New DataView(Me.ArbeitsmittelListe.Table, "", "", DataViewRowState.Added)
+                ' A new row with no AMOUNT is stored with 1.
+                If IsDBNull(row("AMOUNT")) Then row("AMOUNT") = 1
+                ' The ID returned by the insert is written back, so the row is updated by ID from then
+                ' on.
+                row("ID") = DBLayer.InsertArbeitsmittel(DBLayer.DataSource, ElementHistID, row("NAME").ToString, CStr(row("AMOUNT")), CBool(If(IsDBNull(row("CE")), False, row("CE"))), row("Bemerkung").ToString, row("AM"))
+            Next row
 
-        'Modified
-        For Each row As DataRowView In New DataView(Me.ArbeitsmittelListe.Table, "", "", DataViewRowState.ModifiedCurrent)
-            ' AM and IsDeleted must hold values here; unlike CE they get no default for DBNull.
-            DBLayer.UpdateArbeitsmittel(DBLayer.DataSource, row("ID"), row("NAME").ToString, CStr(row("AMOUNT")), CBool(If(IsDBNull(row("CE")), False, row("CE"))), row("Bemerkung").ToString, row("AM"), CBool(row("IsDeleted")))
-        Next row
+            'Modified
+            For Each row As DataRowView In New DataView(Me.ArbeitsmittelListe.Table, "", "", DataViewRowState.ModifiedCurrent)
+                ' AM and IsDeleted must hold values here; unlike CE they get no default for DBNull.
+                DBLayer.UpdateArbeitsmittel(DBLayer.DataSource, row("ID"), row("NAME").ToString, CStr(row("AMOUNT")), CBool(If(IsDBNull(row("CE")), False, row("CE"))), row("Bemerkung").ToString, row("AM"), CBool(row("IsDeleted")))
+            Next row
 
-        ' Marks all rows Unchanged, so the next save neither inserts nor updates them again.
-        Me.ArbeitsmittelListe.Table.AcceptChanges()
-        RaiseElementSaved()
-        m_RejectEvents = False
+            ' Marks all rows Unchanged, so the next save neither inserts nor updates them again.
+            Me.ArbeitsmittelListe.Table.AcceptChanges()
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
     End Sub
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
