@@ -285,22 +285,25 @@ Public Class MassnahmenViewModel
     ''' </summary>
     Private Sub OnSave(ByVal param As Object)
         m_RejectEvents = True
-        Dim ChangedRowsView As New DataView(Massnahmen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-        For Each drv As DataRowView In ChangedRowsView
-            drv.Item("RG_EL_HIST_ID") = ElementHistID
-            drv.Item("RG_ABSCHN_ID") = m_AbschnittID
+        Try
+            Dim ChangedRowsView As New DataView(Massnahmen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+            For Each drv As DataRowView In ChangedRowsView
+                drv.Item("RG_EL_HIST_ID") = ElementHistID
+                drv.Item("RG_ABSCHN_ID") = m_AbschnittID
 
-            ' An empty status defaults to the first status lookup row, so Stati must not be empty.
-            If IsDBNull(drv.Item("Status")) Then
-                drv.Item("Status") = Stati(0).Item("ID")
-            End If
+                ' An empty status defaults to the first status lookup row, so Stati must not be empty.
+                If IsDBNull(drv.Item("Status")) Then
+                    drv.Item("Status") = Stati(0).Item("ID")
+                End If
 
-            drv.Item("ID") = DBLayer.SaveMassnahme(DBLayer.DataSource, drv.Row)
-        Next
-        ' Accepting the changes means the same rows are not written again on the next save.
-        Massnahmen.Table.AcceptChanges()
-        RaiseElementSaved()
-        m_RejectEvents = False
+                drv.Item("ID") = DBLayer.SaveMassnahme(DBLayer.DataSource, drv.Row)
+            Next
+            ' Accepting the changes means the same rows are not written again on the next save.
+            Massnahmen.Table.AcceptChanges()
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
     End Sub
 
     ''' <summary>
