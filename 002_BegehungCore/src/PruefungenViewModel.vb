@@ -866,49 +866,52 @@ Public Class PruefungenViewModel
     ''' </summary>
     Private Sub OnSave(ByVal param As Object)
         m_RejectEvents = True
-        Dim dv As New DataView(Pruefungen.Table, "", "", DataViewRowState.ModifiedCurrent Or DataViewRowState.Added)
-        For Each row As DataRowView In dv
-            ' In walkthrough and type 30 mode the element ID comes from EL_ID. Type 40 rows
-            ' already carry RG_EL_HIST_ID from the column default.
-            If IsRundgang OrElse Me.ElementTypeID = 30 Then
-                row("RG_EL_HIST_ID") = row("EL_ID")
-            ElseIf Me.ElementTypeID = 40 Then
-                'nix tun
-            End If
-            If IsRundgang Then
-                row("RG_EL_HIST_PID") = row("EL_PID")
-            End If
-            ' The returned value becomes the row ID, so an added row has its ID after the first
-            ' save.
-            row("ID") = DBLayer.SavePruefung(DBLayer.DataSource, row.Row)
-            ' Each saved check marks its element as evaluated in the database, in the row and in
-            ' the matching tree node.
-            DBLayer.SetElementBewertet(DBLayer.DataSource, CType(row("RG_EL_HIST_ID"), Guid))
-            row("BEWERTET") = True
-            If m_Rundgang IsNot Nothing Then
-                Dim Element = RundgangBase.FindChild(m_Rundgang, CType(row("RG_EL_HIST_ID"), Guid))
-                If Element IsNot Nothing Then
-                    Element.IsBewertet = True
+        Try
+            Dim dv As New DataView(Pruefungen.Table, "", "", DataViewRowState.ModifiedCurrent Or DataViewRowState.Added)
+            For Each row As DataRowView In dv
+                ' In walkthrough and type 30 mode the element ID comes from EL_ID. Type 40 rows
+                ' already carry RG_EL_HIST_ID from the column default.
+                If IsRundgang OrElse Me.ElementTypeID = 30 Then
+                    row("RG_EL_HIST_ID") = row("EL_ID")
+                ElseIf Me.ElementTypeID = 40 Then
+                    'nix tun
                 End If
-            ElseIf Me.Element IsNot Nothing Then
-                Dim Element = RundgangBase.FindChild(Me.Element, CType(row("RG_EL_HIST_ID"), Guid))
-                If Element IsNot Nothing Then
-                    Element.IsBewertet = True
+                If IsRundgang Then
+                    row("RG_EL_HIST_PID") = row("EL_PID")
                 End If
+                ' The returned value becomes the row ID, so an added row has its ID after the first
+                ' save.
+                row("ID") = DBLayer.SavePruefung(DBLayer.DataSource, row.Row)
+                ' Each saved check marks its element as evaluated in the database, in the row and in
+                ' the matching tree node.
+                DBLayer.SetElementBewertet(DBLayer.DataSource, CType(row("RG_EL_HIST_ID"), Guid))
+                row("BEWERTET") = True
+                If m_Rundgang IsNot Nothing Then
+                    Dim Element = RundgangBase.FindChild(m_Rundgang, CType(row("RG_EL_HIST_ID"), Guid))
+                    If Element IsNot Nothing Then
+                        Element.IsBewertet = True
+                    End If
+                ElseIf Me.Element IsNot Nothing Then
+                    Dim Element = RundgangBase.FindChild(Me.Element, CType(row("RG_EL_HIST_ID"), Guid))
+                    If Element IsNot Nothing Then
+                        Element.IsBewertet = True
+                    End If
+                End If
+            Next
+            dv = New DataView(Pruefungen.Table, "", "", DataViewRowState.Deleted)
+            For Each row As DataRowView In dv
+                DBLayer.DeletePruefung(DBLayer.DataSource, row.Row)
+            Next
+            ' Afterwards Original equals Current for every row, which the change handlers rely on.
+            Pruefungen.Table.AcceptChanges()
+            If IsRundgang = False Then
+                ' Outside a walkthrough the element name is written on every save.
+                DBLayer.UpdateElementDaten(DBLayer.DataSource, m_ElementHistID, "NAME", Me.Bezeichnung)
             End If
-        Next
-        dv = New DataView(Pruefungen.Table, "", "", DataViewRowState.Deleted)
-        For Each row As DataRowView In dv
-            DBLayer.DeletePruefung(DBLayer.DataSource, row.Row)
-        Next
-        ' Afterwards Original equals Current for every row, which the change handlers rely on.
-        Pruefungen.Table.AcceptChanges()
-        If IsRundgang = False Then
-            ' Outside a walkthrough the element name is written on every save.
-            DBLayer.UpdateElementDaten(DBLayer.DataSource, m_ElementHistID, "NAME", Me.Bezeichnung)
-        End If
-        Me.RaiseElementSaved()
-        m_RejectEvents = False
+            Me.RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
     End Sub
 
     Private m_CommandShowAllAuftraege As DelegateCommand(Of Object) = New DelegateCommand(Of Object)(AddressOf onShowAllAuftraege)
