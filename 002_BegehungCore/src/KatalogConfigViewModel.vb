@@ -411,30 +411,33 @@ Public Class KatalogConfigViewModel
 
     Private Sub OnSave(param As Object)
         m_RejectEvents = True
-        If Pruefungen IsNot Nothing Then
-            ' Only Added and ModifiedCurrent rows are taken, so unchanged rows are not sent again.
-            ' The empty filter ignores the group filter shown on screen.
-            Dim dv_changes As New DataView(Pruefungen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
-            For Each new_row As DataRowView In dv_changes
-                ' The returned ID is written back, so a new row carries its database ID. This
-                ' write raises RowChanged, which is suppressed here.
-                new_row("ID") = DBLayer.SaveHauptKatalog(DBLayer.DataSource, new_row.Row)
-                If new_row("IS_ASSIGNED") AndAlso Not IsDBNull(new_row("SORT")) Then
-                    DBLayer.SetPruefungAssignSort(m_ds, SelectedBewertungsElement("BEW_ELEMENT_SOURCE").ToString, SelectedBewertungsElement("BEW_ELEMENT_ID").ToString, SelectedBewertungsart("RG_BEWERTUNGSART_ID"), new_row("ID"), new_row("SORT").ToString)
-                End If
-                ' IsDeleted is DBNull on rows that were never marked, so the null check must come
-                ' first.
-                If Not IsDBNull(new_row("IsDeleted")) AndAlso new_row("IsDeleted") Then
-                    ' The row is removed locally only after SaveHauptKatalog has received it with
-                    ' IsDeleted set.
-                    new_row.Delete()
-                End If
-            Next
-            ' Clears the Added and Modified states, so the next save sees only newer edits. It
-            ' also raises RowChanged for each row, which is still suppressed at this point.
-            Pruefungen.Table.AcceptChanges()
-        End If
-        m_RejectEvents = False
+        Try
+            If Pruefungen IsNot Nothing Then
+                ' Only Added and ModifiedCurrent rows are taken, so unchanged rows are not sent again.
+                ' The empty filter ignores the group filter shown on screen.
+                Dim dv_changes As New DataView(Pruefungen.Table, "", "", DataViewRowState.Added Or DataViewRowState.ModifiedCurrent)
+                For Each new_row As DataRowView In dv_changes
+                    ' The returned ID is written back, so a new row carries its database ID. This
+                    ' write raises RowChanged, which is suppressed here.
+                    new_row("ID") = DBLayer.SaveHauptKatalog(DBLayer.DataSource, new_row.Row)
+                    If new_row("IS_ASSIGNED") AndAlso Not IsDBNull(new_row("SORT")) Then
+                        DBLayer.SetPruefungAssignSort(m_ds, SelectedBewertungsElement("BEW_ELEMENT_SOURCE").ToString, SelectedBewertungsElement("BEW_ELEMENT_ID").ToString, SelectedBewertungsart("RG_BEWERTUNGSART_ID"), new_row("ID"), new_row("SORT").ToString)
+                    End If
+                    ' IsDeleted is DBNull on rows that were never marked, so the null check must come
+                    ' first.
+                    If Not IsDBNull(new_row("IsDeleted")) AndAlso new_row("IsDeleted") Then
+                        ' The row is removed locally only after SaveHauptKatalog has received it with
+                        ' IsDeleted set.
+                        new_row.Delete()
+                    End If
+                Next
+                ' Clears the Added and Modified states, so the next save sees only newer edits. It
+                ' also raises RowChanged for each row, which is still suppressed at this point.
+                Pruefungen.Table.AcceptChanges()
+            End If
+        Finally
+            m_RejectEvents = False
+        End Try
     End Sub
 
 #End Region
