@@ -52,4 +52,18 @@ Public Class EditorTests
         Assert.Equal("Besprechung", again.Raumdaten("Bezeichnung"))
         Assert.False(IsDBNull(again.Raumdaten("Bewertet")))
     End Sub
+
+    ''' <summary>An element whose room data lies in another section left the previous element's row bound, so edits went to it.</summary>
+    <Fact>
+    Public Sub RoomDataOfAnotherSectionLeavesNoRowBound()
+        Dim el As Guid, other As Guid
+        Dim ab = Section(el), ab2 = Section(other)
+        Dim elsewhere As New RaumdatenViewModel(ab2, "")
+        elsewhere.ElementHistID = other
+        elsewhere.Raumdaten("Bezeichnung") = "Lager"
+        Dim vm As New RaumdatenViewModel(ab, "")
+        vm.ElementHistID = el
+        vm.ElementHistID = other
+        Assert.Null(vm.Raumdaten)
+    End Sub
 End Class

@@ -72,4 +72,11 @@ Public Class MTListTests
         Assert.Equal({"Offen", "Abgeschlossen"}, inst.Rows.Cast(Of DataRow).Select(Function(r) r("INS_STATE").ToString).ToArray())
         Assert.Equal("01.03.2026", TORTERIO.BLL.FMCommon.FromX14Date(inst.Rows(0)("INS_DATEMT")).ToString("dd.MM.yyyy"))
     End Sub
+
+    ''' <summary>Clearing the selected definition, as the list does after a reload, threw in the setter.</summary>
+    <Fact>
+    Public Sub ClearedDefinitionShowsNoInstances()
+        Dim vm As New MTListViewModel(Guid.Empty, "") With {.SelectedDefinition = Nothing}
+        Assert.Null(vm.MTInstances)
+    End Sub
 End Class
