@@ -771,9 +771,9 @@ Public Class MainWindowViewModel
             report.Text = reportName
             'Remove invalid chars from report name
             Dim reportFileName As String = reportName
-            ' Characters not allowed in paths become underscores, so "Halle<1" turns into
+            ' Characters not allowed in file names become underscores, so "Halle<1" turns into
             ' "Halle_1" for the viewer's display name.
-            For Each c In IO.Path.GetInvalidPathChars()
+            For Each c In IO.Path.GetInvalidFileNameChars()
                 reportFileName = reportFileName.Replace(c, "_"c)
             Next
 
@@ -837,9 +837,9 @@ Public Class MainWindowViewModel
                     For Each c In IO.Path.GetInvalidFileNameChars()
                         reportName = reportName.Replace(c, "_"c)
                     Next
-                    ' "hh" is the 12-hour clock, so 14:05:09 is written as 020509 in the file
+                    ' "HH" is the 24-hour clock, so 14:05:09 is written as 140509 in the file
                     ' name.
-                    Dim newfilename As String = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments), reportName & "_" & Now.ToString("yyyyMMddhhmmss") & ".docx")
+                    Dim newfilename As String = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments), reportName & "_" & Now.ToString("yyyyMMddHHmmss") & ".docx")
 
                     TORTERIO.BLL.Report.Word.NewWordFromTemplate(DBLayer.DataSource, e.ReportPath, newfilename, reportDataSet.Tables("BGH"))
                     ' Success is judged only by the output file existing.
