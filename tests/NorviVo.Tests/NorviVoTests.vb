@@ -88,7 +88,7 @@ Public Class NorviVoTests
         Dim lines = NorviVoHost.Host.ListModelSpace(doc)
         Assert.Contains("Block AR_RA_RAUMBLOCK ARRAEINF-B-------4-- at 2 1.5 [RAUMNR=E.01; RAUMNAME=Büro; FLAECHE=-]", lines)
         Assert.Contains("Block AR_OT_TEXT-OBEN AROTEINF-B-------4-- at 4.1 1.5 [TUERNR=T.01; BREITE=-]", lines)
-        Assert.Contains("Block AR_OF_TEXT-LINKS AROFEINF-B-------4-- at -0.1 1.5 [FENSTERNR=F.01; BREITE=120]", lines)
+        Assert.Contains("Block AR_OF_TEXT-LINKS AROFEINF-B-------4-- at -0.1 1.5 [FENSTERNR=F.01; BREITE=1:20]", lines)
         Assert.Contains("Polyline ARRARAID-G-------0-- closed=True (0 0, 0 3, 4 3, 4 0, 0 0)", lines)
         Assert.Contains("Polyline AROTOEFF-G-------0-- closed=True (4 1, 4.2 1, 4.2 2, 4 2, 4 1)", lines)
         Assert.Contains("Polyline 0 closed=True (5 5, 6 6, 6 5, 5 5)", lines)

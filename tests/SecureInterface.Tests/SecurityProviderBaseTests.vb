@@ -80,6 +80,16 @@ Public Class SecurityProviderBaseTests
         Assert.Same(SecurityPolicy.Empty, p.GetInheritedSecPolicyProjectDependend("RBZ", {"P1", "P9"}))
     End Sub
 
+    <Fact>
+    Public Sub ProjectPolicies_CombinedGroupIdInsideAnotherIdDoesNotMatch()
+        ' Group 12's policy must not link to combined group 2, so project P1 of group 2 falls back to the merged policies.
+        Dim twelve As New SecurityGroup(12, "CG1A2", "")
+        Dim p As New TestProvider({Combined, twelve}, {New SecurityPolicy(20, "RBZ", True, True, 3, "", twelve), New SecurityPolicy(21, "RKV", True, False, 4, "", Kontext)},
+                                  New Dictionary(Of String, String) From {{"P1", "2,x"}})
+        Assert.NotEqual(20, p.GetInheritedSecPolicyProjectDependend("RBZ", "P1").Id)
+        Assert.True(p.GetInheritedSecPolicyProjectDependend("RKV", "P1").AllowRead)
+    End Sub
+
     <Theory>
     <InlineData("OG00", SecurityGroupType.Obergruppe)>
     <InlineData("KG1A1", SecurityGroupType.Kontext)>
