@@ -50,7 +50,9 @@ Public Class RSAAESCrypto
 
         ' Encryption only needs the public key, so False is passed and a public key file is
         ' enough.
-        Return RSAAESCrypto.Encrypt(data, RSAKeyManager.GetRSACsp(rsaKeyOrFileName, "", False))
+        Using rsaCsp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, "", False)
+            Return RSAAESCrypto.Encrypt(data, rsaCsp)
+        End Using
     End Function
 
     ''' <summary>
@@ -64,7 +66,9 @@ Public Class RSAAESCrypto
     ''' <remarks></remarks>
     Public Shared Function Decrypt(ByVal cipherData As String, ByVal rsaKeyOrFileName As String, privateKeyPassword As String) As String
         ' True is passed because decrypting the AES key needs the private key.
-        Return RSAAESCrypto.Decrypt(cipherData, RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, True))
+        Using rsaCsp As RSACryptoServiceProvider = RSAKeyManager.GetRSACsp(rsaKeyOrFileName, privateKeyPassword, True)
+            Return RSAAESCrypto.Decrypt(cipherData, rsaCsp)
+        End Using
     End Function
 
     ''' <summary>
