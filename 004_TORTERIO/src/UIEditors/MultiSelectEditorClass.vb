@@ -53,20 +53,21 @@ Public Class MultiSelectEditorClass
             Try
 
                 ' create custom control and give value to display
-                Dim editor As New MultiSelectEditor
+                Using editor As New MultiSelectEditor
 
-                ' The choices are assigned before the current selection.
-                editor.AllItems = AllValues
-                ' value is passed uncast, so its type must suit the editor's SelectedItems
-                ' property.
-                editor.SelectedItems = value
+                    ' The choices are assigned before the current selection.
+                    editor.AllItems = AllValues
+                    ' value is passed uncast, so its type must suit the editor's SelectedItems
+                    ' property.
+                    editor.SelectedItems = value
 
-                ' display drop-down editor
-                editorService.DropDownControl(editor)
+                    ' display drop-down editor
+                    editorService.DropDownControl(editor)
 
-                ' when returning, the editor holds the selected items
-                ' return these items as new value
-                Return editor.SelectedItems
+                    ' when returning, the editor holds the selected items
+                    ' return these items as new value
+                    Return editor.SelectedItems
+                End Using
 
             Catch ex As Exception
 
