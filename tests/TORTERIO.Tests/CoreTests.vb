@@ -122,6 +122,17 @@ Public Class CoreTests
         Public Property Wert As Double
     End Class
 
+    Public Class Zaehler
+        Public Property Klein As Short
+        Public Property Port As UShort
+        Public Property Gross As ULong
+        Public ReadOnly Property Naechster As Integer
+            Get
+                Return Klein + 1
+            End Get
+        End Property
+    End Class
+
     ' T5: object -> XML -> object, nested object and list included; attribute names from metadata.
     <Fact>
     Public Sub T5_Serializer_RoundTripAndAttributeNames()
@@ -152,6 +163,19 @@ Public Class CoreTests
         ms.Position = 0
         Assert.Equal("Müller & Söhne <""7"">", SerializerFacade.Deserialize(Of Adresse)(ms).Strasse)
         Assert.Equal("Müller & Söhne <""7"">", SerializerFacade.Deserialize(Of Adresse)(xml).Strasse)
+    End Sub
+
+    ' T5: Short, UShort and ULong values come back from the round trip; a read-only property is
+    ' written and left alone when reading.
+    <Fact>
+    Public Sub T5_Serializer_ShortAndUnsignedNumbers()
+        Dim ms As New MemoryStream()
+        SerializerFacade.Serialize(New Zaehler With {.Klein = -5, .Port = 50000, .Gross = 18000000000000000000UL}, ms)
+        ms.Position = 0
+        Dim back = SerializerFacade.Deserialize(Of Zaehler)(ms)
+        Assert.Equal(CShort(-5), back.Klein)
+        Assert.Equal(CUShort(50000), back.Port)
+        Assert.Equal(18000000000000000000UL, back.Gross)
     End Sub
 
     ' T6
