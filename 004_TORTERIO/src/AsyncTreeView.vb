@@ -300,6 +300,7 @@ Public Class AsyncTreeView
         Dim finfo As String
         GetFileInfo = ""
         objFolder = shObj.NameSpace(System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(FileName)))
+        If objFolder Is Nothing Then Return ""
         For Each objFolderItem As Shell32.FolderItem In objFolder.Items()
             If UCase(System.IO.Path.GetFileName(FileName)) = UCase(objFolderItem.Name) Then
                 GetFileInfo = ";"
