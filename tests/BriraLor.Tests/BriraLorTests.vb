@@ -156,6 +156,29 @@ Public Class BriraLorTests
         Assert.Empty(window.GetParameters("Fenster - Breite"))
     End Sub
 
+    ''' <summary>BR2: a room whose RKV id is still empty is left alone; the others still get their values.</summary>
+    <Fact>
+    Public Sub BR2_Properties_LeavesElementsWithoutRkvIdAlone()
+        Exec("INSERT INTO T_FM_PROPERTYDATA (PlanPath, Benutzer, ElementKey, Value, TimeStamp) VALUES " &
+             "('', @u, 'R1', '<Items><Item Name=""Geschoss"" Value=""EG"" Category=""Raum""/></Items>', '20240101000000')", New SqlParameter("@u", Environment.UserName))
+        Dim room As Element
+        Using t As New Transaction(m_Doc, "Raum")
+            t.Start()
+            room = New Architecture.Room(m_Doc, Elements(Of Level)().First(), "Lager", "RKVID")
+            t.Commit()
+        End Using
+        Try
+            Assert.Equal(Result.Succeeded, m_Host.Execute("BriraLor.RKVViewProperties"))
+            Assert.Equal("EG", Param(ByRkvId("R1"), "Raum - Geschoss"))
+        Finally
+            Using t As New Transaction(m_Doc, "Raum")
+                t.Start()
+                m_Doc.Delete(room.Id)
+                t.Commit()
+            End Using
+        End Try
+    End Sub
+
     ''' <summary>BR2: the latest viewer command of a batch applies: Select selects the element with that RKV id (room,
     ''' door or window), DeSelect clears the selection; without a new command nothing changes.</summary>
     <Fact>
