@@ -70,6 +70,16 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
+    Public Sub Circle_CenterGripMovesCenter()
+        Dim doc = NewDoc()
+        Dim c = doc.AddCircle("C", New TORTERIOPoint(100, 75), 20)
+        c.SelectMe()
+        DirectCast(doc.GripPoints("CCIRC_0"), ISHGGripPoint).Move(New TORTERIOPoint(150, 60))
+        Assert.Equal(150.0, c.Center.X)
+        Assert.Equal(60.0, c.Center.Y)
+    End Sub
+
+    <Fact>
     Public Sub Arc_DrawHitBoundsSelectMove()
         Dim doc = NewDoc()
         Dim arc = doc.AddArc("A", New TORTERIOPoint(100, 75), 0, 180, 20)

@@ -44,4 +44,15 @@ Public Class MathTests
         Dim sorted = Math.SortRectanglePoints({P(0, 0), P(2, 0), P(2, 1), P(0, 1)})
         Assert.Equal({"0/1", "0/0", "2/1", "2/0"}, sorted.Select(Function(s) s.X & "/" & s.Y).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub NormalDist_SurveyCoordinates()
+        ' Coordinates in the millions: the perpendicular from (b, b + 10) meets the diagonal
+        ' (b, b)-(b + 10, b + 10) at (b + 5, b + 5).
+        Const b As Double = 5000000.3
+        Dim foot As TORTERIOPoint = Nothing
+        Assert.Equal(System.Math.Sqrt(50), Math.NormalDist(P(b, b), P(b + 10, b + 10), P(b, b + 10), foot), 6)
+        Assert.Equal(b + 5, foot.X, 6)
+        Assert.Equal(b + 5, foot.Y, 6)
+    End Sub
 End Class
