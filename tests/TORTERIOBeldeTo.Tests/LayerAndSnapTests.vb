@@ -86,4 +86,22 @@ Public Class LayerAndSnapTests
         Next
         Return names.ToArray()
     End Function
+
+    <Fact>
+    Public Sub Layers_RenamedCurrentLayerStaysCurrent()
+        Dim doc = NewDoc()
+        Dim lm = doc.LayerManager
+        lm.AddLayer("Wand")
+        lm.SetCurrentLayer("Wand")
+        lm.ChangeLayerName("Wand", "Mauer")
+        Assert.Equal("Mauer", doc.AddLine("L", New TORTERIOPoint(10, 10), New TORTERIOPoint(110, 10)).LayerName)
+    End Sub
+
+    <Fact>
+    Public Sub Layers_RemoveUnknownImageKeepsStoredImages()
+        Dim layer = NewDoc().LayerManager.AddLayer("Bau")
+        layer.AddImage("Foto", New Bitmap(4, 4))
+        layer.RemoveImage("Fehlt")
+        Assert.Equal({"Foto"}, layer.RefImages.Select(Function(r) r.Key).ToArray())
+    End Sub
 End Class
