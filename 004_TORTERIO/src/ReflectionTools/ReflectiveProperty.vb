@@ -70,8 +70,6 @@ Namespace ReflectionTools
         Me.type = QuickType.Int16
       ElseIf type_ Is GetType(UShort) Then
         Me.type = QuickType.UInt16
-      ElseIf type_ Is GetType(Short) Then
-        Me.type = QuickType.UInt16
       ElseIf type_ Is GetType(String) Then
         Me.type = QuickType.String
       ElseIf type_ Is GetType(Date) Then
