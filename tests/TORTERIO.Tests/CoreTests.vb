@@ -231,6 +231,9 @@ Public Class CoreTests
         Assert.Equal("neu", pa.FileExtLess)
         Assert.True(Utilites.M_Utilities.CheckString("Feld_1"))
         Assert.False(Utilites.M_Utilities.CheckString("_Feld"))
+        Assert.Equal(12.5, Utilites.M_Utilities.MyVal("Raum 12.50 m, Tür 3"))
+        Assert.Equal(3.0, Utilites.M_Utilities.MyVal("Raum 12.50 m, Tür 3", 1))
+        Assert.Equal(0.0, Utilites.M_Utilities.MyVal("Raum 12.50 m, Tür 3", 2))
         Assert.Equal(Path.Combine("a", "b", "c"), Utilites.FileUtility.Combine("a", "b", "c"))
     End Sub
 

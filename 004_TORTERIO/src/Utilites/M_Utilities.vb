@@ -34,6 +34,7 @@ Public Class M_Utilities
         Dim Ret As Double = 0
         Dim Last As Boolean
         For Wiederholung = 0 To Pos
+            Pos1Min = 9999999
             For i As Long = 0 To 9
                 ' Str() puts a leading space before non-negative numbers, hence Trim. InStr is
                 ' 1-based and returns 0 when not found.
@@ -55,6 +56,8 @@ Public Class M_Utilities
                     If "0123456789.,".Contains(ValStr.Substring(Pos1Min + m, 1)) = False Then Last = False
                     m = m + 1
                 Loop
+                ' The next pass searches behind this number (InStr is 1-based).
+                Anfang = Pos1Min + m + 1
                 If Wiederholung = Pos Then
                     ' Val always reads a dot as the decimal point and stops at a comma. "Preis
                     ' 12.50 EUR" gives Val("12.50 ") = 12.5, while "12,50" gives 12.
