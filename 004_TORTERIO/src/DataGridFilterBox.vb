@@ -175,6 +175,8 @@ Public Class DataGridFilterBox
         If Filter.Contains("%") Or Filter.Contains("*") Then MsgBox("'%' und '*' sind in der Suche nicht erlaubt", MsgBoxStyle.Information)
         ' Quotes are doubled to stay inside the RowFilter literal, so O'Neil becomes O''Neil.
         If Filter.Length > 0 Then Filter = Filter.Replace("'", "''")
+        ' Like reads [ ] * % as pattern characters; each is put in brackets so it matches itself.
+        Dim FilterLike As String = System.Text.RegularExpressions.Regex.Replace(Filter, "[\[\]*%]", "[$0]")
 
         If Filter <> String.Empty AndAlso Filter <> Watermark Then
             For Each DTC In m_dv.Table.Columns
@@ -183,7 +185,7 @@ Public Class DataGridFilterBox
                 If DTC.DataType.FullName = GetType(String).FullName Then
 
                     If CompareLike Then
-                        Query &= "[" & DTC.ColumnName & "] Like '%" & Filter & "%' OR "
+                        Query &= "[" & DTC.ColumnName & "] Like '%" & FilterLike & "%' OR "
                     Else
                         Query &= "[" & DTC.ColumnName & "]='" & Filter & "' OR "
                     End If
@@ -191,7 +193,7 @@ Public Class DataGridFilterBox
                 ElseIf DTC.DataType.FullName = GetType(Guid).FullName Or DTC.DataType.FullName = GetType(Integer).FullName Then
 
                     If CompareLike Then
-                        Query &= "CONVERT([" & DTC.ColumnName & "], System.String) Like '%" & Filter & "%' OR "
+                        Query &= "CONVERT([" & DTC.ColumnName & "], System.String) Like '%" & FilterLike & "%' OR "
                     Else
                         Query &= "CONVERT([" & DTC.ColumnName & "], System.String)='" & Filter & "' OR "
                     End If

@@ -181,6 +181,30 @@ Public Class LocalJobTests
         Assert.Equal({p3}, Shown())
     End Sub
 
+    ' S6: the search box takes wildcard and bracket characters as plain text.
+    <Fact>
+    Public Sub S6_FilterText_WithWildcardOrBracket()
+        Dim a = AddDonation("Max", "Muster [Firma]", #5/1/1980#, 50, 2025)
+        AddDonation("Eva", "Zu", #1/1/1990#, 20, 2025)
+        Run(Sub() Form.bReload.PerformClick())
+        Dim done = False
+        AddHandler Form.dgfbSpenden.FilterCompleted, Sub() done = True
+        For Each t In {"[Firma]", "Mus*er"}
+            done = False
+            Run(Sub()
+                    Form.dgfbSpenden.SetFiltertext = t
+                    Dim until = Now.AddSeconds(3)
+                    While Not done AndAlso Now < until
+                        Application.DoEvents()
+                        Threading.Thread.Sleep(50)
+                    End While
+                End Sub)
+            Assert.True(done)
+            Assert.Equal(If(t = "[Firma]", {a}, {}), Shown())
+        Next
+        Assert.Equal({"'%' und '*' sind in der Suche nicht erlaubt"}, Messages)
+    End Sub
+
     Private Sub HeaderClick(column As DataGridViewColumn, x As Integer)
         Dim e As New DataGridViewCellMouseEventArgs(column.Index, -1, x, 5, New MouseEventArgs(MouseButtons.Left, 1, x, 5, 0))
         GetType(DataGridView).GetMethod("OnColumnHeaderMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Form.dgvSpenden, {e})
