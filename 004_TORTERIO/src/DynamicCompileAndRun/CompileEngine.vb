@@ -288,9 +288,9 @@ Public Class CompileEngine
         Next
 
         Dim res As CompilerResults = MyCodeCompiler.CompileAssemblyFromSource(cp, strRealSourceCode)      '用代码和参数进行编译
-        ' Errors also holds warnings, so a warning alone yields no assembly. The saved file name
+        ' Errors also holds warnings; only a real error drops the assembly. The saved file name
         ' has one-second resolution, so two failures in the same second write the same file.
-        If res.Errors.Count > 0 Then
+        If res.Errors.HasErrors Then
             Dim strTmpPath As String = IO.Path.Combine(TORTERIO.Utilites.Info.TempFolder, Format(Now, "yyyyMMddHHmmss") & ".vb")
 
             IO.File.WriteAllText(strTmpPath, strRealSourceCode)  '保存临时代码
