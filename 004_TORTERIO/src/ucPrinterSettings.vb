@@ -77,11 +77,11 @@ Public Class ucPrinterSettings
     End Function
 
     <DllImport("winspool.Drv", EntryPoint:="DocumentPropertiesW", ExactSpelling:=True, SetLastError:=True, CallingConvention:=CallingConvention.StdCall)>
-    Private Shared Function DocumentProperties(ByVal hwnd As IntPtr, ByVal hPrinter As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal pDeviceName As String, ByVal pDevModeOutput As IntPtr, <[In]()> ByRef pDevModeInput As IntPtr, ByVal fMode As Integer) As Integer
+    Private Shared Function DocumentProperties(ByVal hwnd As IntPtr, ByVal hPrinter As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal pDeviceName As String, ByVal pDevModeOutput As IntPtr, ByVal pDevModeInput As IntPtr, ByVal fMode As Integer) As Integer
     End Function
 
     <DllImport("winspool.Drv", EntryPoint:="AdvancedDocumentPropertiesW", ExactSpelling:=True, SetLastError:=True, CallingConvention:=CallingConvention.StdCall)>
-    Private Shared Function AdvancedDocumentProperties(ByVal hwnd As IntPtr, ByVal hPrinter As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal pDeviceName As String, ByVal pDevModeOutput As IntPtr, <[In]()> ByRef pDevModeInput As IntPtr) As Integer
+    Private Shared Function AdvancedDocumentProperties(ByVal hwnd As IntPtr, ByVal hPrinter As IntPtr, <MarshalAs(UnmanagedType.LPWStr)> ByVal pDeviceName As String, ByVal pDevModeOutput As IntPtr, ByVal pDevModeInput As IntPtr) As Integer
     End Function
 
     Public Structure PRINTER_DEFAULTS
