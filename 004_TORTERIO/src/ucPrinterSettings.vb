@@ -85,8 +85,8 @@ Public Class ucPrinterSettings
     End Function
 
     Public Structure PRINTER_DEFAULTS
-        Public pDatatype As Integer
-        Public pDevMode As Integer
+        Public pDatatype As IntPtr
+        Public pDevMode As IntPtr
         Public DesiredAccess As Integer
     End Structure
 
