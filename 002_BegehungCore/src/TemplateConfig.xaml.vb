@@ -142,6 +142,19 @@ Public Class TemplateConfigTreeNode
         LoadAssignType()
     End Sub
 
+    ''' <summary>
+    ''' Takes this node and its loaded children off the shared BewertungsartChanged event when the
+    ''' tree drops them, so dropped nodes are neither kept alive nor reloaded.
+    ''' </summary>
+    Friend Sub ReleaseBewertungsart()
+        RemoveHandler BewertungsartChanged, AddressOf TemplateConfigTreeNode_BewertungsartChanged
+        If m_Children IsNot Nothing Then
+            For Each child As TemplateConfigTreeNode In m_Children.OfType(Of TemplateConfigTreeNode)()
+                child.ReleaseBewertungsart()
+            Next
+        End If
+    End Sub
+
     Protected Overrides Sub UpdateChildrenGeneric(Of T As TreeNode)()
         MyBase.UpdateChildrenGeneric(Of T)()
         If m_Children Is Nothing Then

@@ -341,6 +341,9 @@ Public Class TemplateConfigViewModel
         ' The tree is only built once both an application area and TreeData exist. Before that the
         ' call does nothing.
         If SelectedAppspace IsNot Nothing AndAlso TreeData IsNot Nothing Then
+            For Each node As TemplateConfigTreeNode In TreeData.Items.OfType(Of TemplateConfigTreeNode)()
+                node.ReleaseBewertungsart()
+            Next
             TreeData.ClearAll()
             Dim templateRoots As List(Of PIDXTemplateEntry) = DataTemplates.SelectTemplateRootElements(m_ds, SelectedAppspace.Id)
             For Each te As PIDXTemplateEntry In templateRoots
