@@ -147,6 +147,7 @@ Partial Public Class ElementTree
         Try
             'Löschen der Rundgänge
             If Me.Rundgaenge IsNot Nothing Then
+                Me.Rundgaenge.ForEach(Sub(rg) rg.ReleaseUpdateVisibility())
                 Me.Rundgaenge.Clear()
             End If
             trvRundgaenge.ItemsSource = Nothing
@@ -1470,6 +1471,7 @@ Partial Public Class ElementTree
                     Me.chkShowRelevante.IsChecked = False
                 End If
             End If
+            Rundgaenge.ForEach(Sub(rg) rg.ReleaseUpdateVisibility())
             Rundgaenge.Clear()
             GoThroughRundgangTable(ds, dt, dre.Item("FILE").ToString)
 

@@ -164,7 +164,7 @@ Public Class RundgangBase
     ''' <summary>
     ''' This event is Shared, and every instance subscribes through Handles Me.UpdateVisibility, so
     ''' one raise refreshes IsVisible and Header on all nodes. Each instance stays reachable through
-    ''' this shared event.
+    ''' this shared event until ReleaseUpdateVisibility takes it off when the tree drops it.
     ''' </summary>
     Public Shared Event UpdateVisibility As EventHandler
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
@@ -465,6 +465,17 @@ Public Class RundgangBase
     Private Sub RundgangBase_UpdateVisibility(sender As Object, e As EventArgs) Handles Me.UpdateVisibility
         OnPropertyChanged("IsVisible")
         OnPropertyChanged("Header")
+    End Sub
+
+    ''' <summary>
+    ''' Takes this node and its items off the shared UpdateVisibility event when the tree drops
+    ''' them, so dropped nodes are neither kept alive nor refreshed.
+    ''' </summary>
+    Friend Sub ReleaseUpdateVisibility()
+        RemoveHandler UpdateVisibility, AddressOf RundgangBase_UpdateVisibility
+        For Each item As RundgangBase In Items
+            item.ReleaseUpdateVisibility()
+        Next
     End Sub
 
 #Region "Shared"
