@@ -88,4 +88,19 @@ Public Class FilterTests
         Dim rooms = db.Ds.RunQuery("SELECT Bezeichnung FROM BGH.RG_ABSCHN_RAUMZUSATZDATEN WHERE RG_ABSCHN_ID = @a", db.Ds.GetNewParameter("@a", ab))
         Assert.Equal({"Buero", "Lager"}, rooms.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).OrderBy(Function(k) k).ToArray())
     End Sub
+
+    ''' <summary>A failed bulk copy of the buffered history rows (here: a transaction already open on the connection) was
+    ''' only logged and the rows dropped; the failure reaches the caller and the next flush writes the kept rows.</summary>
+    <Fact>
+    Public Sub FailedBulkCopyIsReportedAndKeepsTheBufferedRows()
+        Dim rg = DBLayer.InsertRundgang(db.Ds, "Bulk", 1)
+        Dim ds As New TORTERIO.XMLStructure.TORTERIOSqlServerDS(BghDatabase.Server, "bgh_test", "sa", "x")
+        DBLayer.ElementHistAddToBulk(rg, Guid.Empty, "10", "0", DBLayer.RGElementType.FLKatMain, 1, "")
+        ds.BeginTransaction()
+        Assert.Throws(Of InvalidOperationException)(Sub() DBLayer.InsertElementHistBulk(ds))
+        ds.RollbackTransaction()
+        DBLayer.InsertElementHistBulk(ds)
+        ds.CloseConnection()
+        Assert.Equal("10", db.Scalar("SELECT EL_TYP FROM BGH.RG_ELEMENTE_HISTORIE WHERE RG_ID = @p0", rg))
+    End Sub
 End Class
