@@ -312,7 +312,11 @@ Public Class EditRGElementsViewModel
                 Function(task As Threading.Tasks.Task(Of Object))
                     progress.Close()
                     If vw IsNot Nothing Then vw.IsEnabled = True
-                    MsgBox("Elemente wurden erfolgreich übernommen.", MsgBoxStyle.Information)
+                    If task.IsFaulted Then
+                        TORTERIO.LogHandler.ShowError(GetType(EditRGElementsViewModel), "Fehler beim anwenden des Elementsfilters." & vbNewLine & task.Exception.InnerException.Message, task.Exception.InnerException)
+                    Else
+                        MsgBox("Elemente wurden erfolgreich übernommen.", MsgBoxStyle.Information)
+                    End If
                     LoadRGElements()
                     Return Nothing
                 End Function)

@@ -164,7 +164,11 @@ Public Class RGAssignments
                                     End Function,
                                     Function([task] As Task(Of Object))
                                         progress.Close()
-                                        MsgBox("Elemente wurden erfolgreich übernommen.", MsgBoxStyle.Information, "Elemente zuweisen...")
+                                        If [task].IsFaulted Then
+                                            TORTERIO.LogHandler.ShowError(GetType(EditRGElementsViewModel), "Fehler beim anwenden des Elementsfilters." + vbNewLine + [task].Exception.InnerException.Message, [task].Exception.InnerException)
+                                        Else
+                                            MsgBox("Elemente wurden erfolgreich übernommen.", MsgBoxStyle.Information, "Elemente zuweisen...")
+                                        End If
                                         Return Nothing
                                     End Function)
         Catch ex As Exception
