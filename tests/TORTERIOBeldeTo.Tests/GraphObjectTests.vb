@@ -114,6 +114,33 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
+    Public Sub Ellipse_MatrixScalesAndTurnsOnEveryDraw()
+        ' A 20 x 10 ellipse stretched twice along X and turned by 90: 10 wide, 40 high about (100, 75).
+        Dim doc = NewDoc()
+        Dim el = doc.AddEllipse("E", New TORTERIOPoint(50, 75), New TORTERIOPoint(40, 80), New TORTERIOPoint(60, 70))
+        el.Matrix = New TORTERIO.BeldeTo.Matrix3(0, 0, 2, 1, 90)
+        For redraw = 1 To 2
+            Dim bmp = Render(doc)
+            Assert.True(Inked(bmp, 100, 95))
+            Assert.False(Inked(bmp, 80, 75))
+        Next
+        Assert.Equal(90.0, el.Matrix.RotateAngle)
+        Assert.Equal(2.0, el.Matrix.ScaleX)
+
+        ' In a block scaled 3 times along Y, an ellipse 20 wide and 10 high becomes 20 x 30.
+        Dim blockDoc = NewDoc()
+        Dim def = blockDoc.AddGroupDefiniton("BE")
+        def.Extents = {New TORTERIOPoint(-10, -15), New TORTERIOPoint(10, 15)}
+        Dim part As New ISHGEllipse("BE_E", New TORTERIOPoint(0, 0), New TORTERIOPoint(-10, 5), New TORTERIOPoint(10, -5))
+        part.Document = blockDoc
+        def.GraphObjects.Add(part, part.Name)
+        blockDoc.AddGroupInstance("GE", "BE", New TORTERIOPoint(100, 75)).ScaleY = 3
+        Dim blockBmp = Render(blockDoc)
+        Assert.True(Inked(blockBmp, 100, 90))
+        Assert.False(Inked(blockBmp, 75, 75))
+    End Sub
+
+    <Fact>
     Public Sub Texts_DrawHitMove()
         Dim doc = NewDoc()
         Dim txt = doc.AddText("T", New TORTERIOPoint(20, 100), "Raum 1")

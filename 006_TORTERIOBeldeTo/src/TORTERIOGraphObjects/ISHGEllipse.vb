@@ -135,12 +135,12 @@ Namespace TORTERIOGraphObjects
                         ' The matrix rotation is added to the ellipse's own rotation, so both
                         ' pivot on the ellipse center.
                         radRotation = radRotation + Me.Matrix.RotateAngle
-                        Me.Matrix = New Matrix3(Me.Matrix.OffsetX,
-                                          Me.Matrix.OffsetY, Me.Matrix.ScaleY, Me.Matrix.ScaleX, 0.0)
+                        Dim mtx As New Matrix3(Me.Matrix.OffsetX,
+                                          Me.Matrix.OffsetY, Me.Matrix.ScaleX, Me.Matrix.ScaleY, 0.0)
 
-                        pTopLeftct = Me.Matrix.ConvertPoint(Me.pTopLeft)
-                        pBottomRightct = Me.Matrix.ConvertPoint(Me.pBottomRight)
-                        pcenterct = Me.Matrix.ConvertPoint(Me.pCenter)
+                        pTopLeftct = mtx.ConvertPoint(Me.pTopLeft)
+                        pBottomRightct = mtx.ConvertPoint(Me.pBottomRight)
+                        pcenterct = mtx.ConvertPoint(Me.pCenter)
                     End If
 
                     screenCenter = Me.Document.TransformPoint(pcenterct)
