@@ -351,9 +351,10 @@ Public NotInheritable Class NativeTextRenderer
   Public Function MeasureString(str As String, hFont As IntPtr) As Size
     Dim result As New Size
 
-    SelectObject(Me._hdc, hFont)
+    Dim alteSchriftart As Integer = SelectObject(Me._hdc, hFont)
     result = Me.MeasureString(str)
-    DeleteObject(hFont)
+    ' The previous font is reselected; hFont stays with the caller, who deletes it.
+    SelectObject(Me._hdc, alteSchriftart)
     Return result
   End Function
 
@@ -752,8 +753,9 @@ Public NotInheritable Class NativeTextRenderer
   Private Function GetTextMetrics(hFont As IntPtr) As TEXTMETRIC
     Dim result As New TEXTMETRIC
 
-    SelectObject(Me._hdc, hFont)
+    Dim alteSchriftart As Integer = SelectObject(Me._hdc, hFont)
     GetTextMetrics(Me._hdc, result)
+    SelectObject(Me._hdc, alteSchriftart)
 
     Return result
   End Function
