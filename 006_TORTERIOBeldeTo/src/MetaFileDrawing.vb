@@ -388,7 +388,7 @@ Public Class MetaFileDrawing
     End Sub
 
     Private Function GetPointsPoly(data As Byte(), ma As Matrix) As PointF()
-        Dim count = CByte(data(16) + (data(17) << &H8) + (data(17) << &H10) + (data(17) << &H18))
+        Dim count = CInt(EmfRecord.GetUInt32(data, 16))
         Dim rv = New PointF(count - 1) {}
 
         Dim i As Integer = 0

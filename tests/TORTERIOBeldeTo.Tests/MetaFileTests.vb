@@ -25,15 +25,34 @@ Public Class MetaFileTests
         End Using
     End Sub
 
-    ''' <summary>Header (frame 100 x 100 pixels), red brush 1 selected, square 10..60, end of file.</summary>
-    Friend Shared Function Emf() As Byte()
+    <Fact>
+    Public Sub Metafile_PolygonOfManyPointsIsDrawnWhole()
+        ' 300 points, 75 along each edge of the square: the point count needs two bytes.
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "beldeto_test300.emf")
+        File.WriteAllBytes(path, Emf(75))
+        Using bmp As New Bitmap(100, 100), g = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+            Call New MetaFileDrawing().DrawMetafile2(g, New RectangleF(0, 0, 96, 96), New SizeF(100, 100), path, False)
+            Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(35, 35).ToArgb())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Header (frame 100 x 100 pixels), red brush 1 selected, square 10..60 (perEdge points along
+    ''' each edge), end of file.
+    ''' </summary>
+    Friend Shared Function Emf(Optional perEdge As Integer = 1) As Byte()
+        Dim corners = {New Point(10, 10), New Point(60, 10), New Point(60, 60), New Point(10, 60)}
+        Dim n = 4 * perEdge
         Dim bytes As New List(Of Byte)
-        bytes.AddRange(ints(1, 88, 10, 10, 60, 60, 0, 0, 2646, 2646, &H464D4520, &H10000, 188, 5, 2, 0, 0, 0, 1024, 768, 270, 203))
+        bytes.AddRange(ints(1, 88, 10, 10, 60, 60, 0, 0, 2646, 2646, &H464D4520, &H10000, 172 + 4 * n, 5, 2, 0, 0, 0, 1024, 768, 270, 203))
         bytes.AddRange(ints(39, 24, 1, 0, &HFF, 0))
         bytes.AddRange(ints(37, 12, 1))
-        bytes.AddRange(ints(86, 44, 0, 0, 0, 0, 4))
-        For Each v As Short In {10, 10, 60, 10, 60, 60, 10, 60}
-            bytes.AddRange(BitConverter.GetBytes(v))
+        bytes.AddRange(ints(86, 28 + 4 * n, 0, 0, 0, 0, n))
+        For i = 0 To n - 1
+            Dim a = corners(i \ perEdge), b = corners((i \ perEdge + 1) Mod 4), k = i Mod perEdge
+            bytes.AddRange(BitConverter.GetBytes(CShort(a.X + (b.X - a.X) * k \ perEdge)))
+            bytes.AddRange(BitConverter.GetBytes(CShort(a.Y + (b.Y - a.Y) * k \ perEdge)))
         Next
         bytes.AddRange(ints(14, 20, 0, 16, 20))
         Return bytes.ToArray()
