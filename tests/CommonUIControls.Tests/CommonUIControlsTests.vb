@@ -142,4 +142,37 @@ Public Class CommonUIControlsTests
         End Using
     End Sub
 
+    ''' <summary>A grid that lets the user add rows shows the empty new-row line: both exports leave it out.</summary>
+    <Fact>
+    Public Sub C2_ExportOfGridWithNewRowLine()
+        Dim ds = TestDatabase.Create("ui_c2b", Schema)
+        Using f As New Form(), dg As New DataGridView With {.AllowUserToAddRows = True}
+            f.Controls.Add(dg)
+            f.Show()
+            DataGridViewServiceProvider.Register(dg)
+            DataGridViewServiceProvider.Fill(dg, ds.RunQuery("SELECT * FROM T_ORT ORDER BY ID").DefaultView)
+            Assert.Equal(4, dg.Rows.Count)
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(dg, {New KeyEventArgs(Keys.ShiftKey Or Keys.Control)})
+            Dim errors As New List(Of Exception)
+            Dim onLog As TORTERIO.LogHandler.LogEventHandler = Sub(l, a, src, msg, title, ex) If ex IsNot Nothing Then errors.Add(ex)
+            AddHandler TORTERIO.LogHandler.Log, onLog
+            For Each export In {"DataGridView", "Orte"}
+                Dim path = IO.Path.Combine(IO.Path.GetTempPath(), export & ".xlsx")
+                IO.File.Delete(path)
+                Using New MessageBoxCloser()
+                    If export = "Orte" Then
+                        DataGridViewServiceProvider.ExportDGV(dg, export)
+                    Else
+                        dg.Controls.OfType(Of ucDGVSPFunc).Single().Controls.OfType(Of Button).Single(Function(b) b.Text = "Excel").PerformClick()
+                    End If
+                End Using
+                Dim rows = MiniExcel.Query(path, useHeaderRow:=True).Cast(Of IDictionary(Of String, Object)).ToList()
+                Assert.Equal({"Linz", "Wels", "Steyr"}, rows.Select(Function(r) r("ORT")).ToArray())
+            Next
+            RemoveHandler TORTERIO.LogHandler.Log, onLog
+            Assert.Empty(errors)
+        End Using
+    End Sub
+
 End Class

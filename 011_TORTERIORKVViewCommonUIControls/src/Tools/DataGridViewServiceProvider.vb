@@ -416,6 +416,8 @@ Namespace Tools
                     Next
 
                     For Each row As DataGridViewRow In dgv.Rows
+                        ' The new-row line has no bound item and holds no data.
+                        If row.IsNewRow Then Continue For
                         Dim dataItem As Object = row.DataBoundItem
                         Dim newRow = dt.NewRow
 
@@ -520,6 +522,7 @@ Namespace Tools
                 Next
 
                 For Each row As DataGridViewRow In dgv.Rows
+                    If row.IsNewRow Then Continue For
                     Dim dataItem As Object = row.DataBoundItem
                     Dim newRow = dt.NewRow
 
