@@ -18,10 +18,11 @@ Public Class SpendenSubmit
         Return res
     End Function
     Private Shared Function GetSpendenXML(vbPk As String, spendenJahr As Integer, spendenBetrag As Double, messageRefId As Guid, refNR As String)
-        ' Fastnr_Fon_Tn and Fastnr_Org come from their own settings. The "s" format gives local
-        ' time as yyyy-MM-ddTHH:mm:ss with no offset. The year and amount are turned into strings
-        ' using the current culture.
-        Return GetSpendenXML(My.Settings.Fastnr_Fon_Tn, My.Settings.Fastnr_Org, messageRefId, Now.ToString("s"), UebermittlungsArt.FF, spendenJahr, Uebermittlungs_Typ.E, refNR, spendenBetrag, vbPk)
+        ' Fastnr_Fon_Tn and Fastnr_Org come from their own settings; an empty Fastnr_Org (its
+        ' default) takes the participant's number, as the organisation submitting for itself has
+        ' the same one. The "s" format gives local time as yyyy-MM-ddTHH:mm:ss with no offset. The
+        ' year and amount are turned into strings using the current culture.
+        Return GetSpendenXML(My.Settings.Fastnr_Fon_Tn, If(My.Settings.Fastnr_Org = String.Empty, My.Settings.Fastnr_Fon_Tn, My.Settings.Fastnr_Org), messageRefId, Now.ToString("s"), UebermittlungsArt.FF, spendenJahr, Uebermittlungs_Typ.E, refNR, spendenBetrag, vbPk)
     End Function
     ''' <summary>
     ''' Placeholders are replaced as plain text, so values go into the template verbatim with no XML

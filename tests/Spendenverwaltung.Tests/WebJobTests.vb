@@ -138,4 +138,16 @@ Public Class WebJobTests
         Assert.Equal("0", Field(notSent, "BMFCHECK"))
         Assert.Single(Messages, Function(m) m.StartsWith("Fehlerhafte Spenden gefunden!"))
     End Sub
+
+    <Fact>
+    Public Sub S9_SubmissionXml_OrganisationNumberFromItsOwnSettingElseTheParticipants()
+        Dim build = GetType(SpendenSubmit).GetMethods(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
+            Single(Function(m) m.Name = "GetSpendenXML" AndAlso m.GetParameters().Length = 5)
+        Dim org = Function() XDocument.Parse(CStr(build.Invoke(Nothing, {"VBPK", 2025, 30.0, Guid.NewGuid(), "R1"}))).Root.Element("Info_Daten").Element("Fastnr_Org").Value
+        Settings.Fastnr_Org = "987654321"
+        Assert.Equal("987654321", org())
+        Settings.Fastnr_Org = ""
+        Assert.Equal("123456789", org())
+        Settings.Fastnr_Org = "123456789"
+    End Sub
 End Class
