@@ -173,7 +173,7 @@ Partial Public Class DBLayer
     End Function
 
     ''' <summary>
-    ''' With no evalScalePartId a new level is inserted and the highest level id is returned.
+    ''' With no evalScalePartId a new level is inserted under the next free level id, which is returned.
     ''' Otherwise the level is updated in place.
     ''' </summary>
     Public Shared Function InsertUpdateEvalScalePart(ds As TORTERIODataSource, evalScaleId As Integer, evalScalePartId As Integer?, name As String, kz As String, gewichtung As String, sort As String) As Integer
@@ -194,8 +194,7 @@ Partial Public Class DBLayer
             Return evalScalePartId.Value
         Else
             im.AddDataParameter("RG_BEWERTUNGSART_ID", evalScaleId)
-            im.PerformInsert()
-            Return im.SelectMaxId("RG_BEWERTUNGSART_SKALA_ID")
+            Return im.PerformInsertIncrementIntPrimary("RG_BEWERTUNGSART_SKALA_ID")
         End If
     End Function
 

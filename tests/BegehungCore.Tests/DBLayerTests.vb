@@ -92,4 +92,14 @@ Public Class DBLayerElementTests
         DBLayer.UpdateElementBewertung(db.Ds, el, 1, "Riss", -1, "2", "Nord", "Mauerwerk", "", "")
         Assert.Equal(DBNull.Value, db.Scalar("SELECT KOSTEN FROM BGH.RG_ELEMENTE_BEWERTUNG WHERE RG_EL_HIST_ID = @p0", el))
     End Sub
+
+    ''' <summary>A new level was inserted without its scale id, so it was never listed for its scale.</summary>
+    <Fact>
+    Public Sub NewScaleLevelIsListedForItsScale()
+        Dim scale = DBLayer.InsertUpdateEvalScale(db.Ds, Nothing, "Dringlichkeit")
+        Dim level = DBLayer.InsertUpdateEvalScalePart(db.Ds, scale, Nothing, "sofort", "S", "1", "1")
+        DBLayer.InsertUpdateEvalScalePart(db.Ds, scale, level, "sofort beheben", "S", "1", "1")
+        Dim parts = DBLayer.SelectEvalScaleParts(db.Ds, scale)
+        Assert.Equal({level.ToString, "sofort beheben"}, {parts.Rows(0)("RG_BEWERTUNGSART_SKALA_ID").ToString, parts.Rows(0)("NAME")})
+    End Sub
 End Class
