@@ -57,11 +57,17 @@ Partial Public Class GeraeteViewModel
 
     Private Sub OnSave(ByVal param As Object)
         m_RejectEvents = True
-        ' Only the row's change state is accepted here; this method makes no database call.
-        GeraeteDaten.Row.AcceptChanges()
-        m_IsDirty = False
-        RaiseElementSaved()
-        m_RejectEvents = False
+        Try
+            ' Each changed column is written as the element's data entry of that name.
+            For Each col As DataColumn In GeraeteDaten.Row.Table.Columns
+                If Not GeraeteDaten.Row(col, DataRowVersion.Original).Equals(GeraeteDaten.Row(col)) Then DBLayer.UpdateElementDaten(DBLayer.DataSource, ElementHistID, col.ColumnName, GeraeteDaten.Row(col).ToString)
+            Next
+            GeraeteDaten.Row.AcceptChanges()
+            m_IsDirty = False
+            RaiseElementSaved()
+        Finally
+            m_RejectEvents = False
+        End Try
     End Sub
 
     Private Sub RaiseCanExecuteChanged()
