@@ -475,7 +475,7 @@ Public Class PruefungenViewModel
     ''' m_RejectEvents set, so no write here is saved.
     ''' </summary>
     Public Sub LoadData()
-        Dim Sort As String = ""
+        Dim Sort As String = Nothing
         m_RejectEvents = True
         ' The old sort is kept for reuse below. The handler is removed before disposal so the old
         ' table can no longer trigger saves.
@@ -653,9 +653,9 @@ Public Class PruefungenViewModel
 
             dtPruefung.AcceptChanges()
             Pruefungen = dtPruefung.DefaultView
-            If Pruefungen IsNot Nothing Then
+            If Pruefungen IsNot Nothing AndAlso Sort IsNot Nothing Then
                 ' The previous view's sort replaces the default above, so a user-chosen order
-                ' survives a reload.
+                ' survives a reload. Without a previous view the default stays.
                 Pruefungen.Sort = Sort
             End If
             If Pruefungen.Count > 0 Then
