@@ -81,12 +81,19 @@ Partial Public Class StoffeViewModel
     End Sub
     Private Sub OnSave(ByVal param As Object)
         Me.m_RejectEvents = True
-        ' AcceptChanges marks the row Unchanged in memory, and m_IsDirty is cleared to match.
-        Me.GeraeteDaten.Row.AcceptChanges()
-        Me.m_IsDirty = False
+        Try
+            ' Each changed column is written as the element's data entry of that name; AcceptChanges
+            ' then marks the row Unchanged, and m_IsDirty is cleared to match.
+            For Each col As DataColumn In Me.GeraeteDaten.Row.Table.Columns
+                If Not Me.GeraeteDaten.Row(col, DataRowVersion.Original).Equals(Me.GeraeteDaten.Row(col)) Then DBLayer.UpdateElementDaten(DBLayer.DataSource, Me.ElementHistID, col.ColumnName, Me.GeraeteDaten.Row(col).ToString)
+            Next
+            Me.GeraeteDaten.Row.AcceptChanges()
+            Me.m_IsDirty = False
 
-        RaiseElementSaved()
-        Me.m_RejectEvents = False
+            RaiseElementSaved()
+        Finally
+            Me.m_RejectEvents = False
+        End Try
     End Sub
 
     Private Sub RaiseCanExecuteChanged()

@@ -98,4 +98,17 @@ Public Class EditorTests
         Assert.Equal(db.Scalar("SELECT ID FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE mn1 = 'Handlauf montieren' AND RG_EL_HIST_ID = @p0", el),
                      db.Scalar("SELECT ErsatzmassnahmeUID FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE mn1 = 'Absperren' AND RG_EL_HIST_ID = @p0", el))
     End Sub
+
+    ''' <summary>ucGeraete and ucStoffe accepted an edit of the device data without writing it.</summary>
+    <Fact>
+    Public Sub DeviceDataEditsAreWritten()
+        Dim dev = DBLayer.InsertElementHist(db.Ds, db.Rg(2), Guid.Empty, "DOX", "A1-2", DBLayer.RGElementType.DOXElem, 1, "")
+        DBLayer.InsertElementHistData(db.Ds, dev, "HERSTELLER", "Hersteller", "Viessmann", db.Rg(2))
+        DBLayer.InsertElementHistData(db.Ds, dev, "TYP", "Typ", "Vitodens", db.Rg(2))
+        Dim geraete As New GeraeteViewModel("") With {.ElementHistID = dev}
+        geraete.GeraeteDaten("HERSTELLER") = "Buderus"
+        Dim stoffe As New StoffeViewModel("") With {.ElementHistID = dev}
+        stoffe.GeraeteDaten("TYP") = "Logamax"
+        Assert.Equal({"Buderus", "Logamax"}, {DBLayer.SelectElementDaten(Of String)(db.Ds, dev, "HERSTELLER"), DBLayer.SelectElementDaten(Of String)(db.Ds, dev, "TYP")})
+    End Sub
 End Class
