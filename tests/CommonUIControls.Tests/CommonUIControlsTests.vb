@@ -93,17 +93,18 @@ Public Class CommonUIControlsTests
     End Sub
 
     ''' <summary>C2: a registered, styled and filled grid with int, decimal and text columns; its function panel
-    ''' (Ctrl+Shift) and ExportDGV export the grid to Excel files that read back, and the panel closes.</summary>
+    ''' (Ctrl+Shift) and ExportDGV export the grid, without its new-row line, to Excel files that read back, and the
+    ''' panel closes.</summary>
     <Fact>
     Public Sub C2_ServiceProvider_PanelExportsExcelAndCloses()
         Dim ds = TestDatabase.Create("ui_c2", Schema & ";ALTER TABLE T_ORT ADD FLAECHE DECIMAL(9,2) NULL;UPDATE T_ORT SET FLAECHE = ID * 1.25")
-        Using f As New Form(), dg As New DataGridView With {.AllowUserToAddRows = False, .Size = New Drawing.Size(400, 300)}
+        Using f As New Form(), dg As New DataGridView With {.AllowUserToAddRows = True, .Size = New Drawing.Size(400, 300)}
             f.Controls.Add(dg)
             f.Show()
             DataGridViewServiceProvider.Register(dg)
             DataGridViewServiceProvider.StyleDataGrid(dg)
             DataGridViewServiceProvider.Fill(dg, ds.RunQuery("SELECT * FROM T_ORT ORDER BY ID").DefaultView)
-            Assert.Equal(3, dg.Rows.Count)
+            Assert.Equal(4, dg.Rows.Count)
             Assert.Equal(Drawing.Color.Cornsilk, dg.AlternatingRowsDefaultCellStyle.BackColor)
 
             GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
@@ -121,6 +122,7 @@ Public Class CommonUIControlsTests
             Assert.Empty(errors)
             Dim rows = MiniExcel.Query(path, useHeaderRow:=True).Cast(Of IDictionary(Of String, Object)).ToList()
             Assert.Equal({"ID", "ORT", "PLZ", "FLAECHE"}, rows(0).Keys.ToArray())
+            Assert.Equal(3, rows.Count)
             Assert.Equal("Steyr", rows(2)("ORT"))
             Assert.Equal(4400, CInt(rows(2)("PLZ")))
             Assert.Equal(3.75D, CDec(rows(2)("FLAECHE")))
@@ -135,43 +137,11 @@ Public Class CommonUIControlsTests
             Assert.Empty(errors)
             rows = MiniExcel.Query(path, useHeaderRow:=True).Cast(Of IDictionary(Of String, Object)).ToList()
             Assert.Equal({"ID", "ORT", "FLAECHE"}, rows(0).Keys.ToArray())
+            Assert.Equal(3, rows.Count)
             Assert.Equal({2, "Wels", 2.5D}, {CInt(rows(1)("ID")), rows(1)("ORT"), CDec(rows(1)("FLAECHE"))})
 
             panel.Controls.OfType(Of Button).Single(Function(b) b.Text = "X").PerformClick()
             Assert.Empty(dg.Controls.OfType(Of ucDGVSPFunc))
-        End Using
-    End Sub
-
-    ''' <summary>A grid that lets the user add rows shows the empty new-row line: both exports leave it out.</summary>
-    <Fact>
-    Public Sub C2_ExportOfGridWithNewRowLine()
-        Dim ds = TestDatabase.Create("ui_c2b", Schema)
-        Using f As New Form(), dg As New DataGridView With {.AllowUserToAddRows = True}
-            f.Controls.Add(dg)
-            f.Show()
-            DataGridViewServiceProvider.Register(dg)
-            DataGridViewServiceProvider.Fill(dg, ds.RunQuery("SELECT * FROM T_ORT ORDER BY ID").DefaultView)
-            Assert.Equal(4, dg.Rows.Count)
-            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
-                Invoke(dg, {New KeyEventArgs(Keys.ShiftKey Or Keys.Control)})
-            Dim errors As New List(Of Exception)
-            Dim onLog As TORTERIO.LogHandler.LogEventHandler = Sub(l, a, src, msg, title, ex) If ex IsNot Nothing Then errors.Add(ex)
-            AddHandler TORTERIO.LogHandler.Log, onLog
-            For Each export In {"DataGridView", "Orte"}
-                Dim path = IO.Path.Combine(IO.Path.GetTempPath(), export & ".xlsx")
-                IO.File.Delete(path)
-                Using New MessageBoxCloser()
-                    If export = "Orte" Then
-                        DataGridViewServiceProvider.ExportDGV(dg, export)
-                    Else
-                        dg.Controls.OfType(Of ucDGVSPFunc).Single().Controls.OfType(Of Button).Single(Function(b) b.Text = "Excel").PerformClick()
-                    End If
-                End Using
-                Dim rows = MiniExcel.Query(path, useHeaderRow:=True).Cast(Of IDictionary(Of String, Object)).ToList()
-                Assert.Equal({"Linz", "Wels", "Steyr"}, rows.Select(Function(r) r("ORT")).ToArray())
-            Next
-            RemoveHandler TORTERIO.LogHandler.Log, onLog
-            Assert.Empty(errors)
         End Using
     End Sub
 

@@ -199,10 +199,10 @@ Public Class CoreTests
         Assert.Equal(5, host.EvalExpression("2 + 3"))
     End Sub
 
-    ' T8: C# snippets, static and instance with a user object; a VB snippet.
+    ' T8: C# snippets, static (compiling with a warning, an unused variable) and instance with a user object; a VB snippet.
     <Fact>
     Public Sub T8_CompileEngine_RunsCSharp()
-        Dim engine As New DynamicCompileAndRun.CompileEngine("public static int Add(int a, int b) { return a + b; }", DynamicCompileAndRun.LanguageType.CSharp, "Add", False, True)
+        Dim engine As New DynamicCompileAndRun.CompileEngine("public static int Add(int a, int b) { int unused = 0; return a + b; }", DynamicCompileAndRun.LanguageType.CSharp, "Add", False, True)
         Assert.Equal(5, engine.RunStatic(New Object() {2, 3}))
         Dim inst As New DynamicCompileAndRun.CompileEngine("public string Greet() { return ""Hallo "" + Kunde; }", DynamicCompileAndRun.LanguageType.CSharp, "Greet", False, True)
         inst.UserObjects("Kunde") = "Eva"

@@ -259,11 +259,4 @@ Public Class UiTests
         Pump(Function() False, 500)
         Assert.Equal({"T22 copied"}, texts)
     End Sub
-
-    ' T8: a C# snippet that compiles with only a warning (an unused variable) still runs.
-    <Fact>
-    Public Sub T8_CompileEngine_RunsSnippetWithWarning()
-        Dim engine As New DynamicCompileAndRun.CompileEngine("public static int Add(int a, int b) { int unused = 0; return a + b; }", DynamicCompileAndRun.LanguageType.CSharp, "Add", False, True)
-        Assert.Equal(5, engine.RunStatic(New Object() {2, 3}))
-    End Sub
 End Class
