@@ -17,14 +17,24 @@ done
 trap 'for d in "${started[@]}"; do [ -f "$d/stop.sh" ] && bash "$d/stop.sh"; done' EXIT
 
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+# -verbose names each test as it starts; a run still going after 600 s prints its threads (SIGQUIT) and is killed.
+run_tests() {
+  out=$(xvfb-run -a -s "-screen 0 1280x1024x24" timeout -s QUIT -k 10 600 mono "$runner" "$1" -noshadow -verbose 2>&1)
+}
 passed=0; failed=0
 for proj in $(dotnet sln Enterprise.sln list | grep -E '^tests/.*\.(vb|cs)proj$'); do
   name=$(basename "$proj" | sed 's/\.[a-z]*proj$//')
   dll="$(dirname "$proj")/bin/Debug/net48/$name.dll"
-  out=$(xvfb-run -a -s "-screen 0 1280x1024x24" timeout 1200 mono "$runner" "$dll" -noshadow 2>&1)
+  run_tests "$dll"
   # Now and then the new Xvfb can't be opened yet when the runner starts: such a run is repeated once.
   if echo "$out" | grep -q "initializer for 'System.Windows.Forms.XplatUI' threw"; then
-    out=$(xvfb-run -a -s "-screen 0 1280x1024x24" timeout 1200 mono "$runner" "$dll" -noshadow 2>&1)
+    run_tests "$dll"
+  elif ! echo "$out" | grep -q 'Total: [0-9]'; then
+    # A run that ended without a result (it hung, or Mono failed) shows where it stopped and is repeated once.
+    echo "$name: no result, stopped in:"
+    echo "$out" | grep '\[STARTING\]' | tail -1
+    echo "$out" | grep -v '\[FINISHED\]\|\[STARTING\]' | tail -n 150
+    run_tests "$dll"
   fi
   echo "$out" | grep -E -A2 '\[FAIL\]' | head -60
   echo "$out" | grep -E 'Total:' 
