@@ -67,6 +67,19 @@ Public Class GraphObjectTests
         DirectCast(doc.GripPoints("CCIRC_1"), ISHGGripPoint).Move(New TORTERIOPoint(130, 75))
         Assert.Equal(30.0, c.Radius)
         Assert.Equal(105.0, DirectCast(doc.GripPoints("CCIRC_2"), ISHGGripPoint).Y)
+
+        ' Saved and loaded, the circle keeps its create and change stamps and its comment.
+        c.SetAEComment("geprueft")
+        Dim saved As New IO.MemoryStream()
+        Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+        formatter.Serialize(saved, c)
+        saved.Position = 0
+        Dim loaded = DirectCast(formatter.Deserialize(saved), ISHGCircle)
+        Assert.Equal(30.0, loaded.Radius)
+        Assert.Equal("geprueft", loaded.AEComment)
+        Assert.Equal(c.CreateDateTime, loaded.CreateDateTime)
+        Assert.Equal(c.AEDateTime, loaded.AEDateTime)
+        Assert.NotNull(loaded.CreateDateTime)
     End Sub
 
     <Fact>

@@ -949,9 +949,10 @@ Namespace TORTERIOGraphObjects
 
         Public Shared Function GetClassTypeInfos(ByVal type As Type) As Dictionary(Of String, FieldInfo)
             ' For a subclass type, GetFields returns public and protected fields inherited from
-            ' base classes, but private fields only from the type itself. Private base-class
-            ' fields are therefore never written or read here.
+            ' base classes, but private fields only from the type itself. ISHGBase's private
+            ' fields (the create and change stamps) are therefore added from ISHGBase itself.
             Dim fieldInfos() As FieldInfo = type.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+            If type.IsSubclassOf(GetType(ISHGBase)) Then fieldInfos = fieldInfos.Concat(GetType(ISHGBase).GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly).Where(Function(f) f.IsPrivate)).ToArray()
             Dim fieldDict As New Dictionary(Of String, FieldInfo)
             For j As Integer = 0 To fieldInfos.Length - 1
                 ' Static fields and fields marked NonSerialized are left out. That is how the
