@@ -201,7 +201,7 @@ Public Class DataGridFilterBox
                 ElseIf IsNumeric(Filter) AndAlso DTC.DataType IsNot GetType(DateTime) Then
 
                     Dim FilterPeriod As String = Filter.Replace(",", ".").TrimEnd(".").TrimStart(".")
-                    If CharCount(FilterPeriod, ".") = 1 Then Query &= "[" & DTC.ColumnName & "]=" & FilterPeriod & " OR "
+                    If CharCount(FilterPeriod, ".") <= 1 Then Query &= "[" & DTC.ColumnName & "]=" & FilterPeriod & " OR "
 
                 End If
             Next

@@ -53,7 +53,8 @@ Public Class UiTests
         Dim table As New DataTable()
         table.Columns.Add("Ort", GetType(String))
         table.Columns.Add("Nr", GetType(Integer))
-        table.Rows.Add("Wien", 1) : table.Rows.Add("Linz", 2) : table.Rows.Add("Wiener Neustadt", 3)
+        table.Columns.Add("Betrag", GetType(Double))
+        table.Rows.Add("Wien", 1, 10.5) : table.Rows.Add("Linz", 2, 7.0) : table.Rows.Add("Wiener Neustadt", 3, 2.0)
         Using form As New Form()
             Dim grid As New ADGV.AdvancedDataGridView() With {.Dock = DockStyle.Fill}
             Dim box As New DataGridFilterBox() With {.Dock = DockStyle.Top}
@@ -65,6 +66,11 @@ Public Class UiTests
             form.Show()
             Dim done = False
             AddHandler box.FilterCompleted, Sub() done = True
+            ' A whole number finds the Integer column as text and the Double column by value.
+            box.SetFiltertext = "2"
+            Assert.True(Pump(Function() done))
+            Assert.Equal(2, table.DefaultView.Count)
+            done = False
             box.SetFiltertext = "Wien"
             Assert.True(Pump(Function() done))
             Assert.Equal(2, table.DefaultView.Count)
