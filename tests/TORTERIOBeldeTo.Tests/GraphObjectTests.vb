@@ -124,6 +124,14 @@ Public Class GraphObjectTests
         Assert.Equal(5, doc.GripPoints.Count)
         ea.SelectMe()
         Assert.Equal({"EA"}, doc.SelectedObjects.Keys.ToArray())
+
+        ' Fixed on the screen, the arc keeps its place and size there when the view is panned.
+        ea.FixedScreen = True
+        doc.SetViewPortCAD(New TORTERIOPoint(50, 0), New TORTERIOPoint(250, 150))
+        Dim panned = Render(doc)
+        Assert.True(Inked(panned, 150, 95))
+        Assert.False(Inked(panned, 100, 95))
+        Assert.Equal(240.0F, ea.GetBounds().Width)
     End Sub
 
     <Fact>

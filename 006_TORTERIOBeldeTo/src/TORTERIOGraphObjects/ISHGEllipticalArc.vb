@@ -284,6 +284,13 @@ Namespace TORTERIOGraphObjects
                     screenCenter = Me.Document.TransformPoint(pcenterct)
 
                     If pFixedScreen Then
+                        ' Same size on screen, moved so that the anchor lies on its stored screen
+                        ' point.
+                        Dim anchor As PointF = pDocument.TransformPoint(Me)
+                        Dim shift As New SizeF(pScreenPoint.X - anchor.X, pScreenPoint.Y - anchor.Y)
+                        p2 = pDocument.TransformPoint(pTopLeftct) + shift
+                        p3 = pDocument.TransformPoint(pBottomRightct) + shift
+                        screenCenter = screenCenter + shift
                     Else
                         p2 = pDocument.TransformPoint(pTopLeftct)
                         p3 = pDocument.TransformPoint(pBottomRightct)
