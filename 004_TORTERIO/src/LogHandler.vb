@@ -140,7 +140,7 @@ Public Class LogHandler
         Else
             logger.Debug(Msg)
         End If
-        RaiseEvent Log(LogLevel.Debug, LogAction.Log, src, Msg, String.Empty, Nothing)
+        RaiseEvent Log(LogLevel.Debug, LogAction.Log, src, Msg, String.Empty, ex)
     End Sub
 
     ''' <summary>

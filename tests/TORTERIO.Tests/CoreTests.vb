@@ -21,17 +21,25 @@ Public Class CoreTests
     <Fact>
     Public Sub T1_LogHandler_RaisesLevelPerCall()
         Dim levels As New List(Of LogHandler.LogLevel)
-        Dim h As LogHandler.LogEventHandler = Sub(l, a, s, m, t, ex) levels.Add(l)
+        Dim exceptions As New List(Of Exception)
+        Dim h As LogHandler.LogEventHandler = Sub(l, a, s, m, t, ex)
+                                                  levels.Add(l)
+                                                  exceptions.Add(ex)
+                                              End Sub
+        Dim debugEx As New Exception("d")
         LogHandler.DisableMessageBoxes = True
         AddHandler LogHandler.Log, h
         Try
             LogHandler.ShowInfo(GetType(CoreTests), "info")
             LogHandler.LogDebug(GetType(CoreTests), "debug")
             LogHandler.LogError(GetType(CoreTests), "error", New Exception("x"))
+            LogHandler.LogDebug(GetType(CoreTests), "debug", debugEx)
         Finally
             RemoveHandler LogHandler.Log, h
         End Try
-        Assert.Equal({LogHandler.LogLevel.Info, LogHandler.LogLevel.Debug, LogHandler.LogLevel.Error}, levels.ToArray())
+        Assert.Equal({LogHandler.LogLevel.Info, LogHandler.LogLevel.Debug, LogHandler.LogLevel.Error, LogHandler.LogLevel.Debug}, levels.ToArray())
+        ' The exception passed to LogDebug reaches the handlers.
+        Assert.Same(debugEx, exceptions(3))
     End Sub
 
     ' T2: values set, saved to <name>.xml and loaded by a fresh service come back typed.
