@@ -307,32 +307,38 @@ Public Class CoreTests
         Dim received As New StringBuilder()
         Dim server = Threading.Tasks.Task.Run(
             Sub()
-                Using c = listener.AcceptTcpClient(), s = c.GetStream(), r As New StreamReader(s, Encoding.ASCII), w As New StreamWriter(s, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
-                    w.WriteLine("220 test")
-                    Dim inData = False
-                    Do
-                        Dim line = r.ReadLine()
-                        If line Is Nothing Then Exit Do
-                        received.AppendLine(line)
-                        If inData Then
-                            If line = "." Then inData = False : w.WriteLine("250 ok")
-                        ElseIf line = "DATA" Then
-                            inData = True : w.WriteLine("354 go")
-                        ElseIf line = "AUTH LOGIN" Then
-                            w.WriteLine("334 VXNlcm5hbWU6")
-                        ElseIf line = "QUIT" Then
-                            w.WriteLine("221 bye") : Exit Do
-                        Else
-                            w.WriteLine("250 ok")
-                        End If
-                    Loop
-                End Using
+                ' Two sessions: the mail, then a reconnect after QUIT.
+                For session = 1 To 2
+                    Using c = listener.AcceptTcpClient(), s = c.GetStream(), r As New StreamReader(s, Encoding.ASCII), w As New StreamWriter(s, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+                        w.WriteLine("220 test")
+                        Dim inData = False
+                        Do
+                            Dim line = r.ReadLine()
+                            If line Is Nothing Then Exit Do
+                            received.AppendLine(line)
+                            If inData Then
+                                If line = "." Then inData = False : w.WriteLine("250 ok")
+                            ElseIf line = "DATA" Then
+                                inData = True : w.WriteLine("354 go")
+                            ElseIf line = "AUTH LOGIN" Then
+                                w.WriteLine("334 VXNlcm5hbWU6")
+                            ElseIf line = "QUIT" Then
+                                w.WriteLine("221 bye") : Exit Do
+                            Else
+                                w.WriteLine("250 ok")
+                            End If
+                        Loop
+                    End Using
+                Next
             End Sub)
         Dim client As New NET.POP3.SMTPClient("127.0.0.1", "user", "pw", CShort(port))
         Assert.True(client.Connect())
         Assert.True(client.AuthLogin())
         Dim mail As New NET.POP3.EMail With {.From = "a@example.org", .To = "b@example.org;c@example.org", .Subject = "Grüße", .Body = "Hallo Welt"}
         Assert.Equal(1, client.SendMail(mail))
+        Assert.True(client.Quit())
+        ' The same client connects again after QUIT.
+        Assert.True(client.Connect())
         Assert.True(client.Quit())
         server.Wait(5000)
         listener.Stop()

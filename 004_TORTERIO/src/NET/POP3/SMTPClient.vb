@@ -252,6 +252,8 @@ Namespace NET.POP3
         Public Function Connect() As Boolean
             Try
                 If Me.sockSMTP.Connected Then Return True
+                Me.sockSMTP.Close()
+                Me.sockSMTP = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
                 Me.sockSMTP.Connect(Me.m_Remote)
                 If Me.sockSMTP.Connected Then
                     Me.sockSMTP.Receive(bufferReceive)
