@@ -214,6 +214,8 @@ Public Class GraphObjectTests
     Public Sub GroupInstance_DrawHitBoundsSelectMoveRotate()
         Dim doc = NewDoc()
         Dim gi = Block(doc, "G1", 100, 50)
+        Dim defText As New ISHGSingleText("B_T", New TORTERIOPoint(2, 8), "A") ' shared by every instance of "B"
+        DirectCast(doc.GeomGroupDefinitions("B"), ISHGGroupDefinition).GraphObjects.Add(defText, defText.Name)
         Dim attr As New ISHGAttribute("NR", New TORTERIOPoint(12, 3), "T1") ' offset from the insertion point
         attr.Font = New Font("DejaVu Sans", 10)
         attr.TextHeight = 4
@@ -237,6 +239,11 @@ Public Class GraphObjectTests
         gi.RotateEnd(False)
         Assert.Equal(90.0, gi.Rotation)
         Assert.True(Inked(Render(doc), 45, 55))
+        Assert.Equal(2.0, defText.X)
+        Assert.Equal(8.0, defText.Y)
+        Assert.Equal(0.0, defText.Rotation)
+        Assert.Equal(-3.0, attr.X, 6) ' the instance's own attribute turns with it
+        Assert.Equal(12.0, attr.Y, 6)
     End Sub
 
     <Fact>

@@ -748,7 +748,9 @@ Public Class ISHGGroupInstance
         pRotateDelta = radDegree
         Matrix = Nothing
 
-        For Each textElement As ISHGSingleText In TextElements
+        ' Only this instance's attributes are turned here; the definition's texts are shared by
+        ' every instance of the block.
+        For Each textElement As ISHGSingleText In Attributes
             ' Rotation is about (0,0), the origin the text positions are measured from.
             Dim newPara As TORTERIOPoint = Math.Math.RotateVector(New TORTERIOPoint(0, 0), textElement.OrgBasePoint, Math.Math.DegreeToRad(radDegree))
             textElement.X = newPara.X
