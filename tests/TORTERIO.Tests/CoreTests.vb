@@ -124,6 +124,11 @@ Public Class CoreTests
         Public Property Kinder As List(Of Adresse)
     End Class
 
+    Public Class Ablage
+        Public Property Name As String
+        Public Property Eintraege As ArrayList
+    End Class
+
     Public Class Markiert
         <XmlAttribute("nm")>
         Public Property Name As String
@@ -158,6 +163,10 @@ Public Class CoreTests
         Dim xml = SerializerFacade.SerializeWithAttributeInformation(New Markiert With {.Name = "n1", .Wert = 2}).ToString()
         Assert.Contains("nm=""n1""", xml)
         Assert.StartsWith("<Markiert", xml)
+
+        ' A non-generic list is written as a list of its items.
+        Dim ablage = SerializerFacade.SerializeBasic(New Ablage With {.Name = "Ordner", .Eintraege = New ArrayList From {New Adresse With {.Strasse = "B", .Nr = 3}}}).ToString()
+        Assert.Contains("<Eintraege><Adresse Strasse=""B""", ablage)
     End Sub
 
     ' T5: a text with XML's special characters and umlauts comes back from the round trip,

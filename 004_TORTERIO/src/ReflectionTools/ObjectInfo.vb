@@ -27,7 +27,7 @@ Namespace ReflectionTools
       For intPropIndex = 0 To properties.Length() - 1
         ' String is excluded explicitly because it implements IEnumerable(Of Char) and would
         ' otherwise count as a list.
-        Dim reflectedProperty As ReflectiveProperty = CreatePropertyType(properties(intPropIndex), (properties(intPropIndex).PropertyType.IsSubclassOf(GetType(System.Collections.IList)) _
+        Dim reflectedProperty As ReflectiveProperty = CreatePropertyType(properties(intPropIndex), (GetType(System.Collections.IList).IsAssignableFrom(properties(intPropIndex).PropertyType) _
                                                   OrElse IsIEnumerableOfT(properties(intPropIndex).PropertyType)) AndAlso properties(intPropIndex).PropertyType IsNot GetType(String),
                                                   New Attributes(properties(intPropIndex)),
                                                   New GetterMethod(properties(intPropIndex), source),
@@ -55,7 +55,7 @@ Namespace ReflectionTools
       usedNonSerializerCtor = True
       For Each propertyInfo As PropertyInfo In sourceType.GetProperties
 
-        Dim isList As Boolean = (propertyInfo.PropertyType.IsSubclassOf(GetType(System.Collections.IList)) OrElse
+        Dim isList As Boolean = (GetType(System.Collections.IList).IsAssignableFrom(propertyInfo.PropertyType) OrElse
                                            IsIEnumerableOfT(propertyInfo.PropertyType)) AndAlso propertyInfo.PropertyType IsNot GetType(String)
         Dim propertyAttributes = New Attributes(propertyInfo.GetCustomAttributes(True))
         ' The getter is Nothing for write-only properties and the setter is Nothing for read-only
