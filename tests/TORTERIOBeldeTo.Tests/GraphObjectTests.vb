@@ -265,6 +265,13 @@ Public Class GraphObjectTests
         Assert.True(Inked(bmp, 125, 75))
         Assert.True(view.PointInObject(New TORTERIOPoint(500, 400)))
         Assert.False(view.PointInObject(New TORTERIOPoint(300, 400)))
+
+        ' Fixed on the screen, the view's grips sit at its four screen corners, in the order of
+        ' its CAD grips (bottom-left, bottom-right, top-right, top-left).
+        view.FixedScreen = True
+        view.SelectMe()
+        Dim corners = Enumerable.Range(0, 4).Select(Function(i) DirectCast(doc.GripPoints("VGPP_" & i), ISHGGripPoint).ToPointF()).ToArray()
+        Assert.Equal({New PointF(400, 450), New PointF(600, 450), New PointF(600, 300), New PointF(400, 300)}, corners)
     End Sub
 
     ''' <summary>A block "B" (10 x 10 square) and its instance at (x, y).</summary>

@@ -342,7 +342,7 @@ Namespace TORTERIOGraphObjects
 
                     Select Case i
                         Case 0
-                            gp = TORTERIOPoint.FromPointF(pScreenView.Location)
+                            gp = New TORTERIOPoint(pScreenView.Left, pScreenView.Bottom)
                             gpCAD1 = pvcad.Location
 
                         Case 1
