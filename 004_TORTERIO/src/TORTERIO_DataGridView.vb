@@ -107,10 +107,10 @@ Public Class TORTERIO_DataGridView
         BackgroundColor = Theme.BackColorLightDGV
 
         ' Assigns through MyBase to bypass the filtering overloads above.
-        MyBase.AlternatingRowsDefaultCellStyle = New TORTERIO_AlternatingRowsDefaultCellStyleDG(True)
-        MyBase.ColumnHeadersDefaultCellStyle = New TORTERIO_ColumnHeadersDefaultCellStyleDG(True)
-        MyBase.DefaultCellStyle = New TORTERIO_DefaultCellStyleDG
-        MyBase.RowHeadersDefaultCellStyle = New TORTERIO_RowHeadersDefaultCellStyleDG(True)
+        MyBase.AlternatingRowsDefaultCellStyle = New TORTERIO_AlternatingRowsDefaultCellStyleDG(True) With {.Theme = Theme}
+        MyBase.ColumnHeadersDefaultCellStyle = New TORTERIO_ColumnHeadersDefaultCellStyleDG(True) With {.Theme = Theme}
+        MyBase.DefaultCellStyle = New TORTERIO_DefaultCellStyleDG With {.Theme = Theme}
+        MyBase.RowHeadersDefaultCellStyle = New TORTERIO_RowHeadersDefaultCellStyleDG(True) With {.Theme = Theme}
 
         RowHeadersVisible = False
         CellBorderStyle = DataGridViewCellBorderStyle.SunkenHorizontal

@@ -33,6 +33,10 @@ Public Class UiTests
     Public Sub T12_ThemedControls()
         Dim grid As New TORTERIO_DataGridView()
         Assert.Same(TORTERIO_Theming.Theming.CurrentTheme, grid.Theme)
+        ' A theme of its own reaches the grid's cell styles.
+        grid.Theme = New TORTERIO_Theming.Themes.DefaultTheme With {.BackColorLightADGV = Drawing.Color.Orange, .AccentColorDGV = Drawing.Color.Olive}
+        Assert.Equal(Drawing.Color.Orange, grid.DefaultCellStyle.BackColor)
+        Assert.Equal(Drawing.Color.Olive, grid.ColumnHeadersDefaultCellStyle.BackColor)
         Using tab As New TORTERIO_TabControl()
             Assert.True(tab.ImageList.Images.ContainsKey("AI_Content_Changed"))
         End Using
