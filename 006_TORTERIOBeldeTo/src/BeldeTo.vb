@@ -577,13 +577,16 @@ Public NotInheritable Class NativeTextRenderer
       Dim br As IntPtr = Me.CreateBrush(color)
       Dim pn As IntPtr = Me.CreatePen(color)
 
-      Win32.GDI.SelectObject(Me._hdc, br)
-      Win32.GDI.SelectObject(Me._hdc, pn)
+      Dim oldBrush As IntPtr = Win32.GDI.SelectObject(Me._hdc, br)
+      Dim oldPen As IntPtr = Win32.GDI.SelectObject(Me._hdc, pn)
 
       ' Fills with the DC's polygon fill mode. Under the default ALTERNATE mode, counters such
       ' as the hole in "O" stay empty. The 1-wide pen in the same color outlines each figure.
       Win32.GDI.PolyPolygon(Me._hdc, points, polyCounts.ToArray, polyCounts.Count)
 
+      ' The previous brush and pen are reselected before DeleteObject, as for the font below.
+      Win32.GDI.SelectObject(Me._hdc, oldBrush)
+      Win32.GDI.SelectObject(Me._hdc, oldPen)
       Win32.GDI.DeleteObject(br)
       Win32.GDI.DeleteObject(pn)
 

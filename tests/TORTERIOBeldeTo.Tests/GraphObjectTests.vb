@@ -182,6 +182,25 @@ Public Class GraphObjectTests
         st.RotateDelta(-30)
         st.RotateEnd(False)
         Assert.Equal(30.0, st.Rotation)
+
+        ' After a text is drawn, the brush and pen selected before are selected again.
+        Using g = Graphics.FromImage(bmp)
+            Dim ownBrush = TORTERIO.BeldeTo.Win32.GDI.CreateSolidBrush(0)
+            Dim ownPen = TORTERIO.BeldeTo.Win32.GDI.CreatePen(0, 1, 0)
+            Dim hdc = g.GetHdc()
+            TORTERIO.BeldeTo.Win32.GDI.SelectObject(hdc, ownBrush)
+            TORTERIO.BeldeTo.Win32.GDI.SelectObject(hdc, ownPen)
+            g.ReleaseHdc(hdc)
+            Using ntr As New TORTERIO.BeldeTo.NativeTextRenderer(g, False)
+                ntr.DrawString("Raum 2", New Font("DejaVu Sans", 20), Color.Black, New PointF(10, 40))
+            End Using
+            hdc = g.GetHdc()
+            Dim selectedBrush = TORTERIO.BeldeTo.Win32.GDI.SelectObject(hdc, ownBrush)
+            Dim selectedPen = TORTERIO.BeldeTo.Win32.GDI.SelectObject(hdc, ownPen)
+            g.ReleaseHdc(hdc)
+            Assert.Equal(ownBrush, selectedBrush)
+            Assert.Equal(ownPen, selectedPen)
+        End Using
     End Sub
 
     <Fact>
