@@ -202,6 +202,9 @@ Public Class CoreTests
         Dim ds = XMLTools.XmlHelpers.ToDataSet(xml)
         Assert.Equal(2, ds.Tables(0).Rows.Count)
         Assert.Equal("y", ds.Tables(0).Rows(1)("name"))
+        Dim root = XMLTools.XmlHelpers.GetElements(xml)
+        Assert.Equal("r", root.Name)
+        Assert.Equal(2, root.ChildElements.Count)
         Assert.Equal("<root><a id=""2"" name=""y"" /></root>", XMLTools.XmlHelpers.GetElementString("//a[@id='2']", xml))
     End Sub
 

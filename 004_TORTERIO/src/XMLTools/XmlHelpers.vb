@@ -39,6 +39,8 @@ Public Class XmlHelpers
                 End If
 
                 CurrentElement.IsInitialized = True
+                ' A self-closing element has no end tag, so its parent becomes current again.
+                If reader.IsEmptyElement AndAlso CurrentElement.Parent IsNot Nothing Then CurrentElement = CurrentElement.Parent
             ElseIf reader.NodeType = XmlNodeType.EndElement Then
                 ' The root has no parent, so its closing tag leaves CurrentElement on the root,
                 ' which is what gets returned.
