@@ -164,8 +164,8 @@ Partial Public Class DBLayer
 
 
                             ' Rooms of the previous round are matched to their category through
-                            ' EL_PARENT_ID.
-                            Dim lastRKVRows As List(Of DataRow) = (From rka As DataRow In lastElHist.Rows Where rka("EL_TYP_ID") = RGElementType.RKVElem AndAlso rka("EL_PARENT_ID") = drFlate("EL_HIST_ID") Select rka).ToList()
+                            ' RG_EL_HIST_PID (a room without one belongs to none).
+                            Dim lastRKVRows As List(Of DataRow) = (From rka As DataRow In lastElHist.Rows Where rka("EL_TYP_ID") = RGElementType.RKVElem AndAlso rka("RG_EL_HIST_PID").Equals(drFlate("RG_EL_HIST_ID")) Select rka).ToList()
                             For Each rka As DataRow In lastRKVRows
                                 Dim current = ElementHistAddToBulk(rgId, currentFlateId, 49, rka("EL_ID").ToString(), RGElementType.RKVElem, CurrentTaskId, "/Content/ElementBeurteilungPraeventiv.xaml")
                                 For Each drZusatz In SelectElementDatenHistorieByElementId(ds, rka("RG_EL_HIST_ID")).Rows

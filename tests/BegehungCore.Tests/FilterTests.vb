@@ -89,6 +89,27 @@ Public Class FilterTests
         Assert.Equal({"Buero", "Lager"}, rooms.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).OrderBy(Function(k) k).ToArray())
     End Sub
 
+    ''' <summary>A preventive round copies the floor categories of the object's previous closed round with their rooms; the
+    ''' rooms were looked up by columns the history rows do not have (EL_PARENT_ID, EL_HIST_ID), which threw.</summary>
+    <Fact>
+    Public Sub FloorCategoriesAreCopiedWithTheirRoomsFromThePreviousRound()
+        Dim last = DBLayer.InsertRundgang(db.Ds, "Vorjahr", 2), rg = DBLayer.InsertRundgang(db.Ds, "Heuer", 2)
+        db.Ds.ExcecuteNonQuery("UPDATE BGH.RG SET STATUSNUM = 50, CRDAT = '2025-01-10' WHERE RG_ID = @p0", db.Ds.GetNewParameter("@p0", last))
+        For Each r In {last, rg}
+            DBLayer.InsertElementHistData(db.Ds, r, "OBJID", "OBJID", "100009-001", r)
+        Next
+        Dim kat = DBLayer.InsertElementHist(db.Ds, last, Guid.Empty, "0", "7", DBLayer.RGElementType.FLKat, 1, "")
+        DBLayer.InsertElementHistData(db.Ds, kat, "NAME", "Name", "Bueroflaechen", last)
+        Dim room = DBLayer.InsertElementHist(db.Ds, last, kat, "49", "100009-001-01-001", DBLayer.RGElementType.RKVElem, 1, "")
+        DBLayer.InsertElementHistData(db.Ds, room, "NUTZUNG", "Nutzung", "Buero", last)
+        DBLayer.InsertElementHist(db.Ds, last, Guid.Empty, "49", "100009-001-01-002", DBLayer.RGElementType.RKVElem, 1, "")
+        DBLayer.ApplyElementFilter(db.Ds, rg)
+        Dim copied = db.Ds.RunQuery("SELECT r.RG_EL_HIST_ID, r.EL_ID FROM BGH.RG_ELEMENTE_HISTORIE r JOIN BGH.RG_ELEMENTE_HISTORIE k ON r.RG_EL_HIST_PID = k.RG_EL_HIST_ID " &
+            "WHERE r.RG_ID = @p0 AND k.EL_ID = '7' AND k.EL_TYP_ID = 150", db.Ds.GetNewParameter("@p0", rg))
+        Assert.Equal({"100009-001-01-001"}, copied.Rows.Cast(Of DataRow).Select(Function(r) r("EL_ID").ToString()).ToArray())
+        Assert.Equal("Buero", DBLayer.SelectElementDaten(Of String)(db.Ds, CType(copied.Rows(0)("RG_EL_HIST_ID"), Guid), "NUTZUNG"))
+    End Sub
+
     ''' <summary>A failed bulk copy of the buffered history rows (here: a transaction already open on the connection) was
     ''' only logged and the rows dropped; the failure reaches the caller and the next flush writes the kept rows.</summary>
     <Fact>
