@@ -346,9 +346,9 @@ Public Class ImagesViewModel
             If CameraProcess Is Nothing OrElse CameraProcess.HasExited Then
 
                 CameraProcess = System.Diagnostics.Process.Start("microsoft.windows.camera://")
-                ' The process is looked up by name. If none is running yet, indexing the empty
-                ' array throws and the catch below shows the error.
-                CameraProcess = Process.GetProcessesByName("WindowsCamera")(0)
+                ' The process is looked up by name. If none is running yet, the first poll looks
+                ' it up again.
+                CameraProcess = Process.GetProcessesByName("WindowsCamera").FirstOrDefault()
 
             End If
             StartPolling()
@@ -422,6 +422,7 @@ Public Class ImagesViewModel
 
         ' Polling continues only while the tracked camera process runs. After it exits, the timer
         ' is stopped and disposed.
+        If CameraProcess Is Nothing Then CameraProcess = Process.GetProcessesByName("WindowsCamera").FirstOrDefault()
         If CameraProcess Is Nothing OrElse CameraProcess.HasExited Then
             StopPolling()
         Else
