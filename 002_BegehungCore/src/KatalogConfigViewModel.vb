@@ -420,7 +420,7 @@ Public Class KatalogConfigViewModel
                     ' The returned ID is written back, so a new row carries its database ID. This
                     ' write raises RowChanged, which is suppressed here.
                     new_row("ID") = DBLayer.SaveHauptKatalog(DBLayer.DataSource, new_row.Row)
-                    If new_row("IS_ASSIGNED") AndAlso Not IsDBNull(new_row("SORT")) Then
+                    If new_row("IS_ASSIGNED") AndAlso Not IsDBNull(new_row("SORT")) AndAlso SelectedBewertungsElement IsNot Nothing Then
                         DBLayer.SetPruefungAssignSort(m_ds, SelectedBewertungsElement("BEW_ELEMENT_SOURCE").ToString, SelectedBewertungsElement("BEW_ELEMENT_ID").ToString, SelectedBewertungsart("RG_BEWERTUNGSART_ID"), new_row("ID"), new_row("SORT").ToString)
                     End If
                     ' IsDeleted is DBNull on rows that were never marked, so the null check must come
