@@ -338,9 +338,11 @@ Public Class MainWindowViewModel
 
     Private Sub OnElementSaved()
         ' The flag is set only after the database write returns. If the write throws, the element
-        ' stays unmarked and the next save tries again. This needs m_Element, which only the
-        ' RundgangElement constructor sets.
-        If Not m_Element.IsBewertet Then
+        ' stays unmarked and the next save tries again. Without m_Element, which only the
+        ' RundgangElement constructor sets, the element of m_ElementID is marked.
+        If m_Element Is Nothing Then
+            SetElementBewertet(DBLayer.DataSource, m_ElementID)
+        ElseIf Not m_Element.IsBewertet Then
             SetElementBewertet(DBLayer.DataSource, m_Element.ElemHistId)
             m_Element.IsBewertet = True
         End If
