@@ -487,6 +487,7 @@ Public Class MainWindowViewModel
             TaetigkeitenViewModel.ElementHistID = m_ActualElementID
             MassnahmenViewModel.ElementHistID = m_ActualElementID
             MessungenViewModel.ElementHistID = m_ActualElementID
+            ArbeitsmittelViewModel.ElementHistID = m_ActualElementID
             StoffeViewModel.ElementHistID = m_ActualElementID
             MassnahmenUebersichtViewModel.ElementHistID = m_ActualElementID
 
@@ -528,6 +529,7 @@ Public Class MainWindowViewModel
                 TaetigkeitenViewModel.ElementHistID = m_ActualElementID
                 MassnahmenViewModel.ElementHistID = m_ActualElementID
                 MessungenViewModel.ElementHistID = m_ActualElementID
+                ArbeitsmittelViewModel.ElementHistID = m_ActualElementID
                 StoffeViewModel.ElementHistID = m_ActualElementID
                 MassnahmenUebersichtViewModel.ElementHistID = m_ActualElementID
 
