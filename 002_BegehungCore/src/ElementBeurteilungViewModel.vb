@@ -274,7 +274,7 @@ Public Class ElementBeurteilungViewModel
 	''' <summary>
 	''' Every save runs with m_RejectEvents set. Writing bewertung_id, RG_EL_TEMPL_PRUEF_UID or
 	''' Bemerkung below raises RowChanged or a setter that would otherwise call OnSave again.
-	''' Any exception is swallowed and the flag is still cleared afterwards.
+	''' Any exception is shown to the user and the flag is still cleared afterwards.
 	''' </summary>
 	Friend Sub OnSave(ByVal param As Object)
 		Try
@@ -404,6 +404,7 @@ Public Class ElementBeurteilungViewModel
 			DBLayer.SetElementBewertet(DBLayer.DataSource, m_ElemHistId)
 			m_Element.IsBewertet = True
 		Catch ex As Exception
+			TORTERIO.LogHandler.ShowError(GetType(ElementBeurteilungViewModel), "Die Daten konnten nicht gespeichert werden: " & ex.Message, ex)
 		End Try
 
 		m_RejectEvents = False
