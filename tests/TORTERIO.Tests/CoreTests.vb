@@ -346,7 +346,8 @@ Public Class CoreTests
         Dim client As New NET.POP3.SMTPClient("127.0.0.1", "user", "pw", CShort(port))
         Assert.True(client.Connect())
         Assert.True(client.AuthLogin())
-        Dim mail As New NET.POP3.EMail With {.From = "a@example.org", .To = "b@example.org;c@example.org", .Subject = "Grüße", .Body = "Hallo Welt"}
+        ' Spaces around the addresses and a trailing ";" are left out of the envelope.
+        Dim mail As New NET.POP3.EMail With {.From = "a@example.org", .To = "b@example.org; c@example.org;", .Cc = " d@example.org", .Subject = "Grüße", .Body = "Hallo Welt"}
         Assert.Equal(1, client.SendMail(mail))
         Assert.True(client.Quit())
         ' The same client connects again after QUIT.
@@ -355,7 +356,7 @@ Public Class CoreTests
         server.Wait(5000)
         listener.Stop()
         Dim text = received.ToString()
-        Assert.Contains("RCPT TO:c@example.org", text)
+        Assert.Equal({"MAIL FROM:<a@example.org>", "RCPT TO:<b@example.org>", "RCPT TO:<c@example.org>", "RCPT TO:<d@example.org>"}, text.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.StartsWith("MAIL") OrElse l.StartsWith("RCPT")).ToArray())
         Assert.Contains("SMTP-Client: ", text)
         Assert.True(text.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes("Hallo Welt"))), text)
     End Sub

@@ -104,18 +104,19 @@ Namespace NET.POP3
             If ContainsLineBreak(MailToSend.From) Then
                 Throw New Exception("Invalid MailFrom address")
             End If
-            answer = SendCommand("MAIL FROM:" + MailToSend.From)
+            answer = SendCommand("MAIL FROM:<" + MailToSend.From.Trim() + ">")
             If CorrectedResponse(answer) = False Then
                 Me.Reset()
                 Throw New Exception("Invalid MailFrom address")
             End If
 
             For index = 0 To Repertoire.Length - 1
+                If Repertoire(index).Trim() = "" Then Continue For
                 If ContainsLineBreak(Repertoire(index)) Then
                     Me.Reset()
                     Throw New Exception("Invalid MailTo address or MailTo address not allowed")
                 End If
-                answer = SendCommand("RCPT TO:" + Repertoire(index))
+                answer = SendCommand("RCPT TO:<" + Repertoire(index).Trim() + ">")
                 messageText = ""
                 If CorrectedResponse(answer) = False Then
                     Me.Reset()
@@ -126,11 +127,12 @@ Namespace NET.POP3
             If MailToSend.Cc <> "" Then
                 Dim copies() As String = MailToSend.Cc.Split(";")
                 For index = 0 To copies.Length - 1
+                    If copies(index).Trim() = "" Then Continue For
                     If ContainsLineBreak(copies(index)) Then
                         Me.Reset()
                         Throw New Exception("Invalid MailCc address")
                     End If
-                    answer = SendCommand("RCPT TO:" + copies(index))
+                    answer = SendCommand("RCPT TO:<" + copies(index).Trim() + ">")
                     messageText = ""
                     If CorrectedResponse(answer) = False Then
                         Me.Reset()
@@ -142,11 +144,12 @@ Namespace NET.POP3
             If MailToSend.Bcc <> "" Then
                 Dim bcopies() As String = MailToSend.Bcc.Split(";")
                 For index = 0 To bcopies.Length - 1
+                    If bcopies(index).Trim() = "" Then Continue For
                     If ContainsLineBreak(bcopies(index)) Then
                         Me.Reset()
                         Throw New Exception("Invalid MailBcc address")
                     End If
-                    answer = SendCommand("RCPT TO:" + bcopies(index))
+                    answer = SendCommand("RCPT TO:<" + bcopies(index).Trim() + ">")
                     messageText = ""
                     If CorrectedResponse(answer) = False Then
                         Me.Reset()
