@@ -249,6 +249,11 @@ Public Class CoreTests
         Assert.Equal("C:\daten\archiv\", pa.Path)
         pa.PathAFile = "C:\daten\neu.txt"
         Assert.Equal("neu", pa.FileExtLess)
+        ' Nothing of the path before stays: no drive, no directories.
+        pa.PathAFile = "musik\lied.txt"
+        Assert.Equal("musik\", pa.Path)
+        pa.PathAFile = "lied.txt"
+        Assert.Null(pa.Path)
         Assert.True(Utilites.M_Utilities.CheckString("Feld_1"))
         Assert.False(Utilites.M_Utilities.CheckString("_Feld"))
         Assert.Equal(12.5, Utilites.M_Utilities.MyVal("Raum 12.50 m, Tür 3"))

@@ -100,9 +100,12 @@ Public Class PathAnalyser
         Dim rgxDirs As New Regex("(?<Dirs>[^:][\\\w*\\]\w*\\)")
         Dim rgxFile As New Regex("(?<File>\\\w*[.])")
         Dim rgxExtensions As New Regex("(?<Ext>[.][A-Za-z]*)")
-        ' Parsing stops at the first exception, so later fields keep their previous values.
-        ' The file name is taken anew for every path.
+        ' Parsing stops at the first exception, so later fields stay Nothing.
+        ' Every part is taken anew for every path.
         pFile = Nothing
+        pDrive = Nothing
+        pDirs = Nothing
+        pExtensions = Nothing
         Try
             Dim m As Match = rgxDrive.Match(pPathAFile)
             If m.Success Then
