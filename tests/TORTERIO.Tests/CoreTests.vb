@@ -254,6 +254,10 @@ Public Class CoreTests
         Assert.Equal("musik\", pa.Path)
         pa.PathAFile = "lied.txt"
         Assert.Null(pa.Path)
+        ' A dot in a directory starts no extension; extensions may hold digits.
+        pa.PathAFile = "C:\musik\alt.2020\lied.mp3"
+        Assert.Equal("C:\musik\alt.2020\", pa.Path)
+        Assert.Equal("lied.mp3", pa.File)
         Assert.True(Utilites.M_Utilities.CheckString("Feld_1"))
         Assert.False(Utilites.M_Utilities.CheckString("_Feld"))
         Assert.Equal(12.5, Utilites.M_Utilities.MyVal("Raum 12.50 m, Tür 3"))

@@ -97,9 +97,9 @@ Public Class PathAnalyser
         ' A drive letter such as "C:\" is tried first, and only then a UNC prefix "\\name\".
         Dim rgxDrive As New Regex("(?<Drive>[A-Za-z]:\\)")
         Dim rgxNDrive As New Regex("(?<NDrive>\\\\\w*\\)")
-        Dim rgxDirs As New Regex("(?<Dirs>[^:][\\\w*\\]\w*\\)")
+        Dim rgxDirs As New Regex("(?<Dirs>[^:][\\\w*\\][\w.]*\\)")
         Dim rgxFile As New Regex("(?<File>\\\w*[.])")
-        Dim rgxExtensions As New Regex("(?<Ext>[.][A-Za-z]*)")
+        Dim rgxExtensions As New Regex("(?<Ext>[.][A-Za-z0-9]*)")
         ' Parsing stops at the first exception, so later fields stay Nothing.
         ' Every part is taken anew for every path.
         pFile = Nothing
@@ -133,7 +133,7 @@ Public Class PathAnalyser
                 pFile = pFile.Substring(0, pFile.IndexOf("."))
             End If
             ' Each match keeps its leading dot: "C:\data\report.tar.gz" gives {".tar", ".gz"}.
-            m = rgxExtensions.Match(pPathAFile)
+            m = rgxExtensions.Match(pPathAFile, pPathAFile.LastIndexOf("\") + 1)
             If m.Success Then
                 Dim cs As New System.Collections.Specialized.StringCollection
                 Do While m.Success
