@@ -110,8 +110,10 @@ Public Class ucPrinterSettings
                 cmbPrinter.Items.Add(Printer)
             Next
             ' Load may run after the property was set. Selecting by name only works once the names
-            ' are in the list, so the selection is repeated here.
+            ' are in the list, so the selection is repeated here, and the stored settings are
+            ' selected again in the rebuilt lists.
             SetCurrentPrinter()
+            If Not m_PrinterSettings Is Nothing Then LoadSettingsFromSettings()
         Catch ex As Exception
             LogHandler.ShowError(GetType(ucPrinterSettings), "Fehler bei der Druckerauswahl!", ex)
         End Try

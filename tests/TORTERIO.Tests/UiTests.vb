@@ -119,6 +119,18 @@ Public Class UiTests
             uc.PrinterSettings = ps
             Assert.Equal("Custom (600 dpi)", Find(Of ComboBox)(uc, "cmbQuality").Text)
         End Using
+        ' Settings given before the control's Load keep their paper and quality once it loads.
+        Using form As New Form()
+            Dim uc As New ucPrinterSettings()
+            form.Controls.Add(uc)
+            Dim ps As New PrinterSettings()
+            ps.DefaultPageSettings.PaperSize = ps.PaperSizes.Cast(Of PaperSize)().First(Function(p) p.PaperName = "Letter")
+            ps.DefaultPageSettings.PrinterResolution = ps.PrinterResolutions.Cast(Of PrinterResolution)().First(Function(r) r.X = 600)
+            uc.PrinterSettings = ps
+            form.Show()
+            Assert.Equal("Letter", Find(Of ComboBox)(uc, "cmbPaper").Text)
+            Assert.Equal("Custom (600 dpi)", Find(Of ComboBox)(uc, "cmbQuality").Text)
+        End Using
     End Sub
 
     ' T16: the copy dialog checks the structure, copies it and closes with OK.
