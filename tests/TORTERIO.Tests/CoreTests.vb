@@ -258,6 +258,9 @@ Public Class CoreTests
         pa.PathAFile = "C:\musik\alt.2020\lied.mp3"
         Assert.Equal("C:\musik\alt.2020\", pa.Path)
         Assert.Equal("lied.mp3", pa.File)
+        ' The server of a UNC path is its drive only; directory names may hold spaces or one letter.
+        pa.PathAFile = "\\server\Eigene Dateien\a\f.txt"
+        Assert.Equal("\\server\Eigene Dateien\a\", pa.Path)
         Assert.True(Utilites.M_Utilities.CheckString("Feld_1"))
         Assert.False(Utilites.M_Utilities.CheckString("_Feld"))
         Assert.Equal(12.5, Utilites.M_Utilities.MyVal("Raum 12.50 m, Tür 3"))

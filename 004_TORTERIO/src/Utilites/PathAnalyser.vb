@@ -97,7 +97,7 @@ Public Class PathAnalyser
         ' A drive letter such as "C:\" is tried first, and only then a UNC prefix "\\name\".
         Dim rgxDrive As New Regex("(?<Drive>[A-Za-z]:\\)")
         Dim rgxNDrive As New Regex("(?<NDrive>\\\\\w*\\)")
-        Dim rgxDirs As New Regex("(?<Dirs>[^:][\\\w*\\][\w.]*\\)")
+        Dim rgxDirs As New Regex("(?<Dirs>[^\\:]+\\)")
         Dim rgxFile As New Regex("(?<File>\\\w*[.])")
         Dim rgxExtensions As New Regex("(?<Ext>[.][A-Za-z0-9]*)")
         ' Parsing stops at the first exception, so later fields stay Nothing.
@@ -114,7 +114,7 @@ Public Class PathAnalyser
                 m = rgxNDrive.Match(pPathAFile)
                 If m.Success Then pDrive = m.Value
             End If
-            m = rgxDirs.Match(pPathAFile)
+            m = rgxDirs.Match(pPathAFile, If(pDrive Is Nothing, 0, pDrive.Length))
             If m.Success Then
                 Dim cs As New System.Collections.Specialized.StringCollection
                 Do While m.Success
