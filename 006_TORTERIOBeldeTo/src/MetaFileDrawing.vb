@@ -143,10 +143,10 @@ Public Class MetaFileDrawing
             Dim header As ENHMETAHEADER = GetMetaHeader(handle)
             Dim hdc As IntPtr = g.GetHdc
             Dim myRect As Win32.RECT
-            myRect.Left = 0
-            myRect.Top = 0
-            myRect.Right = header.szlDevice.cx
-            myRect.Bottom = header.szlDevice.cy
+            myRect.Left = bounds.Left
+            myRect.Top = bounds.Top
+            myRect.Right = bounds.Right
+            myRect.Bottom = bounds.Bottom
 
 
             PlayEnhMetaFile(hdc, handle, myRect)

@@ -7,18 +7,20 @@ Imports Xunit
 Public Class MetaFileTests
 
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub Metafile_FilledPolygonIsDrawn(viaGdi As Boolean)
+    <InlineData(False, False)>
+    <InlineData(True, False)>
+    <InlineData(True, True)>
+    Public Sub Metafile_FilledPolygonIsDrawn(viaGdi As Boolean, withoutRectangles As Boolean)
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "beldeto_test.emf")
         File.WriteAllBytes(path, Emf())
         Using bmp As New Bitmap(100, 100), g = Graphics.FromImage(bmp)
             g.Clear(Color.White)
             ' 96 dpi and a 96-pixel frame for a 100-unit paper: one EMF unit is one pixel.
-            If viaGdi Then
+            If viaGdi And Not withoutRectangles Then
                 Call New MetaFileDrawing().DrawMetafile(g, New RectangleF(0, 0, 100, 100), New SizeF(100, 100), path, True)
             Else
-                Call New MetaFileDrawing().DrawMetafile2(g, New RectangleF(0, 0, 96, 96), New SizeF(100, 100), path, False)
+                ' through GDI this plays a copy of the file without its rectangle records, into the rectangle
+                Call New MetaFileDrawing().DrawMetafile2(g, New RectangleF(0, 0, 96, 96), New SizeF(100, 100), path, viaGdi)
             End If
             Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(35, 35).ToArgb())
             Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(80, 80).ToArgb())
