@@ -136,6 +136,10 @@ Public Class MetaFileDrawing
 
                     End If
                 Next
+                'the header's byte and record counts (nBytes, nRecords) follow the records written
+                fstream.Position = 48
+                fstream.Write(BitConverter.GetBytes(CInt(fstream.Length)), 0, 4)
+                fstream.Write(BitConverter.GetBytes(m_Records.FindAll(Function(x) x.RecordType <> EmfPlusRecordType.EmfRectangle).Count), 0, 4)
 
             End Using
             Dim bounds As New Rectangle(CInt(rect.X), CInt(rect.Y), CInt(rect.Width + 1), CInt(rect.Height + 1))

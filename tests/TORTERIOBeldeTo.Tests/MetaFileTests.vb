@@ -12,7 +12,7 @@ Public Class MetaFileTests
     <InlineData(True, True)>
     Public Sub Metafile_FilledPolygonIsDrawn(viaGdi As Boolean, withoutRectangles As Boolean)
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "beldeto_test.emf")
-        File.WriteAllBytes(path, Emf())
+        File.WriteAllBytes(path, Emf(withRectangle:=True))
         Using bmp As New Bitmap(100, 100), g = Graphics.FromImage(bmp)
             g.Clear(Color.White)
             ' 96 dpi and a 96-pixel frame for a 100-unit paper: one EMF unit is one pixel.
@@ -21,6 +21,11 @@ Public Class MetaFileTests
             Else
                 ' through GDI this plays a copy of the file without its rectangle records, into the rectangle
                 Call New MetaFileDrawing().DrawMetafile2(g, New RectangleF(0, 0, 96, 96), New SizeF(100, 100), path, viaGdi)
+            End If
+            If withoutRectangles Then
+                ' the rewritten file's header counts its own bytes and records
+                Dim written = File.ReadAllBytes(IO.Path.Combine(IO.Path.GetTempPath(), "tempwRect.emf"))
+                Assert.Equal({written.Length, 5}, {BitConverter.ToInt32(written, 48), BitConverter.ToInt32(written, 52)})
             End If
             Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(35, 35).ToArgb())
             Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(80, 80).ToArgb())
@@ -40,14 +45,15 @@ Public Class MetaFileTests
     End Sub
 
     ''' <summary>
-    ''' Header (frame 100 x 100 pixels), red brush 1 selected, square 10..60 (perEdge points along
-    ''' each edge), end of file.
+    ''' Header (frame 100 x 100 pixels), optionally a rectangle 70..90, red brush 1 selected,
+    ''' square 10..60 (perEdge points along each edge), end of file.
     ''' </summary>
-    Friend Shared Function Emf(Optional perEdge As Integer = 1) As Byte()
+    Friend Shared Function Emf(Optional perEdge As Integer = 1, Optional withRectangle As Boolean = False) As Byte()
         Dim corners = {New Point(10, 10), New Point(60, 10), New Point(60, 60), New Point(10, 60)}
-        Dim n = 4 * perEdge
+        Dim n = 4 * perEdge, r = If(withRectangle, 1, 0)
         Dim bytes As New List(Of Byte)
-        bytes.AddRange(ints(1, 88, 10, 10, 60, 60, 0, 0, 2646, 2646, &H464D4520, &H10000, 172 + 4 * n, 5, 2, 0, 0, 0, 1024, 768, 270, 203))
+        bytes.AddRange(ints(1, 88, 10, 10, 60, 60, 0, 0, 2646, 2646, &H464D4520, &H10000, 172 + 4 * n + 24 * r, 5 + r, 2, 0, 0, 0, 1024, 768, 270, 203))
+        If withRectangle Then bytes.AddRange(ints(43, 24, 70, 70, 90, 90))
         bytes.AddRange(ints(39, 24, 1, 0, &HFF, 0))
         bytes.AddRange(ints(37, 12, 1))
         bytes.AddRange(ints(86, 28 + 4 * n, 0, 0, 0, 0, n))
