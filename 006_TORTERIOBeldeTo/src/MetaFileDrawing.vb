@@ -12,6 +12,8 @@ Imports System.IO
 
 Public Class MetaFileDrawing
     Const hOffset As Byte = 8
+    'debug aid: outlines each text's box and marks it with placeholder strings
+    Const drawTextDebug As Boolean = False
     Private m_Graphics As Graphics
     Private m_FillMode As FillMode
     Private m_Matrix As New Matrix
@@ -361,7 +363,7 @@ Public Class MetaFileDrawing
 
             rect.Y = rect.Y - rect.Height + rect.Height / lineSpacing * descent
 
-            m_Graphics.DrawRectangle(Pens.Red, rect.X, rect.Y, rect.Width, rect.Height)
+            If drawTextDebug Then m_Graphics.DrawRectangle(Pens.Red, rect.X, rect.Y, rect.Width, rect.Height)
             If m_Brush IsNot Nothing Then
                 Dim cTrans As Matrix = Nothing
                 If m_Font.Orientation <> 0 Then
@@ -373,8 +375,8 @@ Public Class MetaFileDrawing
                     m_Graphics.Transform = myMat
                 End If
                 m_Graphics.DrawString(s, newFont, m_Brush, rect.X, rect.Y, StringFormat.GenericTypographic)
-                m_Graphics.DrawString("xxxx", New Font("Arial", 120), Brushes.Green, p)
-                m_Graphics.DrawString("xxxx", newFont, Brushes.Yellow, rect.X, rect.Y, StringFormat.GenericTypographic)
+                If drawTextDebug Then m_Graphics.DrawString("xxxx", New Font("Arial", 120), Brushes.Green, p)
+                If drawTextDebug Then m_Graphics.DrawString("xxxx", newFont, Brushes.Yellow, rect.X, rect.Y, StringFormat.GenericTypographic)
 
                 If m_Font.Orientation <> 0 Then
 

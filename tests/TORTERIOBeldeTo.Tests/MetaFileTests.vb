@@ -1,5 +1,6 @@
 Imports System.Drawing
 Imports System.IO
+Imports System.Text
 Imports TORTERIO.BeldeTo
 Imports Xunit
 
@@ -43,6 +44,31 @@ Public Class MetaFileTests
             Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(35, 35).ToArgb())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Metafile_TextIsDrawnInTheSelectedBrushAlone()
+        ' blue brush 1 and a 40-pixel font 2 selected, "HH" with its baseline at (10, 60), x scale 10.0F
+        Dim font = Ints(82, 104, 2, -40).Concat(New Byte(87) {})
+        Dim text = Ints(84, 80, 0, 0, 0, 0, 1, &H41200000, &H41200000, 10, 60, 2, 76, 0, 0, 0, 0, 0, 0).Concat(Encoding.Unicode.GetBytes("HH"))
+        Using bmp = Drawn(Ints(39, 24, 1, 0, &HFF0000, 0), Ints(37, 12, 1), font, Ints(37, 12, 2), text)
+            Dim colours = (From x In Enumerable.Range(0, bmp.Width), y In Enumerable.Range(0, bmp.Height) Select bmp.GetPixel(x, y)).ToList()
+            Assert.Contains(Color.Blue.ToArgb(), colours.Select(Function(c) c.ToArgb()))
+            Assert.DoesNotContain(colours, Function(c) c.R > c.B OrElse c.G > c.B)
+        End Using
+    End Sub
+
+    ''' <summary>Draws the records, between a header and the end record, record by record into a 300 x 200 bitmap.</summary>
+    Private Shared Function Drawn(ParamArray records As IEnumerable(Of Byte)()) As Bitmap
+        Dim body = records.SelectMany(Function(r) r).Concat(Ints(14, 20, 0, 16, 20)).ToArray()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "beldeto_records.emf")
+        File.WriteAllBytes(path, Ints(1, 88, 0, 0, 300, 200, 0, 0, 7938, 5292, &H464D4520, &H10000, 88 + body.Length, records.Length + 2, 3, 0, 0, 0, 1024, 768, 270, 203).Concat(body).ToArray())
+        Dim bmp As New Bitmap(300, 200)
+        Using g = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+            Call New MetaFileDrawing().DrawMetafile2(g, New RectangleF(0, 0, 96, 96), New SizeF(100, 100), path, False)
+        End Using
+        Return bmp
+    End Function
 
     ''' <summary>
     ''' Header (frame 100 x 100 pixels), optionally a rectangle 70..90, red brush 1 selected,
