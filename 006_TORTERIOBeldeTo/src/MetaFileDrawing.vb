@@ -545,7 +545,7 @@ Public Class MetaFileDrawing
                 m_Brush = Nothing
                 m_SelectedBrushId = -1
             ElseIf strObj = StockObjects.NULL_PEN Then
-                m_Pen = Pens.Red
+                m_Pen = Nothing
                 m_SelectedPenId = -1
             ElseIf strObj = StockObjects.WHITE_BRUSH Then
                 m_Brush = Brushes.White

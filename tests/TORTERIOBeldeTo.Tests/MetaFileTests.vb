@@ -57,6 +57,14 @@ Public Class MetaFileTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Metafile_LineOfTheNullPenIsNotDrawn()
+        ' the stock null pen selected, then a polyline of the points (10, 10) and (60, 60)
+        Using bmp = Drawn(Ints(37, 12, &H80000008), Ints(90, 44, 0, 0, 0, 0, 1, 2, 2, &HA000A, &H3C003C))
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(35, 35).ToArgb())
+        End Using
+    End Sub
+
     ''' <summary>Draws the records, between a header and the end record, record by record into a 300 x 200 bitmap.</summary>
     Private Shared Function Drawn(ParamArray records As IEnumerable(Of Byte)()) As Bitmap
         Dim body = records.SelectMany(Function(r) r).Concat(Ints(14, 20, 0, 16, 20)).ToArray()
