@@ -500,8 +500,8 @@ Public Class MetaFileDrawing
         For y As Integer = 0 To cScans - 1
             For x As Integer = 0 To biWidth - 1
                 Dim startIdx As Integer = bitsStart + y * biWidth * 4 + x * 4
-                Dim pixelColor = Color.FromArgb(data(startIdx), data(startIdx + 1), data(startIdx + 2))
-                bm.SetPixel(x, y, pixelColor)
+                Dim pixelColor = Color.FromArgb(data(startIdx + 2), data(startIdx + 1), data(startIdx))
+                bm.SetPixel(x, If(biHeight > 0, biHeight - 1 - y, y), pixelColor)
             Next
         Next
         m_Graphics.DrawImage(bm, xDest, yDest, cxSrc, cySrc)

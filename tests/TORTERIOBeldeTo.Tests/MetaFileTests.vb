@@ -65,6 +65,17 @@ Public Class MetaFileTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Metafile_BitmapIsDrawnInItsColoursAndUpright()
+        ' an 8 x 8 bitmap at (10, 10), 32 bits a pixel (blue, green, red, unused), bottom row first:
+        ' four rows of blue below four rows of white
+        Dim bits = Enumerable.Repeat(Ints(&HFF), 32).Concat(Enumerable.Repeat(Ints(&HFFFFFF), 32)).SelectMany(Function(b) b)
+        Dim record = Ints(80, 372, 0, 0, 0, 0, 10, 10, 0, 0, 8, 8, 76, 40, 116, 256, 0, 0, 8, 40, 8, 8, &H200001, 0, 256, 0, 0, 0, 0).Concat(bits)
+        Using bmp = Drawn(record)
+            Assert.Equal({Color.White.ToArgb(), Color.Blue.ToArgb()}, {bmp.GetPixel(14, 12).ToArgb(), bmp.GetPixel(14, 16).ToArgb()})
+        End Using
+    End Sub
+
     ''' <summary>Draws the records, between a header and the end record, record by record into a 300 x 200 bitmap.</summary>
     Private Shared Function Drawn(ParamArray records As IEnumerable(Of Byte)()) As Bitmap
         Dim body = records.SelectMany(Function(r) r).Concat(Ints(14, 20, 0, 16, 20)).ToArray()
