@@ -246,12 +246,12 @@ Public Class MassnahmenViewModel
         dt.AcceptChanges()
         AddHandler dt.RowChanged, AddressOf OnMassnahmeRowChanged
         ' With an ExcludeId, measures whose status has the lookup NAME '3' are filtered out of the
-        ' view.
+        ' view. A measure without a status, such as the blank row below, stays in it.
         If ExcludeId <> String.Empty Then
             Dim dra() As DataRow = Stati.Table.Select("NAME = '3'")
             If dra.Length > 0 Then
                 Dim Zurueckgestellt As Guid = CType(dra(0).Item("ID"), Guid)
-                Massnahmen = New DataView(dt, "STATUS <> '" & Zurueckgestellt.ToString & "'", String.Empty, DataViewRowState.CurrentRows)
+                Massnahmen = New DataView(dt, "STATUS IS NULL OR STATUS <> '" & Zurueckgestellt.ToString & "'", String.Empty, DataViewRowState.CurrentRows)
             End If
         Else
             Massnahmen = dt.DefaultView

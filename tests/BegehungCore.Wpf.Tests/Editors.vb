@@ -78,7 +78,7 @@ Public Class EditorTests
     <Fact>
     Public Sub ReplacementMeasureIsChosenAndWrittenBack()
         Lookup("Stati", "offen")
-        Lookup("Stati", "zurueckgestellt", "3")
+        Dim zurueck = Lookup("Stati", "zurueckgestellt", "3")
         Dim umgesetzt = Lookup("Stati", "umgesetzt", "4")
         Dim el As Guid, ab = Section(db, el)
         Dim vm As New MassnahmenViewModel(ab, "") With {.ElementHistID = el}
@@ -97,6 +97,11 @@ Public Class EditorTests
         Assert.Equal(umgesetzt.ToString, db.Scalar("SELECT Status FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE mn1 = 'Absperren' AND RG_EL_HIST_ID = @p0", el))
         Assert.Equal(db.Scalar("SELECT ID FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE mn1 = 'Handlauf montieren' AND RG_EL_HIST_ID = @p0", el),
                      db.Scalar("SELECT ErsatzmassnahmeUID FROM BGH.RG_ABSCHN_MASSNAHMEN WHERE mn1 = 'Absperren' AND RG_EL_HIST_ID = @p0", el))
+        ' With the only other measure put back, the choice offers one blank measure.
+        vm.Massnahmen.Table.Select("mn1 = 'Handlauf montieren'")(0)("Status") = zurueck
+        Dim blank = New MassnahmenErsatzViewModel(ab, vm).MassnahmenVM
+        Assert.Equal(1, blank.MassnahmeCount)
+        Assert.True(IsDBNull(blank.MassnahmeDaten("mn1")))
     End Sub
 
     ''' <summary>ucGeraete and ucStoffe accepted an edit of the device data without writing it.</summary>
