@@ -68,6 +68,7 @@ Public Class ModernMain
             m_Root = New Root
             Me.Content = m_Root
         Catch ex As Exception
+            TORTERIO.LogHandler.ShowError(GetType(ModernMain), "Fehler beim Laden des Fensters.", ex)
         End Try
     End Sub
 
@@ -141,8 +142,8 @@ Public Class ModernMain
     End Sub
 
     Private Sub cmdTree_Click(sender As Object, e As RoutedEventArgs)
-        ' m_Root is assigned in the Loaded handler.
-        m_Root.ShowHideElementTree()
+        ' m_Root is assigned in the Loaded handler; it stays Nothing if creating it failed there.
+        If m_Root IsNot Nothing Then m_Root.ShowHideElementTree()
     End Sub
 
     Private Sub ModernMain_Closed(sender As Object, e As EventArgs) Handles Me.Closed
