@@ -332,6 +332,7 @@ Public Class KatalogConfigViewModel
 
         Next
         m_RejectEvents = False
+        SetDeletedCommand.RaiseCanExecuteChanged()
     End Sub
 
     Private Function OnCanAssignPruefung(param As Object) As Boolean
