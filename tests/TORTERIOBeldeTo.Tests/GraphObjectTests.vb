@@ -122,6 +122,9 @@ Public Class GraphObjectTests
         Assert.False(el.PointInObject(Scr(150, 140)))
         el.SelectMe()
         Assert.Equal(5, doc.GripPoints.Count)
+        ' Grips 2 and 3 sit on the other two corners of the box, in document coordinates.
+        Assert.Equal(New PointF(80, 95), DirectCast(doc.GripPoints("EELLIP_2"), ISHGGripPoint).ToPointF())
+        Assert.Equal(New PointF(20, 55), DirectCast(doc.GripPoints("EELLIP_3"), ISHGGripPoint).ToPointF())
         ea.SelectMe()
         Assert.Equal({"EA"}, doc.SelectedObjects.Keys.ToArray())
 
