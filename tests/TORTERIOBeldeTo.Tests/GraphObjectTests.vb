@@ -127,6 +127,14 @@ Public Class GraphObjectTests
         Assert.Equal(New PointF(20, 55), DirectCast(doc.GripPoints("EELLIP_3"), ISHGGripPoint).ToPointF())
         ea.SelectMe()
         Assert.Equal({"EA"}, doc.SelectedObjects.Keys.ToArray())
+        ' Drawn zoomed in, the arc's grips 2 and 3 still sit on its box's other two corners.
+        ea.DeselectMe()
+        doc.SetViewPortCAD(New TORTERIOPoint(100, 50), New TORTERIOPoint(200, 125))
+        Render(doc)
+        ea.SelectMe()
+        Assert.Equal(New PointF(180, 95), DirectCast(doc.GripPoints("EAELLARC_2"), ISHGGripPoint).ToPointF())
+        Assert.Equal(New PointF(120, 55), DirectCast(doc.GripPoints("EAELLARC_3"), ISHGGripPoint).ToPointF())
+        doc.SetViewPortCAD(New TORTERIOPoint(0, 0), New TORTERIOPoint(200, 150))
 
         ' Fixed on the screen, the arc keeps its place and size there when the view is panned.
         ea.FixedScreen = True

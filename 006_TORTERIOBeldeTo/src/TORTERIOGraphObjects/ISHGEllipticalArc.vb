@@ -36,8 +36,8 @@ Namespace TORTERIOGraphObjects
         Private pEndPoint As TORTERIOPoint
 
         ''' <summary>
-        ''' Screen-space box cached by the last Draw. GetBounds, grips 2 and 3 and Copy read it, so
-        ''' it stays empty until the shape has been drawn once.
+        ''' Screen-space box cached by the last Draw. GetBounds and Copy read it, so it stays empty
+        ''' until the shape has been drawn once.
         ''' </summary>
         Private pRectangle As RectangleF = New RectangleF()
 
@@ -401,11 +401,11 @@ Namespace TORTERIOGraphObjects
                     CType(Me.Document.GripPoints(Name & "ELLARC_" & 0), ISHGGripPoint).FixedScreen = pFixedScreen
                 Else
                     ' Grip 0 is the center. Grips 1 and 4 are the stored corners; grips 2 and 3
-                    ' come from the box cached by the last Draw.
+                    ' are the other two corners of that box.
                     Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pCenter.X, Me.pCenter.Y, 0), Me.Document, -1, Me, pIsReadonly), Name & "ELLARC_" & 0)
                     Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pTopLeft.X, Me.pTopLeft.Y), Me.Document, 1, Me, pIsReadonly), Name & "ELLARC_" & 1)
-                    Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pRectangle.Right, Me.pRectangle.Top), Me.Document, 2, Me, pIsReadonly), Name & "ELLARC_" & 2)
-                    Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pRectangle.Left, Me.pRectangle.Bottom), Me.Document, 3, Me, pIsReadonly), Name & "ELLARC_" & 3)
+                    Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pBottomRight.X, Me.pTopLeft.Y), Me.Document, 2, Me, pIsReadonly), Name & "ELLARC_" & 2)
+                    Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pTopLeft.X, Me.pBottomRight.Y), Me.Document, 3, Me, pIsReadonly), Name & "ELLARC_" & 3)
                     Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pBottomRight.X, Me.pBottomRight.Y), Me.Document, 4, Me, pIsReadonly), Name & "ELLARC_" & 4)
                 End If
             End If
@@ -490,7 +490,7 @@ Namespace TORTERIOGraphObjects
             copyCir = Me.Document.AddEllipticalArc(CopyName(Me.Name, 0), Me.Center, Me.pTopLeft, Me.pBottomRight, Me.StartAngle, Me.SweepAngle)
             copyCir.Filled = Me.Filled
             copyCir.EllipticalArcRotation = Me.EllipticalArcRotation
-            ' The cached box is copied so the copy has bounds and grips before it is first drawn.
+            ' The cached box is copied so the copy has bounds before it is first drawn.
             copyCir.pRectangle = Me.pRectangle
             CopyBase(copyCir)
             Return copyCir
