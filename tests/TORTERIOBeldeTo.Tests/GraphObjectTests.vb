@@ -173,6 +173,25 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
+    Public Sub Ellipses_CopyDrawsLikeOriginal()
+        ' Placed by a matrix, the arc runs from start to end, turned by 270 for main 180 and minor
+        ' 90: the lower right quarter about (150, 75).
+        Dim doc = NewDoc()
+        Dim ea = doc.AddEllipticalArc("EA", New TORTERIOPoint(50, 75), New TORTERIOPoint(20, 95), New TORTERIOPoint(80, 55), 0, 180)
+        ea.EndAngle = 90
+        ea.MainAngle = 180
+        ea.MinorAngle = 90
+        ea.Matrix = New TORTERIO.BeldeTo.Matrix3(100, 0, 1, 1, 0)
+        Dim bmp As New Bitmap(800, 600)
+        Using g = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+            DirectCast(ea.Copy(), ISHGBase).Draw(g)
+        End Using
+        Assert.True(Inked(bmp, 171, 61))
+        Assert.False(Inked(bmp, 171, 89))
+    End Sub
+
+    <Fact>
     Public Sub Texts_DrawHitMove()
         Dim doc = NewDoc()
         Dim txt = doc.AddText("T", New TORTERIOPoint(20, 100), "Raum 1")

@@ -490,6 +490,11 @@ Namespace TORTERIOGraphObjects
             copyCir = Me.Document.AddEllipticalArc(CopyName(Me.Name, 0), Me.Center, Me.pTopLeft, Me.pBottomRight, Me.StartAngle, Me.SweepAngle)
             copyCir.Filled = Me.Filled
             copyCir.EllipticalArcRotation = Me.EllipticalArcRotation
+            copyCir.EndAngle = Me.EndAngle
+            copyCir.MainAngle = Me.MainAngle
+            copyCir.MinorAngle = Me.MinorAngle
+            copyCir.StartPoint = Me.StartPoint
+            copyCir.EndPoint = Me.EndPoint
             ' The cached box is copied so the copy has bounds before it is first drawn.
             copyCir.pRectangle = Me.pRectangle
             CopyBase(copyCir)
