@@ -182,13 +182,19 @@ Public Class GraphObjectTests
         ea.MainAngle = 180
         ea.MinorAngle = 90
         ea.Matrix = New TORTERIO.BeldeTo.Matrix3(100, 0, 1, 1, 0)
+        ' An ellipse 60 wide and 40 high, turned by 90: 40 wide and 60 high.
+        Dim el = doc.AddEllipse("E", New TORTERIOPoint(50, 75), New TORTERIOPoint(20, 95), New TORTERIOPoint(80, 55))
+        el.EllipsRotation = 90
         Dim bmp As New Bitmap(800, 600)
         Using g = Graphics.FromImage(bmp)
             g.Clear(Color.White)
             DirectCast(ea.Copy(), ISHGBase).Draw(g)
+            DirectCast(el.Copy(), ISHGBase).Draw(g)
         End Using
         Assert.True(Inked(bmp, 171, 61))
         Assert.False(Inked(bmp, 171, 89))
+        Assert.True(Inked(bmp, 50, 105))
+        Assert.False(Inked(bmp, 80, 75))
     End Sub
 
     <Fact>

@@ -335,6 +335,7 @@ Namespace TORTERIOGraphObjects
             copyCir.Width = Me.Width
             copyCir.Heigth = Me.Heigth
             copyCir.Rotation = Me.Rotation
+            copyCir.EllipsRotation = Me.EllipsRotation
             ' The cached box is copied so the copy has bounds before it is first drawn.
             copyCir.pRectangle = Me.pRectangle
             CopyBase(copyCir)
