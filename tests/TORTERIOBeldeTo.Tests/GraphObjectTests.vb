@@ -93,6 +93,20 @@ Public Class GraphObjectTests
     End Sub
 
     <Fact>
+    Public Sub GripPoint_MouseNear()
+        ' The mouse, in document coordinates, is near a grip inside the grip's 10 pixel box, also
+        ' when the grip is fixed on the screen (the circle's centre at screen (400, 300)).
+        Dim doc = NewDoc()
+        doc.Graph = Graphics.FromImage(New Bitmap(800, 600))
+        Dim c = doc.AddCircle("C", New TORTERIOPoint(100, 75), 20)
+        c.FixedScreen = True
+        c.SelectMe()
+        Dim grip = DirectCast(doc.GripPoints("CCIRC_0"), ISHGGripPoint)
+        Assert.True(grip.IsMouseNear(New TORTERIOPoint(101, 75)))
+        Assert.False(grip.IsMouseNear(New TORTERIOPoint(105, 75)))
+    End Sub
+
+    <Fact>
     Public Sub Arc_DrawHitBoundsSelectMove()
         Dim doc = NewDoc()
         Dim arc = doc.AddArc("A", New TORTERIOPoint(100, 75), 0, 180, 20)

@@ -189,7 +189,8 @@ Namespace TORTERIOGraphObjects
         End Sub
         Public Function IsMouseNear(ByVal Point As TORTERIOGeometrics.TORTERIOPoint) As Boolean
             Dim PointOnScreen As Drawing.PointF = Document.TransformPoint(Point)
-            Dim GrippointOnScreen As Drawing.PointF = Document.TransformPoint(Me)
+            ' A screen-fixed grip's X and Y are already in screen coordinates, as in Draw.
+            Dim GrippointOnScreen As Drawing.PointF = If(pFixedScreen, ToPointF(), Document.TransformPoint(Me))
             Dim tGraph As Graphics = Document.Graph
             'Drehung beachten
             If pDocument.Rotation <> 0 AndAlso pDocument.ClipRect IsNot Nothing Then
