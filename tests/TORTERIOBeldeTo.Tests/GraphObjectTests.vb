@@ -341,6 +341,19 @@ Public Class GraphObjectTests
         view.SelectMe()
         Dim corners = Enumerable.Range(0, 4).Select(Function(i) DirectCast(doc.GripPoints("VGPP_" & i), ISHGGripPoint).ToPointF()).ToArray()
         Assert.Equal({New PointF(400, 450), New PointF(600, 450), New PointF(600, 300), New PointF(400, 300)}, corners)
+
+        ' Zoomed out to 4, the model drawn over the image (101 x 101 pixels, showing CAD 0..101,
+        ' drawn from (0, -101)) still lines up with it: the model's line at CAD y 66 crosses the
+        ' image's red square (pixels 10..60) in its middle row 35, at screen y -101 + 35 * 4.
+        Dim zoomed = NewDoc()
+        Dim zoomedView = zoomed.AddView("Z", New Rectangle(0, 0, 800, 600), New TORTERIORectangle(0, 0, 101, 101))
+        zoomedView.MeataImg = view.MeataImg
+        zoomedView.ModelDoc = NewDoc()
+        zoomedView.ModelDoc.AddLine("M", New TORTERIOPoint(10, 66), New TORTERIOPoint(60, 66))
+        zoomedView.ZoomX = 4
+        Dim zbmp = Render(zoomed)
+        Assert.Equal(Color.Red.ToArgb(), zbmp.GetPixel(140, 30).ToArgb())
+        Assert.NotEqual(Color.Red.ToArgb(), zbmp.GetPixel(140, 39).ToArgb())
     End Sub
 
     ''' <summary>A block "B" (10 x 10 square) and its instance at (x, y).</summary>

@@ -162,14 +162,14 @@ Namespace TORTERIOGraphObjects
             ' LocationTop to (Width, 0). pMetaImg must be set before Draw or VP_PX is used.
             Dim trm As New TransformMatrix(pMetaView.Location, pMetaView.LocationTop, New PointF(0, pMetaImg.Height), New PointF(pMetaImg.Width, 0))
             Dim mp As PointF = trm.TransformPoint(m_vp)
-            ' Only the image is scaled by pZoom. The offset -mp and the CAD mapping below use the
-            ' unscaled size.
+            ' The image is scaled by pZoom, and so is the CAD mapping below; the offset -mp is
+            ' not.
             g.DrawImage(pMetaImg, -mp.X, -mp.Y, CSng(pMetaImg.Width * pZoom), CSng(pMetaImg.Height * pZoom))
 
             ' Maps a CAD rectangle that starts at m_vp and has MetaView's size onto the image as
             ' it was just drawn, offset by -mp. Its inverse turns the frame's screen corners back
             ' into the CAD window the overlay must show.
-            Dim trmCAD As New TransformMatrix(m_vp, New TORTERIOPoint(pMetaView.Width + m_vp.X, pMetaView.Heigth + m_vp.Y), New PointF(-mp.X, -mp.Y + pMetaImg.Height), New PointF(-mp.X + pMetaImg.Width, -mp.Y))
+            Dim trmCAD As New TransformMatrix(m_vp, New TORTERIOPoint(pMetaView.Width + m_vp.X, pMetaView.Heigth + m_vp.Y), New PointF(-mp.X, CSng(-mp.Y + pMetaImg.Height * pZoom)), New PointF(CSng(-mp.X + pMetaImg.Width * pZoom), -mp.Y))
             Dim scv1 = trmCAD.TransformPointCAD(New PointF(pScreenView.Left, pScreenView.Top))
             Dim scv2 = trmCAD.TransformPointCAD(New PointF(pScreenView.Right, pScreenView.Bottom))
 
