@@ -354,6 +354,16 @@ Public Class GraphObjectTests
         Dim zbmp = Render(zoomed)
         Assert.Equal(Color.Red.ToArgb(), zbmp.GetPixel(140, 30).ToArgb())
         Assert.NotEqual(Color.Red.ToArgb(), zbmp.GetPixel(140, 39).ToArgb())
+
+        ' Dragged 101 pixels down at zoom 1, the image is drawn from (0, 0), and the model's line
+        ' moves with it to screen y 35.
+        zoomedView.ZoomX = 1
+        Dim leftButton As New Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.Left, 1, 0, 0, 0)
+        zoomedView.MouseDown(New TORTERIOPoint(50, 100), leftButton)
+        zoomedView.MouseMove(New TORTERIOPoint(50, 74.75), leftButton)
+        Dim pbmp = Render(zoomed)
+        Assert.Equal(Color.Red.ToArgb(), pbmp.GetPixel(35, 30).ToArgb())
+        Assert.NotEqual(Color.Red.ToArgb(), pbmp.GetPixel(35, 35).ToArgb())
     End Sub
 
     ''' <summary>A block "B" (10 x 10 square) and its instance at (x, y).</summary>

@@ -166,10 +166,9 @@ Namespace TORTERIOGraphObjects
             ' not.
             g.DrawImage(pMetaImg, -mp.X, -mp.Y, CSng(pMetaImg.Width * pZoom), CSng(pMetaImg.Height * pZoom))
 
-            ' Maps a CAD rectangle that starts at m_vp and has MetaView's size onto the image as
-            ' it was just drawn, offset by -mp. Its inverse turns the frame's screen corners back
-            ' into the CAD window the overlay must show.
-            Dim trmCAD As New TransformMatrix(m_vp, New TORTERIOPoint(pMetaView.Width + m_vp.X, pMetaView.Heigth + m_vp.Y), New PointF(-mp.X, CSng(-mp.Y + pMetaImg.Height * pZoom)), New PointF(CSng(-mp.X + pMetaImg.Width * pZoom), -mp.Y))
+            ' Maps MetaView onto the image as it was just drawn, offset by -mp. Its inverse turns
+            ' the frame's screen corners back into the CAD window the overlay must show.
+            Dim trmCAD As New TransformMatrix(pMetaView.Location, pMetaView.LocationTop, New PointF(-mp.X, CSng(-mp.Y + pMetaImg.Height * pZoom)), New PointF(CSng(-mp.X + pMetaImg.Width * pZoom), -mp.Y))
             Dim scv1 = trmCAD.TransformPointCAD(New PointF(pScreenView.Left, pScreenView.Top))
             Dim scv2 = trmCAD.TransformPointCAD(New PointF(pScreenView.Right, pScreenView.Bottom))
 
