@@ -195,61 +195,64 @@ Public Class SqlWFWatcher
             Dim wfTypeName = dr("WFTypeName").ToString
             Dim wfXOML = dr("WFXOML").ToString
             Dim wfInstance As WorkflowInstance = Nothing
-            Dim args As Dictionary(Of String, Object) = BuildArgumentValues(dr)
-            ' The XOML branch is taken only when WFTypeName is empty and WFXOML is set. Any
-            ' other row, including one with both empty, goes to type resolution.
-            If wfTypeName = String.Empty And wfXOML <> String.Empty Then
-                Dim workflowDefPath = IO.Path.Combine(m_WorkflowDefinitonPath, wfXOML)
-                ' The whole path is lowercased before the extension swap, e.g.
-                ' "D:\Defs\Order.XOML" becomes "d:\defs\order.rules". The Windows file system
-                ' compares names case-insensitively. Every ".xoml" in the path is replaced,
-                ' not only the extension.
-                Dim workflowRulesDefPath = workflowDefPath.ToLower.Replace(".xoml", ".rules")
+            Try
+                Dim args As Dictionary(Of String, Object) = BuildArgumentValues(dr)
+                ' The XOML branch is taken only when WFTypeName is empty and WFXOML is set. Any
+                ' other row, including one with both empty, goes to type resolution.
+                If wfTypeName = String.Empty And wfXOML <> String.Empty Then
+                    Dim workflowDefPath = IO.Path.Combine(m_WorkflowDefinitonPath, wfXOML)
+                    ' The whole path is lowercased before the extension swap, e.g.
+                    ' "D:\Defs\Order.XOML" becomes "d:\defs\order.rules". The Windows file system
+                    ' compares names case-insensitively. Every ".xoml" in the path is replaced,
+                    ' not only the extension.
+                    Dim workflowRulesDefPath = workflowDefPath.ToLower.Replace(".xoml", ".rules")
 
-                If IO.File.Exists(workflowDefPath) Then
-                    Using workflowDefinitionFile As New IO.FileStream(workflowDefPath, IO.FileMode.Open, IO.FileAccess.Read)
-                        Using workflowDefinitionXmlReader As New XmlTextReader(workflowDefinitionFile)
-                            Try
-                                If IO.File.Exists(workflowRulesDefPath) Then
-                                    Using workflowRulesDefinitionFile As New IO.FileStream(workflowRulesDefPath, IO.FileMode.Open, IO.FileAccess.Read)
-                                        Using workflowRulesDefinitionXmlReader As New XmlTextReader(workflowRulesDefinitionFile)
-                                            ' create workflow
-                                            wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, workflowRulesDefinitionXmlReader, args)
+                    If IO.File.Exists(workflowDefPath) Then
+                        Using workflowDefinitionFile As New IO.FileStream(workflowDefPath, IO.FileMode.Open, IO.FileAccess.Read)
+                            Using workflowDefinitionXmlReader As New XmlTextReader(workflowDefinitionFile)
+                                Try
+                                    If IO.File.Exists(workflowRulesDefPath) Then
+                                        Using workflowRulesDefinitionFile As New IO.FileStream(workflowRulesDefPath, IO.FileMode.Open, IO.FileAccess.Read)
+                                            Using workflowRulesDefinitionXmlReader As New XmlTextReader(workflowRulesDefinitionFile)
+                                                ' create workflow
+                                                wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, workflowRulesDefinitionXmlReader, args)
+                                            End Using
                                         End Using
-                                    End Using
-                                Else
-                                    ' create workflow
-                                    wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, Nothing, args)
-                                End If
-                            Catch ex As Workflow.ComponentModel.Compiler.WorkflowValidationFailedException
-                                Dim sb As New Text.StringBuilder
-                                For Each wfError In ex.Errors
-                                    sb.AppendLine(wfError.ToString)
-                                Next
-                                Log.Error("Validation Error.", ex)
-                                Log.Error(String.Concat("Workflow Validation Error (", wfTypeName, wfXOML, ")" & vbNewLine & sb.ToString))
-                            Catch ex As Exception
-                                Log.Error("Workflow Loader error.", ex)
-                            End Try
+                                    Else
+                                        ' create workflow
+                                        wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, Nothing, args)
+                                    End If
+                                Catch ex As Workflow.ComponentModel.Compiler.WorkflowValidationFailedException
+                                    Dim sb As New Text.StringBuilder
+                                    For Each wfError In ex.Errors
+                                        sb.AppendLine(wfError.ToString)
+                                    Next
+                                    Log.Error("Validation Error.", ex)
+                                    Log.Error(String.Concat("Workflow Validation Error (", wfTypeName, wfXOML, ")" & vbNewLine & sb.ToString))
+                                Catch ex As Exception
+                                    Log.Error("Workflow Loader error.", ex)
+                                End Try
+                            End Using
                         End Using
-                    End Using
+                    Else
+                        Log.Error(String.Concat("Workflow File not Found (", wfXOML, ")"))
+                    End If
                 Else
-                    Log.Error(String.Concat("Workflow File not Found (", wfXOML, ")"))
+                    ' A case-insensitive lookup that returns Nothing instead of throwing. A name
+                    ' without an assembly qualification only resolves against the calling assembly
+                    ' and mscorlib.
+                    Dim wfType As Type = Type.GetType(wfTypeName, False, True)
+                    If (Not wfType Is Nothing) Then
+                        ' An exception from this call, as from building the arguments, is caught
+                        ' for this row alone, which then gets the LoaderException state.
+                        wfInstance = m_Runtime.CreateWorkflow(wfType, args)
+                    Else
+                        Log.Error(String.Concat("Type could not be resolved (", wfTypeName, ")."))
+                    End If
                 End If
-            Else
-                ' A case-insensitive lookup that returns Nothing instead of throwing. A name
-                ' without an assembly qualification only resolves against the calling assembly
-                ' and mscorlib.
-                Dim wfType As Type = Type.GetType(wfTypeName, False, True)
-                If (Not wfType Is Nothing) Then
-                    ' Exceptions from this call are not caught per row. They leave the loop,
-                    ' and the remaining rows of this batch wait for the next pass. This row
-                    ' also gets no LoaderException state.
-                    wfInstance = m_Runtime.CreateWorkflow(wfType, args)
-                Else
-                    Log.Error(String.Concat("Type could not be resolved (", wfTypeName, ")."))
-                End If
-            End If
+            Catch ex As Exception
+                Log.Error("Workflow Loader error.", ex)
+            End Try
             If Not wfInstance Is Nothing Then
                 ' Sets instance ID, start instance, and run instance
                 ' instance id get set in start
@@ -268,7 +271,8 @@ Public Class SqlWFWatcher
                 End If
             Else
                 ' Any row that produced no instance is marked LoaderException, whether the
-                ' file was missing, validation failed or the type was not found.
+                ' file was missing, validation failed, the type was not found or its arguments
+                ' or instance could not be built.
                 Call ServerInterfaceDBLayer.SetEventWorkflowState(m_ds, dr.Item("EventId"), WorkflowStates.LoaderException)
             End If
         Next
@@ -287,8 +291,8 @@ Public Class SqlWFWatcher
         args.Item("EventId") = dr("EventId").ToString
         args.Item("EventParamType") = dr("ParamType").ToString
         args.Item("EventParamNative") = dr("Params").ToString
-        ' CInt throws on a DBNull CRUID. Because the callers run this outside any per-row Try,
-        ' the rest of the batch is skipped for this pass.
+        ' CInt throws on a DBNull CRUID. The callers catch this per row and mark the row
+        ' LoaderException.
         args.Item("CreateUserId") = CInt(dr("CRUID"))
         If dr("Params").ToString <> String.Empty Then
             Dim eventParams As New Specialized.NameValueCollection
@@ -394,40 +398,44 @@ Public Class SqlWFWatcher
             ' Erzeugt für das terminierte Event einen Instanz des Workflows WorkFlowTerminated.xoml und übergibt den Terminierten Event in den Workflow
             Dim wfTypeName = "WorkFlowTerminated.xoml"
             Dim wfInstance As WorkflowInstance = Nothing
-            Dim args As Dictionary(Of String, Object) = BuildArgumentValues(dr)
-            Dim workflowDefPath = IO.Path.Combine(m_WorkflowDefinitonPath, wfTypeName)
-            Dim workflowRulesDefPath = workflowDefPath.ToLower.Replace(".xoml", ".rules")
+            Try
+                Dim args As Dictionary(Of String, Object) = BuildArgumentValues(dr)
+                Dim workflowDefPath = IO.Path.Combine(m_WorkflowDefinitonPath, wfTypeName)
+                Dim workflowRulesDefPath = workflowDefPath.ToLower.Replace(".xoml", ".rules")
 
-            If IO.File.Exists(workflowDefPath) Then
-                Using workflowDefinitionFile As New IO.FileStream(workflowDefPath, IO.FileMode.Open, IO.FileAccess.Read)
-                    Using workflowDefinitionXmlReader As New XmlTextReader(workflowDefinitionFile)
-                        Try
-                            If IO.File.Exists(workflowRulesDefPath) Then
-                                Using workflowRulesDefinitionFile As New IO.FileStream(workflowRulesDefPath, IO.FileMode.Open, IO.FileAccess.Read)
-                                    Using workflowRulesDefinitionXmlReader As New XmlTextReader(workflowRulesDefinitionFile)
-                                        ' create workflow
-                                        wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, workflowRulesDefinitionXmlReader, args)
+                If IO.File.Exists(workflowDefPath) Then
+                    Using workflowDefinitionFile As New IO.FileStream(workflowDefPath, IO.FileMode.Open, IO.FileAccess.Read)
+                        Using workflowDefinitionXmlReader As New XmlTextReader(workflowDefinitionFile)
+                            Try
+                                If IO.File.Exists(workflowRulesDefPath) Then
+                                    Using workflowRulesDefinitionFile As New IO.FileStream(workflowRulesDefPath, IO.FileMode.Open, IO.FileAccess.Read)
+                                        Using workflowRulesDefinitionXmlReader As New XmlTextReader(workflowRulesDefinitionFile)
+                                            ' create workflow
+                                            wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, workflowRulesDefinitionXmlReader, args)
+                                        End Using
                                     End Using
-                                End Using
-                            Else
-                                ' create workflow
-                                wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, Nothing, args)
-                            End If
-                        Catch ex As Workflow.ComponentModel.Compiler.WorkflowValidationFailedException
-                            Dim sb As New Text.StringBuilder
-                            For Each wfError In ex.Errors
-                                sb.AppendLine(wfError.ToString)
-                            Next
-                            Log.Error("Validation Error.", ex)
-                            Log.Error(String.Concat("Workflow Validation Error (", wfTypeName, ")" & vbNewLine & sb.ToString))
-                        Catch ex As Exception
-                            Log.Error("Workflow Loader error.", ex)
-                        End Try
+                                Else
+                                    ' create workflow
+                                    wfInstance = m_Runtime.CreateWorkflow(workflowDefinitionXmlReader, Nothing, args)
+                                End If
+                            Catch ex As Workflow.ComponentModel.Compiler.WorkflowValidationFailedException
+                                Dim sb As New Text.StringBuilder
+                                For Each wfError In ex.Errors
+                                    sb.AppendLine(wfError.ToString)
+                                Next
+                                Log.Error("Validation Error.", ex)
+                                Log.Error(String.Concat("Workflow Validation Error (", wfTypeName, ")" & vbNewLine & sb.ToString))
+                            Catch ex As Exception
+                                Log.Error("Workflow Loader error.", ex)
+                            End Try
+                        End Using
                     End Using
-                End Using
-            Else
-                Log.Error(String.Concat("Workflow File not Found (", wfTypeName, ")"))
-            End If
+                Else
+                    Log.Error(String.Concat("Workflow File not Found (", wfTypeName, ")"))
+                End If
+            Catch ex As Exception
+                Log.Error("Workflow Loader error.", ex)
+            End Try
 
             If Not wfInstance Is Nothing Then
                 ' Sets instance ID and start instance

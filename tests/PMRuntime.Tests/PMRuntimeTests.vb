@@ -46,8 +46,14 @@ Public Class PMRuntimeTests
     Public Sub WorkflowThatCannotBeLoadedMarksLoaderException()
         Dim missingFile = NewEvent(Nothing, "Missing.xoml", WorkflowStates.Unhandled)
         Dim unknownType = NewEvent("No.Such.Workflow", Nothing, WorkflowStates.Unhandled)
+        Dim brokenParams = NewEvent(GetType(RecordingWorkflow), Nothing, WorkflowStates.Unhandled, "<p><a>1</p>")
+        Dim noWorkflow = NewEvent(GetType(String), Nothing, WorkflowStates.Unhandled)
+        Dim after = NewEvent(GetType(RecordingWorkflow), Nothing, WorkflowStates.Unhandled)
         WaitState(missingFile, WorkflowStates.LoaderException)
         WaitState(unknownType, WorkflowStates.LoaderException)
+        WaitState(brokenParams, WorkflowStates.LoaderException)
+        WaitState(noWorkflow, WorkflowStates.LoaderException)
+        WaitState(after, WorkflowStates.Started)
     End Sub
 
     <Fact>
@@ -99,10 +105,12 @@ Public Class PMRuntimeTests
     <Fact>
     Public Sub TerminatedEventStartsWorkFlowTerminated()
         Dim terminatedId = Guid.NewGuid.ToString
+        Dim brokenParams = NewEvent(GetType(RecordingWorkflow), Nothing, WorkflowStates.Terminated, "<p><a>1</p>", Guid.NewGuid.ToString)
         Dim wfId = WaitState(NewEvent(GetType(RecordingWorkflow), Nothing, WorkflowStates.Terminated, wfId:=terminatedId), WorkflowStates.Started)("WFID")
         Assert.NotEqual(terminatedId, wfId.ToString)
         WaitStateEvent(EventType.Completed, wfId)
         Assert.Equal("WorkFlowTerminated", DefinitionName(wfId))
+        WaitState(brokenParams, WorkflowStates.LoaderException)
     End Sub
 
     <Fact>
