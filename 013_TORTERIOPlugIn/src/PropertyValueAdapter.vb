@@ -94,7 +94,9 @@ Public Class PropertyValueAdapter
                 End If
             Next
 
-            xmlWriter.WriteEndElement()
+            ' Written with its closing tag even without items, so a later entry of the same key can
+            ' be spliced in before it.
+            xmlWriter.WriteFullEndElement()
             Dim itemsXml As String = sw.ToString()
 
             ' An empty key from the rkvid item falls back to the dictionary key.

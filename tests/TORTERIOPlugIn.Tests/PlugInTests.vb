@@ -39,6 +39,11 @@ Public Class PlugInTests
         Assert.Equal("5", got("R1")("Allgemein - Breite").Value)
         Assert.Equal("2", got("R1")("Allgemein - Hoehe").Value)
         Assert.Empty(New PropertyValueAdapter("hans", ds) With {.Plan = "OG.dwg"}.GetPropertyValues())
+
+        ' An element first saved without values shares its row with a later entry naming it by rkvid.
+        a.Save(New Dictionary(Of String, Dictionary(Of String, PropertyValue)) From {{"R4", Values()}, {"x", Values("rkvid", "R4", "Breite", "7")}})
+        Assert.True(Wait(Function() r.GetPropertyValues().ContainsKey("R4")))
+        Assert.Equal("7", r.GetPropertyValues()("R4")("Allgemein - Breite").Value)
     End Sub
 
     ''' <summary>Stored colour, hatch, enabled and visible attributes are read back; missing ones take the defaults.</summary>
