@@ -145,4 +145,46 @@ Public Class CommonUIControlsTests
         End Using
     End Sub
 
+    ''' <summary>C2: the panel's print (page setup OK, then the preview) puts each row's text under its column's
+    ''' header; a check box column takes its width on the page, though nothing is printed in it.</summary>
+    <Fact>
+    Public Sub C2_ServiceProvider_PrintKeepsCellsUnderTheirHeaders()
+        Dim t As New DataTable
+        t.Columns.Add("Aktiv", GetType(Boolean)) : t.Columns.Add("Ort", GetType(String))
+        t.Rows.Add(True, "Linz") : t.Rows.Add(False, "Wels")
+        Using f As New Form(), dg As New DataGridView With {.AllowUserToAddRows = False, .Size = New Drawing.Size(400, 300)}
+            f.Controls.Add(dg)
+            f.Show()
+            DataGridViewServiceProvider.Register(dg)
+            DataGridViewServiceProvider.Fill(dg, t)
+            dg.Columns("Aktiv").Width = 300 : dg.Columns("Ort").Width = 100
+            GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(dg, {New KeyEventArgs(Keys.ShiftKey Or Keys.Control)})
+            Dim page As Drawing.Bitmap = Nothing, top As Integer
+            Dim answer As New Timer With {.Interval = 200}
+            AddHandler answer.Tick, Sub()
+                                        For Each d In Application.OpenForms.Cast(Of Form).Where(Function(x) x IsNot f).ToList()
+                                            Dim preview = TryCast(d, PrintPreviewDialog)
+                                            If preview Is Nothing Then
+                                                If d.AcceptButton IsNot Nothing Then CType(d.AcceptButton, Button).PerformClick()
+                                            ElseIf page Is Nothing Then
+                                                ' the first page as the preview renders it
+                                                Dim controller As New Drawing.Printing.PreviewPrintController
+                                                preview.Document.PrintController = controller
+                                                preview.Document.Print()
+                                                page = CType(controller.GetPreviewPageInfo()(0).Image, Drawing.Bitmap)
+                                                top = preview.Document.DefaultPageSettings.Margins.Top
+                                                preview.Close()
+                                            End If
+                                        Next
+                                    End Sub
+            answer.Start()
+            dg.Controls.OfType(Of ucDGVSPFunc).Single().Controls.OfType(Of Button).Single(Function(b) b.Text = "Drucken").PerformClick()
+            answer.Dispose()
+            ' The rows' text, below the header's rule, starts under Ort, right of the wide check box column.
+            Dim inkLeft = Enumerable.Range(0, page.Width).First(Function(x) Enumerable.Range(top + 20, 80).Any(Function(y) page.GetPixel(x, y).GetBrightness() < 0.5))
+            Assert.True(inkLeft > page.Width \ 2, "row text starts at " & inkLeft)
+        End Using
+    End Sub
+
 End Class

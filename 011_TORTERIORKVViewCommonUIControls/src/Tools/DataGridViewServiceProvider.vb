@@ -622,10 +622,10 @@ Namespace Tools
                 Dim row As DataGridViewRow = dgv.Rows(rowIndex)
                 LineLeft = e.MarginBounds.Left
                 For Each cell As DataGridViewCell In row.Cells
-                    ' Only cells whose formatted value is a String are drawn, and only those
-                    ' advance LineLeft; other cells take no horizontal space on the page.
-                    If cell.Visible AndAlso TypeOf cell.FormattedValue Is String Then
-                        e.Graphics.DrawString(cell.FormattedValue & "", fntDepartment, Brushes.Black, LineLeft, LineTop)
+                    ' Only cells whose formatted value is a String are drawn, but every visible
+                    ' cell advances LineLeft, as its column does in DrawHeader.
+                    If cell.Visible Then
+                        If TypeOf cell.FormattedValue Is String Then e.Graphics.DrawString(cell.FormattedValue & "", fntDepartment, Brushes.Black, LineLeft, LineTop)
                         LineLeft += cell.Size.Width / newColumnFactor
                     End If
                 Next
