@@ -43,8 +43,10 @@ Public Class BriraLorImport
                 End If
             End If
         Next
-        ' New instances are placed on the active view's level.
+        ' New instances are placed on the active view's level; a view without one (a 3D view, a
+        ' sheet) takes the model's first level.
         Dim viewLevel As Level = doc.GetElement(doc.ActiveView.LevelId)
+        If viewLevel Is Nothing Then viewLevel = New FilteredElementCollector(doc).OfClass(GetType(Level)).FirstOrDefault()
 
         ' The left joins also return items without a position; their x is null and they are
         ' skipped below.

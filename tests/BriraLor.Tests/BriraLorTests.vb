@@ -135,6 +135,16 @@ Public Class BriraLorTests
                      {"ELDATIA_ID", "ELDATIA_POSUID", "ELDATIA_NAME", "ELDATIA_DESCRIPTION", "ELDATIA_SERIAL", "Letzte_Pruefung", "Naechste_Pruefung"}.Select(Function(n) Param(placed(0), n)))
         Assert.Equal({"G1.EG.FL02", "FL 02", ""}, {"ELDATIA_ID", "ELDATIA_NAME", "Letzte_Pruefung"}.Select(Function(n) If(Param(placed(1), n), "")))
         Assert.NotEqual("", Param(placed(1), "ELDATIA_POSUID"))
+
+        ' Run from a view without level (as a 3D view is), the import places them on the model's level.
+        Dim view = m_Doc.ActiveView, eg = view.LevelId
+        view.LevelId = New ElementId(-1)
+        Try
+            Assert.Equal(Result.Succeeded, m_Host.Execute("BriraLor.BriraLorImport"))
+        Finally
+            view.LevelId = eg
+        End Try
+        Assert.All(Elements(Of FamilyInstance)().Where(Function(e) e.Name Like "Feuerl*"), Sub(e) Assert.Equal(eg, e.LevelId))
     End Sub
 
     ''' <summary>BR2: the viewer's property values of the model's RKV ids become parameters (group Data) of rooms,
