@@ -401,7 +401,7 @@ Namespace TORTERIOGraphObjects
                     CType(Me.Document.GripPoints(Name & "ELLARC_" & 0), ISHGGripPoint).FixedScreen = pFixedScreen
                 Else
                     ' Grip 0 is the center. Grips 1 and 4 are the stored corners; grips 2 and 3
-                    ' are the other two corners of that box.
+                    ' are the other two corners of the box they span.
                     Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pCenter.X, Me.pCenter.Y, 0), Me.Document, -1, Me, pIsReadonly), Name & "ELLARC_" & 0)
                     Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pTopLeft.X, Me.pTopLeft.Y), Me.Document, 1, Me, pIsReadonly), Name & "ELLARC_" & 1)
                     Me.Document.GripPoints.Add(New ISHGGripPoint(New TORTERIOPoint(Me.pBottomRight.X, Me.pTopLeft.Y), Me.Document, 2, Me, pIsReadonly), Name & "ELLARC_" & 2)
