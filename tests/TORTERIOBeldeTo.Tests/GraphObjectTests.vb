@@ -184,6 +184,15 @@ Public Class GraphObjectTests
         Dim blockBmp = Render(blockDoc)
         Assert.True(Inked(blockBmp, 100, 90))
         Assert.False(Inked(blockBmp, 75, 75))
+
+        ' Placed by a matrix, an arc from 300 to 60 runs counterclockwise through 0: the right side about (150, 75).
+        Dim arcDoc = NewDoc()
+        Dim ea = arcDoc.AddEllipticalArc("EA", New TORTERIOPoint(50, 75), New TORTERIOPoint(20, 95), New TORTERIOPoint(80, 55), 300, 120)
+        ea.EndAngle = 60
+        ea.Matrix = New TORTERIO.BeldeTo.Matrix3(100, 0, 1, 1, 0)
+        Dim arcBmp = Render(arcDoc)
+        Assert.True(Inked(arcBmp, 180, 75))
+        Assert.False(Inked(arcBmp, 150, 95))
     End Sub
 
     <Fact>

@@ -245,10 +245,10 @@ Namespace TORTERIOGraphObjects
                         pcenterct = mtx.ConvertPoint(Me.pCenter)
 
                         ' Under a transform the sweep is taken from start and end and the stored
-                        ' SweepAngle is ignored. Start 30 with end 120 and start 120 with end 30
-                        ' both give 90.
+                        ' SweepAngle is ignored. It runs counterclockwise from start to end: start 30
+                        ' with end 120 gives 90, start 120 with end 30 gives 270.
                         If pStartAngle > Me.pEndAngle Then
-                            pSweepAngle = pStartAngle - Me.pEndAngle
+                            pSweepAngle = Me.pEndAngle - pStartAngle + 360.0
                         Else
                             pSweepAngle = Me.pEndAngle - pStartAngle
 
