@@ -97,9 +97,10 @@ Public Class BriraLorImport
     End Function
     ''' <summary>
     ''' Expects at least eight characters, split 4-2-2 with dots: "12345678" becomes "1234.56.78";
-    ''' shorter input throws.
+    ''' shorter input, such as the empty text of a date not set, is returned as it is.
     ''' </summary>
     Private Function DateStr2Lesbar(ByVal datestr As String) As String
+        If datestr.Length < 8 Then Return datestr
         Return datestr.Substring(0, 4) & "." & datestr.Substring(4, 2) & "." & datestr.Substring(6, 2)
     End Function
     Private Function GetParamVal(ByVal telement As FamilyInstance, ByVal ParamName As String) As String

@@ -113,7 +113,7 @@ Public Class BriraLorTests
              "INSERT INTO TORTERIO_dox.PIDX (UID, HID, TYPE_UID) VALUES ('A', 'G1.EG.FL01', 'T'), ('B', 'G1.EG.FL02', 'T'), ('C', 'G1.OG.FL01', 'T'), ('D', 'G1.OG.FL02', 'K');" &
              "INSERT INTO TORTERIO_dox.OT_WI_COMMON (UID, NAME, DESCRIPTION, SERIALNR) VALUES ('A', 'FL 01', 'Pulver 6 kg', 'S-1'), ('B', 'FL 02', 'Schaum 9 l', 'S-2');" &
              "INSERT INTO TORTERIO_dox.PIDX_POSITION (POS_UID, PIDX_UID, DWG_NAME, DWF_NAME, X, Y, Z, Z_REL) VALUES ('P1', 'A', 'EG.dwg', 'EG_900950.dwf', 0, 0, 0, 0), ('P3', 'C', 'OG.dwg', 'OG_900950.dwf', 0, 0, 0, 0), ('P4', 'D', 'OG.dwg', 'OG_900950.dwf', 0, 0, 0, 0);" &
-             "INSERT INTO TORTERIO_dox.MT_INSLIST_ALLSTATES (PIDX_UID, INS_STATE, INS_DATEMT, INS_DATELAST) VALUES ('A', 10, '20250301', '20240301'), ('A', 10, '20240301', '20230301'), ('A', 5, '20260301', '20250301');" &
+             "INSERT INTO TORTERIO_dox.MT_INSLIST_ALLSTATES (PIDX_UID, INS_STATE, INS_DATEMT, INS_DATELAST) VALUES ('A', 10, '20250301', '20240301'), ('A', 10, '20240301', '20230301'), ('A', 5, '20260301', '20250301'), ('C', 10, '20250601', NULL);" &
              "INSERT INTO ELDATIA.T_ITEMS_POINT (DWG_NAME) VALUES ('REVIT'), ('EG.dwg')")
 
         Assert.Equal(Result.Succeeded, m_Host.Execute("BriraLor.BriraLorExport"))
@@ -135,6 +135,8 @@ Public Class BriraLorTests
                      {"ELDATIA_ID", "ELDATIA_POSUID", "ELDATIA_NAME", "ELDATIA_DESCRIPTION", "ELDATIA_SERIAL", "Letzte_Pruefung", "Naechste_Pruefung"}.Select(Function(n) Param(placed(0), n)))
         Assert.Equal({"G1.EG.FL02", "FL 02", ""}, {"ELDATIA_ID", "ELDATIA_NAME", "Letzte_Pruefung"}.Select(Function(n) If(Param(placed(1), n), "")))
         Assert.NotEqual("", Param(placed(1), "ELDATIA_POSUID"))
+        ' An item never inspected yet has no last date; its next one is still written.
+        Assert.Equal({"", "2025.06.01"}, {"Letzte_Pruefung", "Naechste_Pruefung"}.Select(Function(n) Param(placed(2), n)))
 
         ' Run from a view without level (as a 3D view is), the import places them on the model's level.
         Dim view = m_Doc.ActiveView, eg = view.LevelId
