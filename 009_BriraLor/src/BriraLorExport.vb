@@ -15,7 +15,8 @@ Public Class BriraLorExport
     ''' </summary>
     Public Function Execute(commandData As ExternalCommandData, ByRef message As String, elements As ElementSet) As Result Implements IExternalCommand.Execute
         Dim doc As Document = commandData.Application.ActiveUIDocument.Document
-        Dim dinfo As IO.DirectoryInfo = New IO.DirectoryInfo(IO.Path.GetDirectoryName(doc.PathName))
+        ' A new model not yet saved has no path, and so no folder.
+        Dim dinfo As IO.DirectoryInfo = If(doc.PathName = "", Nothing, New IO.DirectoryInfo(IO.Path.GetDirectoryName(doc.PathName)))
         Dim elcollect As FilteredElementCollector = New FilteredElementCollector(doc)
         Dim allElements As List(Of Element) = elcollect.WhereElementIsNotElementType.ToElements
         Dim rtext As String = ""

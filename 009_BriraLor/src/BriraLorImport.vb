@@ -16,7 +16,8 @@ Public Class BriraLorImport
         Dim tr As Transaction = Nothing
         Dim dbhelper As New ISHDB("Data Source=db.example\sql2016;Initial Catalog=ISHFM_FENTEBEX;User Id=sa;Password=<password>;")
         Dim doc As Document = commandData.Application.ActiveUIDocument.Document
-        Dim dinfo As IO.DirectoryInfo = New IO.DirectoryInfo(IO.Path.GetDirectoryName(doc.PathName))
+        ' A new model not yet saved has no path, and so no folder.
+        Dim dinfo As IO.DirectoryInfo = If(doc.PathName = "", Nothing, New IO.DirectoryInfo(IO.Path.GetDirectoryName(doc.PathName)))
         RevitFunctions.StartTransaction(doc, tr, "ReadFromELDATIA")
         Dim elcollect As FilteredElementCollector = New FilteredElementCollector(doc)
         Dim allElements As List(Of Element) = elcollect.WhereElementIsNotElementType.ToElements

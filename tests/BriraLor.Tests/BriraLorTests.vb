@@ -147,6 +147,15 @@ Public Class BriraLorTests
             view.LevelId = eg
         End Try
         Assert.All(Elements(Of FamilyInstance)().Where(Function(e) e.Name Like "Feuerl*"), Sub(e) Assert.Equal(eg, e.LevelId))
+
+        ' Both run on a new model not yet saved, which has no path.
+        Dim saved = m_Host.UiApp.ActiveUIDocument
+        m_Host.UiApp.ActiveUIDocument = New UIDocument(RevitHost.SampleModel(""))
+        Try
+            Assert.Equal({Result.Succeeded, Result.Succeeded}, {m_Host.Execute("BriraLor.BriraLorExport"), m_Host.Execute("BriraLor.BriraLorImport")})
+        Finally
+            m_Host.UiApp.ActiveUIDocument = saved
+        End Try
     End Sub
 
     ''' <summary>BR2: the viewer's property values of the model's RKV ids become parameters (group Data) of rooms,
