@@ -230,6 +230,8 @@ Public Class MetaFileDrawing
                 Case EmfPlusRecordType.EmfCreatePen
                     GetPen(r.Buffer)
                 Case EmfPlusRecordType.EmfModifyWorldTransform
+                    ' the XFORM is followed by iMode; 1 (MWT_IDENTITY) resets the transform
+                    m_Matrix = If(EmfRecord.GetInt32(r.Buffer, 24) = 1, New Matrix, GetWorldTransform(r.Buffer, m_Matrix))
                 Case EmfPlusRecordType.EmfPolygon16
                     Dim p As PointF() = GetPointsPoly(r.Buffer, m_Matrix)
                     If m_Brush IsNot Nothing Then

@@ -76,6 +76,15 @@ Public Class MetaFileTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Metafile_WorldTransformMovesTheShapes()
+        ' a transform moving by 100 along x (iMode 2, MWT_LEFTMULTIPLY), then the red square 10..60
+        Dim square = Ints(86, 44, 0, 0, 0, 0, 4, &HA000A, &HA003C, &H3C003C, &H3C000A)
+        Using bmp = Drawn(Ints(36, 36, &H3F800000, 0, 0, &H3F800000, &H42C80000, 0, 2), Ints(39, 24, 1, 0, &HFF, 0), Ints(37, 12, 1), square)
+            Assert.Equal({Color.Red.ToArgb(), Color.White.ToArgb()}, {bmp.GetPixel(135, 35).ToArgb(), bmp.GetPixel(35, 35).ToArgb()})
+        End Using
+    End Sub
+
     ''' <summary>Draws the records, between a header and the end record, record by record into a 300 x 200 bitmap.</summary>
     Private Shared Function Drawn(ParamArray records As IEnumerable(Of Byte)()) As Bitmap
         Dim body = records.SelectMany(Function(r) r).Concat(Ints(14, 20, 0, 16, 20)).ToArray()
