@@ -499,9 +499,11 @@ Public Class MetaFileDrawing
         'create bitmap from bytes
         Dim bm As New Bitmap(System.Math.Abs(biWidth), System.Math.Abs(biHeight))
         Dim bitsStart As Integer = CInt(offBits - 8)
+        'each row holds biBitCount bits a pixel and is padded to whole 4-byte words
+        Dim stride As Integer = ((biWidth * biBitCount + 31) \ 32) * 4
         For y As Integer = 0 To cScans - 1
             For x As Integer = 0 To biWidth - 1
-                Dim startIdx As Integer = bitsStart + y * biWidth * 4 + x * 4
+                Dim startIdx As Integer = bitsStart + y * stride + x * biBitCount \ 8
                 Dim pixelColor = Color.FromArgb(data(startIdx + 2), data(startIdx + 1), data(startIdx))
                 bm.SetPixel(x, If(biHeight > 0, biHeight - 1 - y, y), pixelColor)
             Next

@@ -74,6 +74,12 @@ Public Class MetaFileTests
         Using bmp = Drawn(record)
             Assert.Equal({Color.White.ToArgb(), Color.Blue.ToArgb()}, {bmp.GetPixel(14, 12).ToArgb(), bmp.GetPixel(14, 16).ToArgb()})
         End Using
+        ' the same at 24 bits a pixel, 5 pixels wide: each row is 15 bytes and one byte of padding
+        Dim row = Function(pixel As Byte()) Enumerable.Repeat(pixel, 5).SelectMany(Function(b) b).Concat({CByte(0)})
+        Dim bits24 = Enumerable.Repeat(row({255, 0, 0}), 4).Concat(Enumerable.Repeat(row({255, 255, 255}), 4)).SelectMany(Function(b) b)
+        Using bmp = Drawn(Ints(80, 244, 0, 0, 0, 0, 10, 10, 0, 0, 5, 8, 76, 40, 116, 128, 0, 0, 8, 40, 5, 8, &H180001, 0, 128, 0, 0, 0, 0).Concat(bits24))
+            Assert.Equal({Color.White.ToArgb(), Color.Blue.ToArgb()}, {bmp.GetPixel(12, 12).ToArgb(), bmp.GetPixel(12, 16).ToArgb()})
+        End Using
     End Sub
 
     <Fact>
