@@ -145,6 +145,27 @@ Public Class CommonUIControlsTests
         End Using
     End Sub
 
+    ''' <summary>C2: a registered grid is let go once its form is closed, so the closed form is not kept alive.</summary>
+    <Fact>
+    Public Sub C2_ServiceProvider_LetsGoOfTheGridOfAClosedForm()
+        Dim grid = GridOfAClosedForm()
+        For i = 1 To 3
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+        Next
+        Assert.False(grid.IsAlive)
+    End Sub
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function GridOfAClosedForm() As WeakReference
+        Dim f As New Form(), dg As New DataGridView()
+        f.Controls.Add(dg)
+        f.Show()
+        DataGridViewServiceProvider.Register(dg)
+        f.Close()
+        Return New WeakReference(dg)
+    End Function
+
     ''' <summary>C2: the panel's print (page setup OK, then the preview) puts each row's text under its column's
     ''' header; a check box column takes its width on the page, though nothing is printed in it.</summary>
     <Fact>

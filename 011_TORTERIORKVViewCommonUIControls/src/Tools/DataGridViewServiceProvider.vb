@@ -117,6 +117,7 @@ Namespace Tools
             AddHandler dgv.KeyDown, AddressOf OnKeyDown
             AddHandler dgv.KeyUp, AddressOf OnKeyUp
             AddHandler dgv.Paint, AddressOf OnPaint
+            AddHandler dgv.Disposed, AddressOf OnDisposed
         End Sub
 
         Private Shared Sub RemoveEvents(ByVal dgv As DataGridView)
@@ -124,6 +125,7 @@ Namespace Tools
             RemoveHandler dgv.KeyDown, AddressOf OnKeyDown
             RemoveHandler dgv.KeyUp, AddressOf OnKeyUp
             RemoveHandler dgv.Paint, AddressOf OnPaint
+            RemoveHandler dgv.Disposed, AddressOf OnDisposed
         End Sub
 
         Private Shared Sub CorrectDPIScaling(ByVal dgv As DataGridView)
@@ -297,6 +299,16 @@ Namespace Tools
 
         Private Shared Sub OnPaint(sender As Object, ByVal e As PaintEventArgs)
 
+        End Sub
+
+        ''' <summary>
+        ''' A grid disposed with its form leaves every dictionary, so they keep no closed form alive.
+        ''' </summary>
+        Private Shared Sub OnDisposed(sender As Object, ByVal e As EventArgs)
+            Dim gridKey As String = GetOrRegisterDGVKey(sender)
+            For Each d As IDictionary In New IDictionary() {m_Grids, m_GridExtControls, m_GridExtControlsButtons, m_VScrollBars, m_HScrollBars}
+                d.Remove(gridKey)
+            Next
         End Sub
 
         Private Shared Sub OnScrollBarVisibleChanged(sender As Object, ByVal e As EventArgs)
