@@ -157,6 +157,8 @@ Public Class ucPrinterSettings
                 m_RejectEvents = False
             End If
         Catch ex As Exception
+            ' The lists stay as far as they were filled; the user's changes count again.
+            m_RejectEvents = False
             LogHandler.ShowError(GetType(ucPrinterSettings), "Fehler beim Auswählen des Druckers!", ex)
         End Try
     End Sub
@@ -195,6 +197,7 @@ Public Class ucPrinterSettings
             cmbOrientation.SelectedItem = If(m_PrinterSettings.DefaultPageSettings.Landscape, "Querformat", "Hochformat")
             m_RejectEvents = False
         Catch ex As Exception
+            m_RejectEvents = False
             LogHandler.ShowError(GetType(ucPrinterSettings), "Fehler beim Laden der Druckereinstellungen!", ex)
         End Try
     End Sub
